@@ -1,0 +1,325 @@
+Imports System.Web
+
+Public Class CreateNewsAdminRoom
+
+    Inherits System.Web.UI.Page
+    Private MailUtenti As String
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+        If Session("AdministratorRoom") = "" Then
+            System.Web.Security.FormsAuthentication.SignOut()
+            Session.Clear()
+            Session.Abandon()
+
+            Response.Redirect(System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "default.aspx")
+        End If
+    End Sub
+
+#Region " Codice generato da Progettazione Web Form "
+
+    'Chiamata richiesta da Progettazione Web Form.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+    End Sub
+
+    Private designerPlaceholderDeclaration As System.Object
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        LblinserimentoNews.Text = "La News verrà inserita nella Stanza " & Convert.ToString(Session("NomeStanzaAdminRoom"))
+        CheckBox1.Text = "Desideri che la News venga inserita nella Mailing List della Stanza &nbsp; <br/>" & Convert.ToString(Session("NomeStanzaAdminRoom"))
+    End Sub
+
+    Protected WithEvents Ajaxpanel1 As MagicAjax.UI.Controls.AjaxPanel
+    Protected WithEvents Label9 As System.Web.UI.WebControls.Label
+    Protected WithEvents Label10 As System.Web.UI.WebControls.Label
+    Protected WithEvents Button1 As System.Web.UI.WebControls.Button
+    Protected WithEvents Label4 As System.Web.UI.WebControls.Label
+    Protected WithEvents Label5 As System.Web.UI.WebControls.Label
+    Protected WithEvents Label6 As System.Web.UI.WebControls.Label
+    Protected WithEvents Button2 As System.Web.UI.WebControls.Button
+    Protected WithEvents Button3 As System.Web.UI.WebControls.Button
+    Protected WithEvents Label7 As System.Web.UI.WebControls.Label
+    Protected WithEvents Label8 As System.Web.UI.WebControls.Label
+    Protected WithEvents Image1 As System.Web.UI.WebControls.Image
+    Protected WithEvents PanelFirstNewsVisible As System.Web.UI.HtmlControls.HtmlGenericControl
+    Protected WithEvents PanelsecondNewsVisible As System.Web.UI.HtmlControls.HtmlGenericControl
+    Protected WithEvents Button4 As System.Web.UI.WebControls.Button
+    Protected WithEvents LblinserimentoNews As System.Web.UI.WebControls.Label
+    Protected WithEvents Label1 As System.Web.UI.WebControls.Label
+    Protected WithEvents Label2 As System.Web.UI.WebControls.Label
+    Protected WithEvents Label3 As System.Web.UI.WebControls.Label
+    Protected WithEvents TextBox1 As System.Web.UI.WebControls.TextBox
+    Protected WithEvents TextBox2 As System.Web.UI.WebControls.TextBox
+    Protected WithEvents TextBox3 As FreeTextBoxControls.FreeTextBox
+    Protected WithEvents RequiredFieldValidator1 As System.Web.UI.WebControls.RequiredFieldValidator
+    Protected WithEvents RequiredFieldValidator2 As System.Web.UI.WebControls.RequiredFieldValidator
+    Protected WithEvents RequiredFieldValidator3 As System.Web.UI.WebControls.RequiredFieldValidator
+    Protected WithEvents CheckBox1 As System.Web.UI.WebControls.CheckBox
+    Protected WithEvents MyFile As System.Web.UI.HtmlControls.HtmlInputFile
+
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        PanelFirstNewsVisible.Visible = False
+        PanelsecondNewsVisible.Visible = True
+        'controllo se è stata inserita l'immagine altrimenti la metto uguale al contorno
+        If System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString <> "" Then
+            Me.ViewState("Image") = System.Configuration.ConfigurationSettings _
+                                    .AppSettings("strLink") _
+                                    & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+            Me.ViewState("NameImage") = System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+            Image1.Visible = True
+            Image1.ImageUrl = CType(Me.ViewState("Image"), String)
+            TempImage()
+        Else
+            Me.ViewState("Image") = System.Configuration.ConfigurationSettings _
+                                    .AppSettings("strPathHome") _
+                                    & "APP_Skin/img/spacer.gif"
+            Image1.Visible = False
+        End If
+
+        Label4.Text = "<b>Titolo</b> " & Trim(Server.HtmlEncode(TextBox1.Text.ToString))
+        Label5.Text = "<b>Sottotitolo</b> " & Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/><br/><b>Testo Della Notizia</b><br/>"
+        Label6.Text = Trim(Server.HtmlDecode(Left(TextBox3.Text.ToString, 5000)))
+        Label6.CssClass = "scroll_box"
+        'codice per checkBox
+
+        Label7.Visible = True
+        Label8.Visible = True
+        If CheckBox1.Checked = True Then
+            Label8.Text = "La News verrà inviata nella Mailing List della Stanza " & Convert.ToString(Session("NomeStanzaAdminRoom"))
+        Else
+            Label8.Text = "La news non verrà inviata in alcuna Mailing List"
+        End If
+        Button2.Visible = True
+        Button3.Visible = True
+        Button4.Visible = True
+    End Sub
+
+    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
+        If Me.ViewState("NameImage") <> "" Then
+            Try
+                System.IO.File.Delete(System.Configuration.ConfigurationSettings _
+                                .AppSettings("strUserIMG") + Me.ViewState("NameImage"))
+                Response.Redirect("CreateNews.aspx")
+            Catch ex As Exception
+                Dim objErr As New LorleNo.HandlingError
+                objErr.ErrorToHandle(ex)
+            End Try
+        Else
+            Response.Redirect("CreateNews.aspx")
+        End If
+    End Sub
+
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
+        Dim sqlConn As IDbConnection
+        sqlConn = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
+        Dim CpyCmd As IDbCommand, CpySqlString As String
+        CpySqlString = "INSERT INTO [News] " & _
+        "([Autore], [Titolo], [SottoTitolo], [Notizia], [DataInserimento], [LinkImmagine], [Stanza], " & _
+        "[AreaPubblica], [AreaIntranet], [MailingListStanza], [MailingListPubblica], [MailingListIntranet], [Attiva]) " & _
+        "VALUES (@Autore, @Titolo, @SottoTitolo, @Notizia, @DataInserimento, @LinkImmagine, @Stanza, " & _
+        "@AreaPubblica, @AreaIntranet, @MailingListStanza, @MailingListPubblica, @MailingListIntranet, 1)"
+
+
+        Dim autore, titolo, sottotitolo, notizia, link, _
+                    AreaPubblica, AreaIntranet, MailingListStanza, _
+                    MailingListPubblica, MailingListIntranet As IDataParameter
+        CpyCmd = New SqlClient.SqlCommand
+        CpyCmd.CommandText = CpySqlString
+        CpyCmd.Connection = sqlConn
+
+        autore = New SqlClient.SqlParameter
+        autore.ParameterName = "@Autore"
+        autore.Value = User.Identity.Name.ToString
+        autore.DbType = DbType.StringFixedLength
+        CpyCmd.Parameters.Add(autore)
+
+        titolo = New SqlClient.SqlParameter
+        titolo.ParameterName = "@Titolo"
+        titolo.Value = Trim(Server.HtmlEncode(TextBox1.Text.ToString))
+        titolo.DbType = DbType.StringFixedLength
+        CpyCmd.Parameters.Add(titolo)
+
+        sottotitolo = New SqlClient.SqlParameter
+        sottotitolo.ParameterName = "@SottoTitolo"
+        sottotitolo.Value = Trim(Server.HtmlEncode(TextBox2.Text.ToString))
+        sottotitolo.DbType = DbType.StringFixedLength
+        CpyCmd.Parameters.Add(sottotitolo)
+
+        notizia = New SqlClient.SqlParameter
+        notizia.ParameterName = "@Notizia"
+        notizia.Value = Trim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000)))
+        notizia.DbType = DbType.String
+        CpyCmd.Parameters.Add(notizia)
+
+        Dim DataInserimento As IDataParameter
+        DataInserimento = New SqlClient.SqlParameter
+        DataInserimento.ParameterName = "@DataInserimento"
+        DataInserimento.Value = Date.Now
+        DataInserimento.DbType = DbType.DateTime
+        CpyCmd.Parameters.Add(DataInserimento)
+
+        link = New SqlClient.SqlParameter
+        link.ParameterName = "@LinkImmagine"
+        link.Value = Me.ViewState("Image")
+        link.DbType = DbType.StringFixedLength
+        CpyCmd.Parameters.Add(link)
+
+        Dim Stanza As IDataParameter
+        Stanza = New SqlClient.SqlParameter
+        Stanza.ParameterName = "@Stanza"
+        Stanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
+        Stanza.DbType = DbType.String
+        CpyCmd.Parameters.Add(Stanza)
+
+        AreaPubblica = New SqlClient.SqlParameter
+        AreaPubblica.ParameterName = "@AreaPubblica"
+        AreaPubblica.Value = 0
+        AreaPubblica.DbType = DbType.Boolean
+        CpyCmd.Parameters.Add(AreaPubblica)
+
+        AreaIntranet = New SqlClient.SqlParameter
+        AreaIntranet.ParameterName = "@AreaIntranet"
+        AreaIntranet.Value = 0
+        AreaIntranet.DbType = DbType.Boolean
+        CpyCmd.Parameters.Add(AreaIntranet)
+
+        MailingListStanza = New SqlClient.SqlParameter
+        MailingListStanza.ParameterName = "@MailingListStanza"
+        MailingListStanza.Value = IIf(CheckBox1.Checked = True, 1, 0)
+        MailingListStanza.DbType = DbType.Boolean
+        CpyCmd.Parameters.Add(MailingListStanza)
+
+        MailingListPubblica = New SqlClient.SqlParameter
+        MailingListPubblica.ParameterName = "@MailingListPubblica"
+        MailingListPubblica.Value = 0
+        MailingListPubblica.DbType = DbType.Boolean
+        CpyCmd.Parameters.Add(MailingListPubblica)
+
+        MailingListIntranet = New SqlClient.SqlParameter
+        MailingListIntranet.ParameterName = "@MailingListIntranet"
+        MailingListIntranet.Value = 0
+        MailingListIntranet.DbType = DbType.Boolean
+        CpyCmd.Parameters.Add(MailingListIntranet)
+
+        sqlConn.Open()
+        Try
+            CpyCmd.ExecuteNonQuery()
+            If IIf(CheckBox1.Checked = True, 1, 0) = 1 Then
+                SendMailingListStanza(Convert.ToString(Session("NomeStanzaAdminRoom")))
+            Else
+                Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita');top.location.href = ""CreateNews.aspx"";</script>")
+            End If
+        Catch ex As Exception
+            Dim objErr As New LorleNo.HandlingError
+            objErr.ErrorToHandle(ex)
+        Finally
+            sqlConn.Close()
+        End Try
+    End Sub
+
+    Private Sub CheckBox1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox1.CheckedChanged
+        CheckBox1.Text = "Desideri che la News venga inserita nella Mailing List della Stanza &nbsp; <br/>" & Convert.ToString(Session("NomeStanzaAdminRoom"))
+        Label7.Text = "La news verrà inserita nella Stanza " & Convert.ToString(Session("NomeStanzaAdminRoom"))
+        If CheckBox1.Checked = True Then
+            Label8.Text = "La News verrà inviata nella Mailing List della Stanza " & Convert.ToString(Session("NomeStanzaAdminRoom"))
+        Else
+            Label8.Text = "La news non verrà inviata nella Mailing List della Stanza " & Convert.ToString(Session("NomeStanzaAdminRoom"))
+        End If
+    End Sub
+
+
+    Private Sub SendMailingListStanza(ByVal Stanza As String)
+        Dim sqlConn As IDbConnection
+        sqlConn = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
+        Dim CpySqlString As String
+        CpySqlString = "SELECT DISTINCT [UtentiMailingList].[Username] " & _
+                       "FROM [UtentiMailingList] " & _
+                       "WHERE ([UtentiMailingList].[MailingListStanza] = @MailingListStanza)"
+        Dim CpyCmd As IDbCommand
+        Dim PrRdr As IDataReader
+        Dim pstStanza As IDataParameter
+        CpyCmd = New SqlClient.SqlCommand
+        CpyCmd.CommandText = CpySqlString
+        CpyCmd.Connection = sqlConn
+        pstStanza = New SqlClient.SqlParameter
+        pstStanza.ParameterName = "@MailingListStanza"
+        pstStanza.Value = Stanza
+        pstStanza.DbType = DbType.String
+        CpyCmd.Parameters.Add(pstStanza)
+        sqlConn.Open()
+        PrRdr = CpyCmd.ExecuteReader(CommandBehavior.CloseConnection)
+        Try
+            While PrRdr.Read()
+                MailUtenti &= PrRdr("Username") & ","
+            End While
+            Dim Body As String
+            Body = System.Configuration.ConfigurationSettings.AppSettings("TestoHeader")
+
+            Body &= Trim(Server.HtmlEncode(TextBox1.Text.ToString)) & "<br/>"
+            Body &= Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/>"
+            Body &= Trim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
+
+            If Me.ViewState("Image") <> "" Then
+                Body = Body + "<img id=""notizia"" src=""" + Me.ViewState("Image") + """  border=""0"" />" + "<br/>"
+                Body &= System.Configuration.ConfigurationSettings.AppSettings("TestoFooter") & "<br/>"
+            Else
+                Body &= System.Configuration.ConfigurationSettings.AppSettings("TestoFooter") & "<br/>"
+            End If
+            ' invia mail
+            Dim mail As New Web.Mail.MailMessage
+            With mail
+                .From = "LorleNo"
+                .To = "MailingListIntranet@portal.example"
+                .Subject = "Aggiornamenti LorleNo  dedicati alla Stanza " & Stanza
+                .BodyFormat = Web.Mail.MailFormat.Html
+                .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
+                .Body = Body
+            End With
+            Web.Mail.SmtpMail.SmtpServer = System.Configuration.ConfigurationSettings.AppSettings("SMTPServer")
+            Web.Mail.SmtpMail.Send(mail)
+            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & Stanza & "');top.location.href = ""CreateNews.aspx"";</script>")
+        Catch ex As ArgumentException
+            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & Stanza & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
+        Finally
+            sqlConn.Close()
+        End Try
+    End Sub
+
+    Sub TempImage()
+        If Not MyFile.PostedFile Is Nothing Then
+            If MyFile.PostedFile.ContentLength > 120480 Then
+                Page.RegisterStartupScript("codice", "<script>alert('Il File è di dimensioni troppo elevate. Max " & 120480 / 1024 & "KB ');</script>")
+            Else
+                If MyFile.PostedFile.ContentType.StartsWith("image") = False Then
+                    Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
+                Else
+                    Dim objImage As System.Drawing.Image = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
+                    If (objImage.Width > 640) OrElse _
+                              objImage.Height > 480 Then
+                        Page.RegisterStartupScript("codice", "<script>alert('L\'immagine ha dimensioni superiori a quelle consentite. Max " & 640 & "x" & 480 & " ');</script>")
+                    Else
+                        Try
+                            Dim Persorso As String = System.Configuration.ConfigurationSettings.AppSettings("strUserIMG")
+                            Dim pathUserFiles As String = MyFile.PostedFile.FileName
+                            Dim Outstr As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+
+                            Me.MyFile.PostedFile.SaveAs(Persorso & Outstr)
+                        Catch ex As Exception
+                            Dim objErr As New LorleNo.HandlingError
+                            objErr.ErrorToHandle(ex)
+                        End Try
+                    End If
+                End If
+            End If
+        End If
+    End Sub
+
+    Private Sub Button4_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button4.Click
+        PanelFirstNewsVisible.Visible = True
+        PanelsecondNewsVisible.Visible = False
+    End Sub
+End Class
