@@ -1,0 +1,143 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net
+Imports System.Net.Http
+Imports Microsoft.Data.Sqlite
+
+' Starts the site once for all tests through the README's start command (on a fresh data folder),
+' waits until it answers, and stops it at the end.
+Public Class SiteFixture
+    Implements IDisposable
+
+    Public Const Url As String = "http://127.0.0.1:8080/"
+    Public Const Data As String = "/var/lib/lorleno/"
+    Private ReadOnly _process As Process
+
+    Public Sub New()
+        Dim root As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../.."))
+        Dim info As New ProcessStartInfo("bash", Path.Combine(root, "start.sh")) With {.UseShellExecute = False}
+        info.Environment("LORLENO_FRESH") = "1"
+        _process = Process.Start(info)
+        Using client As New HttpClient()
+            Dim deadline As DateTime = DateTime.Now.AddMinutes(5)
+            Do
+                Try
+                    If client.GetAsync(Url & "GenericError.aspx").Result.IsSuccessStatusCode Then Exit Do
+                Catch
+                End Try
+                If DateTime.Now > deadline OrElse _process.HasExited Then Throw New Exception("the site did not start")
+                Threading.Thread.Sleep(1000)
+            Loop
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _process.Kill(True)
+        _process.WaitForExit()
+    End Sub
+End Class
+
+<CollectionDefinition("Site")>
+Public Class SiteCollection
+    Implements ICollectionFixture(Of SiteFixture)
+End Class
+
+' One browser: keeps its cookies, GETs pages and posts Web Forms forms back.
+Public Class Browser
+    Private ReadOnly _client As HttpClient
+    Public Html As String
+    Public Address As Uri
+
+    Public Sub New()
+        _client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer()})
+    End Sub
+
+    Public Function [Get](ByVal page As String) As String
+        Return Take(_client.GetAsync(New Uri(New Uri(SiteFixture.Url), page)).Result)
+    End Function
+
+    ' Posts the page's form back with its current fields, the given ones changed, and the given
+    ' button (a name, or for a LinkButton "__EVENTTARGET=name"); files go as a multipart form.
+    Public Function Post(ByVal button As String, Optional ByVal fields As Dictionary(Of String, String) = Nothing, _
+            Optional ByVal fileField As String = Nothing, Optional ByVal fileName As String = Nothing, Optional ByVal fileBytes As Byte() = Nothing) As String
+        Dim values As Dictionary(Of String, String) = FormFields()
+        If button.StartsWith("__EVENTTARGET=") Then
+            values("__EVENTTARGET") = button.Substring(14)
+        ElseIf button <> "" Then
+            values(button) = "x"
+        End If
+        If fields IsNot Nothing Then
+            For Each pair In fields
+                If pair.Value Is Nothing Then values.Remove(pair.Key) Else values(pair.Key) = pair.Value
+            Next
+        End If
+        Dim action As String = WebUtility.HtmlDecode(Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value)
+        Dim target As New Uri(Address, action)
+        If fileField Is Nothing Then
+            Return Take(_client.PostAsync(target, New FormUrlEncodedContent(values)).Result)
+        End If
+        Dim content As New MultipartFormDataContent()
+        For Each pair In values
+            content.Add(New StringContent(pair.Value), pair.Key)
+        Next
+        content.Add(New ByteArrayContent(If(fileBytes, New Byte() {})), fileField, If(fileName, ""))
+        Return Take(_client.PostAsync(target, content).Result)
+    End Function
+
+    Public Function GetBytes(ByVal page As String) As Byte()
+        Return _client.GetByteArrayAsync(New Uri(Address, page)).Result
+    End Function
+
+    ' The form's fields as a browser would send them: hidden and text inputs, ticked boxes, the
+    ' chosen option of each list.
+    Public Function FormFields() As Dictionary(Of String, String)
+        Dim values As New Dictionary(Of String, String)
+        For Each input As Match In Regex.Matches(Html, "<input[^>]*>")
+            Dim name As String = Attribute(input.Value, "name")
+            Dim type As String = Attribute(input.Value, "type").ToLower()
+            If name = "" OrElse type = "submit" OrElse type = "image" OrElse type = "file" Then Continue For
+            If (type = "checkbox" OrElse type = "radio") AndAlso Not input.Value.Contains("checked") Then Continue For
+            values(name) = If(type = "checkbox" AndAlso Attribute(input.Value, "value") = "", "on", Attribute(input.Value, "value"))
+        Next
+        For Each area As Match In Regex.Matches(Html, "<textarea[^>]*name=""([^""]*)""[^>]*>(.*?)</textarea>", RegexOptions.Singleline)
+            values(WebUtility.HtmlDecode(area.Groups(1).Value)) = WebUtility.HtmlDecode(area.Groups(2).Value.TrimStart(ChrW(13), ChrW(10)))
+        Next
+        For Each list As Match In Regex.Matches(Html, "<select[^>]*name=""([^""]*)""[^>]*>(.*?)</select>", RegexOptions.Singleline)
+            Dim chosen As Match = Regex.Match(list.Groups(2).Value, "<option[^>]*selected[^>]*>")
+            If Not chosen.Success Then chosen = Regex.Match(list.Groups(2).Value, "<option[^>]*>")
+            If chosen.Success Then values(WebUtility.HtmlDecode(list.Groups(1).Value)) = Attribute(chosen.Value, "value")
+        Next
+        Return values
+    End Function
+
+    Private Shared Function Attribute(ByVal tag As String, ByVal name As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(tag, "\s" & name & "=""([^""]*)""").Groups(1).Value)
+    End Function
+
+    Private Function Take(ByVal response As HttpResponseMessage) As String
+        Address = response.RequestMessage.RequestUri
+        Html = response.Content.ReadAsStringAsync().Result
+        Return Html
+    End Function
+End Class
+
+' What the tests read behind the site: the database file and the mails the SMTP stand-in kept.
+Public Module Behind
+    Public Function Scalar(ByVal sql As String) As Object
+        Using connection As New SqliteConnection("Data Source=" & SiteFixture.Data & "LorleNo.db")
+            connection.Open()
+            Using command As New SqliteCommand(sql, connection)
+                Return command.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    Public Function MailsTo(ByVal address As String) As List(Of String)
+        Dim found As New List(Of String)
+        For Each file As String In Directory.GetFiles(SiteFixture.Data & "Maildir/new")
+            Dim text As String = IO.File.ReadAllText(file)
+            If Regex.IsMatch(text, "^To:.*" & Regex.Escape(address), RegexOptions.Multiline Or RegexOptions.IgnoreCase) Then found.Add(text)
+        Next
+        Return found
+    End Function
+End Module
