@@ -21,7 +21,7 @@ Public Class AddAdmin
         'Do not modify it using the code editor.
         InitializeComponent()
         ''qui controllo se la sessione è scaduta
-        If Session.Item("UserApplication") = "" Then
+        If Session.Item("AdministratorApplication") = "" Then
             System.Web.Security.FormsAuthentication.SignOut()
             Session.Clear()
             Session.Abandon()
@@ -232,7 +232,7 @@ Public Class AddAdmin
 
         With client
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Il tuo Account LorleNo è stato modificato"
             .Body = myMessageBody
             .BodyFormat = MailFormat.Html
@@ -242,7 +242,7 @@ Public Class AddAdmin
         Try
             UpdateRoom(UserMail)
             SmtpMail.Send(client)
-            Page.RegisterStartupScript("codice", "<script>alert('L\'Utente è stato inserito');top.location.href = ""SelectRoom.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('L\'Utente è stato inserito');top.location.href = ""Room.aspx"";</script>")
         Catch ex
             Response.Write(ex.ToString())
         End Try

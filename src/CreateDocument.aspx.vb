@@ -352,7 +352,7 @@ Public Class Document
         Dim ParameterUsernameCreatoreDocumento As IDataParameter
         Dim ParameterUsernameUltimoRevisore As IDataParameter
 
-        Dim myInsertQuery As String = "INSERT INTO [Documenti] ([NomeDocumento], [NomeDocumentoOriginale], [EstensioneFileDocumento], [NoteDocumento], [StanzaRelativaAlDocumento], [URLDocumentiAttiviMinonixWeb], [URLArchivioDocumentiLorleNo], [UsernameCreatoreDocumento], [IPAddressCreatoreDocumento], [DataCreazione], [UsernameUltimoRevisore], [IPAddressUltimoRevisore], [DataUltimaModifica]) VALUES (@NomeDocumento, @NomeDocumentoOriginale, @EstensioneFileDocumento, @NoteDocumento, @StanzaRelativaAlDocumento, @URLDocumentiAttiviLorleNo, @URLArchivioDocumentiLorleNo, @UsernameCreatoreDocumento, @IPAddressCreatoreDocumento, @DataCreazione, @UsernameUltimoRevisore, @IPAddressUltimoRevisore, @DataUltimaModifica)"
+        Dim myInsertQuery As String = "INSERT INTO [Documenti] ([NomeDocumento], [NomeDocumentoOriginale], [EstensioneFileDocumento], [NoteDocumento], [StanzaRelativaAlDocumento], [URLDocumentiAttiviLorleNo], [URLArchivioDocumentiLorleNo], [UsernameCreatoreDocumento], [IPAddressCreatoreDocumento], [DataCreazione], [UsernameUltimoRevisore], [IPAddressUltimoRevisore], [DataUltimaModifica]) VALUES (@NomeDocumento, @NomeDocumentoOriginale, @EstensioneFileDocumento, @NoteDocumento, @StanzaRelativaAlDocumento, @URLDocumentiAttiviLorleNo, @URLArchivioDocumentiLorleNo, @UsernameCreatoreDocumento, @IPAddressCreatoreDocumento, @DataCreazione, @UsernameUltimoRevisore, @IPAddressUltimoRevisore, @DataUltimaModifica)"
 
         myCommand.CommandText = myInsertQuery
         myCommand.Connection = myConnection

@@ -275,7 +275,7 @@ Public Class CreateDocumentUserRoom
         Dim ParameterUltimoRevisore As IDataParameter
         Dim ParameterIPAddressUltimoRevisore As IDataParameter
         Dim SQLStatement As String
-        SQLStatement = "INSERT INTO [Documenti] ([NomeDocumento], [NomeDocumentoOriginale], [EstensioneFileDocumento], [NoteDocumento], [StanzaRelativaAlDocumento], [URLDocumentiAttiviMinonixWeb], [URLArchivioDocumentiLorleNo], [UsernameCreatoreDocumento], [IPAddressCreatoreDocumento], [DataCreazione], [UsernameUltimoRevisore], [IPAddressUltimoRevisore], [DataUltimaModifica]) VALUES (@NomeDocumento, @NomeDocumentoOriginale, @EstensioneFileDocumento, @NoteDocumento, @StanzaRelativaAlDocumento, @URLDocumentiAttiviLorleNo, @URLArchivioDocumentiLorleNo, @UsernameCreatoreDocumento, @IPAddressCreatoreDocumento, @DataCreazione, @UsernameUltimoRevisore, @IPAddressUltimoRevisore, @DataUltimaModifica)"
+        SQLStatement = "INSERT INTO [Documenti] ([NomeDocumento], [NomeDocumentoOriginale], [EstensioneFileDocumento], [NoteDocumento], [StanzaRelativaAlDocumento], [URLDocumentiAttiviLorleNo], [URLArchivioDocumentiLorleNo], [UsernameCreatoreDocumento], [IPAddressCreatoreDocumento], [DataCreazione], [UsernameUltimoRevisore], [IPAddressUltimoRevisore], [DataUltimaModifica]) VALUES (@NomeDocumento, @NomeDocumentoOriginale, @EstensioneFileDocumento, @NoteDocumento, @StanzaRelativaAlDocumento, @URLDocumentiAttiviLorleNo, @URLArchivioDocumentiLorleNo, @UsernameCreatoreDocumento, @IPAddressCreatoreDocumento, @DataCreazione, @UsernameUltimoRevisore, @IPAddressUltimoRevisore, @DataUltimaModifica)"
 
         '*******************************************************
         'Definisce il Command Object che mi permette di fare riferimento e lavorare sulla query SQL

@@ -656,7 +656,7 @@ Public Class CreateNews
 
             ' Recipients go in Bcc so they do not see each other; To holds only the list address.
             With MyMail
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListPubblica@LorleNo.example"
                 ' The subject uses the HtmlEncoded title, so "Sales & Co" arrives as "Sales &amp;
                 ' Co".
@@ -749,7 +749,7 @@ Public Class CreateNews
             Dim MyMail As New System.Web.Mail.MailMessage
 
             With MyMail
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 .Subject = "Aggiornamenti LorleNo  " & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString)))
 
@@ -848,7 +848,7 @@ Public Class CreateNews
             Dim MyMail As New System.Web.Mail.MailMessage
 
             With MyMail
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 .Subject = "Aggiornamenti LorleNo  " & "dedicati alla Stanza " & Stanza
 

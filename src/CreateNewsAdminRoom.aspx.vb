@@ -272,7 +272,7 @@ Public Class CreateNewsAdminRoom
             ' invia mail
             Dim mail As New Web.Mail.MailMessage
             With mail
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@portal.example"
                 .Subject = "Aggiornamenti LorleNo  dedicati alla Stanza " & Stanza
                 .BodyFormat = Web.Mail.MailFormat.Html

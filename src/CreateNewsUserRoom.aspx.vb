@@ -255,7 +255,7 @@ Public Class CreateNewsUserRoom
             'creo l'instanza di mail
             Dim objMessage As New MailMessage()
             With objMessage
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 .Subject = "Aggiornamenti LorleNo  dedicati alla Stanza " & Stanza
                 .BodyFormat = MailFormat.Html

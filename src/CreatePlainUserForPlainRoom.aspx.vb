@@ -298,7 +298,7 @@ Public Class CreatePlainUserForPlainRoom
         Dim MyMailMessage As New MailMessage
         With MyMailMessage
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Il tuo Account LorleNo è stato modificato"
             .Body = TestoMail
             .BodyFormat = MailFormat.Html

@@ -239,7 +239,7 @@ Public Class CreatePlainUserForRoom
 
         With myMail
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Il tuo Account LorleNo è stato modificato"
             .Body = TestoMail
             ' The body is sent as HTML, which is why the text lines end with <br/>.

@@ -154,7 +154,7 @@ Public Class CreatePlainUserForRoomAdminRoom
 			
 			' With nobody to add, the page hides its controls and sends the top frame back to room
 			' selection.
-			Page.RegisterStartupScript("codice","<script>alert('Non ci sono Utenti disponibili all\'inserimento in questa Stanza');top.location.href = ""SelectRoom.aspx"";</script>")
+			Page.RegisterStartupScript("codice","<script>alert('Non ci sono Utenti disponibili all\'inserimento in questa Stanza');top.location.href = ""default.aspx"";</script>")
 			
 		End If
 		
@@ -399,7 +399,7 @@ Public Class CreatePlainUserForRoomAdminRoom
         Dim msg As New MailMessage()
         With msg
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Il tuo Account LorleNo è stato modificato"
             .Body = TestoMail
             .BodyFormat = MailFormat.Html

@@ -311,7 +311,7 @@ Dim Obj1 As New LorleNoClassLibrary
         Dim MyMail As New MailMessage
         With MyMail
             .To = Trim(TextBoxUsername.Text.ToLower.ToString)
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Benvenuto in LorleNo"
             .Body = Corpo
             .BodyFormat = MailFormat.Html

@@ -631,7 +631,7 @@ End Sub
         'INSERIMENTO DELLE INFORMAZIONI RELATIVE AL FILE DI UPLOAD NEL DATABASE IN MOMENTI DISTINTI 
 
         ' INSERIMENTO DEI VALORI DI UPDATE NELLA PRIMA PARTE DELL'UPLOAD DEI FILES
-        Dim sql As String = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviMinonixWeb]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
+        Dim sql As String = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
 
         'INITIALIZE AD CONNECTION
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))

@@ -55,7 +55,7 @@ Public Class FastDocumentArchive01
         If Session("NomeDocumentoOriginale") = "" Then
             ' Without a document name in session there is nothing to list, so the request leaves
             ' here and the grid is never queried with an empty name.
-            Response.Redirect("DownloadDocument.aspx")
+            Response.Redirect("CreateDocument.aspx")
         End If
         '------------------------------------------------------
         'Carico la Datagrid

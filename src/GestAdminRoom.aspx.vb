@@ -441,7 +441,7 @@ Public Class GestAdminRoom_aspx
         Dim objBody As New System.Web.Mail.MailMessage
         With objBody
         .To = UserMail
-        .From = "LorleNo"
+        .From = "LorleNo@localhost"
         .Subject = "Il tuo Account LorleNo è stato modificato"
         .Body = (strMsg)
         .BodyFormat = System.Web.Mail.MailFormat.Html

@@ -183,7 +183,7 @@ Public Class GestUserRoom
 
         With Message
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Il tuo Account LorleNo è stato modificato"
             .Body = TestoMail
             .BodyFormat = MailFormat.Html
@@ -377,7 +377,7 @@ Public Class GestUserRoom
 
         With Message
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Il tuo Account LorleNo è stato modificato"
             .Body = TestoMail
             .BodyFormat = MailFormat.Html

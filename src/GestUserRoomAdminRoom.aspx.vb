@@ -61,7 +61,7 @@ Public Class GestUserRoomAdminRoom
         ' user is sent back to choose a room.
         If Convert.ToString(Session("NomeStanzaAdminRoom")) = "" Then
             Session.Clear()
-            Response.Redirect("Room.aspx")
+            Response.Redirect("default.aspx")
         ElseIf Page.IsPostBack = False Then
             ' The list is bound only on the first request; the handlers read the selection that is
             ' posted back.
@@ -197,7 +197,7 @@ Public Class GestUserRoomAdminRoom
         Dim msg As New MailMessage
         With msg
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Il tuo Account LorleNo è stato modificato"
             .Body = strMessage
             .BodyFormat = MailFormat.Html
@@ -363,7 +363,7 @@ Public Class GestUserRoomAdminRoom
         Dim msg As New MailMessage
         With msg
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Il tuo Account LorleNo è stato modificato"
             .Body = TestoMail
             .BodyFormat = MailFormat.Html

@@ -198,7 +198,7 @@ Public Class InsertMailingListFinal
         'Imposto tutte le proprietà della classe mail
         With emailUser
             .To = Request.QueryString("UsernameToInsert").ToString
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Benvenuto in LorleNo"
             .Body = Body
             .BodyFormat = MailFormat.Html

@@ -186,7 +186,7 @@ Public Class InsertPublicMailingList
 
         With MailToUser
             .To = Trim(TextBoxUsername.Text.ToLower.ToString)
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Benvenuto in LorleNo"
             .Body = TestoDestinazione
             .BodyFormat = System.Web.Mail.MailFormat.Html

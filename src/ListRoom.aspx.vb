@@ -141,7 +141,7 @@ Public Class ListRoom
 
             Dim Message As New MailMessage
             With Message
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListPubblica@LorleNo.example"
                 .Subject = "Aggiornamenti LorleNo "
                 .BodyFormat = MailFormat.Html

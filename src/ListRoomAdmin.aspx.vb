@@ -89,7 +89,7 @@ Public Class ListRoomAdminRoom
             strBody = strBody & (System.Configuration.ConfigurationSettings.AppSettings("TestoFooter"))
             Dim oMsg As System.Web.Mail.MailMessage = New System.Web.Mail.MailMessage
             With oMsg
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListPubblica@LorleNo.example"
                 .Subject = "Aggiornamenti LorleNo "
                 .BodyFormat = System.Web.Mail.MailFormat.Html

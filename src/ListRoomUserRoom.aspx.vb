@@ -111,7 +111,7 @@ Public Class ListRoomUserRoom
             MailMessage = New System.Web.Mail.MailMessage()
 
             With MailMessage
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
 
                 .To = "MailingListPubblica@LorleNo.example"
                 .Subject = "Aggiornamenti LorleNo "

@@ -589,7 +589,7 @@ Public Class ListUser
            Dim objMail As New MailMessage
            With objMail
                .To = UserMail
-               .From = "LorleNo"
+               .From = "LorleNo@localhost"
                .Subject = "Cancellazione LorleNo"
                .Body = TextMail
                .BodyFormat = MailFormat.Html

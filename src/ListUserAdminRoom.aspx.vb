@@ -599,7 +599,7 @@ Public Class ListUserAdminRoom
     Dim Msg As New MailMessage
     With Msg
       .To = UserMail
-      .From = "LorleNo"
+      .From = "LorleNo@localhost"
       .Subject = "Cancellazione LorleNo"
             .Body = body
       .BodyFormat = MailFormat.Html

@@ -653,7 +653,7 @@ Public Class ListUserUserRoom
         Dim err As Exception
         With Mail
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Cancellazione LorleNo"
             .Body = MailText
             .BodyFormat = Web.Mail.MailFormat.Html

@@ -120,7 +120,7 @@ Public Class MailingList
             '---Set the "FROM" address of the mail. 
             Dim objMessage As New MailMessage
             With objMessage
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 ' Recipients go only in Bcc, so each one sees this To address and not the other
                 ' subscribers.
                 .To = "MailingListPubblica@LorleNo.example"
@@ -183,7 +183,7 @@ Public Class MailingList
             '---Set the "FROM" address of the mail. 
             Dim objMessage As New MailMessage
             With objMessage
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 '---Set the subject of the mail message. 
                 .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text.ToString))
@@ -241,7 +241,7 @@ Public Class MailingList
             '---Set the "FROM" address of the mail. 
             Dim objMessage As New MailMessage
             With objMessage
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 '---Set the subject of the mail message. 
                 .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text.ToString))
@@ -310,7 +310,7 @@ Public Class MailingList
             '---Set the "FROM" address of the mail. 
             Dim objMessage As New MailMessage
             With objMessage
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 '---Set the subject of the mail message. 
                 .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text.ToString))

@@ -443,7 +443,7 @@ Public Class ModifyUser
         Dim ReportMail As New MailMessage()
         With ReportMail
             .To() = UserMail
-            .From() = "LorleNo"
+            .From() = "LorleNo@localhost"
             .Subject() = "Modifica Account LorleNo"
             .Body() = MsgMail
             .BodyFormat() = System.Web.Mail.MailFormat.Html

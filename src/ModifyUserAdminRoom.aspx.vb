@@ -649,7 +649,7 @@ Public Class ModifyUserAdminRoom
             ' The new username is used as the recipient address, so the notice goes to the new
             ' name, not the old one.
             .To = UserMail
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Modifica Account " & "LorleNo"
             .Body = myBody
             .BodyFormat = Web.Mail.MailFormat.Html

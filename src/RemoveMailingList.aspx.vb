@@ -62,7 +62,7 @@ Public Class RemoveMailingList
         Dim objMail As New System.Web.Mail.MailMessage
         With objMail
             .To = Trim(UsernameToDelete.Text.ToLower.ToString)
-            .From = "LorleNo"
+            .From = "LorleNo@localhost"
             .Subject = "Rimozione Mailing List LorleNo"
             .Body = strTesto
             .BodyFormat = Web.Mail.MailFormat.Html

@@ -227,7 +227,7 @@ Partial Public Class RenameRoom
             Dim m As System.Web.Mail.MailMessage
             m = New System.Web.Mail.MailMessage()
             With m
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 ' Subscribers go in Bcc so none of them sees the others' addresses. To carries one
                 ' fixed address.
                 .To = "MailingListIntranet@LorleNo.example"

@@ -147,7 +147,7 @@ Public Class RenameRoomAdminRoom
             Testo = Testo + "<br/>" + ConfigurationSettings.AppSettings("TestoFooter")
             Dim ObjMsgMail As New System.Web.Mail.MailMessage()
             With ObjMsgMail
-                .From = "LorleNo"
+                .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 .Subject = "Modifiche relative alla Stanza " + Convert.ToString(Session("NomeStanzaAdminRoom"))
                 .BodyFormat = Web.Mail.MailFormat.Html

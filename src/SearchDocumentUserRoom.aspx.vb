@@ -544,7 +544,7 @@ Public Class SearchDocumentUserRoom
         Dim CollectSQLParameterUsernameUltimoRevisore As IDataParameter
         Dim QueryString As String = _
              "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, " & _
-             "[URLDocumentiAttiviMinonixWeb]=@URLDocumentiAttiviLorleNo, " & _
+             "[URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, " & _
              "[URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, " & _
              "[UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
         'Crea la Connessione

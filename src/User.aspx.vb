@@ -496,7 +496,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         'Creazione mail
         MailAddUsername = MessageUsername
         MailAddUsername.To = CStr(username)
-        MailAddUsername.From = "LorleNo"
+        MailAddUsername.From = "LorleNo@localhost"
         MailAddUsername.Subject = "Benvenuto in LorleNo"
         MailAddUsername.Body = ReadHeader
         MailAddUsername.BodyFormat = MailFormat.Html
