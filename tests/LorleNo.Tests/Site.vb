@@ -5,7 +5,7 @@ Imports System.Net.Http
 Imports Microsoft.Data.Sqlite
 
 ' Starts the site once for all tests through the README's start command (on a fresh data folder),
-' waits until it answers, and stops it at the end.
+' waits until it answers, and stops it at the end. A site that already answers is used as it is.
 Public Class SiteFixture
     Implements IDisposable
 
@@ -14,24 +14,33 @@ Public Class SiteFixture
     Private ReadOnly _process As Process
 
     Public Sub New()
-        Dim root As String = Path.GetFullPath(Path.Combine(AppContext.BaseDirectory, "../../../../.."))
+        If Answers() Then Return
+        Dim root As String = Environment.CurrentDirectory
+        Do Until File.Exists(Path.Combine(root, "start.sh"))
+            root = Path.GetDirectoryName(root)
+        Loop
         Dim info As New ProcessStartInfo("bash", Path.Combine(root, "start.sh")) With {.UseShellExecute = False}
         info.Environment("LORLENO_FRESH") = "1"
         _process = Process.Start(info)
-        Using client As New HttpClient()
-            Dim deadline As DateTime = DateTime.Now.AddMinutes(5)
-            Do
-                Try
-                    If client.GetAsync(Url & "GenericError.aspx").Result.IsSuccessStatusCode Then Exit Do
-                Catch
-                End Try
-                If DateTime.Now > deadline OrElse _process.HasExited Then Throw New Exception("the site did not start")
-                Threading.Thread.Sleep(1000)
-            Loop
-        End Using
+        Dim deadline As DateTime = DateTime.Now.AddMinutes(5)
+        Do Until Answers()
+            If DateTime.Now > deadline OrElse _process.HasExited Then Throw New Exception("the site did not start")
+            Threading.Thread.Sleep(1000)
+        Loop
     End Sub
 
+    Private Shared Function Answers() As Boolean
+        Using client As New HttpClient()
+            Try
+                Return client.GetAsync(Url & "GenericError.aspx").Result.IsSuccessStatusCode
+            Catch
+                Return False
+            End Try
+        End Using
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        If _process Is Nothing Then Return
         _process.Kill(True)
         _process.WaitForExit()
     End Sub
@@ -84,6 +93,12 @@ Public Class Browser
         Return Take(_client.PostAsync(target, content).Result)
     End Function
 
+    ' Signs in through the login page (root default.aspx).
+    Public Function LogIn(ByVal username As String, ByVal password As String) As String
+        [Get]("default.aspx")
+        Return Post("ButtonLogin", New Dictionary(Of String, String) From {{"TextBoxUsername", username}, {"TextBoxPassword", password}})
+    End Function
+
     Public Function GetBytes(ByVal page As String) As Byte()
         Return _client.GetByteArrayAsync(New Uri(Address, page)).Result
     End Function
@@ -123,14 +138,22 @@ End Class
 
 ' What the tests read behind the site: the database file and the mails the SMTP stand-in kept.
 Public Module Behind
-    Public Function Scalar(ByVal sql As String) As Object
+    ' Runs SQL on the database file; the values are bound as @p0, @p1, ...
+    Public Function Scalar(ByVal sql As String, ByVal ParamArray values As Object()) As Object
         Using connection As New SqliteConnection("Data Source=" & SiteFixture.Data & "LorleNo.db")
             connection.Open()
             Using command As New SqliteCommand(sql, connection)
+                For i As Integer = 0 To values.Length - 1
+                    command.Parameters.AddWithValue("@p" & i, values(i))
+                Next
                 Return command.ExecuteScalar()
             End Using
         End Using
     End Function
+
+    Public Sub Execute(ByVal sql As String, ByVal ParamArray values As Object())
+        Scalar(sql, values)
+    End Sub
 
     Public Function MailsTo(ByVal address As String) As List(Of String)
         Dim found As New List(Of String)
