@@ -164,7 +164,7 @@ Public Class CreateNews
     Private Sub Button3_Click(ByVal sender As System.Object, _
     ByVal e As System.EventArgs) Handles Button3.Click
         ' Torno alla scrittura della notizia
-        If ViewState("Image") <> "" Then
+        If ViewState("NameImage") <> "" Then
             Try
                 ' strUserIMG must end with a path separator, since the file name is appended
                 ' directly.

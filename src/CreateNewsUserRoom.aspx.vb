@@ -96,7 +96,7 @@ Public Class CreateNewsUserRoom
         Button4.Visible = True
     End Sub
     Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
-        If Me.ViewState("Image") <> "" Then
+        If Me.ViewState("NameImage") <> "" Then
             Try
                 System.IO.File.Delete(ConfigurationSettings.AppSettings("strUserIMG") + Path.GetFileName(Convert.ToString(Me.ViewState("NameImage"))))
                 Response.Redirect("CreateNews.aspx")

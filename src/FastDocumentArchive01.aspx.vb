@@ -223,7 +223,7 @@ Public Class FastDocumentArchive01
                 'Inizio Download
                 'Aggiungo un Apposito Header di testa
                 '------------------------------------------------
-                Response.AddHeader("Content-Disposition", "attachment; filename=" + myFileInfo.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray() & myFileInfo.FullName.Substring(myFileInfo.Name.LastIndexOf("."))))
+                Response.AddHeader("Content-Disposition", "attachment; filename=" + myFileInfo.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
                 '------------------------------------------------
                 'Imposto le info relative alla lunghezza del File
                 '------------------------------------------------

@@ -44,9 +44,7 @@ Public Class ListRoomAdminRoom
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Inserire qui il codice utente per inizializzare la pagina.
-        If Not Page.IsPostBack Then
-            doPaging()
-        End If
+        doPaging()
         If Request.QueryString("IDRoomToDelete") <> "" Then
         End If
     End Sub
@@ -189,7 +187,7 @@ Public Class ListRoomAdminRoom
         End Try
     End Function 'dovrebbe estrarre dal database
     ''' <summary>
-    ''' Runs only on the first request. The current page number is carried in the "Page" query
+    ''' Runs on every request. The current page number is carried in the "Page" query
     ''' string, not in ViewState.
     ''' </summary>
     Public Sub doPaging()

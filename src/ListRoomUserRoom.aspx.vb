@@ -57,9 +57,7 @@ Public Class ListRoomUserRoom
     End Sub
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Not Page.IsPostBack Then
-            doPaging()
-        End If
+        doPaging()
 
         If Request.QueryString.Item("IDRoomToDelete") <> "" Then
             UpdateUserRoom(Request.QueryString.Item("NomeStanza"))

@@ -61,9 +61,7 @@ Public Class ListUserAdminRoom
 
 
   Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-    If Not Page.IsPostBack Then
-      Call doPaging()
-    End If
+    Call doPaging()
     If Request.QueryString("IDUtenteToDelete") <> "" Then
       CommandBtn_Delete(Request.QueryString("IDUtenteToDelete").ToString())
     End If
@@ -326,6 +324,7 @@ Public Class ListUserAdminRoom
 
         If Convert.ToString(myreader("UtenteOnLine")) <> "" And Convert.ToString(myreader("UtenteOnLine")) = User1 Then
           IsOn = "../APP_Skin/img/Emoticons/online.gif"
+          Exit While
 
         ElseIf Convert.ToString(myreader("UtenteOffLine")) <> "" And Convert.ToString(myreader("UtenteOffLine")) = User1 Then
           IsOn = "../APP_Skin/img/Emoticons/offline.gif"

@@ -66,9 +66,7 @@ Public Class ListUserUserRoom
     Private pagedData As New PagedDataSource()
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Not Page.IsPostBack Then
-            doPaging()
-        End If
+        doPaging()
         If Request.QueryString("IDUtenteToDelete") <> "" Then
             CommandBtn_Delete(Request.QueryString("IDUtenteToDelete").ToString())
         End If
@@ -338,6 +336,7 @@ Public Class ListUserUserRoom
                 '-----------------------------------------------------
                 If Convert.ToString(myDataReader("UtenteOnLine")) <> "" And Convert.ToString(myDataReader("UtenteOnLine")) = Username Then
                     IsOnline = "../APP_Skin/img/Emoticons/online.gif"
+                    Exit Do
                     'ADESSO DOVREBBE ELENCARE GLI UTENTI OFFLINE 
                 ElseIf Convert.ToString(myDataReader("UtenteOffLine")) <> "" And Convert.ToString(myDataReader("UtenteOffLine")) = Username Then
                     IsOnline = "../APP_Skin/img/Emoticons/offline.gif"

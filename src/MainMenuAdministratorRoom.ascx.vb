@@ -350,6 +350,8 @@ Public Class HandlingError
     ''' server error, so the request carries on. The return value is never set.
     ''' </summary>
     Function ErrorToHandle(ByVal ObjError As System.Exception) As String
+        ' Response.Redirect and Response.End end the request with this exception: not an error.
+        If TypeOf ObjError Is System.Threading.ThreadAbortException Then Return Nothing
         Dim sb As New System.Text.StringBuilder
 
         sb.Append("<p style=" & Chr(34) & "Z-INDEX: 100000000; LEFT: 25%; POSITION: absolute; TOP: 20%; font:0.9em/145% 'Trebuchet MS',helvetica,arial,verdana;color: #;" & Chr(34) & " ><b>" & "Si è verificato un Errore" & "<b/></p>")

@@ -379,11 +379,12 @@ Public Class SearchUserAdminRoom
         DbProvider.Open()
         DReader = Mycommand.ExecuteReader(CommandBehavior.CloseConnection)
         Try
-            ' Every row overwrites Stato, so the result reflects only the last row the reader
-            ' returns, whoever that row belongs to. With no rows the result is Nothing.
+            ' A row showing the user online ends the search; otherwise every row sets offline.
+            ' With no rows the result is Nothing.
             While DReader.Read()
                 If System.Convert.ToString(DReader("UtenteOnLine")) <> "" And System.Convert.ToString(DReader("UtenteOnLine")) = User Then
                     Stato = "../APP_Skin/img/Emoticons/online.gif"
+                    Exit While
                 ElseIf System.Convert.ToString(DReader("UtenteOffLine")) <> "" And System.Convert.ToString(DReader("UtenteOffLine")) = User Then
                     Stato = "../APP_Skin/img/Emoticons/offline.gif"
                 Else

@@ -371,8 +371,8 @@ Public Class SearchUserUserRoom
         Dim db As IDbConnection
 
         db = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
-        ' Every row of LoginUtenti is read. Each row overwrites the result, so the last row read
-        ' decides the image. An empty table returns Nothing.
+        ' Rows of LoginUtenti are read until one shows the user online; otherwise the image is
+        ' offline. An empty table returns Nothing.
         Dim sql As String = "SELECT [LoginUtenti].[UtenteOnLine], [LoginUtenti].[UtenteOffLine] FROM [LoginUtenti]"
         Dim cmd As IDbCommand = New SqlCommand
         cmd.CommandText = sql
@@ -385,6 +385,7 @@ Public Class SearchUserUserRoom
                 If Not Convert.ToString(DtRdr("UtenteOnLine")) = "" And Convert.ToString(DtRdr("UtenteOnLine")) = User Then
                     'l'utente è online
                     IsOnline = "../APP_Skin/img/Emoticons/online.gif"
+                    Exit While
                 ElseIf Not Convert.ToString(DtRdr("UtenteOffLine")) = "" And Convert.ToString(DtRdr("UtenteOffLine")) = User Then
                     'l'utente è Offline
                     IsOnline = "../APP_Skin/img/Emoticons/offline.gif"

@@ -1,0 +1,32 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.CreateDocumentAdminRoom" %>
+<!DOCTYPE html>
+<html>
+<head><title>LorleNo - Nuovo Documento</title><link href="../Stili.css" rel="stylesheet" /></head>
+<body>
+<form id="Form1" runat="server" enctype="multipart/form-data">
+<uc:Header ID="Header1" runat="server" />
+<table class="layout"><tr>
+<td class="menu"><uc:MainMenuAdministratorRoom ID="MainMenu1" runat="server" /></td>
+<td class="content">
+  <h2><asp:Label ID="LabelPresentazione" runat="server" Text="Inserisci un Documento nella Stanza" /></h2>
+  <p><asp:Label ID="LabelWarningDatagrid" runat="server" Visible="False" /></p>
+  <ajax:AjaxPanel ID="AjaxPanel1" runat="server">
+    <table>
+      <tr><td><asp:Label ID="LabelStanza" runat="server" Text="Stanza" /></td>
+        <td><asp:DropDownList ID="DropdownlistStanze" runat="server" />
+          <asp:RequiredFieldValidator ID="RequiredFieldValidatorStanze" runat="server" ControlToValidate="DropdownlistStanze" ErrorMessage="Scegli la Stanza" CssClass="errore" /></td></tr>
+      <tr><td><asp:Label ID="LabelInserimentoDocumento" runat="server" Text="Documento" /></td>
+        <td><input id="MyFile" type="file" runat="server" />
+          <asp:RequiredFieldValidator ID="RequiredFieldValidator1" runat="server" ControlToValidate="MyFile" ErrorMessage="Scegli il File" CssClass="errore" /></td></tr>
+      <tr><td><asp:Label ID="LabelNote" runat="server" Text="Note" /></td>
+        <td><asp:TextBox ID="TextBoxNoteDocumento" runat="server" TextMode="MultiLine" Rows="4" Columns="50" />
+          <asp:RequiredFieldValidator ID="RequiredFieldValidator3" runat="server" ControlToValidate="TextBoxNoteDocumento" ErrorMessage="Scrivi una nota" CssClass="errore" /></td></tr>
+      <tr><td></td><td><asp:Button ID="ButtonInserimentoDocumento" runat="server" Text="Inserisci il Documento" /></td></tr>
+    </table>
+  </ajax:AjaxPanel>
+  <p><asp:HyperLink ID="HyperLink1" runat="server" NavigateUrl="DownloadDocument.aspx" Text="Vai ai Documenti della Stanza" /></p>
+</td></tr></table>
+<uc:footer ID="footer1" runat="server" />
+</form>
+</body>
+</html>

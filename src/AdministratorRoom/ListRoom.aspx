@@ -1,0 +1,34 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.ListRoomAdminRoom" %>
+<!DOCTYPE html>
+<html>
+<head><title>LorleNo - Elenco Stanze</title><link href="../Stili.css" rel="stylesheet" /></head>
+<body>
+<form id="Form1" runat="server">
+<uc:Header ID="Header1" runat="server" />
+<table class="layout"><tr>
+<td class="menu"><uc:MainMenuAdministratorRoom ID="MainMenu1" runat="server" /></td>
+<td class="content">
+  <h2><asp:Label ID="Label1" runat="server" Text="Le Stanze di LorleNo" /></h2>
+  <p><asp:Label ID="LabelCountUser" runat="server" /></p>
+  <p><asp:LinkButton ID="btnFirst" runat="server" Text="Prima" OnClick="First_Click" />
+    <asp:LinkButton ID="btnPrev" runat="server" Text="Precedente" OnClick="Prev_Click" />
+    <asp:LinkButton ID="btnNext" runat="server" Text="Successiva" OnClick="Next_Click" />
+    <asp:LinkButton ID="btnLast" runat="server" Text="Ultima" OnClick="Last_Click" /></p>
+  <asp:DataList ID="DataList1" runat="server">
+    <ItemTemplate>
+      <h3><%# Eval("NomeStanza") %></h3>
+      <p><b>Descrizione</b> <%# Eval("DescrizioneStanza") %><br />
+        <b>Messaggio di benvenuto</b> <%# Eval("MessaggioBenvenutoStanza") %><br />
+        <b>Responsabile</b> <%# Eval("UsernameResponsabileStanza") %><br />
+        <b>Utenti</b><br /><%# ListUserRoom(Eval("NomeStanza")) %></p>
+    </ItemTemplate>
+  </asp:DataList>
+  <p><asp:LinkButton ID="Linkbutton1" runat="server" Text="Prima" OnClick="First_Click" />
+    <asp:LinkButton ID="Linkbutton2" runat="server" Text="Precedente" OnClick="Prev_Click" />
+    <asp:LinkButton ID="Linkbutton3" runat="server" Text="Successiva" OnClick="Next_Click" />
+    <asp:LinkButton ID="Linkbutton4" runat="server" Text="Ultima" OnClick="Last_Click" /></p>
+</td></tr></table>
+<uc:footer ID="footer1" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,47 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.SearchUserAdminRoom" %>
+<!DOCTYPE html>
+<html>
+<head><title>LorleNo - Cerca Utenti</title><link href="../Stili.css" rel="stylesheet" /></head>
+<body>
+<form id="Form1" runat="server">
+<uc:Header ID="Header1" runat="server" />
+<table class="layout"><tr>
+<td class="menu"><uc:MainMenuAdministratorRoom ID="MainMenu1" runat="server" /></td>
+<td class="content">
+  <h2><asp:Label ID="LabelPresentation" runat="server" Text="Cerca gli Utenti di LorleNo" /></h2>
+  <table>
+    <tr><td><asp:Label ID="Label1" runat="server" Text="Username" /></td>
+      <td><asb:AutoSuggestBox ID="TextBoxUsrName" runat="server" DataPage="~/Get_Username.aspx" DataType="Username" Columns="40" /></td></tr>
+    <tr><td><asp:Label ID="Label2" runat="server" Text="Cognome" /></td>
+      <td><asp:TextBox ID="TextBoxCognome" runat="server" Columns="40" /></td></tr>
+    <tr><td><asp:Label ID="Label3" runat="server" Text="Azienda che contiene" /></td>
+      <td><asp:TextBox ID="TextBoxAzienda" runat="server" Columns="40" /></td></tr>
+    <tr><td></td><td><asp:ImageButton ID="ImageButtonSearch" runat="server" ImageUrl="~/images/cerca.svg" AlternateText="Cerca" ToolTip="Cerca" />
+      <asp:ImageButton ID="ImageButton1" runat="server" ImageUrl="~/images/annulla.svg" AlternateText="Nuova ricerca" ToolTip="Nuova ricerca" /></td></tr>
+  </table>
+  <asp:Panel ID="ShowResult" runat="server" Visible="False">
+    <p><asp:LinkButton ID="btnFirst" runat="server" Text="Prima" OnClick="First_Click" />
+      <asp:LinkButton ID="btnPrev" runat="server" Text="Precedente" OnClick="Prev_Click" />
+      <asp:LinkButton ID="btnNext" runat="server" Text="Successiva" OnClick="Next_Click" />
+      <asp:LinkButton ID="btnLast" runat="server" Text="Ultima" OnClick="Last_Click" /></p>
+    <asp:DataList ID="DataList1" runat="server" OnItemCreated="Item_Created">
+      <ItemTemplate>
+        <h3><asp:Image ID="UserOnline" runat="server" AlternateText="Stato" /> <%# Eval("Nome") %> <%# Eval("Cognome") %> (<%# Eval("Username") %>)</h3>
+        <p><%# Eval("Azienda") %> <%# Eval("RuoloAzienda") %> &middot; Tel. <%# Eval("Telefono") %> &middot; Cell. <%# Eval("Cellulare") %><br />
+          <asp:Label ID="LabelAdminApplication" runat="server" />
+          <asp:Label ID="LabelAdminRoom" runat="server" />
+          <asp:Label ID="LabelUser" runat="server" />
+          <asp:Label ID="LblLastLogin" runat="server" /></p>
+      </ItemTemplate>
+    </asp:DataList>
+    <p><asp:LinkButton ID="Linkbutton1" runat="server" Text="Prima" OnClick="First_Click" />
+      <asp:LinkButton ID="Linkbutton2" runat="server" Text="Precedente" OnClick="Prev_Click" />
+      <asp:LinkButton ID="Linkbutton3" runat="server" Text="Successiva" OnClick="Next_Click" />
+      <asp:LinkButton ID="Linkbutton4" runat="server" Text="Ultima" OnClick="Last_Click" />
+      &middot; <asp:LinkButton ID="LinkButtonChiudi" runat="server" Text="Chiudi la ricerca" OnCommand="CommandBtn_Close" /></p>
+  </asp:Panel>
+</td></tr></table>
+<uc:footer ID="footer1" runat="server" />
+</form>
+</body>
+</html>

@@ -1,0 +1,195 @@
+Imports System.Net.Http
+Imports System.Reflection
+
+' The room member's area (User/): a room with a member who may write events, news and documents
+' and one who may not, both reached through the Header's room list.
+<Collection("Site")>
+Public Class RoomMemberTests
+    Private ReadOnly Tag As String = Guid.NewGuid().ToString("N").Substring(0, 8)
+    Private ReadOnly Room As String = "RM " & Tag, Member As String = "rma" & Tag & "@prova.example", Plain As String = "rmb" & Tag & "@prova.example"
+    Private Shared ReadOnly Gif As Byte() = Convert.FromBase64String("R0lGODlhAQABAIAAAP///wAAACH5BAEAAAAALAAAAAABAAEAAAICRAEAOw==")
+
+    Public Sub New()
+        Behind.Execute("INSERT INTO Stanze (NomeStanza, DescrizioneStanza, MessaggioBenvenutoStanza) VALUES (@p0, @p1, @p2)", Room, "Descrizione " & Tag, "Messaggio " & Tag)
+        For Each user As String In {Member, Plain}
+            Dim rights As Integer = If(user = Member, 1, 0)
+            Behind.Execute("INSERT INTO Utenti (Username, Password, Nome, Cognome, Telefono, Cellulare, Azienda, RuoloAzienda, Note) VALUES (@p0, 'pw', 'N', @p1, '', '', @p2, '', '')", user, "Rm" & Tag & rights, Tag & " Srl")
+            Behind.Execute("INSERT INTO UtentiStanze (UsernameUtente, Stanza, RuoloLorleNo, AbilitatoInserimentoEventi, AbilitatoInserimentoNews, AbilitatoInserimentoDocumenti) VALUES (@p0, @p1, 'User', @p2, @p2, @p2)", user, Room, rights)
+        Next
+    End Sub
+
+    ' Logs in and picks "Vai alla Stanza X in cui sei Utente" in the Header's list.
+    Private Function Enter(user As String, Optional page As String = "default.aspx") As Browser
+        Dim browser As New Browser()
+        Assert.Contains(">Vai alla Stanza " & Room & " in cui sei Utente<", browser.LogIn(user, "pw"))
+        browser.Post("__EVENTTARGET=Header1$DropDownList1", F("Header1$DropDownList1", "~/User/default.aspx"))
+        Assert.EndsWith("/User/default.aspx", browser.Address.AbsolutePath)
+        browser.Get("User/" & page)
+        Return browser
+    End Function
+
+    Private Shared Function F(ParamArray pairs As String()) As Dictionary(Of String, String)
+        Dim values As New Dictionary(Of String, String)
+        For i As Integer = 0 To pairs.Length - 2 Step 2 : values(pairs(i)) = pairs(i + 1) : Next
+        Return values
+    End Function
+
+    ' Posts the form as a browser does on the upload pages: multipart, with the MyFile part always there.
+    Private Shared Function Send(browser As Browser, changes As Dictionary(Of String, String), Optional file As String = "", Optional bytes As Byte() = Nothing, Optional type As String = "text/plain") As String
+        Dim content As New MultipartFormDataContent(), values As Dictionary(Of String, String) = browser.FormFields()
+        For Each pair In changes : values(pair.Key) = pair.Value : Next
+        For Each pair In values : content.Add(New StringContent(pair.Value), pair.Key) : Next
+        Dim part As New ByteArrayContent(If(bytes, Gif))
+        part.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("form-data") With {.Name = """MyFile""", .FileName = """" & file & """"}
+        part.Headers.ContentType = New Headers.MediaTypeHeaderValue(type)
+        content.Add(part)
+        Dim client As HttpClient = GetType(Browser).GetField("_client", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(browser)
+        Dim reply As HttpResponseMessage = client.PostAsync(browser.Address, content).Result
+        browser.Address = reply.RequestMessage.RequestUri
+        browser.Html = reply.Content.ReadAsStringAsync().Result
+        Return browser.Html
+    End Function
+
+    ' The postback target of the first control named like `control` after the text `near`.
+    Private Shared Function Target(html As String, near As String, control As String) As String
+        Return "__EVENTTARGET=" & Regex.Match(html, Regex.Escape(near) & ".*?__doPostBack\(&#39;([^&]*" & control & ")&#39;", RegexOptions.Singleline).Groups(1).Value
+    End Function
+
+    Private Shared Function Search(browser As Browser, page As String, box As String, text As String) As String
+        browser.Get("User/" & page)
+        Return browser.Post("", F(box, text, "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
+    End Function
+
+    Private Sub AddNews(title As String, text As String)
+        Behind.Execute("INSERT INTO News (Autore, Titolo, SottoTitolo, Notizia, DataInserimento, LinkImmagine, Stanza) VALUES (@p0, @p1, 's', @p2, '2026-01-01', '', @p3)", Member, title, text, Room)
+    End Sub
+
+    <Fact>
+    Public Sub MemberReachesTheRoomHomeWithItsNewsAndTheCreateLinksOfItsRights()
+        For i As Integer = 1 To 4 : AddNews("N" & i & Tag, "Testo " & i & Tag) : Next
+        Dim browser As Browser = Enter(Member)
+        For Each text As String In {"Benvenuto " & Member, "Descrizione " & Tag, "Messaggio " & Tag, "Sono presenti 4 News", "N4" & Tag, "N2" & Tag,
+                "href=""default.aspx?Page=1""", "href=""CreateEvents.aspx""", "href=""CreateNews.aspx""", "href=""CreateDocument.aspx"""}
+            Assert.Contains(text, browser.Html)
+        Next
+        Assert.DoesNotContain("N1" & Tag, browser.Html)
+        Assert.Contains("N1" & Tag, browser.Get("User/default.aspx?Page=1"))
+        Assert.Contains("<div>Testo 1" & Tag & "</div>", browser.Post(Target(browser.Html, "N1" & Tag, "LinkButtonApri")))
+        Assert.DoesNotContain("Testo 1" & Tag, browser.Post("__EVENTTARGET=DataList2$ctl00$LinkButtonChiudi"))
+        Assert.DoesNotContain("CreateNews.aspx", Enter(Plain).Html)
+    End Sub
+
+    <Fact>
+    Public Sub MemberWritesRoomNewsWithAnImageAndMailsItToTheRoomList()
+        Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza) VALUES (@p0, @p1)", Plain, Room)
+        Dim browser As Browser = Enter(Member, "CreateNews.aspx")
+        browser.Post("__EVENTTARGET=CheckBox1", F("CheckBox1", "on"))
+        Send(browser, F("Button1", "x", "TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "Corpo" & Tag), Tag & ".gif", Gif, "image/gif")
+        Assert.Contains("src=""http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif""", browser.Html)
+        Assert.Contains("inviata alla Mailing List della Stanza " & Room, browser.Post("Button2"))
+        Assert.Equal(Member & "|" & Room & "|http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif|1",
+            CStr(Behind.Scalar("SELECT Autore || '|' || Stanza || '|' || LinkImmagine || '|' || MailingListStanza FROM News WHERE Titolo = @p0", "Titolo" & Tag)))
+        Dim mail As String = IO.Directory.GetFiles(SiteFixture.Data & "Maildir/new").Select(Function(m) IO.File.ReadAllText(m)).Single(Function(m) m.Contains("Corpo" & Tag))
+        Assert.Matches("(?m)^X-RcptTo:.*" & Regex.Escape(Plain), mail)
+        Assert.Contains("Titolo" & Tag, browser.Get("User/default.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub MemberFixesARoomEventThatMarksItsDayInTheMenuCalendar()
+        Dim browser As Browser = Enter(Member, "CreateEvents.aspx")
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", F("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
+        Assert.Contains("L\'Evento è stato fissato", browser.Post("ButtonEvento", F("TextBoxEvento", "Riunione", "TextBoxDescrizioneEvento", "Riunione " & Tag,
+            "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "12")))
+        Assert.Equal("Privato|10 30|12 00", CStr(Behind.Scalar("SELECT EventoPubblico || '|' || OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE Stanza = @p0", Room)))
+        browser.Get("User/default.aspx")
+        Assert.Contains("Tip('Riunione " & Tag & "'", browser.Post("__EVENTTARGET=MainMenu1$LinkButtonGenereEvento"))
+    End Sub
+
+    <Fact>
+    Public Sub MemberUploadsDownloadsRevisesArchivesAndSearchesDocuments()
+        Dim browser As Browser = Enter(Member, "CreateDocument.aspx")
+        For Each name As String In {"A", "B"}
+            Assert.Contains("Il Documento " & name & Tag & ".txt è stato inserito", Send(browser, F("ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "Note " & name), name & Tag & ".txt", Text.Encoding.UTF8.GetBytes("uno " & name)))
+            browser.Get("User/CreateDocument.aspx")
+        Next
+        Assert.Contains("Sono già presenti 2 Documenti", browser.Html)
+        browser = Enter(Plain, "DownloadDocument.aspx")
+        Dim list As String = browser.Html
+        Assert.Contains("Note A</textarea>", browser.Post(Target(list, "A" & Tag, "LinkButtonVersione")))
+        Assert.Contains("Il Documento modificato è stato inserito", Send(browser, F("InserimentoDocumento", "x", "TextBoxNote", "Note A2"), "A" & Tag & ".txt", Text.Encoding.UTF8.GetBytes("due A")))
+        list = browser.Get("User/DownloadDocument.aspx")
+        Assert.Equal("due A", browser.Post(Target(list, "A" & Tag, "LinkButtonScarica")))
+        browser.Get("User/DownloadDocument.aspx")
+        Dim archive As String = browser.Post(Target(list, "A" & Tag, "LinkButton2"))
+        Assert.Contains("Versione 2 A" & Tag, archive)
+        Assert.Equal("uno A", browser.Post(Target(archive, "Versione 1 A" & Tag, "LinkButtonScarica")))
+        Assert.Contains("A" & Tag, Search(browser, "SearchDocument.aspx", "TextBoxUsrName", Member))
+        Assert.Contains("B" & Tag, browser.Html)
+        Assert.DoesNotContain("A" & Tag, Search(browser, "SearchDocument.aspx", "TextBoxNomeDocumento", "b" & Tag))
+        Assert.Equal("uno B", browser.Post(Target(browser.Html, "B" & Tag, "LinkButtonScarica")))
+    End Sub
+
+    <Fact>
+    Public Sub MemberSearchesNewsByAuthorTitleOrTextAndReadsOne()
+        AddNews("Primo" & Tag, "alfa " & Tag)
+        AddNews("Secondo" & Tag, "beta " & Tag)
+        Dim browser As Browser = Enter(Plain)
+        Assert.Contains("Primo" & Tag, Search(browser, "SearchNews.aspx", "TextBoxUsrName", Member))
+        Assert.Contains("Secondo" & Tag, browser.Html)
+        Assert.DoesNotContain("Primo" & Tag, Search(browser, "SearchNews.aspx", "TextBoxTitolo", "Secondo" & Tag))
+        Assert.DoesNotContain("Primo" & Tag, Search(browser, "SearchNews.aspx", "TextBoxNotizia", "BETA " & Tag))
+        Assert.Contains("<div>beta " & Tag & "</div>", browser.Post(Target(browser.Html, "Secondo" & Tag, "LinkButtonApri")))
+    End Sub
+
+    <Fact>
+    Public Sub MemberListsRoomsWithTheirMembersAndUsersWithRolesAndLastLogin()
+        For i As Integer = 1 To 5 : Behind.Execute("INSERT INTO Stanze (NomeStanza) VALUES (@p0)", Room & " " & i) : Next
+        Dim browser As Browser = Enter(Plain, "ListRoom.aspx?Page=" & Behind.Scalar("SELECT COUNT(*) / 5 FROM Stanze WHERE NomeStanza < @p0", Room))
+        Assert.Matches(Regex.Escape(Room) & "</h3>[^h]*?" & Regex.Escape(Member) & "<br/>" & Regex.Escape(Plain), browser.Html)
+        browser.Post("__EVENTTARGET=btnLast")
+        Dim last As Integer = CInt(browser.Address.Query.Substring(6))
+        browser.Post("__EVENTTARGET=btnPrev")
+        Assert.Equal("?Page=" & (last - 1), browser.Address.Query)
+        browser.Get("User/ListUser.aspx?Page=" & Behind.Scalar("SELECT COUNT(*) / 5 FROM Utenti WHERE Attivo = 1 AND Cognome < @p0", "Rm" & Tag & "0"))
+        Dim entry As String = Regex.Match(browser.Html, Regex.Escape(Plain) & ".*?</small>", RegexOptions.Singleline).Value
+        Assert.Contains("L'Utente fa parte delle seguenti Stanze</b><br/>" & Room, entry)
+        Assert.Contains("L'ultimo ingresso è avvenuto il", entry)
+    End Sub
+
+    <Fact>
+    Public Sub MemberSearchesUsersByUsernameSurnameOrCompany()
+        Dim browser As Browser = Enter(Plain)
+        Assert.DoesNotContain("(" & Plain & ")", Search(browser, "SearchUser.aspx", "TextBoxUsrName", Member))
+        Assert.Contains("(" & Member & ")", browser.Html)
+        Assert.DoesNotContain("(" & Plain & ")", Search(browser, "SearchUser.aspx", "TextBoxCognome", "Rm" & Tag & "1"))
+        Assert.Contains("(" & Member & ")", Search(browser, "SearchUser.aspx", "TextBoxAzienda", Tag & " Srl"))
+        Assert.Contains("(" & Plain & ")", browser.Html)
+        Assert.Contains("fa parte delle seguenti Stanze</b><br/>" & Room, browser.Html)
+        Assert.DoesNotContain("(" & Member & ")", browser.Post(Target(browser.Html, Member, "LinkButtonChiudi")))
+    End Sub
+
+    <Fact>
+    Public Sub RefusalsOfTheRoomMemberPages()
+        Dim stranger As New Browser()
+        stranger.Get("User/CreateNews.aspx")
+        Assert.Equal("/default.aspx", stranger.Address.AbsolutePath)
+        Dim browser As Browser = Enter(Member, "CreateEvents.aspx")
+        Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", F("TextBoxEvento", "E", "TextBoxDescrizioneEvento", "D", "DropDownListOraEvento", "15", "DropDownListOraFineEvento", "10")))
+        Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE Stanza = @p0", Room))
+        Dim news As Dictionary(Of String, String) = F("Button1", "x", "TextBox1", "T", "TextBox2", "S", "TextBox3", "N")
+        browser.Get("User/CreateNews.aspx")
+        Assert.Contains("Non hai inserito un\'immagine valida", Send(browser, news, Tag & ".gif"))
+        browser.Get("User/CreateNews.aspx")
+        browser.Post("__EVENTTARGET=CheckBox1", F("CheckBox1", "on"))
+        Send(browser, news, "", {})
+        Assert.Contains("non è stata inviata alla Mailing List della Stanza " & Room & " perché non contiene Utenti", browser.Post("Button2"))
+        browser.Get("User/CreateDocument.aspx")
+        Dim upload As Dictionary(Of String, String) = F("ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "N")
+        Send(browser, upload, "C" & Tag & ".txt")
+        Assert.Contains("Esiste già un Documento con questo nome", Send(browser, upload, "C" & Tag & ".txt"))
+        Assert.Contains("Hai inserito un tipo di File che non è supportato", Send(browser, upload, "D" & Tag & ".exe", Gif, "application/x-msdownload"))
+        browser.Post(Target(browser.Get("User/DownloadDocument.aspx"), "C" & Tag, "LinkButtonVersione"))
+        Assert.Contains("Hai modificato il nome del Documento", Send(browser, F("InserimentoDocumento", "x"), "E" & Tag & ".txt"))
+        Assert.Contains("La ricerca non ha prodotto risultato", Search(browser, "SearchDocument.aspx", "TextBoxNomeDocumento", "Z" & Tag))
+    End Sub
+End Class
