@@ -78,7 +78,7 @@ Public Class AddAdmin
 
         Dim MyConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        Dim SQLSelect As String = "SELECT [UtentiStanze].[UsernameUtente] FROM [UtentiStanze] WHERE ([UtentiStanze].[UsernameUtente] = @UsernameUtente)"
+        Dim SQLSelect As String = "SELECT [UtentiStanze].[UsernameUtente] FROM [UtentiStanze] WHERE (([UtentiStanze].[UsernameUtente] = @UsernameUtente) AND ([UtentiStanze].[Stanza] = @Stanza))"
 
         Dim myCommand As IDbCommand = New SqlCommand()
 
@@ -90,6 +90,12 @@ Public Class AddAdmin
         parameterUsernameUtente.Value = radiobuttonlistUtenti.SelectedValue.ToString
         parameterUsernameUtente.DbType = DbType.String
         myCommand.Parameters.Add(parameterUsernameUtente)
+
+        Dim parameterStanza As IDataParameter = New SqlParameter
+        parameterStanza.ParameterName = "@Stanza"
+        parameterStanza.Value = Session("StanzaInEsame")
+        parameterStanza.DbType = DbType.String
+        myCommand.Parameters.Add(parameterStanza)
 
         ' Create and fill a DataSet by using a DataAdapter.
         Dim myAdapter As IDbDataAdapter = New SqlDataAdapter()

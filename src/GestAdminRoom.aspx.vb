@@ -223,6 +223,7 @@ Public Class GestAdminRoom_aspx
             While dr.Read()
                 If Not Convert.ToString(dr("UtenteOnLine")) = "" And Convert.ToString(dr("UtenteOnLine")) = User Then
                     IsOnline = "../APP_Skin/img/Emoticons/online.gif"
+                    Exit While
                 ElseIf Not Convert.ToString(dr("UtenteOffLine")) = "" And Convert.ToString(dr("UtenteOffLine")) = User Then
                     IsOnline = "../APP_Skin/img/Emoticons/offline.gif"
 

@@ -52,7 +52,7 @@ Public Class ListRoom
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Inserire qui il codice della pagina utente necessario per l'inizializzazione
-        If Page.IsPostBack = False Then doPaging()
+        doPaging()
         If Request.QueryString("IDRoomToDelete") <> "" Then
             DeleteRoom(CInt(Request.QueryString("IDRoomToDelete")))
             UpdateUserRoom(Request.QueryString("NomeStanza"))

@@ -61,9 +61,7 @@ Public Class ListUser
            'Put user code to initialize the page here
 
            'A partire da qui occorre inserire i tasti di Paging
-           If Me.Page.IsPostBack = False Then
-               doPaging()
-           End If
+           doPaging()
            'To delete the user
            If Not Request.QueryString("IDUtenteToDelete") = "" Then
                CommandBtn_Delete(Request.QueryString("IDUtenteToDelete").ToString)
@@ -313,6 +311,7 @@ Public Class ListUser
                While objDataReader.Read
                    If Convert.ToString(objDataReader("UtenteOnLine")) <> "" And Convert.ToString(objDataReader("UtenteOnLine")) = strUsername Then
                        ValueUserOnline = "../APP_Skin/img/Emoticons/online.gif"
+                       Exit While
                    ElseIf Convert.ToString(objDataReader("UtenteOffLine")) <> "" And Convert.ToString(objDataReader("UtenteOffLine")) = strUsername Then
                        ValueUserOnline = "../APP_Skin/img/Emoticons/offline.gif"
                    Else

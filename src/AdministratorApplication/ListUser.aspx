@@ -1,0 +1,37 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.ListUser" %>
+<!DOCTYPE html>
+<html>
+<head><title>LorleNo - Elenco Utenti</title><link href="../Stili.css" rel="stylesheet" /></head>
+<body>
+<form id="Form1" runat="server">
+<uc:Header ID="Header1" runat="server" />
+<table class="layout"><tr>
+<td class="menu"><uc:MainMenuAdministratorApplication ID="MainMenu1" runat="server" /></td>
+<td class="content">
+  <h2><asp:Label ID="Label1" runat="server" Text="Gli Utenti di LorleNo" /></h2>
+  <p><asp:LinkButton ID="btnFirst" runat="server" Text="Prima" OnClick="First_Click" CausesValidation="False" />
+    <asp:LinkButton ID="btnPrev" runat="server" Text="Precedente" OnClick="Prev_Click" CausesValidation="False" />
+    <asp:LinkButton ID="btnNext" runat="server" Text="Successiva" OnClick="Next_Click" CausesValidation="False" />
+    <asp:LinkButton ID="btnLast" runat="server" Text="Ultima" OnClick="Last_Click" CausesValidation="False" /></p>
+  <asp:DataList ID="DataList1" runat="server" OnItemCreated="Item_Created">
+    <ItemTemplate>
+      <h3><asp:Image ID="UserOnline" runat="server" AlternateText="Stato" /> <%# Eval("Nome") %> <%# Eval("Cognome") %> (<%# Eval("Username") %>)</h3>
+      <p><%# Eval("Azienda") %> <%# Eval("RuoloAzienda") %> &middot; Tel. <%# Eval("Telefono") %> &middot; Cell. <%# Eval("Cellulare") %><br />
+        <asp:Label ID="LabelAdminApplication" runat="server" />
+        <asp:Label ID="LabelAdminRoom" runat="server" />
+        <asp:Label ID="LabelUser" runat="server" />
+        <asp:Label ID="LblLastLogin" runat="server" /><br />
+        <a href='ListUser.aspx?IDUtenteToDelete=<%# Server.UrlEncode(Eval("Username")) %>'>Cancella l'Utente da LorleNo</a></p>
+    </ItemTemplate>
+  </asp:DataList>
+  <asp:DataList ID="DataList2" runat="server" />
+  <p><asp:LinkButton ID="Linkbutton1" runat="server" Text="Prima" OnClick="First_Click" CausesValidation="False" />
+    <asp:LinkButton ID="Linkbutton2" runat="server" Text="Precedente" OnClick="Prev_Click" CausesValidation="False" />
+    <asp:LinkButton ID="Linkbutton3" runat="server" Text="Successiva" OnClick="Next_Click" CausesValidation="False" />
+    <asp:LinkButton ID="Linkbutton4" runat="server" Text="Ultima" OnClick="Last_Click" CausesValidation="False" /></p>
+  <p><asp:Label ID="Label2" runat="server" Text="L'Amministratore dell'Applicazione non pu&ograve; essere cancellato." /></p>
+</td></tr></table>
+<uc:footer ID="footer1" runat="server" />
+</form>
+</body>
+</html>
