@@ -15,16 +15,7 @@ Public Class AdminUsersRoomsTests
     End Function
 
     Private Function Post(ByVal button As String, ByVal ParamArray pairs As String()) As String
-        Dim values As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 2 Step 2
-            values(pairs(i)) = pairs(i + 1)
-        Next
-        Return Admin.Post(button, values)
-    End Function
-
-    ' Chooses a value in a list that posts back on change.
-    Private Function Pick(ByVal list As String, ByVal value As String) As String
-        Return Post("__EVENTTARGET=" & list, list, value)
+        Return Admin.Post(button, Fields(pairs))
     End Function
 
     Private Function Name(ByVal who As String) As String
@@ -88,7 +79,7 @@ Public Class AdminUsersRoomsTests
     Private Function RoomForm(ByVal room As String, Optional ByVal manager As String = Nothing, Optional ByVal member As String = Nothing) As String
         Go("CreateRoom.aspx")
         Post("Button1")
-        If manager IsNot Nothing Then Pick("DropDownListResponsabileDellaStanza", manager)
+        If manager IsNot Nothing Then Admin.Pick("DropDownListResponsabileDellaStanza", manager)
         Dim box As String = If(member Is Nothing, "-", Regex.Match(Admin.Html, "name=""([^""]+)"" value=""" & Regex.Escape(member) & """").Groups(1).Value)
         Return Post("ButtonCreaStanza", "TextBoxNomeStanza", room, "TextBoxDescrizioneStanza", "D", "TextBoxMessaggioBenvenuto", "B", box, member)
     End Function
@@ -109,7 +100,7 @@ Public Class AdminUsersRoomsTests
     Public Sub CreatedUserIsMailedAPasswordThatLogsIn()
         Dim room As String = NewRoom("Utenti"), user As String = Name("nuovo")
         Go("CreateUsers.aspx")
-        Pick("DropDownListRuoloStanza", "User")
+        Admin.Pick("DropDownListRuoloStanza", "User")
         Post("ButtonInserimentoUtente", Person(user, "DropDownListStanze", room, "CheckBoxListPermessiUtente$1", "News"))
         Assert.Contains("stato inserito", Post("ButtonInserimentoDefinitivo"))
         Dim password As String = Value("Password FROM Utenti WHERE Username", user)
@@ -135,7 +126,7 @@ Public Class AdminUsersRoomsTests
         Post("ButtonCreaNuoviUtenti")
         Post("ButtonInserimentoUtente", Person(manager))
         Go(Regex.Match(Post("ButtonInserimentoDefinitivo"), "location\.href = "" ([^""]+) """).Groups(1).Value)
-        Pick("DropDownListUtente", member)
+        Admin.Pick("DropDownListUtente", member)
         Post("ButtonInsertUser", "CheckBoxListPermessiUtente$0", "Eventi")
         Assert.Equal(manager, Value("UsernameResponsabileStanza FROM Stanze WHERE NomeStanza", room))
         Assert.True(InRoom(room, manager, "AdministratorRoom", "111") AndAlso InRoom(room, member, "User", "100"))
@@ -146,7 +137,7 @@ Public Class AdminUsersRoomsTests
     Public Sub ExistingUserIsAddedToARoomWithHisRights()
         Dim room As String = NewRoom("Aggiunta"), user As String = NewUser("ospite", NewRoom("Casa"))
         Go("CreatePlainUserForRoom.aspx")
-        Pick("DropDownListStanze", room)
+        Admin.Pick("DropDownListStanze", room)
         Post("ButtonInsertUser", "DropDownListUtente", user, "CheckBoxListPermessiUtente$2", "Documenti")
         Assert.True(InRoom(room, user, "User", "001") AndAlso Mailed(user, "Sei abilitato all'inserimento di Documenti nella Stanza " & room))
     End Sub
@@ -172,7 +163,7 @@ Public Class AdminUsersRoomsTests
         Dim room As String = NewRoom("Vecchia"), renamed As String = "Rinominata " & Tag
         Content(room, NewUser("inquilino", room))
         Go("RenameRoom.aspx")
-        Pick("DropDownListStanze", room)
+        Admin.Pick("DropDownListStanze", room)
         Post("Button1", "TextBoxNuovoNomeStanza", renamed, "TextBoxDescrizioneStanza", "Nuova", "TextBoxMessaggioBenvenuto", "Ciao")
         Moved("Stanze.NomeStanza UtentiStanze.Stanza UtentiMailingList.MailingListStanza News.Stanza Eventi.Stanza Documenti.StanzaRelativaAlDocumento ArchivioDocumenti.StanzaRelativaAlDocumento", room, renamed)
         Assert.Equal("Nuova Ciao", Value("DescrizioneStanza || ' ' || MessaggioBenvenutoStanza FROM Stanze WHERE NomeStanza", renamed))
@@ -190,7 +181,7 @@ Public Class AdminUsersRoomsTests
         Assert.True(Mailed(boss, "Non sei più il Responsabile della Stanza " & room) AndAlso Mailed(member, "ti è stato assegnato il ruolo di Responsabile della Stanza " & room))
         Go("Room.aspx")
         Post("Button1", "DropDownListStanze", room, "DropDownListRuoloStanza", "User")
-        Pick("DropDownListUtente", boss)
+        Admin.Pick("DropDownListUtente", boss)
         Post("__EVENTTARGET=LinkButton2", "CheckBoxListPermessiUtente$1", "News")
         Assert.True(InRoom(room, boss, "User", "010") AndAlso Mailed(boss, "Sei abilitato all'inserimento di News nella Stanza " & room))
         Post("__EVENTTARGET=LinkButton1")
@@ -217,7 +208,7 @@ Public Class AdminUsersRoomsTests
         Behind.Execute("UPDATE Stanze SET UsernameResponsabileStanza = @p0 WHERE NomeStanza = @p1", old, room)
         Content(room, old)
         Go("ModifyUser.aspx")
-        Pick("DropDownListUtente", old)
+        Admin.Pick("DropDownListUtente", old)
         Post("ButtonModificaUtente", "TextBoxUsername", renamed, "TextBoxAzienda", "Nuova Srl")
         Moved("Utenti.Username UtentiStanze.UsernameUtente UtentiMailingList.Username Stanze.UsernameResponsabileStanza News.Autore " &
             "Documenti.UsernameCreatoreDocumento Documenti.UsernameUltimoRevisore ArchivioDocumenti.UsernameCreatoreDocumento", old, renamed)
@@ -230,18 +221,18 @@ Public Class AdminUsersRoomsTests
         Dim room As String = NewRoom("Presa"), other As String = NewRoom("Altrove"), user As String = NewUser("doppio", other)
         Behind.Execute("INSERT INTO UtentiStanze VALUES (@p0, @p1, 'User', 0, 0, 0, 1)", user, room)
         Go("CreateUsers.aspx")
-        Pick("DropDownListRuoloStanza", "User")
+        Admin.Pick("DropDownListRuoloStanza", "User")
         Post("ButtonInserimentoUtente", Person(user, "DropDownListStanze", room))
         Assert.Contains("Esiste già un Utente con questo Username", Post("ButtonInserimentoDefinitivo"))
         Assert.Contains("Esiste già una Stanza con questo nome", RoomForm(room))
         Go("RenameRoom.aspx")
-        Pick("DropDownListStanze", other)
+        Admin.Pick("DropDownListStanze", other)
         Assert.Contains("Esiste già una Stanza con questo nome", Post("Button1", "TextBoxNuovoNomeStanza", room))
         Go("CreatePlainUserForRoom.aspx")
-        Pick("DropDownListStanze", room)
+        Admin.Pick("DropDownListStanze", room)
         Assert.Contains("già stato inserito", Post("ButtonInsertUser", "DropDownListUtente", user))
         Go("CreatePlainUserForPlainRoom.aspx?Stanza=" & WebUtility.UrlEncode(room))
-        Pick("DropDownListUtente", user)
+        Admin.Pick("DropDownListUtente", user)
         Assert.Contains("già stato inserito", Post("ButtonInsertUser"))
         Assert.Contains("Non è possibile cancellare l\'Amministratore", Go("ListUser.aspx?IDUtenteToDelete=admin"))
         Assert.Equal(2L, Count("Utenti WHERE Username IN ('admin', @p0)", user))

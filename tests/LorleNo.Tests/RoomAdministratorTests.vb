@@ -1,5 +1,3 @@
-Imports System.Net.Http
-
 ' The room administrator's area (AdministratorRoom/): documents, news, members and the room itself.
 <Collection("Site")>
 Public Class RoomAdministratorTests
@@ -26,49 +24,15 @@ Public Class RoomAdministratorTests
     Private Function Enter(Optional ByVal page As String = "default.aspx") As Browser
         Dim browser As New Browser()
         Assert.Contains("Vai alla Stanza " & Room & " in cui sei Amministratore", browser.LogIn(Capo, "pw"))
-        browser.Post("__EVENTTARGET=Header1$DropDownList1", Fields("Header1$DropDownList1", "~/AdministratorRoom/default.aspx"))
+        browser.Pick("Header1$DropDownList1", "~/AdministratorRoom/default.aspx")
         If page <> "default.aspx" Then browser.Get(Area & page)
         Return browser
     End Function
 
-    Private Shared Function Fields(ByVal ParamArray pairs As String()) As Dictionary(Of String, String)
-        Dim values As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 2 Step 2
-            values(pairs(i)) = pairs(i + 1)
-        Next
-        Return values
-    End Function
-
-    Private Shared Function Search(ByVal browser As Browser, ByVal page As String, ByVal box As String, ByVal value As String) As String
-        browser.Get(Area & page)
-        Return browser.Post("", Fields(box, value, "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
-    End Function
-
-    Private Shared Function Target(ByVal html As String, ByVal near As String, ByVal control As String) As String
-        Return "__EVENTTARGET=" & Regex.Match(html, Regex.Escape(near) & ".*?__doPostBack\(&#39;([^&]*" & control & ")&#39;", RegexOptions.Singleline).Groups(1).Value
-    End Function
-
-    ' Posts the form with a typed file in MyFile, as a browser does (Browser.Post sends files untyped).
+    ' Uploads `file` in MyFile: a GIF for .gif, else the text "file|last value".
     Private Shared Function Upload(ByVal browser As Browser, ByVal file As String, ByVal ParamArray pairs As String()) As String
-        Dim content As New MultipartFormDataContent()
-        For Each pair In browser.FormFields().Where(Function(f) Not pairs.Contains(f.Key)).Concat(Fields(pairs))
-            content.Add(New StringContent(pair.Value), pair.Key)
-        Next
-        Dim part As New ByteArrayContent(If(file.EndsWith(".gif"), Convert.FromBase64String("R0lGODlhAQABAIAAAP///wAAACH5BAEAAAAALAAAAAABAAEAAAICRAEAOw=="),
-            Text.Encoding.UTF8.GetBytes(file & "|" & pairs.Last())))
-        part.Headers.ContentType = New Headers.MediaTypeHeaderValue(If(file.EndsWith(".gif"), "image/gif", "application/octet-stream"))
-        content.Add(part, "MyFile", file)
-        Dim client As HttpClient = GetType(Browser).GetField("_client", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(browser)
-        Dim reply As HttpResponseMessage = client.PostAsync(browser.Address, content).Result
-        browser.Address = reply.RequestMessage.RequestUri
-        browser.Html = reply.Content.ReadAsStringAsync().Result
-        Return browser.Html
-    End Function
-
-    ' List mails carry the subscribers in Bcc: the SMTP stand-in records every recipient in X-RcptTo.
-    Private Shared Function MailTo(ByVal address As String) As String
-        Return IO.Directory.GetFiles(SiteFixture.Data & "Maildir/new").Select(Function(f) IO.File.ReadAllText(f)).Single(
-            Function(m) Regex.IsMatch(m, "^X-RcptTo:.*" & Regex.Escape(address), RegexOptions.Multiline Or RegexOptions.IgnoreCase))
+        Dim image As Boolean = file.EndsWith(".gif")
+        Return browser.Post("", Fields(pairs), "MyFile", file, If(image, Gif, Text.Encoding.UTF8.GetBytes(file & "|" & pairs.Last())), If(image, "image/gif", "application/octet-stream"))
     End Function
 
     Private Function Value(ByVal sql As String, ByVal ParamArray values As Object()) As String
@@ -93,16 +57,18 @@ Public Class RoomAdministratorTests
         Assert.Contains("Il Documento " & name & ".pdf è stato inserito", Upload(browser, name & ".pdf", "ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "Prima"))
         browser.Get(Area & "CreateDocument.aspx")
         Upload(browser, "Verbale" & Tag & ".zip", "ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "Altro")
-        Dim html As String = browser.Get(Area & "DownloadDocument.aspx")
-        Assert.Equal(name & ".pdf|Prima", browser.Post(Target(html, ">" & name & "<", "LinkButtonScarica")))
-        browser.Post(Target(browser.Get(Area & "DownloadDocument.aspx"), ">" & name & "<", "LinkButtonVersione"))
+        browser.Get(Area & "DownloadDocument.aspx")
+        Assert.Equal(name & ".pdf|Prima", browser.Post(browser.Target(">" & name & "<", "LinkButtonScarica")))
+        browser.Get(Area & "DownloadDocument.aspx")
+        browser.Post(browser.Target(">" & name & "<", "LinkButtonVersione"))
         Assert.Contains("Il Documento modificato è stato inserito", Upload(browser, name & ".pdf", "InserimentoDocumento", "x", "TextBoxNote", "Seconda"))
-        html = browser.Post(Target(browser.Get(Area & "DownloadDocument.aspx"), ">" & name & "<", "LinkButton2"))
+        browser.Get(Area & "DownloadDocument.aspx")
+        Dim html As String = browser.Post(browser.Target(">" & name & "<", "LinkButton2"))
         Assert.Contains("Versione 2 " & name, html)
         Assert.Equal("Seconda", Value("SELECT NoteDocumento FROM Documenti WHERE NomeDocumento = @p0", name))
-        Assert.Equal(name & ".pdf|Prima", browser.Post(Target(html, "Versione 1 " & name, "LinkButtonScarica")))
-        Assert.Contains(">" & name & "<", Search(browser, "SearchDocument.aspx", "TextBoxUsrName", Capo))
-        html = Search(browser, "SearchDocument.aspx", "TextBoxNomeDocumento", "Verbale" & Tag)
+        Assert.Equal(name & ".pdf|Prima", browser.Post(browser.Target("Versione 1 " & name, "LinkButtonScarica")))
+        Assert.Contains(">" & name & "<", browser.Search(Area & "SearchDocument.aspx", "TextBoxUsrName", Capo))
+        html = browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", "Verbale" & Tag)
         Assert.DoesNotContain(">" & name & "<", html)
         Assert.Contains(">Verbale" & Tag & "<", html)
     End Sub
@@ -115,11 +81,11 @@ Public Class RoomAdministratorTests
         Assert.Contains("è stata inviata alla Mailing List della Stanza " & Room, browser.Post("Button2"))
         Assert.Equal(Capo & "|http://127.0.0.1:8080/ImmaginiNews/foto" & Tag & ".gif|1", Value("SELECT Autore || '|' || LinkImmagine || '|' || Attiva FROM News WHERE Titolo = @p0 AND Stanza = @p1", title, Room))
         Assert.True(IO.File.Exists(SiteFixture.Data & "ImmaginiNews/foto" & Tag & ".gif"))
-        Assert.Contains("Si parte alle nove", MailTo(Anna))
-        Assert.Contains(title, Search(browser, "SearchNews.aspx", "TextBoxUsrName", Capo))
-        Assert.Contains(title, Search(browser, "SearchNews.aspx", "TextBoxNotizia", "alle nove"))
-        Dim html As String = Search(browser, "SearchNews.aspx", "TextBoxTitolo", "Gita")
-        Assert.Contains("Si parte alle nove", browser.Post(Target(html, title, "LinkButtonLeggi")))
+        Assert.Contains("Si parte alle nove", Behind.MailsTo(Anna).Single())
+        Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxUsrName", Capo))
+        Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "alle nove"))
+        Dim html As String = browser.Search(Area & "SearchNews.aspx", "TextBoxTitolo", "Gita")
+        Assert.Contains("Si parte alle nove", browser.Post(browser.Target(title, "LinkButtonLeggi")))
         browser.Get(Area & Regex.Match(html, "SearchNews.aspx\?IDNewsToDelete=\d+").Value)
         Assert.Equal("0", Value("SELECT Attiva FROM News WHERE Titolo = @p0", title))
     End Sub
@@ -129,17 +95,17 @@ Public Class RoomAdministratorTests
         Dim browser As Browser = Enter("CreatePlainUserForRoom.aspx")
         Assert.Contains("è stato inserito", browser.Post("ButtonInsertUser", Fields("DropDownListUtente", Carla, "CheckBoxListPermessiUtente$1", "News", "CheckBoxListPermessiUtente$2", "Documenti")))
         Assert.Equal("011", Rights(Carla))
-        Assert.Contains("Sei abilitato all'inserimento di Documenti nella Stanza " & Room, MailTo(Carla))
+        Assert.Contains("Sei abilitato all'inserimento di Documenti nella Stanza " & Room, Behind.MailsTo(Carla).Single())
         browser.Get(Area & "GestUserRoom.aspx")
-        Assert.Contains("checked=""checked"" value=""Eventi""", browser.Post("__EVENTTARGET=DropDownListUtente", Fields("DropDownListUtente", Anna)))
+        Assert.Contains("checked=""checked"" value=""Eventi""", browser.Pick("DropDownListUtente", Anna))
         browser.Post("__EVENTTARGET=LinkButton2", Fields("CheckBoxListPermessiUtente$0", Nothing, "CheckBoxListPermessiUtente$1", "News"))
         Assert.Equal("010", Rights(Anna))
-        Assert.Contains("Sei abilitato all'inserimento di News nella Stanza " & Room, MailTo(Anna))
+        Assert.Contains("Sei abilitato all'inserimento di News nella Stanza " & Room, Behind.MailsTo(Anna).Single())
         browser.Get(Area & "GestUserRoom.aspx")
-        browser.Post("__EVENTTARGET=DropDownListUtente", Fields("DropDownListUtente", Bruno))
+        browser.Pick("DropDownListUtente", Bruno)
         browser.Post("__EVENTTARGET=LinkButton1")
         Assert.Null(Rights(Bruno))
-        Assert.Contains("Non sei più Utente della Stanza " & Room, MailTo(Bruno))
+        Assert.Contains("Non sei più Utente della Stanza " & Room, Behind.MailsTo(Bruno).Single())
     End Sub
 
     <Fact>
@@ -150,12 +116,12 @@ Public Class RoomAdministratorTests
         Dim last As Integer = CInt(browser.Address.Query.Substring(6))
         browser.Post("__EVENTTARGET=btnPrev")
         Assert.Equal("?Page=" & (last - 1), browser.Address.Query)
-        Assert.Contains("fa parte delle seguenti Stanze</b><br/>" & Room, Search(browser, "SearchUser.aspx", "TextBoxCognome", "Zz" & Tag & "a"))
+        Assert.Contains("fa parte delle seguenti Stanze</b><br/>" & Room, browser.Search(Area & "SearchUser.aspx", "TextBoxCognome", "Zz" & Tag & "a"))
         browser.Get(Area & "ModifyUser.aspx")
-        browser.Post("__EVENTTARGET=DropDownListUtente", Fields("DropDownListUtente", Anna))
+        browser.Pick("DropDownListUtente", Anna)
         browser.Post("ButtonModificaUtente", Fields("TextBoxUsername", "nuova" & Anna, "TextBoxTelefono", "06 123"))
         Assert.Equal("06 123|" & Room, Value("SELECT Telefono || '|' || Stanza FROM Utenti, UtentiStanze WHERE Username = @p0 AND UsernameUtente = @p0", "nuova" & Anna))
-        Assert.Contains("La nuova Username è nuova" & Anna, MailTo("nuova" & Anna))
+        Assert.Contains("La nuova Username è nuova" & Anna, Behind.MailsTo("nuova" & Anna).Single())
     End Sub
 
     <Fact>
@@ -166,7 +132,7 @@ Public Class RoomAdministratorTests
         Assert.Contains("Vecchio benvenuto", browser.Get(Area & "RenameRoom.aspx"))
         Assert.Contains("Gli aggiornamenti sono stati effettuati", browser.Post("Button1", Fields("TextBoxDescrizioneStanza", "Nuova descrizione", "TextBoxMessaggioBenvenuto", "Nuovo benvenuto")))
         Assert.Equal("Nuova descrizione|Nuovo benvenuto", Value("SELECT DescrizioneStanza || '|' || MessaggioBenvenutoStanza FROM Stanze WHERE NomeStanza = @p0", Room))
-        Assert.Contains("Descrizione della Stanza " & Room & " sono stati modificati", MailTo(Anna))
+        Assert.Contains("Descrizione della Stanza " & Room & " sono stati modificati", Behind.MailsTo(Anna).Single())
     End Sub
 
     <Fact>
@@ -181,9 +147,10 @@ Public Class RoomAdministratorTests
         Assert.Contains("non è supportato", Upload(browser, name & ".exe", "ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "x"))
         Assert.Equal("0", Value("SELECT COUNT(*) FROM Documenti WHERE NomeDocumento = @p0", name))
         Upload(browser, name & ".pdf", "ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "x")
-        browser.Post(Target(browser.Get(Area & "DownloadDocument.aspx"), ">" & name & "<", "LinkButtonVersione"))
+        browser.Get(Area & "DownloadDocument.aspx")
+        browser.Post(browser.Target(">" & name & "<", "LinkButtonVersione"))
         Assert.Contains("Hai modificato il nome del Documento", Upload(browser, "Altro" & Tag & ".pdf", "InserimentoDocumento", "x", "TextBoxNote", "x"))
         Assert.Equal("1", Value("SELECT COUNT(*) FROM ArchivioDocumenti WHERE NomeDocumentoOriginale = @p0", name))
-        Assert.Contains("La ricerca non ha prodotto risultato", Search(browser, "SearchDocument.aspx", "TextBoxNomeDocumento", "Nessuno"))
+        Assert.Contains("La ricerca non ha prodotto risultato", browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", "Nessuno"))
     End Sub
 End Class

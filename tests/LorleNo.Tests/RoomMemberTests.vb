@@ -1,13 +1,9 @@
-Imports System.Net.Http
-Imports System.Reflection
-
 ' The room member's area (User/): a room with a member who may write events, news and documents
 ' and one who may not, both reached through the Header's room list.
 <Collection("Site")>
 Public Class RoomMemberTests
     Private ReadOnly Tag As String = Guid.NewGuid().ToString("N").Substring(0, 8)
     Private ReadOnly Room As String = "RM " & Tag, Member As String = "rma" & Tag & "@prova.example", Plain As String = "rmb" & Tag & "@prova.example"
-    Private Shared ReadOnly Gif As Byte() = Convert.FromBase64String("R0lGODlhAQABAIAAAP///wAAACH5BAEAAAAALAAAAAABAAEAAAICRAEAOw==")
 
     Public Sub New()
         Behind.Execute("INSERT INTO Stanze (NomeStanza, DescrizioneStanza, MessaggioBenvenutoStanza) VALUES (@p0, @p1, @p2)", Room, "Descrizione " & Tag, "Messaggio " & Tag)
@@ -22,42 +18,10 @@ Public Class RoomMemberTests
     Private Function Enter(user As String, Optional page As String = "default.aspx") As Browser
         Dim browser As New Browser()
         Assert.Contains(">Vai alla Stanza " & Room & " in cui sei Utente<", browser.LogIn(user, "pw"))
-        browser.Post("__EVENTTARGET=Header1$DropDownList1", F("Header1$DropDownList1", "~/User/default.aspx"))
+        browser.Pick("Header1$DropDownList1", "~/User/default.aspx")
         Assert.EndsWith("/User/default.aspx", browser.Address.AbsolutePath)
         browser.Get("User/" & page)
         Return browser
-    End Function
-
-    Private Shared Function F(ParamArray pairs As String()) As Dictionary(Of String, String)
-        Dim values As New Dictionary(Of String, String)
-        For i As Integer = 0 To pairs.Length - 2 Step 2 : values(pairs(i)) = pairs(i + 1) : Next
-        Return values
-    End Function
-
-    ' Posts the form as a browser does on the upload pages: multipart, with the MyFile part always there.
-    Private Shared Function Send(browser As Browser, changes As Dictionary(Of String, String), Optional file As String = "", Optional bytes As Byte() = Nothing, Optional type As String = "text/plain") As String
-        Dim content As New MultipartFormDataContent(), values As Dictionary(Of String, String) = browser.FormFields()
-        For Each pair In changes : values(pair.Key) = pair.Value : Next
-        For Each pair In values : content.Add(New StringContent(pair.Value), pair.Key) : Next
-        Dim part As New ByteArrayContent(If(bytes, Gif))
-        part.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("form-data") With {.Name = """MyFile""", .FileName = """" & file & """"}
-        part.Headers.ContentType = New Headers.MediaTypeHeaderValue(type)
-        content.Add(part)
-        Dim client As HttpClient = GetType(Browser).GetField("_client", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(browser)
-        Dim reply As HttpResponseMessage = client.PostAsync(browser.Address, content).Result
-        browser.Address = reply.RequestMessage.RequestUri
-        browser.Html = reply.Content.ReadAsStringAsync().Result
-        Return browser.Html
-    End Function
-
-    ' The postback target of the first control named like `control` after the text `near`.
-    Private Shared Function Target(html As String, near As String, control As String) As String
-        Return "__EVENTTARGET=" & Regex.Match(html, Regex.Escape(near) & ".*?__doPostBack\(&#39;([^&]*" & control & ")&#39;", RegexOptions.Singleline).Groups(1).Value
-    End Function
-
-    Private Shared Function Search(browser As Browser, page As String, box As String, text As String) As String
-        browser.Get("User/" & page)
-        Return browser.Post("", F(box, text, "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
     End Function
 
     Private Sub AddNews(title As String, text As String)
@@ -74,7 +38,7 @@ Public Class RoomMemberTests
         Next
         Assert.DoesNotContain("N1" & Tag, browser.Html)
         Assert.Contains("N1" & Tag, browser.Get("User/default.aspx?Page=1"))
-        Assert.Contains("<div>Testo 1" & Tag & "</div>", browser.Post(Target(browser.Html, "N1" & Tag, "LinkButtonApri")))
+        Assert.Contains("<div>Testo 1" & Tag & "</div>", browser.Post(browser.Target("N1" & Tag, "LinkButtonApri")))
         Assert.DoesNotContain("Testo 1" & Tag, browser.Post("__EVENTTARGET=DataList2$ctl00$LinkButtonChiudi"))
         Assert.DoesNotContain("CreateNews.aspx", Enter(Plain).Html)
     End Sub
@@ -83,8 +47,8 @@ Public Class RoomMemberTests
     Public Sub MemberWritesRoomNewsWithAnImageAndMailsItToTheRoomList()
         Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza) VALUES (@p0, @p1)", Plain, Room)
         Dim browser As Browser = Enter(Member, "CreateNews.aspx")
-        browser.Post("__EVENTTARGET=CheckBox1", F("CheckBox1", "on"))
-        Send(browser, F("Button1", "x", "TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "Corpo" & Tag), Tag & ".gif", Gif, "image/gif")
+        browser.Pick("CheckBox1", "on")
+        browser.Post("Button1", Fields("TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "Corpo" & Tag), "MyFile", Tag & ".gif", Gif, "image/gif")
         Assert.Contains("src=""http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif""", browser.Html)
         Assert.Contains("inviata alla Mailing List della Stanza " & Room, browser.Post("Button2"))
         Assert.Equal(Member & "|" & Room & "|http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif|1",
@@ -97,8 +61,8 @@ Public Class RoomMemberTests
     <Fact>
     Public Sub MemberFixesARoomEventThatMarksItsDayInTheMenuCalendar()
         Dim browser As Browser = Enter(Member, "CreateEvents.aspx")
-        browser.Post("__EVENTTARGET=CalendarioInserimentoData", F("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
-        Assert.Contains("L\'Evento è stato fissato", browser.Post("ButtonEvento", F("TextBoxEvento", "Riunione", "TextBoxDescrizioneEvento", "Riunione " & Tag,
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
+        Assert.Contains("L\'Evento è stato fissato", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Riunione", "TextBoxDescrizioneEvento", "Riunione " & Tag,
             "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "12")))
         Assert.Equal("Privato|10 30|12 00", CStr(Behind.Scalar("SELECT EventoPubblico || '|' || OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE Stanza = @p0", Room)))
         browser.Get("User/default.aspx")
@@ -109,24 +73,22 @@ Public Class RoomMemberTests
     Public Sub MemberUploadsDownloadsRevisesArchivesAndSearchesDocuments()
         Dim browser As Browser = Enter(Member, "CreateDocument.aspx")
         For Each name As String In {"A", "B"}
-            Assert.Contains("Il Documento " & name & Tag & ".txt è stato inserito", Send(browser, F("ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "Note " & name), name & Tag & ".txt", Text.Encoding.UTF8.GetBytes("uno " & name)))
+            Assert.Contains("Il Documento " & name & Tag & ".txt è stato inserito", browser.Post("ButtonInserimentoDocumento", Fields("TextBoxNoteDocumento", "Note " & name), "MyFile", name & Tag & ".txt", Text.Encoding.UTF8.GetBytes("uno " & name), "text/plain"))
             browser.Get("User/CreateDocument.aspx")
         Next
         Assert.Contains("Sono già presenti 2 Documenti", browser.Html)
         browser = Enter(Plain, "DownloadDocument.aspx")
-        Dim list As String = browser.Html
-        Assert.Contains("Note A</textarea>", browser.Post(Target(list, "A" & Tag, "LinkButtonVersione")))
-        Assert.Contains("Il Documento modificato è stato inserito", Send(browser, F("InserimentoDocumento", "x", "TextBoxNote", "Note A2"), "A" & Tag & ".txt", Text.Encoding.UTF8.GetBytes("due A")))
-        list = browser.Get("User/DownloadDocument.aspx")
-        Assert.Equal("due A", browser.Post(Target(list, "A" & Tag, "LinkButtonScarica")))
+        Assert.Contains("Note A</textarea>", browser.Post(browser.Target("A" & Tag, "LinkButtonVersione")))
+        Assert.Contains("Il Documento modificato è stato inserito", browser.Post("InserimentoDocumento", Fields("TextBoxNote", "Note A2"), "MyFile", "A" & Tag & ".txt", Text.Encoding.UTF8.GetBytes("due A"), "text/plain"))
         browser.Get("User/DownloadDocument.aspx")
-        Dim archive As String = browser.Post(Target(list, "A" & Tag, "LinkButton2"))
-        Assert.Contains("Versione 2 A" & Tag, archive)
-        Assert.Equal("uno A", browser.Post(Target(archive, "Versione 1 A" & Tag, "LinkButtonScarica")))
-        Assert.Contains("A" & Tag, Search(browser, "SearchDocument.aspx", "TextBoxUsrName", Member))
+        Assert.Equal("due A", browser.Post(browser.Target("A" & Tag, "LinkButtonScarica")))
+        browser.Get("User/DownloadDocument.aspx")
+        Assert.Contains("Versione 2 A" & Tag, browser.Post(browser.Target("A" & Tag, "LinkButton2")))
+        Assert.Equal("uno A", browser.Post(browser.Target("Versione 1 A" & Tag, "LinkButtonScarica")))
+        Assert.Contains("A" & Tag, browser.Search("User/SearchDocument.aspx", "TextBoxUsrName", Member))
         Assert.Contains("B" & Tag, browser.Html)
-        Assert.DoesNotContain("A" & Tag, Search(browser, "SearchDocument.aspx", "TextBoxNomeDocumento", "b" & Tag))
-        Assert.Equal("uno B", browser.Post(Target(browser.Html, "B" & Tag, "LinkButtonScarica")))
+        Assert.DoesNotContain("A" & Tag, browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "b" & Tag))
+        Assert.Equal("uno B", browser.Post(browser.Target("B" & Tag, "LinkButtonScarica")))
     End Sub
 
     <Fact>
@@ -134,11 +96,11 @@ Public Class RoomMemberTests
         AddNews("Primo" & Tag, "alfa " & Tag)
         AddNews("Secondo" & Tag, "beta " & Tag)
         Dim browser As Browser = Enter(Plain)
-        Assert.Contains("Primo" & Tag, Search(browser, "SearchNews.aspx", "TextBoxUsrName", Member))
+        Assert.Contains("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxUsrName", Member))
         Assert.Contains("Secondo" & Tag, browser.Html)
-        Assert.DoesNotContain("Primo" & Tag, Search(browser, "SearchNews.aspx", "TextBoxTitolo", "Secondo" & Tag))
-        Assert.DoesNotContain("Primo" & Tag, Search(browser, "SearchNews.aspx", "TextBoxNotizia", "BETA " & Tag))
-        Assert.Contains("<div>beta " & Tag & "</div>", browser.Post(Target(browser.Html, "Secondo" & Tag, "LinkButtonApri")))
+        Assert.DoesNotContain("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxTitolo", "Secondo" & Tag))
+        Assert.DoesNotContain("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxNotizia", "BETA " & Tag))
+        Assert.Contains("<div>beta " & Tag & "</div>", browser.Post(browser.Target("Secondo" & Tag, "LinkButtonApri")))
     End Sub
 
     <Fact>
@@ -159,13 +121,13 @@ Public Class RoomMemberTests
     <Fact>
     Public Sub MemberSearchesUsersByUsernameSurnameOrCompany()
         Dim browser As Browser = Enter(Plain)
-        Assert.DoesNotContain("(" & Plain & ")", Search(browser, "SearchUser.aspx", "TextBoxUsrName", Member))
+        Assert.DoesNotContain("(" & Plain & ")", browser.Search("User/SearchUser.aspx", "TextBoxUsrName", Member))
         Assert.Contains("(" & Member & ")", browser.Html)
-        Assert.DoesNotContain("(" & Plain & ")", Search(browser, "SearchUser.aspx", "TextBoxCognome", "Rm" & Tag & "1"))
-        Assert.Contains("(" & Member & ")", Search(browser, "SearchUser.aspx", "TextBoxAzienda", Tag & " Srl"))
+        Assert.DoesNotContain("(" & Plain & ")", browser.Search("User/SearchUser.aspx", "TextBoxCognome", "Rm" & Tag & "1"))
+        Assert.Contains("(" & Member & ")", browser.Search("User/SearchUser.aspx", "TextBoxAzienda", Tag & " Srl"))
         Assert.Contains("(" & Plain & ")", browser.Html)
         Assert.Contains("fa parte delle seguenti Stanze</b><br/>" & Room, browser.Html)
-        Assert.DoesNotContain("(" & Member & ")", browser.Post(Target(browser.Html, Member, "LinkButtonChiudi")))
+        Assert.DoesNotContain("(" & Member & ")", browser.Post(browser.Target(Member, "LinkButtonChiudi")))
     End Sub
 
     <Fact>
@@ -174,22 +136,23 @@ Public Class RoomMemberTests
         stranger.Get("User/CreateNews.aspx")
         Assert.Equal("/default.aspx", stranger.Address.AbsolutePath)
         Dim browser As Browser = Enter(Member, "CreateEvents.aspx")
-        Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", F("TextBoxEvento", "E", "TextBoxDescrizioneEvento", "D", "DropDownListOraEvento", "15", "DropDownListOraFineEvento", "10")))
+        Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", Fields("TextBoxEvento", "E", "TextBoxDescrizioneEvento", "D", "DropDownListOraEvento", "15", "DropDownListOraFineEvento", "10")))
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE Stanza = @p0", Room))
-        Dim news As Dictionary(Of String, String) = F("Button1", "x", "TextBox1", "T", "TextBox2", "S", "TextBox3", "N")
+        Dim news As Dictionary(Of String, String) = Fields("Button1", "x", "TextBox1", "T", "TextBox2", "S", "TextBox3", "N")
         browser.Get("User/CreateNews.aspx")
-        Assert.Contains("Non hai inserito un\'immagine valida", Send(browser, news, Tag & ".gif"))
+        Assert.Contains("Non hai inserito un\'immagine valida", browser.Post("", news, "MyFile", Tag & ".gif", Gif, "text/plain"))
         browser.Get("User/CreateNews.aspx")
-        browser.Post("__EVENTTARGET=CheckBox1", F("CheckBox1", "on"))
-        Send(browser, news, "", {})
+        browser.Pick("CheckBox1", "on")
+        browser.Post("", news, "MyFile", "", {}, "text/plain")
         Assert.Contains("non è stata inviata alla Mailing List della Stanza " & Room & " perché non contiene Utenti", browser.Post("Button2"))
         browser.Get("User/CreateDocument.aspx")
-        Dim upload As Dictionary(Of String, String) = F("ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "N")
-        Send(browser, upload, "C" & Tag & ".txt")
-        Assert.Contains("Esiste già un Documento con questo nome", Send(browser, upload, "C" & Tag & ".txt"))
-        Assert.Contains("Hai inserito un tipo di File che non è supportato", Send(browser, upload, "D" & Tag & ".exe", Gif, "application/x-msdownload"))
-        browser.Post(Target(browser.Get("User/DownloadDocument.aspx"), "C" & Tag, "LinkButtonVersione"))
-        Assert.Contains("Hai modificato il nome del Documento", Send(browser, F("InserimentoDocumento", "x"), "E" & Tag & ".txt"))
-        Assert.Contains("La ricerca non ha prodotto risultato", Search(browser, "SearchDocument.aspx", "TextBoxNomeDocumento", "Z" & Tag))
+        Dim upload As Dictionary(Of String, String) = Fields("ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "N")
+        browser.Post("", upload, "MyFile", "C" & Tag & ".txt", Gif, "text/plain")
+        Assert.Contains("Esiste già un Documento con questo nome", browser.Post("", upload, "MyFile", "C" & Tag & ".txt", Gif, "text/plain"))
+        Assert.Contains("Hai inserito un tipo di File che non è supportato", browser.Post("", upload, "MyFile", "D" & Tag & ".exe", Gif, "application/x-msdownload"))
+        browser.Get("User/DownloadDocument.aspx")
+        browser.Post(browser.Target("C" & Tag, "LinkButtonVersione"))
+        Assert.Contains("Hai modificato il nome del Documento", browser.Post("InserimentoDocumento", Nothing, "MyFile", "E" & Tag & ".txt", Gif, "text/plain"))
+        Assert.Contains("La ricerca non ha prodotto risultato", browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "Z" & Tag))
     End Sub
 End Class

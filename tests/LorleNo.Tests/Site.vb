@@ -56,6 +56,7 @@ Public Class Browser
     Private ReadOnly _client As HttpClient
     Public Html As String
     Public Address As Uri
+    Public Reply As HttpResponseMessage
 
     Public Sub New()
         _client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer()})
@@ -65,10 +66,12 @@ Public Class Browser
         Return Take(_client.GetAsync(New Uri(New Uri(SiteFixture.Url), page)).Result)
     End Function
 
-    ' Posts the page's form back with its current fields, the given ones changed, and the given
-    ' button (a name, or for a LinkButton "__EVENTTARGET=name"); files go as a multipart form.
+    ' Posts the page's form back with its current fields, the given ones changed (Nothing drops one), and the
+    ' given button (a name, or for a LinkButton "__EVENTTARGET=name"). With a file field the form goes multipart,
+    ' the file part always there (empty without bytes) and typed; Reply keeps the answer (headers, bytes).
     Public Function Post(ByVal button As String, Optional ByVal fields As Dictionary(Of String, String) = Nothing, _
-            Optional ByVal fileField As String = Nothing, Optional ByVal fileName As String = Nothing, Optional ByVal fileBytes As Byte() = Nothing) As String
+            Optional ByVal fileField As String = Nothing, Optional ByVal fileName As String = "", Optional ByVal fileBytes As Byte() = Nothing, _
+            Optional ByVal fileType As String = "application/octet-stream") As String
         Dim values As Dictionary(Of String, String) = FormFields()
         If button.StartsWith("__EVENTTARGET=") Then
             values("__EVENTTARGET") = button.Substring(14)
@@ -89,14 +92,33 @@ Public Class Browser
         For Each pair In values
             content.Add(New StringContent(pair.Value), pair.Key)
         Next
-        content.Add(New ByteArrayContent(If(fileBytes, New Byte() {})), fileField, If(fileName, ""))
+        Dim part As New ByteArrayContent(If(fileBytes, New Byte() {}))
+        part.Headers.ContentType = New Headers.MediaTypeHeaderValue(fileType)
+        part.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("form-data") With {.Name = """" & fileField & """", .FileName = """" & fileName & """"}
+        content.Add(part)
         Return Take(_client.PostAsync(target, content).Result)
+    End Function
+
+    ' Chooses a value in a control that posts back on change.
+    Public Function Pick(ByVal control As String, ByVal value As String) As String
+        Return Post("__EVENTTARGET=" & control, Fields(control, value))
+    End Function
+
+    ' The postback target ("__EVENTTARGET=...") of the first control named like `control` after the text `near`.
+    Public Function Target(ByVal near As String, ByVal control As String) As String
+        Return "__EVENTTARGET=" & Regex.Match(Html, Regex.Escape(near) & ".*?__doPostBack\(&#39;([^&]*" & control & ")&#39;", RegexOptions.Singleline).Groups(1).Value
+    End Function
+
+    ' Opens a search page and searches by one box (the search is an image button).
+    Public Function Search(ByVal page As String, ByVal box As String, ByVal text As String) As String
+        [Get](page)
+        Return Post("", Fields(box, text, "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
     End Function
 
     ' Signs in through the login page (root default.aspx).
     Public Function LogIn(ByVal username As String, ByVal password As String) As String
         [Get]("default.aspx")
-        Return Post("ButtonLogin", New Dictionary(Of String, String) From {{"TextBoxUsername", username}, {"TextBoxPassword", password}})
+        Return Post("ButtonLogin", Fields("TextBoxUsername", username, "TextBoxPassword", password))
     End Function
 
     Public Function GetBytes(ByVal page As String) As Byte()
@@ -130,13 +152,14 @@ Public Class Browser
     End Function
 
     Private Function Take(ByVal response As HttpResponseMessage) As String
+        Reply = response
         Address = response.RequestMessage.RequestUri
         Html = response.Content.ReadAsStringAsync().Result
         Return Html
     End Function
 End Class
 
-' What the tests read behind the site: the database file and the mails the SMTP stand-in kept.
+' What the tests read behind the site: the database file and the mails the SMTP stand-in kept; and form makings.
 Public Module Behind
     ' Runs SQL on the database file; the values are bound as @p0, @p1, ...
     Public Function Scalar(ByVal sql As String, ByVal ParamArray values As Object()) As Object
@@ -155,12 +178,25 @@ Public Module Behind
         Scalar(sql, values)
     End Sub
 
+    ' The mails to an address: the SMTP stand-in records every recipient (Bcc too) in X-RcptTo.
     Public Function MailsTo(ByVal address As String) As List(Of String)
         Dim found As New List(Of String)
         For Each file As String In Directory.GetFiles(SiteFixture.Data & "Maildir/new")
             Dim text As String = IO.File.ReadAllText(file)
-            If Regex.IsMatch(text, "^To:.*" & Regex.Escape(address), RegexOptions.Multiline Or RegexOptions.IgnoreCase) Then found.Add(text)
+            If Regex.IsMatch(text, "^X-RcptTo:.*" & Regex.Escape(address), RegexOptions.Multiline Or RegexOptions.IgnoreCase) Then found.Add(text)
         Next
         Return found
     End Function
+
+    ' A form's fields from name, value pairs.
+    Public Function Fields(ByVal ParamArray pairs As String()) As Dictionary(Of String, String)
+        Dim values As New Dictionary(Of String, String)
+        For i As Integer = 0 To pairs.Length - 2 Step 2
+            values(pairs(i)) = pairs(i + 1)
+        Next
+        Return values
+    End Function
+
+    ' A 1x1 GIF image.
+    Public ReadOnly Gif As Byte() = Convert.FromBase64String("R0lGODlhAQABAIAAAP///wAAACH5BAEAAAAALAAAAAABAAEAAAICRAEAOw==")
 End Module
