@@ -3,7 +3,7 @@
     <asp:HyperLink ID="Hyperlink1" runat="server" NavigateUrl="~/AdministratorRoom/default.aspx"><asp:Image ID="Image1" runat="server" ImageUrl="~/images/home.svg" AlternateText="" /> Home della Stanza</asp:HyperLink>
     <asp:HyperLink ID="LinkGestioneNews" runat="server" NavigateUrl="~/AdministratorRoom/CreateNews.aspx">Scrivi una News</asp:HyperLink>
     <a href="SearchNews.aspx">Cerca le News</a>
-    <asp:HyperLink ID="LinkArchivioDocumenti" runat="server" NavigateUrl="~/AdministratorRoom/DownloadDocument.aspx">Documenti</asp:HyperLink>
+    <asp:HyperLink ID="LinkArchivioDocumenti" runat="server" NavigateUrl="~/AdministratorRoom/DownloadDocument.aspx">Elenco Documenti</asp:HyperLink>
     <a href="SearchDocument.aspx">Cerca i Documenti</a>
     <asp:HyperLink ID="LinkGestioneStanze" runat="server" NavigateUrl="~/AdministratorRoom/ListRoom.aspx">Elenco Stanze</asp:HyperLink>
     <a href="RenameRoom.aspx">Descrizione della Stanza</a>

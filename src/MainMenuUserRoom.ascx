@@ -8,7 +8,7 @@
         <asp:HyperLink ID="Hyperlink4" runat="server" NavigateUrl="~/User/CreateDocument.aspx" Visible="False">Documenti</asp:HyperLink>
     </asp:Panel>
     <asp:HyperLink ID="LinkGestioneNews" runat="server" NavigateUrl="~/User/SearchNews.aspx">Cerca le News</asp:HyperLink>
-    <asp:HyperLink ID="LinkArchivioDocumenti" runat="server" NavigateUrl="~/User/DownloadDocument.aspx">Documenti</asp:HyperLink>
+    <asp:HyperLink ID="LinkArchivioDocumenti" runat="server" NavigateUrl="~/User/DownloadDocument.aspx">Elenco Documenti</asp:HyperLink>
     <a href="SearchDocument.aspx">Cerca i Documenti</a>
     <asp:HyperLink ID="LinkGestioneStanze" runat="server" NavigateUrl="~/User/ListRoom.aspx">Elenco Stanze</asp:HyperLink>
     <a href="ListUser.aspx">Elenco Utenti</a>
