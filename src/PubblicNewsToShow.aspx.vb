@@ -120,7 +120,7 @@ Protected WithEvents LblCountNews As System.Web.UI.WebControls.Label
                                 "[News].[SottoTitolo], [News].[Notizia], [News].[DataInserimento]," & _
                                 " [News].[LinkImmagine], [News].[Stanza] FROM [News] WHERE " & _
                                 "(([News].[AreaPubblica] = 1) AND ([News].[Attiva] = 1))" & _
-                                " ORDER BY [News].[IDNews] ASC"
+                                " ORDER BY [News].[IDNews] DESC"
 
             Dim da As IDbDataAdapter
             Dim ds As DataSet

@@ -24,15 +24,17 @@ Public Class PublicPagesTests
         Dim browser As New Browser()
         Assert.Contains("PubblicNewsToShow.aspx", browser.Get("PubblicNews.aspx"))
         Dim count As Long = Behind.Scalar("SELECT COUNT(*) FROM News WHERE AreaPubblica = 1 AND Attiva = 1")
-        Assert.Contains("Sono presenti " & count & " News", browser.Get("PubblicNewsToShow.aspx"))
-        Dim html As String = browser.Post("__EVENTTARGET=btnLast")
-        Assert.EndsWith("?Page=" & (count - 1) \ 5, browser.Address.ToString())
-        Assert.Contains("Pub" & Tag & "n6", html)
+        Dim html As String = browser.Get("PubblicNewsToShow.aspx")
+        Assert.Contains("Sono presenti " & count & " News", html)
+        Assert.True(html.IndexOf("Pub" & Tag & "n6") < html.IndexOf("Pub" & Tag & "n5"))
+        Assert.DoesNotContain("Pub" & Tag & "n1<", html)
         Assert.DoesNotContain("Spenta" & Tag, html)
         Assert.DoesNotContain("Privata" & Tag, html)
         Dim open As String = Regex.Match(html, "n6</b>.*?__doPostBack\(&#39;([^&]*)&#39;", RegexOptions.Singleline).Groups(1).Value
         Assert.Contains("Testo di Pub" & Tag & "n6", browser.Post("__EVENTTARGET=" & open))
         Assert.DoesNotContain("Testo di Pub" & Tag & "n6", browser.Post("__EVENTTARGET=DataList2$ctl00$LinkButtonChiudi"))
+        Assert.Contains("Pub" & Tag & "n1<", browser.Post("__EVENTTARGET=btnNext"))
+        Assert.EndsWith("?Page=1", browser.Address.ToString())
     End Sub
 
     <Fact>
