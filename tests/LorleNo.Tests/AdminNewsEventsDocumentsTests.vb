@@ -53,8 +53,7 @@ Public Class AdminNewsEventsDocumentsTests
         browser.Post("Button1", Fields("TextBox1", title, "TextBox2", "Sotto", "TextBox3", "Testo pubblico"), "MyFile")
         Assert.Contains("inviata alla Mailing List Pubblica", browser.Post("Button2"))
         Assert.Contains("RemoveMailingList.aspx", Behind.MailsTo(reader).Single())
-        Dim page = (Behind.Scalar("SELECT COUNT(*) FROM News WHERE AreaPubblica = 1 AND Attiva = 1 AND IDNews <= (SELECT IDNews FROM News WHERE Titolo = @p0)", title) - 1) \ 5
-        Assert.Contains(title, New Browser().Get("PubblicNewsToShow.aspx?Page=" & page))
+        Assert.Contains(title, New Browser().Get("PubblicNewsToShow.aspx"))
     End Sub
 
     <Fact>
