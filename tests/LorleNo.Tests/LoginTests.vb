@@ -32,7 +32,7 @@ Public Class LoginTests
         browser.LogIn(username, "Qsecret1")
         Assert.Contains("Benvenuto " & username, browser.Html)
         Assert.Equal(1L, Behind.Scalar("SELECT COUNT(*) FROM LoginUtenti WHERE UtenteOnLine = @p0", username))
-        browser.Post("", New Dictionary(Of String, String) From {{"Header1$ImageButton1.x", "5"}, {"Header1$ImageButton1.y", "5"}})
+        browser.Post("", Fields("Header1$ImageButton1.x", "5", "Header1$ImageButton1.y", "5"))
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM LoginUtenti WHERE UtenteOnLine = @p0", username))
         Assert.Equal(1L, Behind.Scalar("SELECT COUNT(*) FROM LoginUtenti WHERE UtenteOffLine = @p0 AND Logout IS NOT NULL", username))
         browser.Get("ModifyPassword.aspx")
@@ -45,8 +45,8 @@ Public Class LoginTests
         Dim browser As New Browser()
         browser.LogIn(username, "Qold123")
         browser.Get("ModifyPassword.aspx?Password=Qold123")
-        Dim change = Function(current As String, repeat As String) browser.Post("ButtonModifica", New Dictionary(Of String, String) From {
-            {"TextBoxPassword", current}, {"TextBoxNuovaPassword", "Qnew456"}, {"TextBoxRipetiPassword", repeat}})
+        Dim change = Function(current As String, repeat As String) browser.Post("ButtonModifica",
+            Fields("TextBoxPassword", current, "TextBoxNuovaPassword", "Qnew456", "TextBoxRipetiPassword", repeat))
         Assert.Contains("non coincidono", change("Qold123", "Qother"))
         Assert.Contains("attuale non", change("Qwrong", "Qnew456"))
         Assert.Contains("stata modificata", change("Qold123", "Qnew456"))

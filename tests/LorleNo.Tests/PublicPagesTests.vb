@@ -53,10 +53,9 @@ Public Class PublicPagesTests
     Private Function SignUp(ByVal browser As Browser, ByVal address As String, Optional ByVal code As String = Nothing) As String
         Dim html As String = browser.Get("InsertPublicMailingList.aspx")
         Assert.Contains("ContrattoInserimentoUtente.aspx", html)
-        Return browser.Post("ButtonInserimentoUtente", New Dictionary(Of String, String) From {
-            {"TextBoxNome", "paola"}, {"TextBoxCognome", "Rossi"}, {"TextBoxTelefono", "0612345"}, {"TextBoxCellulare", "3331234567"},
-            {"TextBoxAzienda", "Acme"}, {"TextBoxRuoloAzienda", "Tecnico"}, {"TextBoxUsername", address}, {"Consenso", "on"},
-            {"CaptchaControl1", If(code, Regex.Match(html, "_code""[^>]*>(\w+)<").Groups(1).Value)}})
+        Return browser.Post("ButtonInserimentoUtente", Fields("TextBoxNome", "paola", "TextBoxCognome", "Rossi", "TextBoxTelefono", "0612345",
+            "TextBoxCellulare", "3331234567", "TextBoxAzienda", "Acme", "TextBoxRuoloAzienda", "Tecnico", "TextBoxUsername", address,
+            "Consenso", "on", "CaptchaControl1", If(code, Regex.Match(html, "_code""[^>]*>(\w+)<").Groups(1).Value)))
     End Function
 
     Private Shared Function LinkIn(ByVal mail As String) As String
@@ -98,7 +97,7 @@ Public Class PublicPagesTests
             "VALUES (@p0, 'Ugo', 'Neri', '06', '333', 'Acme', 'Tecnico', 1)", address)
         Dim browser As New Browser()
         browser.Get("RemoveMailingList.aspx")
-        Assert.Contains("Per terminare la cancellazione segui il link", browser.Post("Button1", New Dictionary(Of String, String) From {{"UsernameToDelete", address}}))
+        Assert.Contains("Per terminare la cancellazione segui il link", browser.Post("Button1", Fields("UsernameToDelete", address)))
         Assert.Equal(1L, Behind.Scalar("SELECT Attivo FROM UtentiMailingList WHERE Username = @p0", address))
         browser.Get(LinkIn(Behind.MailsTo(address).Single()))
         Assert.Contains("Cancellazione si è conclusa felicemente", browser.Html)
