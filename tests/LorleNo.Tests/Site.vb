@@ -63,7 +63,8 @@ Public Class Browser
     End Sub
 
     Public Function [Get](ByVal page As String) As String
-        Return Take(_client.GetAsync(New Uri(New Uri(SiteFixture.Url), page)).Result)
+        Dim sent As New Uri(New Uri(SiteFixture.Url), page)
+        Return Take(_client.GetAsync(sent).Result, sent)
     End Function
 
     ' Posts the page's form back with its current fields, the given ones changed (Nothing drops one), and the
@@ -86,7 +87,7 @@ Public Class Browser
         Dim action As String = WebUtility.HtmlDecode(Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value)
         Dim target As New Uri(Address, action)
         If fileField Is Nothing Then
-            Return Take(_client.PostAsync(target, New FormUrlEncodedContent(values)).Result)
+            Return Take(_client.PostAsync(target, New FormUrlEncodedContent(values)).Result, target, True)
         End If
         Dim content As New MultipartFormDataContent()
         For Each pair In values
@@ -96,7 +97,7 @@ Public Class Browser
         part.Headers.ContentType = New Headers.MediaTypeHeaderValue(fileType)
         part.Headers.ContentDisposition = New Headers.ContentDispositionHeaderValue("form-data") With {.Name = """" & fileField & """", .FileName = """" & fileName & """"}
         content.Add(part)
-        Return Take(_client.PostAsync(target, content).Result)
+        Return Take(_client.PostAsync(target, content).Result, target, True)
     End Function
 
     ' Chooses a value in a control that posts back on change.
@@ -151,10 +152,18 @@ Public Class Browser
         Return WebUtility.HtmlDecode(Regex.Match(tag, "\s" & name & "=""([^""]*)""").Groups(1).Value)
     End Function
 
-    Private Function Take(ByVal response As HttpResponseMessage) As String
+    ' Mono 6.8 now and then re-raises, on a later request of the same worker thread, the thread abort that an
+    ' earlier Response.End used, and that request lands on GenericError.aspx. A page reached by GET (asked for,
+    ' or after a redirect) that lands there is fetched once more; a POST that fails is not repeated.
+    Private Function Take(ByVal response As HttpResponseMessage, ByVal sent As Uri, Optional ByVal posted As Boolean = False, _
+            Optional ByVal again As Boolean = True) As String
         Reply = response
         Address = response.RequestMessage.RequestUri
         Html = response.Content.ReadAsStringAsync().Result
+        Dim failed As String = Regex.Match(Address.Query, "aspxerrorpath=([^&]*)").Groups(1).Value
+        If again AndAlso failed <> "" AndAlso Not (posted AndAlso failed = sent.AbsolutePath) Then
+            Return Take(_client.GetAsync(If(posted, New Uri(sent, failed), sent)).Result, sent, False, False)
+        End If
         Return Html
     End Function
 End Class
