@@ -146,10 +146,8 @@ Public Class Header
             DropDownList1.Items.Add(LookUpItem)
             While Reader.Read
                 Dim AddressItem As New ListItem
-                ' Both helpers overwrite the same session keys, so the last row of each role wins:
-                ' rooms A (admin) and B (user) leave AdministratorRoom empty, UserRoom "True",
-                ' NomeStanzaAdminRoom A, NomeStanzaUserRoom B.
-                AddressItem.Value = FormatUserAddressToRedirect(Convert.ToString(Reader("RuoloLorleNo")), Convert.ToString(Reader("Stanza")))
+                ' The entry keeps its role and room; the session keys are set when it is picked.
+                AddressItem.Value = Convert.ToString(Reader("RuoloLorleNo")) & "|" & Convert.ToString(Reader("Stanza"))
                 AddressItem.Text = FormatUserAddressToShow(Convert.ToString(Reader("RuoloLorleNo")), Convert.ToString(Reader("Stanza")))
                 DropDownList1.Items.Add(AddressItem)
             End While
@@ -205,27 +203,19 @@ Public Class Header
         End If
     End Function
 
-    ''' <summary>
-    ''' Writes the same session keys as FormatUserAddressToRedirect, so calling both for one row
-    ''' leaves the same session state in either order.
-    ''' </summary>
     Private Function FormatUserAddressToShow(ByVal Role As String, ByVal Room As String) As String
         If Role = "AdministratorRoom" Then
             FormatUserAddressToShow = "Vai alla Stanza " & Room & " in cui sei Amministratore"
-            Session("AdministratorRoom") = "True"
-            Session("UserRoom") = ""
-            Session("NomeStanzaAdminRoom") = Room
         End If
 
         If Role = "User" Then
             FormatUserAddressToShow = "Vai alla Stanza " & Room & " in cui sei Utente"
-            Session("UserRoom") = "True"
-            Session("AdministratorRoom") = ""
-            Session("NomeStanzaUserRoom") = Room
         End If
     End Function
 
     Private Sub DropDownList1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DropDownList1.SelectedIndexChanged
+        Dim Entry As String() = DropDownList1.SelectedValue.ToString.Split(New Char() {"|"c}, 2)
+        If Entry.Length = 2 Then Response.Redirect(FormatUserAddressToRedirect(Entry(0), Entry(1)))
         Response.Redirect(DropDownList1.SelectedValue.ToString)
     End Sub
 

@@ -20,7 +20,7 @@
             <h4><%# DataBinder.Eval(Container.DataItem, "SottoTitolo") %></h4>
             <p><i><%# DataBinder.Eval(Container.DataItem, "DataInserimento", "{0:dd/MM/yyyy HH:mm}") %> - <%# DataBinder.Eval(Container.DataItem, "Autore") %></i></p>
             <asp:Image ID="ImageNews" runat="server" ImageUrl='<%# DataBinder.Eval(Container.DataItem, "LinkImmagine") %>' />
-            <div><%# DataBinder.Eval(Container.DataItem, "Notizia") %></div>
+            <div><%# Server.HtmlDecode(Eval("Notizia").ToString()) %></div>
             <asp:LinkButton ID="LinkButtonChiudi" runat="server" OnCommand="CommandBtn_Close">Chiudi la News</asp:LinkButton>
             <hr />
         </ItemTemplate>

@@ -9,9 +9,10 @@ Public Class PublicPagesTests
         Assert.Contains("Informativa sul trattamento dei dati personali", browser.Get("ContrattoInserimentoUtente.aspx"))
     End Sub
 
+    ' The news body is stored HtmlEncoded, as the news pages write it.
     Private Sub AddNews(ByVal title As String, ByVal pubblica As Integer, ByVal attiva As Integer)
         Behind.Execute("INSERT INTO News (Autore, Titolo, SottoTitolo, Notizia, DataInserimento, LinkImmagine, AreaPubblica, Attiva) " & _
-            "VALUES ('redazione', @p0, 'Sottotitolo', @p1, '2026-01-10 10:00:00', '', @p2, @p3)", title, "Testo di " & title, pubblica, attiva)
+            "VALUES ('redazione', @p0, 'Sottotitolo', @p1, '2026-01-10 10:00:00', '', @p2, @p3)", title, Net.WebUtility.HtmlEncode("<p>Testo di <b>" & title & "</b></p>"), pubblica, attiva)
     End Sub
 
     <Fact>
@@ -31,8 +32,8 @@ Public Class PublicPagesTests
         Assert.DoesNotContain("Spenta" & Tag, html)
         Assert.DoesNotContain("Privata" & Tag, html)
         Dim open As String = Regex.Match(html, "n6</b>.*?__doPostBack\(&#39;([^&]*)&#39;", RegexOptions.Singleline).Groups(1).Value
-        Assert.Contains("Testo di Pub" & Tag & "n6", browser.Post("__EVENTTARGET=" & open))
-        Assert.DoesNotContain("Testo di Pub" & Tag & "n6", browser.Post("__EVENTTARGET=DataList2$ctl00$LinkButtonChiudi"))
+        Assert.Contains("<p>Testo di <b>Pub" & Tag & "n6</b></p>", browser.Post("__EVENTTARGET=" & open))
+        Assert.DoesNotContain("Testo di <b>Pub" & Tag & "n6", browser.Post("__EVENTTARGET=DataList2$ctl00$LinkButtonChiudi"))
         Assert.Contains("Pub" & Tag & "n1<", browser.Post("__EVENTTARGET=btnNext"))
         Assert.EndsWith("?Page=1", browser.Address.ToString())
     End Sub

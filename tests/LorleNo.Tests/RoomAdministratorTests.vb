@@ -24,7 +24,7 @@ Public Class RoomAdministratorTests
     Private Function Enter(Optional ByVal page As String = "default.aspx") As Browser
         Dim browser As New Browser()
         Assert.Contains("Vai alla Stanza " & Room & " in cui sei Amministratore", browser.LogIn(Capo, "pw"))
-        browser.Pick("Header1$DropDownList1", "~/AdministratorRoom/default.aspx")
+        browser.Pick("Header1$DropDownList1", "AdministratorRoom|" & Room)
         If page <> "default.aspx" Then browser.Get(Area & page)
         Return browser
     End Function

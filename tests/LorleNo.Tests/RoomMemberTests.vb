@@ -18,7 +18,7 @@ Public Class RoomMemberTests
     Private Function Enter(user As String, Optional page As String = "default.aspx") As Browser
         Dim browser As New Browser()
         Assert.Contains(">Vai alla Stanza " & Room & " in cui sei Utente<", browser.LogIn(user, "pw"))
-        browser.Pick("Header1$DropDownList1", "~/User/default.aspx")
+        browser.Pick("Header1$DropDownList1", "User|" & Room)
         Assert.EndsWith("/User/default.aspx", browser.Address.AbsolutePath)
         browser.Get("User/" & page)
         Return browser
@@ -41,6 +41,23 @@ Public Class RoomMemberTests
         Assert.Contains("<div>Testo 1" & Tag & "</div>", browser.Post(browser.Target("N1" & Tag, "LinkButtonApri")))
         Assert.DoesNotContain("Testo 1" & Tag, browser.Post("__EVENTTARGET=DataList2$ctl00$LinkButtonChiudi"))
         Assert.DoesNotContain("CreateNews.aspx", Enter(Plain).Html)
+    End Sub
+
+    ' A member of two rooms enters each room he picks; an administrator of one room and member of another enters both areas.
+    <Fact>
+    Public Sub HeaderOpensTheRoomAndTheAreaThatArePicked()
+        Dim other As String = Room & " bis"
+        Behind.Execute("INSERT INTO Stanze (NomeStanza, DescrizioneStanza) VALUES (@p0, @p1)", other, "Altra " & Tag)
+        Behind.Execute("INSERT INTO UtentiStanze (UsernameUtente, Stanza, RuoloLorleNo) VALUES (@p0, @p2, 'User'), (@p1, @p2, 'AdministratorRoom')", Member, Plain, other)
+        Dim browser As New Browser()
+        browser.LogIn(Member, "pw")
+        Assert.Contains("Descrizione " & Tag, browser.Pick("Header1$DropDownList1", "User|" & Room))
+        Assert.Contains("Altra " & Tag, browser.Pick("Header1$DropDownList1", "User|" & other))
+        browser = New Browser()
+        browser.LogIn(Plain, "pw")
+        browser.Pick("Header1$DropDownList1", "AdministratorRoom|" & other)
+        Assert.Contains("Altra " & Tag, browser.Get("AdministratorRoom/RenameRoom.aspx"))
+        Assert.Contains("Descrizione " & Tag, browser.Pick("Header1$DropDownList1", "User|" & Room))
     End Sub
 
     <Fact>
