@@ -15,6 +15,7 @@
     <asp:HyperLink ID="Hyperlink5" runat="server" NavigateUrl="~/User/SearchUser.aspx"><asp:Image ID="Image2" runat="server" ImageUrl="~/images/utente.svg" AlternateText="" /> Cerca gli Utenti</asp:HyperLink>
     <asp:HyperLink ID="LinkModificaPassword" runat="server" NavigateUrl="~/ModifyPassword.aspx">Modifica Password</asp:HyperLink>
 <ajax:AjaxPanel ID="Ajaxpanel1" runat="server">
+    <tip:TipScript ID="TipScript1" runat="server" />
     <asp:Calendar ID="CalendarioEventoSpeciale" runat="server" OnDayRender="Calendar1_DayRender" OnVisibleMonthChanged="SelectedDayFixed" Width="210px" />
     <asp:LinkButton ID="LinkButtonGenereEvento" runat="server" Text="Visualizza gli Eventi Privati" CausesValidation="False" />
     <asp:Image ID="Legenda" runat="server" ImageUrl="~/images/legenda.svg" AlternateText="Verde: eventi pubblici - Rosso: eventi privati" />

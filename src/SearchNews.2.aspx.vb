@@ -80,6 +80,7 @@ Public Class SearchNewsUserRoom
             DataAdapter.Fill(DtS)
             ' This run only tests for rows; doPaging runs the same query again to bind the list.
             If DtS.Tables(0).Rows.Count() <> 0 Then
+                ViewState("Page") = 0
                 doPaging()
                 ShowResult.Visible = True
             Else
@@ -143,8 +144,8 @@ Public Class SearchNewsUserRoom
         pagedData.PageSize = 5
 
         Try
-            ' A missing or non-numeric Page value falls back to the first page.
-            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page")).ToString()
+            ' The page index is kept in ViewState; a new search starts at page 0.
+            pagedData.CurrentPageIndex = CInt(ViewState("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try
@@ -176,8 +177,8 @@ Public Class SearchNewsUserRoom
 
         If pagedData.CurrentPageIndex > 0 Then
 
-            ' The page index travels in the query string, not in ViewState.
-            Response.Redirect(Request.CurrentExecutionFilePath & "?Page=" & pagedData.CurrentPageIndex - 1)
+            ViewState("Page") = pagedData.CurrentPageIndex - 1
+            doPaging()
         End If
     End Sub
 
@@ -185,16 +186,19 @@ Public Class SearchNewsUserRoom
 
         If pagedData.CurrentPageIndex < CInt(ViewState("LastPage")) Then
 
-            Response.Redirect(Request.CurrentExecutionFilePath & "?Page=" & pagedData.CurrentPageIndex + 1)
+            ViewState("Page") = pagedData.CurrentPageIndex + 1
+            doPaging()
         End If
     End Sub
 
     Public Sub First_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Response.Redirect(Request.CurrentExecutionFilePath & "?Page=0")
+        ViewState("Page") = 0
+        doPaging()
     End Sub
 
     Public Sub Last_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Response.Redirect(Request.CurrentExecutionFilePath & "?Page=" & ViewState("LastPage"))
+        ViewState("Page") = ViewState("LastPage")
+        doPaging()
     End Sub
 
     Public Sub CommandBtn_Click(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.CommandEventArgs)

@@ -85,6 +85,7 @@ Public Class SearchNewsAdminRoom
             DataAdapter.Fill(News)
 
             If News.Tables(0).Rows.Count <> 0 Then
+                ViewState("Page") = 0
                 Call doPaging()
                 ShowResult.Visible = True
             Else
@@ -141,7 +142,7 @@ Public Class SearchNewsAdminRoom
 
 
         Try
-            pagedData.CurrentPageIndex = Integer.Parse(Request.QueryString("Page")).ToString()
+            pagedData.CurrentPageIndex = CInt(ViewState("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try
@@ -173,7 +174,8 @@ Public Class SearchNewsAdminRoom
 
     Sub Prev_Click(ByVal obj As Object, ByVal e As EventArgs)
         If (pagedData.CurrentPageIndex > 0) Then
-            Response.Redirect(Request.CurrentExecutionFilePath + "?Page=" & (pagedData.CurrentPageIndex - 1))
+            ViewState("Page") = (pagedData.CurrentPageIndex - 1)
+            doPaging()
         Else
 
         End If
@@ -181,18 +183,21 @@ Public Class SearchNewsAdminRoom
 
     Sub Next_Click(ByVal obj As Object, ByVal e As EventArgs)
         If (pagedData.CurrentPageIndex < CType(ViewState("LastPage"), Integer)) Then
-            Response.Redirect(Request.CurrentExecutionFilePath + "?Page=" & (pagedData.CurrentPageIndex + 1))
+            ViewState("Page") = (pagedData.CurrentPageIndex + 1)
+            doPaging()
         Else
 
         End If
     End Sub
 
     Sub First_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Response.Redirect(Request.CurrentExecutionFilePath + "?Page=0")
+        ViewState("Page") = 0
+        doPaging()
     End Sub
 
     Sub Last_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Response.Redirect(Request.CurrentExecutionFilePath + "?Page=" & ViewState("LastPage"))
+        ViewState("Page") = ViewState("LastPage")
+        doPaging()
     End Sub
 
     Sub CommandBtn_Click(ByVal sender As Object, ByVal e As CommandEventArgs)

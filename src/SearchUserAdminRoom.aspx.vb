@@ -114,6 +114,7 @@ Public Class SearchUserAdminRoom
             ' through getTheData to bind the page.
             DbAdapter.Fill(DSet)
             If (DSet.Tables(0).Rows.Count <> 0) Then
+                ViewState("Page") = 0
                 doPaging()
                 ShowResult.Visible = True
             Else
@@ -492,9 +493,8 @@ Public Class SearchUserAdminRoom
         pagedData.PageSize = 5 'Change the num of items to display per page
 
         Try
-            ' A missing or non-numeric Page value makes Parse throw, and the list starts again at
-            ' page 0.
-            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page")).ToString()
+            ' The page index is kept in ViewState; a new search starts at page 0.
+            pagedData.CurrentPageIndex = CInt(ViewState("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try
@@ -535,7 +535,8 @@ Public Class SearchUserAdminRoom
         ' pagedData holds a real page index only if doPaging ran earlier in this request, which
         ' Page_Load does on a postback with results shown.
         If Not (pagedData.CurrentPageIndex <= 0) Then
-            Response.Redirect(Request.CurrentExecutionFilePath & "?Page=" & (pagedData.CurrentPageIndex - 1))
+            ViewState("Page") = (pagedData.CurrentPageIndex - 1)
+            doPaging()
         Else
             'Prev at beginning. Do nothing
         End If
@@ -543,20 +544,23 @@ Public Class SearchUserAdminRoom
 
     Public Sub Next_Click(ByVal obj As System.Object, ByVal e As System.EventArgs)
         If Not (pagedData.CurrentPageIndex >= CInt(ViewState("LastPage"))) Then
-            Response.Redirect(Request.CurrentExecutionFilePath & "?Page=" & (pagedData.CurrentPageIndex + 1))
+            ViewState("Page") = (pagedData.CurrentPageIndex + 1)
+            doPaging()
         Else
             'Next at end. Do Nothing
         End If
     End Sub
 
     Public Sub First_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Response.Redirect(Request.CurrentExecutionFilePath & "?Page=0")
+        ViewState("Page") = 0
+        doPaging()
     End Sub
 
     Public Sub Last_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         ' LastPage comes from ViewState, so this depends on doPaging having run on an earlier
         ' request of the same page.
-        Response.Redirect(Request.CurrentExecutionFilePath & "?Page=" & ViewState("LastPage"))
+        ViewState("Page") = ViewState("LastPage")
+        doPaging()
     End Sub
 
     Public Sub Item_Created(ByVal sender As System.Object, ByVal e As System.Web.UI.WebControls.DataListItemEventArgs)

@@ -113,6 +113,7 @@ Public Class SearchUserUserRoom
             ' This fill only checks whether any row matches. doPaging runs the query again through
             ' getTheData to bind the list.
             If objDataSet.Tables(0).Rows.Count <> 0 Then
+                ViewState("Page") = 0
                 doPaging()
                 ShowResult.Visible = True
             Else
@@ -492,9 +493,8 @@ Public Class SearchUserUserRoom
         pagedData.PageSize = 5
 
         Try
-            ' The page number comes from the "Page" query string. A missing or non-numeric value
-            ' falls back to page 0.
-            pagedData.CurrentPageIndex = CInt(Integer.Parse(Request.QueryString("Page")).ToString)
+            ' The page index is kept in ViewState; a new search starts at page 0.
+            pagedData.CurrentPageIndex = CInt(ViewState("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try
@@ -526,7 +526,8 @@ Public Class SearchUserUserRoom
 
         ' This guard keeps the index from going below 0.
         If pagedData.CurrentPageIndex > 0 Then
-            Response.Redirect(Request.CurrentExecutionFilePath + "?Page=" & pagedData.CurrentPageIndex - 1)
+            ViewState("Page") = pagedData.CurrentPageIndex - 1
+            doPaging()
         Else
             Exit Sub
         End If
@@ -537,17 +538,20 @@ Public Class SearchUserUserRoom
 
         ' LastPage is the value stored by doPaging on this request's ViewState.
         If pagedData.CurrentPageIndex < CInt(ViewState("LastPage")) Then
-            Response.Redirect(Request.CurrentExecutionFilePath + "?Page=" & pagedData.CurrentPageIndex + 1)
+            ViewState("Page") = pagedData.CurrentPageIndex + 1
+            doPaging()
         Else
             Exit Sub
         End If
     End Sub
     Sub First_Click(ByVal sender As Object, ByVal e As EventArgs)
-        Response.Redirect(Request.CurrentExecutionFilePath + "?Page=0")
+        ViewState("Page") = 0
+        doPaging()
     End Sub
     Sub Last_Click(ByVal sender As Object, ByVal e As EventArgs)
         ' Goes to the last page index saved by doPaging.
-        Response.Redirect(Request.CurrentExecutionFilePath + "?Page=" & ViewState("LastPage"))
+        ViewState("Page") = ViewState("LastPage")
+        doPaging()
     End Sub
     Sub Item_Created(ByVal sender As Object, ByVal e As DataListItemEventArgs)
 

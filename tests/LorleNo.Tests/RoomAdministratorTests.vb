@@ -91,6 +91,18 @@ Public Class RoomAdministratorTests
     End Sub
 
     <Fact>
+    Public Sub NewsSearchResultsArePagedWithinTheSameSearch()
+        For i As Integer = 1 To 6
+            Behind.Execute("INSERT INTO News (Autore, Titolo, SottoTitolo, Notizia, DataInserimento, LinkImmagine, Stanza) VALUES (@p0, @p1, 's', 't', '2026-01-01', '', @p2)", Capo, "Pagina" & i & Tag, Room)
+        Next
+        Dim browser As Browser = Enter()
+        Assert.DoesNotContain("Pagina6" & Tag, browser.Search(Area & "SearchNews.aspx", "TextBoxUsrName", Capo))
+        Dim html As String = browser.Post("__EVENTTARGET=btnNext")
+        Assert.Contains("Pagina6" & Tag, html)
+        Assert.DoesNotContain("Pagina1" & Tag, html)
+    End Sub
+
+    <Fact>
     Public Sub MembersAreAddedGivenRightsAndRemovedEachWithAMail()
         Dim browser As Browser = Enter("CreatePlainUserForRoom.aspx")
         Assert.Contains("è stato inserito", browser.Post("ButtonInsertUser", Fields("DropDownListUtente", Carla, "CheckBoxListPermessiUtente$1", "News", "CheckBoxListPermessiUtente$2", "Documenti")))

@@ -148,6 +148,16 @@ Public Class RoomMemberTests
     End Sub
 
     <Fact>
+    Public Sub UserSearchResultsArePagedWithinTheSameSearch()
+        For Each user As String In {"rmc", "rmd", "rme", "rmf"}
+            Behind.Execute("INSERT INTO Utenti (Username, Password, Nome, Cognome, Telefono, Cellulare, Azienda, RuoloAzienda, Note) VALUES (@p0, 'pw', 'N', 'C', '', '', @p1, '', '')", user & Tag & "@prova.example", Tag & " Srl")
+        Next
+        Dim browser As Browser = Enter(Plain)
+        Assert.DoesNotContain("(" & Member & ")", browser.Search("User/SearchUser.aspx", "TextBoxAzienda", Tag & " Srl"))
+        Assert.Contains("(" & Member & ")", browser.Post("__EVENTTARGET=btnNext"))
+    End Sub
+
+    <Fact>
     Public Sub RefusalsOfTheRoomMemberPages()
         Dim stranger As New Browser()
         stranger.Get("User/CreateNews.aspx")
