@@ -94,6 +94,7 @@ Public Class CreateUsersForRoom
         args.IsValid = Consenso.Checked
     End Sub
     Private Sub ButtonInserimentoUtente_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInserimentoUtente.Click
+        If Not Page.IsValid Then Exit Sub
 
         ShowContent.Visible = False
         PanelTestoControllo.Visible = True

@@ -77,6 +77,7 @@ Public Class InsertPublicMailingList
     End Sub
 
     Private Sub ButtonInserimentoUtente_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInserimentoUtente.Click
+        If Not Page.IsValid Then Exit Sub
 
         'Uso il controllo antispam
         If (CaptchaControl1.UserValidated) Then

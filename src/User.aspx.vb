@@ -160,6 +160,7 @@ Private Sub PopulateDropDownListStanze()
 End Sub
 
 Private Sub ButtonInserimentoUtente_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInserimentoUtente.Click
+    If Not Page.IsValid Then Exit Sub
     ShowContent.Visible = False
     PanelTestoControllo.Visible = True
     CheckBoxListPermessiUtente.Enabled = False

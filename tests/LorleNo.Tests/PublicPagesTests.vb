@@ -50,13 +50,14 @@ Public Class PublicPagesTests
         End Try
     End Sub
 
-    ' Fills the sign-up form with the captcha's code (or the given one) and moves to the confirm step.
-    Private Function SignUp(ByVal browser As Browser, ByVal address As String, Optional ByVal code As String = Nothing) As String
+    ' Fills the sign-up form with the captcha's code (or the given one), the consent ticked (Nothing leaves it
+    ' unticked), and moves to the confirm step.
+    Private Function SignUp(ByVal browser As Browser, ByVal address As String, Optional ByVal code As String = Nothing, Optional ByVal consent As String = "on") As String
         Dim html As String = browser.Get("InsertPublicMailingList.aspx")
         Assert.Contains("ContrattoInserimentoUtente.aspx", html)
         Return browser.Post("ButtonInserimentoUtente", Fields("TextBoxNome", "paola", "TextBoxCognome", "Rossi", "TextBoxTelefono", "0612345",
             "TextBoxCellulare", "3331234567", "TextBoxAzienda", "Acme", "TextBoxRuoloAzienda", "Tecnico", "TextBoxUsername", address,
-            "Consenso", "on", "CaptchaControl1", If(code, Regex.Match(html, "_code""[^>]*>(\w+)<").Groups(1).Value)))
+            "Consenso", consent, "CaptchaControl1", If(code, Regex.Match(html, "_code""[^>]*>(\w+)<").Groups(1).Value)))
     End Function
 
     Private Shared Function LinkIn(ByVal mail As String) As String
@@ -78,11 +79,14 @@ Public Class PublicPagesTests
     End Sub
 
     <Fact>
-    Public Sub SignUpRefusesAWrongCaptchaAndAnAddressAlreadyOnTheList()
+    Public Sub SignUpRefusesAWrongCaptchaNoConsentAndAnAddressAlreadyOnTheList()
         Dim address As String = "gia" & Tag & "@prova.it"
         Behind.Execute("INSERT INTO UtentiMailingList (Username, ListaPubblica, Attivo) VALUES (@p0, 1, 1)", address)
         Dim html As String = SignUp(New Browser(), address, "SBAGLIATO")
         Assert.Contains("Il codice di controllo non &egrave; corretto", html)
+        Assert.DoesNotContain("ButtonInserimentoDefinitivo", html)
+        html = SignUp(New Browser(), address, consent:=Nothing)
+        Assert.Contains("style=""color:Red;"">Serve il consenso al trattamento dei dati<", html)
         Assert.DoesNotContain("ButtonInserimentoDefinitivo", html)
         Dim browser As New Browser()
         SignUp(browser, address)
