@@ -498,6 +498,8 @@ Public Class Document
         Else
 
             LabelWarningDatagrid.Visible = True
+            DataGridDocumentiAttivi.DataSource = myData
+            DataGridDocumentiAttivi.DataBind()
 
             If myData.Tables(0).Rows.Count() = 1 Then
                 LabelWarningDatagrid.Text = "E' già presente " & myData.Tables(0).Rows.Count().ToString() & " Documento"
@@ -767,6 +769,11 @@ Public Class Document
         End Try
 
     End Sub
+
+    Sub VaiAdArchivio(ByVal [sender] As Object, ByVal e As CommandEventArgs)
+        Session("NomeDocumentoOriginale") = CType(e.CommandArgument, String)
+        Response.Redirect("FastDocumentArchive.aspx")
+    End Sub
 #End Region
 #Region "Funzioni Download Document"
 
@@ -786,7 +793,7 @@ Public Class Document
                     NomeDocumento = Replace(strFileName.Name.ToString(), "_", " ")
 
                     Response.Clear()
-                    Response.AddHeader("Content-Disposition", "attachment; filename=" & strFileName.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray() & strFileName.FullName.Substring(strFileName.Name.LastIndexOf("."))))
+                    Response.AddHeader("Content-Disposition", "attachment; filename=" & strFileName.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
                     Response.AddHeader("Content-Length", strFileName.Length.ToString())
                     Response.ContentType = "application/octet-stream"
                     Response.WriteFile(strFileName.FullName)

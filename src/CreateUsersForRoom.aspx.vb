@@ -337,6 +337,6 @@ Dim Obj1 As New LorleNoClassLibrary
     End Sub
 
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
-        Response.Redirect("CreatePlainUserForPlainRoom.aspx")
+        Response.Redirect("CreatePlainUserForPlainRoom.aspx?Stanza=" & Convert.ToString(Session("NomeStanza")))
     End Sub
 End Class

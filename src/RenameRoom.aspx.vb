@@ -174,9 +174,9 @@ Partial Public Class RenameRoom
             ' nothing. This includes the selected room itself when the name is left blank or
             ' unchanged.
             If ExistingRoom = "" Then
-                ' Passes the selected name as the old name. This path does not call
-                ' SendMailingListStanza.
-                UpdateStanza(DropDownListStanze.SelectedItem.Text.ToString)
+                ' Passes the selected name as the old name: the room's list is mailed, then the
+                ' room is renamed.
+                SendMailingListStanza(DropDownListStanze.SelectedItem.Text.ToString)
 
             Else
                 Page.RegisterStartupScript("codice", "<script>alert('Esiste già una Stanza con questo nome.\nPer procedere cambia il nome della Stanza');</script>")

@@ -28,6 +28,7 @@
           <ItemTemplate>
             <asp:Image ID="ImageTipo" runat="server" ImageUrl='<%# ControllaTipoFile(Eval("EstensioneFileDocumento").ToString()) %>' ToolTip='<%# InformazioniTipoFile(Eval("EstensioneFileDocumento").ToString()) %>' />
             <asp:LinkButton ID="LinkButtonScarica" runat="server" Text='<%# Eval("NomeDocumento") %>' OnCommand="CommandBtn_Click" CommandArgument='<%# Eval("ID_Documento") %>' CausesValidation="False" />
+            <asp:LinkButton ID="LinkButton2" runat="server" Text="Versioni archiviate" OnCommand="VaiAdArchivio" CommandArgument='<%# Eval("NomeDocumentoOriginale") %>' CausesValidation="False" />
           </ItemTemplate>
         </asp:TemplateColumn>
       </Columns>

@@ -3,10 +3,10 @@
 Public Class AdminNewsEventsDocumentsTests
     Private ReadOnly Tag As String = DateTime.Now.Ticks.ToString()
 
-    ' Signs in (the password is the username) and opens a page of the area.
-    Private Shared Function Admin(ByVal page As String, Optional ByVal user As String = "admin") As Browser
+    ' Signs in as the application administrator and opens a page of the area.
+    Private Shared Function Admin(ByVal page As String) As Browser
         Dim browser As New Browser()
-        browser.LogIn(user, user)
+        browser.LogIn("admin", "admin")
         browser.Get("AdministratorApplication/" & page)
         Return browser
     End Function
@@ -72,11 +72,9 @@ Public Class AdminNewsEventsDocumentsTests
 
     <Fact>
     Public Sub DocumentIsSavedActiveAndAsVersionOneAndItsArchiveDownloadsIt()
-        Dim room = "Archivio" & Tag, user = "capo" & Tag & "@esempio.it", name = "Verbale " & Tag
+        Dim room = "Archivio" & Tag, name = "Verbale " & Tag
         NewRoom(room)
-        Behind.Execute("INSERT INTO Utenti (Username, Password, Nome, Cognome, Telefono, Cellulare, Azienda, RuoloAzienda, Note) VALUES (@p0, @p0, 'Capo', 'Rossi', '', '', '', '', '')", user)
-        Behind.Execute("INSERT INTO UtentiStanze (UsernameUtente, Stanza, RuoloLorleNo) VALUES (@p0, '', 'AdministratorApplication'), (@p0, @p1, 'AdministratorRoom')", user, room)
-        Dim browser = Admin("CreateDocument.aspx", user)
+        Dim browser = Admin("CreateDocument.aspx")
         browser.Post("ButtonInserimentoDocumento", Fields("DropdownlistStanze", room, "TextBoxNoteDocumento", "Nota"), "MyFile", name & ".txt", Gif, "text/plain")
         Assert.Contains("Il Documento " & name & ".txt è stato inserito", browser.Html)
         Dim active = SiteFixture.Data & "DocumentiAttivi/" & name & ".txt", archived = SiteFixture.Data & "ArchivioDocumenti/Versione 1 " & name & ".txt"
@@ -85,17 +83,28 @@ Public Class AdminNewsEventsDocumentsTests
             "FROM Documenti d JOIN ArchivioDocumenti a ON a.NomeDocumentoArchiviato = 'Versione 1 ' || d.NomeDocumento WHERE d.NomeDocumento = @p0", name)))
         browser.Get("AdministratorApplication/FastDocumentArchive.aspx")
         Assert.EndsWith("/CreateDocument.aspx", browser.Address.AbsolutePath)
-        ' The document is chosen in the room's document list, which links the archive from a second version on.
-        Behind.Execute("INSERT INTO ArchivioDocumenti (NomeDocumentoArchiviato, NomeDocumentoOriginale, EstensioneFileDocumento, StanzaRelativaAlDocumento, " &
-            "URLDocumentiAttiviLorleNo, URLArchivioDocumentiLorleNo, UsernameCreatoreDocumento, DataCreazione) VALUES (@p0, @p1, '.txt', @p2, '', '', @p3, '2026-01-01')", "Versione 2 " & name, name, room, user)
-        browser.Get("AdministratorRoom/DownloadDocument.aspx")
-        browser.Post(browser.Target(name, "LinkButton2"))
-        Dim archive = browser.Get("AdministratorApplication/FastDocumentArchive.aspx")
-        Assert.Contains("Versione 2 " & name, archive)
+        Assert.Contains("Versione 1 " & name, browser.Post(browser.Target(">" & name & "<", "LinkButton2")))
+        Assert.EndsWith("/FastDocumentArchive.aspx", browser.Address.AbsolutePath)
         browser.Post(browser.Target("Versione 1 " & name, "LinkButtonScarica"), Nothing, "MyFile")
         Dim reply = browser.Reply
         Assert.Equal(Gif, reply.Content.ReadAsByteArrayAsync().Result)
         Assert.Equal("attachment; filename=Versione%201%20Verbale%20" & Tag & ".txt", reply.Content.Headers.GetValues("Content-Disposition").Single())
+    End Sub
+
+    <Fact>
+    Public Sub DocumentsAreListedWithTheirTypeAndDownloadedWithTheirName()
+        Dim room = "Griglia" & Tag
+        NewRoom(room)
+        Dim browser = Admin("CreateDocument.aspx")
+        For Each name In {"Primo", "Secondo"}
+            browser.Get("AdministratorApplication/CreateDocument.aspx")
+            browser.Post("ButtonInserimentoDocumento", Fields("DropdownlistStanze", room, "TextBoxNoteDocumento", "Nota"), "MyFile", name & Tag & ".txt", Text.Encoding.UTF8.GetBytes(name), "text/plain")
+        Next
+        Dim html = browser.Get("AdministratorApplication/CreateDocument.aspx")
+        Assert.Matches("DocumentIcons/txt.gif[^>]*/>\s*<a[^>]*>Primo" & Tag & "<", html)
+        Dim download = Regex.Match(html, "__doPostBack\(&#39;([^&]*LinkButtonScarica)&#39;[^>]*>Secondo" & Tag & "<").Groups(1).Value
+        Assert.Equal("Secondo", browser.Post("__EVENTTARGET=" & download))
+        Assert.Equal("attachment; filename=Secondo" & Tag & ".txt", browser.Reply.Content.Headers.GetValues("Content-Disposition").Single())
     End Sub
 
     <Fact>

@@ -134,6 +134,17 @@ Public Class AdminUsersRoomsTests
     End Sub
 
     <Fact>
+    Public Sub SkippingTheNewManagerLeadsToTheMembersPageOfTheRoom()
+        Dim member As String = NewUser("socio", NewRoom("Origine")), room As String = "Saltata " & Tag
+        RoomForm(room)
+        Post("ButtonCreaNuoviUtenti")
+        Post("Button2")
+        Admin.Pick("DropDownListUtente", member)
+        Post("ButtonInsertUser")
+        Assert.True(InRoom(room, member, "User"))
+    End Sub
+
+    <Fact>
     Public Sub ExistingUserIsAddedToARoomWithHisRights()
         Dim room As String = NewRoom("Aggiunta"), user As String = NewUser("ospite", NewRoom("Casa"))
         Go("CreatePlainUserForRoom.aspx")
@@ -160,13 +171,14 @@ Public Class AdminUsersRoomsTests
 
     <Fact>
     Public Sub RenamedRoomReachesEveryTableThatHoldsItsName()
-        Dim room As String = NewRoom("Vecchia"), renamed As String = "Rinominata " & Tag
-        Content(room, NewUser("inquilino", room))
+        Dim room As String = NewRoom("Vecchia"), renamed As String = "Rinominata " & Tag, user As String = NewUser("inquilino", room)
+        Content(room, user)
         Go("RenameRoom.aspx")
         Admin.Pick("DropDownListStanze", room)
         Post("Button1", "TextBoxNuovoNomeStanza", renamed, "TextBoxDescrizioneStanza", "Nuova", "TextBoxMessaggioBenvenuto", "Ciao")
         Moved("Stanze.NomeStanza UtentiStanze.Stanza UtentiMailingList.MailingListStanza News.Stanza Eventi.Stanza Documenti.StanzaRelativaAlDocumento ArchivioDocumenti.StanzaRelativaAlDocumento", room, renamed)
         Assert.Equal("Nuova Ciao", Value("DescrizioneStanza || ' ' || MessaggioBenvenutoStanza FROM Stanze WHERE NomeStanza", renamed))
+        Assert.True(Mailed(user, "Il nuovo nome è " & renamed))
     End Sub
 
     <Fact>
