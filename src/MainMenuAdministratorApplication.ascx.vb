@@ -179,7 +179,8 @@ Public Class MainMenuAdministratorApplication
     'prepara la descrizione come testo del tooltip, come stringa javascript
     'e come valore di attributo html
     Private Function TestoPerTooltip(ByVal testo As String) As String
-        Dim s As String = Server.HtmlEncode(testo)
+        ' CreateEvents stores the description HtmlEncoded, so it is decoded once here.
+        Dim s As String = Server.HtmlEncode(Server.HtmlDecode(testo))
         ' The first encoding makes Tip show the description as literal text. Backslash is escaped
         ' first so the escapes added after it are not doubled. The quote becomes \x27 because the
         ' string is single-quoted.

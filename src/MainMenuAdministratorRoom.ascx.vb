@@ -248,11 +248,12 @@ Public Class MainMenuAdministratorRoom
     End Sub
 
     Private Function TooltipText(ByVal text As String) As String
-        ' The steps run in a set order: first HTML-encode for the tip body, then escape for
-        ' the JS string, then encode for the attribute. Example: "A & B" becomes "A &amp; B",
+        ' The steps run in a set order: first decode the description, which CreateEvents stores
+        ' HtmlEncoded, then HTML-encode for the tip body, then escape for the JS string, then
+        ' encode for the attribute. Example: "A &amp; B" is decoded to "A & B", becomes "A &amp; B",
         ' then "A &amp;amp; B". The browser decodes the attribute back to "A &amp; B", and Tip
         ' shows "A & B".
-        Dim s As String = System.Web.HttpUtility.HtmlEncode(text)
+        Dim s As String = System.Web.HttpUtility.HtmlEncode(System.Web.HttpUtility.HtmlDecode(text))
         ' The backslash is replaced first, so the backslashes added for quotes and line breaks
         ' are not doubled. A JS string literal cannot span lines, so CR and LF become \r and
         ' \n.

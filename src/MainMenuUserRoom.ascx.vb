@@ -184,7 +184,8 @@ Public Class MainMenuUserRoom
             Try
                 ' per ogni giorno cerco se è un giorno dedicato ad un evento
                 Dim issueDate As String = holidays(d.Date.Day, d.Date.Month, d.Date.Year)
-                Dim tipText As String = Server.HtmlEncode(Replace(Replace(Server.HtmlEncode(issueDate), "\", "\\"), "'", "\'"))
+                ' The description is stored HtmlEncoded: decoded once, then encoded for Tip, the script string and the attribute.
+                Dim tipText As String = Server.HtmlEncode(Replace(Replace(Server.HtmlEncode(Server.HtmlDecode(issueDate)), "\", "\\"), "'", "\'"))
                 Dim myArrayEventDescription As String() = New String() {"<a href=""javascript:void(0);"" onmouseover=""Tip('", tipText, "', BALLOON, true, ABOVE, true, OFFSETX, 0, BALLOONIMGPATH, '", System.Configuration.ConfigurationSettings.AppSettings("strPathHome"), "APP__Code/js/tip_balloon/')"">&nbsp;</a>"}
                 Dim issueDateColor As String = EventsType(d.Date.Day, d.Date.Month, d.Date.Year)
 

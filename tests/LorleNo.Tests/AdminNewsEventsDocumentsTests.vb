@@ -60,14 +60,15 @@ Public Class AdminNewsEventsDocumentsTests
     Public Sub PublicEventMarksItsDayInTheMenuCalendarButCannotEndBeforeItStarts()
         Dim browser = Admin("CreateEvents.aspx")
         browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString(), "CheckBoxEventoPubblico", "on"))
-        Dim form = Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "Descrizione" & Tag, "DropDownListOraEvento", "14", "DropDownListOraFineEvento", "09")
+        Dim form = Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "Descrizione dell'ufficio & " & Tag, "DropDownListOraEvento", "14", "DropDownListOraFineEvento", "09")
         Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", form))
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Evento" & Tag))
         form("DropDownListOraFineEvento") = "16"
         Assert.Contains("è stato fissato", browser.Post("ButtonEvento", form))
         Assert.Equal("Pubblico|14 00|16 00|" & DateTime.Today.ToString("yyyy-MM-dd"), CStr(Behind.Scalar("SELECT EventoPubblico || Stanza || '|' || " &
             "OraInizioEvento || '|' || OraFineEvento || '|' || substr(DataEvento, 1, 10) FROM Eventi WHERE TitoloEvento = @p0", "Evento" & Tag)))
-        Assert.Matches("background-color:Green;[^>]*><a[^>]*>" & DateTime.Today.Day & "</a><a[^>]*Tip\('Descrizione" & Tag, browser.Get("AdministratorApplication/CreateEvents.aspx"))
+        ' The box gets the description encoded once ("dell&#39;ufficio &amp;"), and the attribute encodes that again.
+        Assert.Matches("background-color:Green;[^>]*><a[^>]*>" & DateTime.Today.Day & "</a><a[^>]*Tip\('Descrizione dell&amp;#39;ufficio &amp;amp; " & Tag, browser.Get("AdministratorApplication/CreateEvents.aspx"))
     End Sub
 
     <Fact>

@@ -49,6 +49,9 @@ Public Class RoomAdministratorTests
         Assert.Equal("/AdministratorRoom/default.aspx", browser.Address.AbsolutePath)
         Assert.Contains("Benvenuto nella Stanza " & Room, browser.Html)
         Assert.Contains("CreatePlainUserForRoom.aspx", browser.Html)
+        ' A room event as the members' CreateEvents stores it, HtmlEncoded, shows encoded once in the box.
+        Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Festa', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00')", "Festa dell&#39;ufficio &amp; " & Tag, Room, DateTime.Today.ToString("yyyy-MM-dd"))
+        Assert.Contains("Tip('Festa dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Post("__EVENTTARGET=MainMenu1$LinkButtonGenereEvento"))
     End Sub
 
     <Fact>

@@ -79,11 +79,11 @@ Public Class RoomMemberTests
     Public Sub MemberFixesARoomEventThatMarksItsDayInTheMenuCalendar()
         Dim browser As Browser = Enter(Member, "CreateEvents.aspx")
         browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
-        Assert.Contains("L\'Evento è stato fissato", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Riunione", "TextBoxDescrizioneEvento", "Riunione " & Tag,
+        Assert.Contains("L\'Evento è stato fissato", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Riunione", "TextBoxDescrizioneEvento", "Riunione dell'ufficio & " & Tag,
             "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "12")))
         Assert.Equal("Privato|10 30|12 00", CStr(Behind.Scalar("SELECT EventoPubblico || '|' || OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE Stanza = @p0", Room)))
         browser.Get("User/default.aspx")
-        Assert.Contains("Tip('Riunione " & Tag & "'", browser.Post("__EVENTTARGET=MainMenu1$LinkButtonGenereEvento"))
+        Assert.Contains("Tip('Riunione dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Post("__EVENTTARGET=MainMenu1$LinkButtonGenereEvento"))
     End Sub
 
     <Fact>
