@@ -43,7 +43,8 @@ Public Class InsertMailingListFinal
 #Region "Declarations"
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Not Page.IsPostBack Then
+        'Solo il link firmato nella mail di iscrizione (InsertPublicMailingList) inserisce i dati che porta
+        If Not Page.IsPostBack AndAlso LorleNoClassLibrary.FirmaValida(Request.QueryString("Firma"), Request.QueryString("UsernameToInsert"), Request.QueryString("Nome"), Request.QueryString("Cognome"), Request.QueryString("Telefono"), Request.QueryString("Cellulare"), Request.QueryString("Azienda"), Request.QueryString("RuoloAzienda")) Then
             InserimentoDefinitivo(Request.QueryString("UsernameToInsert").ToString)
         End If
     End Sub

@@ -173,7 +173,7 @@ Public Class InsertPublicMailingList
         RuoloAziendaUser = Trim(TextBoxRuoloAzienda.Text.ToString)
 
         'Creo la Var Path che dovrà atterrare sull'objectWeb che immette l'user in libellomailinglist
-        Dim Path As String = ConfigurationSettings.AppSettings("strPathHome") & "InsertMailingListFinal.aspx?UsernameToInsert=" & Server.UrlEncode(UsernameToInsert) & "&Nome=" & Server.UrlEncode(NomeUser) & "&Cognome=" & Server.UrlEncode(CognomeUser) & "&Telefono= " & Server.UrlEncode(TelefonoUser) & "&Cellulare=" & Server.UrlEncode(CellulareUser) & "&Azienda=" & Server.UrlEncode(AziendaUser) & "&RuoloAzienda=" & Server.UrlEncode(RuoloAziendaUser)
+        Dim Path As String = ConfigurationSettings.AppSettings("strPathHome") & "InsertMailingListFinal.aspx?UsernameToInsert=" & Server.UrlEncode(UsernameToInsert) & "&Nome=" & Server.UrlEncode(NomeUser) & "&Cognome=" & Server.UrlEncode(CognomeUser) & "&Telefono=" & Server.UrlEncode(TelefonoUser) & "&Cellulare=" & Server.UrlEncode(CellulareUser) & "&Azienda=" & Server.UrlEncode(AziendaUser) & "&RuoloAzienda=" & Server.UrlEncode(RuoloAziendaUser) & "&Firma=" & LorleNoNamespace.LorleNoClassLibrary.Firma(UsernameToInsert, NomeUser, CognomeUser, TelefonoUser, CellulareUser, AziendaUser, RuoloAziendaUser)
 
         'Creo la mail
         TestoDestinazione = ConfigurationSettings.AppSettings("TestoHeader")

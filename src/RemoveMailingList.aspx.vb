@@ -34,7 +34,8 @@ Public Class RemoveMailingList
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
 
-        If Request.QueryString("UsernameToDelete") <> "" Then
+        'Solo il link firmato nella mail di SendMailUser cancella l'indirizzo che porta
+        If Request.QueryString("UsernameToDelete") <> "" AndAlso LorleNoNamespace.LorleNoClassLibrary.FirmaValida(Request.QueryString("Firma"), Request.QueryString("UsernameToDelete")) Then
             Call Remove(Request.QueryString("UsernameToDelete"))
             Exit Sub
         End If
@@ -50,7 +51,7 @@ Public Class RemoveMailingList
 
     Public Sub SendMailUser(ByVal value As String)
         Dim strlink As String
-        strlink = Configuration.ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx?UsernameToDelete=" & System.Web.HttpUtility.UrlEncode(value)
+        strlink = Configuration.ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx?UsernameToDelete=" & System.Web.HttpUtility.UrlEncode(value) & "&Firma=" & LorleNoNamespace.LorleNoClassLibrary.Firma(value)
 
         Dim strTesto As String = Configuration.ConfigurationSettings.AppSettings("TestoHeader")
         strTesto = strTesto + "Gentile Utente,<br/>"

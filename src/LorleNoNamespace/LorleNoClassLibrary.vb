@@ -185,6 +185,32 @@ Public Class LorleNoClassLibrary
     End Function
 
     ''' <summary>
+    ''' Signature of the values a mailed link carries: HMAC-SHA256, keyed with web.config's strChiaveFirma,
+    ''' of each value preceded by its length, as hex. Only the site, which holds the key, can make it.
+    ''' </summary>
+    Public Shared Function Firma(ByVal ParamArray Valori() As String) As String
+        Dim Testo As New StringBuilder
+        For Each Valore As String In Valori
+            Testo.Append(Len(Valore)).Append(":").Append(Valore)
+        Next
+        Dim Hmac As New HMACSHA256(Encoding.UTF8.GetBytes(ConfigurationSettings.AppSettings("strChiaveFirma")))
+        Return BitConverter.ToString(Hmac.ComputeHash(Encoding.UTF8.GetBytes(Testo.ToString))).Replace("-", "")
+    End Function
+
+    ''' <summary>
+    ''' True only when the signature that came with a link is Firma of the values that came with it
+    ''' (compared in constant time); a missing signature is not valid.
+    ''' </summary>
+    Public Shared Function FirmaValida(ByVal FirmaGiunta As String, ByVal ParamArray Valori() As String) As Boolean
+        Dim Attesa As String = Firma(Valori)
+        Dim Diversi As Integer = Len(FirmaGiunta) Xor Len(Attesa)
+        For i As Integer = 0 To Math.Min(Len(FirmaGiunta), Len(Attesa)) - 1
+            Diversi = Diversi Or (AscW(FirmaGiunta.Chars(i)) Xor AscW(Attesa.Chars(i)))
+        Next
+        Return Diversi = 0
+    End Function
+
+    ''' <summary>
     ''' The three random bytes form a 24-bit number divided by 2^24, giving a value from 0 up to but
     ''' not including 1. For example bytes 128, 0, 0 give 8388608 / 16777216 = 0.5.
     ''' </summary>
