@@ -44,6 +44,7 @@ Public Class RemoveMailingList
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        If Not Page.IsValid Then Exit Sub
         'mostra il codice per invio mail
             Call SendMailUser(UsernameToDelete.Text.ToLower.ToString)
 
