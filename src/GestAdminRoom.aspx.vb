@@ -22,6 +22,7 @@ Public Class GestAdminRoom_aspx
             Session.Abandon()
             Response.Redirect(ConfigurationSettings.AppSettings("strPathHome") & "default.aspx")
         End If
+        If Session("ChiaveModulo") = "" Then Session("ChiaveModulo") = Guid.NewGuid().ToString()
 
     End Sub
 
@@ -37,9 +38,10 @@ Public Class GestAdminRoom_aspx
         End If
 
         'Delete the user
-        If Not Request.QueryString("IDUtenteToDelete") = "" Then
+        If ViewState("ChiaveModulo") = Session("ChiaveModulo") AndAlso Request.Form("__EVENTTARGET") Like "*$LinkButtonDelete" AndAlso Not Request.QueryString("IDUtenteToDelete") = "" Then
             CommandBtn_Delete(Request.QueryString("IDUtenteToDelete").ToString) 'Call Remove sub
         End If
+        ViewState("ChiaveModulo") = Session("ChiaveModulo")
 
     End Sub
 

@@ -45,6 +45,7 @@ Public Class ListRoom
             Session.Abandon()
             Response.Redirect(ConfigurationSettings.AppSettings("strPathHome") & "default.aspx")
         End If
+        If Session("ChiaveModulo") = "" Then Session("ChiaveModulo") = Guid.NewGuid().ToString()
 
     End Sub
 
@@ -53,10 +54,11 @@ Public Class ListRoom
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Inserire qui il codice della pagina utente necessario per l'inizializzazione
         doPaging()
-        If Request.QueryString("IDRoomToDelete") <> "" Then
+        If ViewState("ChiaveModulo") = Session("ChiaveModulo") AndAlso Request.Form("__EVENTTARGET") Like "*$LinkButtonDelete" AndAlso Request.QueryString("IDRoomToDelete") <> "" Then
             DeleteRoom(CInt(Request.QueryString("IDRoomToDelete")))
             UpdateUserRoom(Request.QueryString("NomeStanza"))
         End If
+        ViewState("ChiaveModulo") = Session("ChiaveModulo")
     End Sub
 
 

@@ -38,6 +38,7 @@ Public Class ListRoomAdminRoom
             Session.Abandon()
             Response.Redirect(System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "default.aspx")
         End If
+        If Session("ChiaveModulo") = "" Then Session("ChiaveModulo") = Guid.NewGuid().ToString()
     End Sub
 
 #End Region
@@ -45,8 +46,9 @@ Public Class ListRoomAdminRoom
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Inserire qui il codice utente per inizializzare la pagina.
         doPaging()
-        If Request.QueryString("IDRoomToDelete") <> "" Then
+        If ViewState("ChiaveModulo") = Session("ChiaveModulo") AndAlso Request.Form("__EVENTTARGET") Like "*$LinkButtonDelete" AndAlso Request.QueryString("IDRoomToDelete") <> "" Then
         End If
+        ViewState("ChiaveModulo") = Session("ChiaveModulo")
     End Sub
 
 

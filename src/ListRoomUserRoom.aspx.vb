@@ -53,15 +53,17 @@ Public Class ListRoomUserRoom
             Session.Abandon()
             Response.Redirect(System.Configuration.ConfigurationSettings.AppSettings.Item("strPathHome") & "default.aspx")
         End If
+        If Session("ChiaveModulo") = "" Then Session("ChiaveModulo") = Guid.NewGuid().ToString()
 
     End Sub
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         doPaging()
 
-        If Request.QueryString.Item("IDRoomToDelete") <> "" Then
+        If ViewState("ChiaveModulo") = Session("ChiaveModulo") AndAlso Request.Form("__EVENTTARGET") Like "*$LinkButtonDelete" AndAlso Session("AdministratorApplication") <> "" AndAlso Request.QueryString.Item("IDRoomToDelete") <> "" Then
             UpdateUserRoom(Request.QueryString.Item("NomeStanza"))
         End If
+        ViewState("ChiaveModulo") = Session("ChiaveModulo")
 
     End Sub
 

@@ -50,6 +50,7 @@ Public Class ListUser
                Session.Abandon()
                Response.Redirect(System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "default.aspx")
            End If
+           If Session("ChiaveModulo") = "" Then Session("ChiaveModulo") = Guid.NewGuid().ToString()
 
        End Sub
 
@@ -63,9 +64,10 @@ Public Class ListUser
            'A partire da qui occorre inserire i tasti di Paging
            doPaging()
            'To delete the user
-           If Not Request.QueryString("IDUtenteToDelete") = "" Then
+           If ViewState("ChiaveModulo") = Session("ChiaveModulo") AndAlso Request.Form("__EVENTTARGET") Like "*$LinkButtonDelete" AndAlso Not Request.QueryString("IDUtenteToDelete") = "" Then
                CommandBtn_Delete(Request.QueryString("IDUtenteToDelete").ToString)
            End If
+           ViewState("ChiaveModulo") = Session("ChiaveModulo")
        End Sub
        'This method is used to check if the user have a role defined to LorleNo
        Sub CheckRightUser(ByVal Username As String)

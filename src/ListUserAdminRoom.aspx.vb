@@ -39,6 +39,7 @@ Public Class ListUserAdminRoom
 
       Response.Redirect(System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "default.aspx")
     End If
+    If Session("ChiaveModulo") = "" Then Session("ChiaveModulo") = Guid.NewGuid().ToString()
   End Sub
 
 #End Region
@@ -62,9 +63,10 @@ Public Class ListUserAdminRoom
 
   Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
     Call doPaging()
-    If Request.QueryString("IDUtenteToDelete") <> "" Then
+    If ViewState("ChiaveModulo") = Session("ChiaveModulo") AndAlso Request.Form("__EVENTTARGET") Like "*$LinkButtonDelete" AndAlso Request.QueryString("IDUtenteToDelete") <> "" Then
       CommandBtn_Delete(Request.QueryString("IDUtenteToDelete").ToString())
     End If
+    ViewState("ChiaveModulo") = Session("ChiaveModulo")
   End Sub
 
 

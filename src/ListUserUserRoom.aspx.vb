@@ -60,6 +60,7 @@ Public Class ListUserUserRoom
             Response.Redirect(AppSettings("strPathHome") + "default.aspx")
             'si effettua il redirect alla Home Page 
         End If
+        If Session("ChiaveModulo") = "" Then Session("ChiaveModulo") = Guid.NewGuid().ToString()
     End Sub
 
 #End Region
@@ -67,9 +68,10 @@ Public Class ListUserUserRoom
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         doPaging()
-        If Request.QueryString("IDUtenteToDelete") <> "" Then
+        If ViewState("ChiaveModulo") = Session("ChiaveModulo") AndAlso Request.Form("__EVENTTARGET") Like "*$LinkButtonDelete" AndAlso Session("AdministratorApplication") <> "" AndAlso Request.QueryString("IDUtenteToDelete") <> "" Then
             CommandBtn_Delete(Request.QueryString("IDUtenteToDelete").ToString())
         End If
+        ViewState("ChiaveModulo") = Session("ChiaveModulo")
     End Sub
 
 

@@ -16,7 +16,7 @@
         <asp:Label ID="LabelAdminApplication" runat="server" />
         <asp:Label ID="LabelAdminRoom" runat="server" />
         <asp:Label ID="LabelUser" runat="server" /><br />
-        <a href='GestAdminRoom.aspx?IDUtenteToDelete=<%# Server.UrlEncode(Eval("Username")) %>'>Revoca il ruolo di Responsabile e nominane un altro</a></p>
+        <asp:LinkButton ID="LinkButtonDelete" runat="server" Text="Revoca il ruolo di Responsabile e nominane un altro" PostBackUrl='<%# "GestAdminRoom.aspx?IDUtenteToDelete=" & Server.UrlEncode(Eval("Username")) %>' OnClientClick="return confirm('Sei sicuro di voler procedere?');" /></p>
     </ItemTemplate>
   </asp:DataList>
   <p><asp:Label ID="LblLastLogin" runat="server" /></p>

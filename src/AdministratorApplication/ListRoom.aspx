@@ -21,7 +21,7 @@
         <i><%# Eval("MessaggioBenvenutoStanza") %></i><br />
         Responsabile: <%# Eval("UsernameResponsabileStanza") %><br />
         Utenti:<br /><%# ListUserRoom(Eval("NomeStanza")) %><br />
-        <a href='ListRoom.aspx?IDRoomToDelete=<%# Eval("IDStanza") %>&amp;NomeStanza=<%# Server.UrlEncode(Eval("NomeStanza")) %>'>Cancella la Stanza</a></p>
+        <asp:LinkButton ID="LinkButtonDelete" runat="server" Text="Cancella la Stanza" CausesValidation="False" PostBackUrl='<%# "ListRoom.aspx?IDRoomToDelete=" & Eval("IDStanza") & "&NomeStanza=" & Server.UrlEncode(Eval("NomeStanza")) %>' OnClientClick="return confirm('Sei sicuro di voler procedere?');" /></p>
     </ItemTemplate>
   </asp:DataList>
   <p><asp:LinkButton ID="Linkbutton1" runat="server" Text="Prima" OnClick="First_Click" CausesValidation="False" />

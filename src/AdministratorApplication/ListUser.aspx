@@ -21,7 +21,7 @@
         <asp:Label ID="LabelAdminRoom" runat="server" />
         <asp:Label ID="LabelUser" runat="server" />
         <asp:Label ID="LblLastLogin" runat="server" /><br />
-        <a href='ListUser.aspx?IDUtenteToDelete=<%# Server.UrlEncode(Eval("Username")) %>'>Cancella l'Utente da LorleNo</a></p>
+        <asp:LinkButton ID="LinkButtonDelete" runat="server" Text="Cancella l'Utente da LorleNo" CausesValidation="False" PostBackUrl='<%# "ListUser.aspx?IDUtenteToDelete=" & Server.UrlEncode(Eval("Username")) %>' OnClientClick="return confirm('Sei sicuro di voler procedere?');" /></p>
     </ItemTemplate>
   </asp:DataList>
   <asp:DataList ID="DataList2" runat="server" />

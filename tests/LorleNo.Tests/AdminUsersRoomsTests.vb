@@ -92,8 +92,10 @@ Public Class AdminUsersRoomsTests
         Return Admin.Html
     End Function
 
-    Private Shared Function Link(ByVal html As String, ByVal pattern As String) As String
-        Return WebUtility.HtmlDecode(Regex.Match(html, "href='(" & pattern & ")'").Groups(1).Value)
+    ' Presses (past its confirm) the LinkButton in the html whose PostBackUrl matches the pattern, from the page the browser is on.
+    Private Function Press(ByVal html As String, ByVal pattern As String) As String
+        Dim button As Match = Regex.Match(WebUtility.HtmlDecode(html), "WebForm_DoPostback\(""([^""]*)"",""[^""]*"",""(" & pattern & ")""")
+        Return Admin.Post("__EVENTTARGET=" & button.Groups(1).Value, action:=button.Groups(2).Value)
     End Function
 
     <Fact>
@@ -163,7 +165,7 @@ Public Class AdminUsersRoomsTests
         Assert.Equal("?Page=1", Admin.Address.Query)
         Admin.Post("__EVENTTARGET=Linkbutton2")
         Assert.Equal("?Page=0", Admin.Address.Query)
-        Go(Link(Find("ListRoom.aspx", member), "ListRoom\.aspx\?IDRoomToDelete=\d+&amp;NomeStanza=" & Regex.Escape(WebUtility.UrlEncode(room))))
+        Press(Find("ListRoom.aspx", member), "ListRoom\.aspx\?IDRoomToDelete=\d+&NomeStanza=" & Regex.Escape(WebUtility.UrlEncode(room)))
         Assert.Equal(0L, Count("Stanze WHERE NomeStanza = @p0", room) + Count("UtentiStanze WHERE Stanza = @p0", room) + Count("UtentiMailingList WHERE MailingListStanza = @p0", room))
         Assert.Contains(Behind.MailsTo("MailingListPubblica@LorleNo.example"), Function(m) m.Contains("La Stanza " & room & " ed i relativi Ruoli sono stati cancellati") AndAlso m.Contains(member))
         Behind.Execute("DELETE FROM Stanze WHERE NomeStanza LIKE @p0", "Elenco_ " & Tag)
@@ -186,7 +188,7 @@ Public Class AdminUsersRoomsTests
         Dim room As String = NewRoom("Gestita"), boss As String = NewUser("capo", room, "AdministratorRoom"), member As String = NewUser("socio", room)
         Go("Room.aspx")
         Post("Button1", "DropDownListStanze", room, "DropDownListRuoloStanza", "AdministratorRoom")
-        Go(Link(Admin.Html, "GestAdminRoom\.aspx\?IDUtenteToDelete=[^']*"))
+        Press(Admin.Html, "GestAdminRoom\.aspx\?IDUtenteToDelete=[^""]*")
         Post("ButtonInsertAdmin", "radiobuttonlistUtenti", member)
         Assert.Equal(member, Value("UsernameResponsabileStanza FROM Stanze WHERE NomeStanza", room))
         Assert.True(InRoom(room, member, "AdministratorRoom", "111") AndAlso InRoom(room, boss, "User", "000"))
@@ -204,12 +206,13 @@ Public Class AdminUsersRoomsTests
     Public Sub UsersAreListedWithRolesOnlineStateAndLastLoginAndDeleted()
         Dim room As String = NewRoom("Elenco utenti"), user As String = NewUser("iscritto", room)
         Call New Browser().LogIn(user, "pw")
+        Go("ListUser.aspx?IDUtenteToDelete=" & WebUtility.UrlEncode(user))
         Dim entry As String = WebUtility.HtmlDecode(Regex.Match(Find("ListUser.aspx", "(" & user & ")"),
             "<h3>((?!<h3>).)*\(" & Regex.Escape(user) & "\).*?IDUtenteToDelete=[^']*'", RegexOptions.Singleline).Value)
         Assert.Contains("L'Utente è Online", entry)
         Assert.Contains("fa parte delle seguenti Stanze</b><br/>" & room, entry)
         Assert.Contains("L'ultimo ingresso è avvenuto il", entry)
-        Go(Link(entry, "ListUser\.aspx\?IDUtenteToDelete=[^']*"))
+        Press(entry, "ListUser\.aspx\?IDUtenteToDelete=[^""]*")
         Assert.Equal(0L, Count("Utenti WHERE Username = @p0", user) + Count("UtentiStanze WHERE UsernameUtente = @p0", user))
         Assert.True(Mailed(user, "Sei stato cancellato da LorleNo"))
     End Sub
@@ -246,7 +249,7 @@ Public Class AdminUsersRoomsTests
         Go("CreatePlainUserForPlainRoom.aspx?Stanza=" & WebUtility.UrlEncode(room))
         Admin.Pick("DropDownListUtente", user)
         Assert.Contains("già stato inserito", Post("ButtonInsertUser"))
-        Assert.Contains("Non è possibile cancellare l\'Amministratore", Go("ListUser.aspx?IDUtenteToDelete=admin"))
+        Assert.Contains("Non è possibile cancellare l\'Amministratore", Press(Find("ListUser.aspx", "(admin)"), "ListUser\.aspx\?IDUtenteToDelete=admin"))
         Assert.Equal(2L, Count("Utenti WHERE Username IN ('admin', @p0)", user))
         Assert.True(InRoom(room, user, "User") AndAlso Count("Stanze WHERE NomeStanza = @p0", other) = 1)
     End Sub

@@ -69,10 +69,11 @@ Public Class Browser
 
     ' Posts the page's form back with its current fields, the given ones changed (Nothing drops one), and the
     ' given button (a name, or for a LinkButton "__EVENTTARGET=name"). With a file field the form goes multipart,
-    ' the file part always there (empty without bytes) and typed; Reply keeps the answer (headers, bytes).
+    ' the file part always there (empty without bytes) and typed; Reply keeps the answer (headers, bytes). A button
+    ' with a PostBackUrl posts to that URL (action) instead of the form's action.
     Public Function Post(ByVal button As String, Optional ByVal fields As Dictionary(Of String, String) = Nothing, _
             Optional ByVal fileField As String = Nothing, Optional ByVal fileName As String = "", Optional ByVal fileBytes As Byte() = Nothing, _
-            Optional ByVal fileType As String = "application/octet-stream") As String
+            Optional ByVal fileType As String = "application/octet-stream", Optional ByVal action As String = Nothing) As String
         Dim values As Dictionary(Of String, String) = FormFields()
         If button.StartsWith("__EVENTTARGET=") Then
             values("__EVENTTARGET") = button.Substring(14)
@@ -84,7 +85,7 @@ Public Class Browser
                 If pair.Value Is Nothing Then values.Remove(pair.Key) Else values(pair.Key) = pair.Value
             Next
         End If
-        Dim action As String = WebUtility.HtmlDecode(Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value)
+        If action Is Nothing Then action = WebUtility.HtmlDecode(Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value)
         Dim target As New Uri(Address, action)
         If fileField Is Nothing Then
             Return Take(_client.PostAsync(target, New FormUrlEncodedContent(values)).Result, target, True)
