@@ -161,9 +161,8 @@ Public Class MailingList
 
         CnMailingListIntranet = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        ' DISTINCT applies to the Username and MailingListStanza pair, and no WHERE clause filters
-        ' rows.
-        SQLMailingListIntranet = "SELECT DISTINCT [UtentiMailingList].[Username], [UtentiMailingList].[MailingListStanza] FROM [UtentiMailingList]"
+        ' The intranet list is the active subscribers of the rooms' lists, each address once.
+        SQLMailingListIntranet = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE (([UtentiMailingList].[MailingListStanza] IS NOT NULL) AND ([UtentiMailingList].[Attivo] = 1))"
         CmdMailingListIntranet = New SqlClient.SqlCommand()
         CmdMailingListIntranet.CommandText = SQLMailingListIntranet
         CmdMailingListIntranet.Connection = CnMailingListIntranet
@@ -283,7 +282,7 @@ Public Class MailingList
         CnMailingListStanza = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         ' The room name is passed as a parameter rather than concatenated into the SQL text.
-        SQLMailingListStanza = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE ([UtentiMailingList].[MailingListStanza] = @MailingListStanza)"
+        SQLMailingListStanza = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE (([UtentiMailingList].[MailingListStanza] = @MailingListStanza) AND ([UtentiMailingList].[Attivo] = 1))"
         CmdMailingListStanza = New SqlClient.SqlCommand()
         CmdMailingListStanza.CommandText = SQLMailingListStanza
         CmdMailingListStanza.Connection = CnMailingListStanza
@@ -327,10 +326,10 @@ Public Class MailingList
             SmtpMail.SmtpServer = ConfigurationSettings.AppSettings("SMTPServer")
             SmtpMail.Send(objMessage)
 
-            Page.RegisterStartupScript("codice", "<script>alert('Il messaggio è stato inviato a tutti gli utenti della Stanza " + NomeStanzaVariable + "');top.location.href = ""CreateMailingList.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('Il messaggio è stato inviato a tutti gli utenti della Stanza " + HttpUtility.JavaScriptStringEncode(NomeStanzaVariable) + "');top.location.href = ""CreateMailingList.aspx"";</script>")
 
         Catch MyException As ArgumentException
-            Page.RegisterStartupScript("codice", "<script>alert('La mail non è stata inviata alla Mailing List della Stanza " + NomeStanzaVariable + " perché non contiene Utenti');top.location.href = ""CreateMailingList.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('La mail non è stata inviata alla Mailing List della Stanza " + HttpUtility.JavaScriptStringEncode(NomeStanzaVariable) + " perché non contiene Utenti');top.location.href = ""CreateMailingList.aspx"";</script>")
         Finally
             CnMailingListStanza.Close()
         End Try

@@ -21,7 +21,7 @@
   <asp:TextBox ID="TextBoxNote" runat="server" Visible="False" />
   <asp:Button ID="ButtonInserimentoDocumento" runat="server" Text="Inserisci il Documento" />
   <ajax:AjaxPanel ID="AjaxPanel1" runat="server">
-    <p><asp:Label ID="LabelWarningDatagrid" runat="server" /></p>
+    <p><asp:Label ID="LabelWarningDatagrid" runat="server" Text="Non sono ancora presenti Documenti" /></p>
     <asp:DataGrid ID="DataGridDocumentiAttivi" runat="server" AutoGenerateColumns="False">
       <Columns>
         <asp:TemplateColumn HeaderText="Documento">
