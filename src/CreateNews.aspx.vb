@@ -95,16 +95,22 @@ Public Class CreateNews
         ' Controllo se il file contiene delle immagini al suo interno
 
         If System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString <> "" Then
-            ' The preview and the stored link are strLink plus the bare file name, so strLink has
+            ' The preview and the stored link are strLink plus the saved file name, so strLink has
             ' to serve the folder in strUserIMG where TempImage saves the file.
-            ViewState("Image") = System.Configuration.ConfigurationSettings.AppSettings("strLink") & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
-            ' Button3 uses this name to delete the uploaded file again.
-            ViewState("NameImage") = System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+            ' Button3 uses this name to delete the uploaded file again. The prefix keeps it apart
+            ' from the images of other news items with the same file name.
+            ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+            ViewState("Image") = System.Configuration.ConfigurationSettings.AppSettings("strLink") & ViewState("NameImage")
             Image1.Visible = True
             Me.Image1.ImageUrl = ViewState("Image")
             ' TempImage may refuse the file (size, type, 640x480 or extension) and only register
-            ' an alert. The URL above is set in either case.
+            ' an alert. A file it did not save leaves the news without an image.
             TempImage()
+            If Not System.IO.File.Exists(System.Configuration.ConfigurationSettings.AppSettings("strUserIMG") & ViewState("NameImage")) Then
+                ViewState("Image") = System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "APP_Skin/img/spacer.gif"
+                ViewState("NameImage") = ""
+                Image1.Visible = False
+            End If
 
         Else
             ' A spacer URL is stored rather than an empty string, so ViewState("Image") is
@@ -475,7 +481,9 @@ Public Class CreateNews
             Me.CheckBox1.Visible = True
             Me.CheckBox1.Text = "Desideri che la News venga inserita nella Mailing List della Stanza &nbsp; <br/>" & DropDownListStanze.SelectedItem.ToString
             Me.CheckBox2.Visible = False
+            Me.CheckBox2.Checked = False
             Me.CheckBox3.Visible = False
+            Me.CheckBox3.Checked = False
         End If
 
         ' These value strings must match the RadioButtonList items exactly: OneRoom, AllRoom and
@@ -488,7 +496,9 @@ Public Class CreateNews
             Me.CheckBox2.Text = "Desideri che la News venga inserita nella Mailing List della Intranet "
 
             Me.CheckBox1.Visible = False
+            Me.CheckBox1.Checked = False
             Me.CheckBox3.Visible = False
+            Me.CheckBox3.Checked = False
         End If
 
         If RadioButtonList1.SelectedValue = "Pubblic" Then
@@ -498,7 +508,9 @@ Public Class CreateNews
             Me.CheckBox3.Visible = True
             Me.CheckBox3.Text = "Desideri che la News venga inserita nella Mailing List Pubblica"
             Me.CheckBox1.Visible = False
+            Me.CheckBox1.Checked = False
             Me.CheckBox2.Visible = False
+            Me.CheckBox2.Checked = False
         End If
     End Sub
     ''' <summary>
@@ -635,7 +647,7 @@ Public Class CreateNews
             TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString))) & "<br/>"
             TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString))) & "<br/>"
 
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000)))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
             ' Se Esiste un' immagine allega la mail anche l'immagine 
             If ViewState("Image") = "" Then
                 TestoHeader = TestoHeader & "Per cancellarti dalla Mailing List LorleNo segui questo"
@@ -690,9 +702,8 @@ Public Class CreateNews
         End Try
     End Sub
     ''' <summary>
-    ''' Mails every username in UtentiMailingList, with no list or active filter. DISTINCT covers
-    ''' the pair Username and MailingListStanza, so a user listed for two rooms is added to Bcc
-    ''' twice.
+    ''' Mails the active subscribers of the rooms' lists (MailingListStanza set, Attivo = 1), each
+    ''' address once.
     ''' </summary>
     Private Sub SendMailingListIntranet()
 
@@ -702,7 +713,7 @@ Public Class CreateNews
 
         ' scrivo la stringa SQL per legger il contenuto della tabella UtentiMailingList
         Dim StrSQL As String
-        StrSQL = "SELECT DISTINCT [UtentiMailingList].[Username], [UtentiMailingList].[MailingListStanza] FROM [UtentiMailingList]"
+        StrSQL = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE (([UtentiMailingList].[MailingListStanza] IS NOT NULL) AND ([UtentiMailingList].[Attivo] = 1))"
 
         ' creo oggetto IDbCommand
         Dim MyComandStrSQL As System.Data.IDbCommand
@@ -734,7 +745,7 @@ Public Class CreateNews
             TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString))) & "<br/>"
             TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString))) & "<br/>"
 
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000)))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
             ' Se Esiste un' immagine allega la mail anche l'immagine 
             If ViewState("Image") = "" Then
                 TestoHeader = TestoHeader & System.Configuration.ConfigurationSettings.AppSettings("TestoFooter") & "<br/>"
@@ -782,7 +793,7 @@ Public Class CreateNews
     End Sub
 
     ''' <summary>
-    ''' Mails the subscribers whose MailingListStanza equals the room name. The name is passed as a
+    ''' Mails the active subscribers whose MailingListStanza equals the room name. The name is passed as a
     ''' query parameter, not concatenated into the SQL.
     ''' </summary>
     Private Sub SendMailingListStanza(ByVal Stanza As String)
@@ -792,7 +803,7 @@ Public Class CreateNews
 
         ' scrivo la stringa SQL
         Dim StrSQL As String
-        StrSQL = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE ([UtentiMailingList].[MailingListStanza] = @MailingListStanza)"
+        StrSQL = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE (([UtentiMailingList].[MailingListStanza] = @MailingListStanza) AND ([UtentiMailingList].[Attivo] = 1))"
 
         ' creo oggetto IDbCommand
         Dim MyComandStrSQL As System.Data.IDbCommand
@@ -833,7 +844,7 @@ Public Class CreateNews
             TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString))) & "<br/>"
             TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString))) & "<br/>"
 
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000)))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
             ' Se Esiste un' immagine allega la mail anche l'immagine 
             If ViewState("Image") = "" Then
                 TestoHeader = TestoHeader & System.Configuration.ConfigurationSettings.AppSettings("TestoFooter") & "<br/>"
@@ -866,12 +877,12 @@ Public Class CreateNews
 
             System.Web.Mail.SmtpMail.SmtpServer = System.Configuration.ConfigurationSettings.AppSettings("SMTPServer")
             System.Web.Mail.SmtpMail.Send(MyMail)
-            Me.Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & Stanza & "');top.location.href = ""CreateNews.aspx"";</script>")
+            Me.Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & HttpUtility.JavaScriptStringEncode(Stanza) & "');top.location.href = ""CreateNews.aspx"";</script>")
         Catch ex As ArgumentException
             ' Only ArgumentException is handled here. The row is already inserted by Button2, so
             ' the message reports it as saved. Any other exception goes up to Button2's Catch and
             ' HandlingError.
-            Me.Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & Stanza & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
+            Me.Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & HttpUtility.JavaScriptStringEncode(Stanza) & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
         Finally
             Connessione.Close()
 
@@ -881,9 +892,8 @@ Public Class CreateNews
 
 
     ''' <summary>
-    ''' Checks the upload and saves it to strUserIMG under its bare file name. A rejection only
-    ''' registers an alert and nothing is thrown to the caller. A file with the same name as an
-    ''' earlier upload goes to the same path.
+    ''' Checks the upload and saves it to strUserIMG under the name Button1 made unique. A
+    ''' rejection only registers an alert and nothing is thrown to the caller.
     ''' </summary>
     Public Sub TempImage()
 
@@ -903,7 +913,12 @@ Public Class CreateNews
                     Dim tempimage As System.Drawing.Image
                     ' Decoding the stream gives the real width, height and format used by the next
                     ' two checks.
-                    tempimage = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
+                    Try
+                        tempimage = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
+                    Catch ex As ArgumentException
+                        Me.Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
+                        Exit Sub
+                    End Try
                     ' Se l'immagine contiene Altezza e Lunghezza maggiore del limite consentito 
                     If tempimage.Width > 640 Or tempimage.Height > 480 _
                         Then
@@ -915,9 +930,9 @@ Public Class CreateNews
                         Me.Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
 
                     Else
-                        ' Browsers may send the full client path, e.g. C:\Docs\foto.jpg;
-                        ' GetFileName keeps only foto.jpg. strUserIMG must end with a separator,
-                        ' since the name is appended directly.
+                        ' Button1 built the name from GetFileName of the client path (C:\Docs\foto.jpg
+                        ' gives foto.jpg). strUserIMG must end with a separator, since the name is
+                        ' appended directly.
                         Try
                             ' Salva l'immagine sul server 
                             Dim folderPath As String = System.Configuration.ConfigurationSettings.AppSettings("strUserIMG")
@@ -926,7 +941,7 @@ Public Class CreateNews
                             'Accede a MyFile
                             Dim fileName As String = MyFile.PostedFile.FileName
                             ' elimina le impurità dal file inquanto Internet Explorer utilizza la direcotry di sistema 
-                            fileSave = System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+                            fileSave = ViewState("NameImage")
                             ' Salvataggio dell'immagine 
                             MyFile.PostedFile.SaveAs(folderPath + fileSave)
 

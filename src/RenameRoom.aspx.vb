@@ -201,7 +201,7 @@ Partial Public Class RenameRoom
         ' Subscribers are matched by the old room name, so this query must run before
         ' UpdateMailingList rewrites MailingListStanza. Sending first and calling UpdateStanza
         ' afterwards keeps that order.
-        Dim strSql As String = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE ([UtentiMailingList].[MailingListStanza] = @MailingListStanza)"
+        Dim strSql As String = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE (([UtentiMailingList].[MailingListStanza] = @MailingListStanza) AND ([UtentiMailingList].[Attivo] = 1))"
         Dim dbCommand As IDbCommand = New SqlCommand
         dbCommand.CommandText = strSql
         dbCommand.Connection = dbConnection
