@@ -123,13 +123,13 @@ Public Class _default1
     ''' </summary>
     Private Sub CheckBox1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox1.CheckedChanged
         If CheckBox1.Checked = True Then
-            ' These set the text of whichever entry is selected, which is what the insert reads,
-            ' giving 09 00 to 18 00. The selection itself does not move.
-            DropDownListOraEvento.SelectedItem.Text = "09"
-            DropdownlistMinutiEvento.SelectedItem.Text = "00"
+            ' These select the entries 09 00 and 18 00, whose text the insert reads. The lists
+            ' keep their entries for a later choice by hand.
+            DropDownListOraEvento.SelectedValue = "09"
+            DropdownlistMinutiEvento.SelectedValue = "00"
 
-            DropDownListOraFineEvento.SelectedItem.Text = "18"
-            DropDownListMinutiFineEvento.SelectedItem.Text = "00"
+            DropDownListOraFineEvento.SelectedValue = "18"
+            DropDownListMinutiFineEvento.SelectedValue = "00"
 
 
             DropDownListOraEvento.Enabled = False

@@ -229,9 +229,10 @@ Public Class CreateRoom
 
     Private Sub ButtonCancellazioneModulo_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonCancellazioneModulo.Click
 
-        ' Clear also removes AdministratorApplication, so the reloaded page finds it empty in
-        ' Page_Init and signs the user out to the home page.
-        Session.Clear()
+        ' Only the room's data kept by ButtonCreaNuoviUtenti goes: the administrator stays signed in.
+        Session.Remove("NomeStanza")
+        Session.Remove("DescrizioneStanza")
+        Session.Remove("MessaggioBenvenuto")
         Response.Redirect("CreateRoom.aspx")
 
     End Sub
@@ -303,8 +304,8 @@ Public Class CreateRoom
 
     ''' <summary>
     ''' The name check is not repeated here; only ButtonCreaStanza tests it against Stanze. Members
-    ''' come from the checked items, so a user both checked and chosen as manager gets a User row
-    ''' and an AdministratorRoom row.
+    ''' come from the checked items, less the user chosen as manager, who gets only the
+    ''' AdministratorRoom row.
     ''' </summary>
     Private Sub ButtonCreazioneDefinitiva_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonCreazioneDefinitiva.Click
 
@@ -323,7 +324,7 @@ Public Class CreateRoom
 
         For Each ElementoLista In CheckBoxListUtenti.Items
 
-            If ElementoLista.Selected Then
+            If ElementoLista.Selected AndAlso ElementoLista.Value <> DropDownListResponsabileDellaStanza.SelectedValue Then
 
                 'Istanza l'oggetto-connessione sulla stringa di connessione
                 ConnectionSql = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -493,8 +494,8 @@ Public Class CreateRoom
     End Sub
 
     ''' <summary>
-    ''' Adds each checked user to the room's mailing list with ListaPubblica 0 and Attivo 1, then
-    ''' adds the manager.
+    ''' Adds each checked user but the manager to the room's mailing list with ListaPubblica 0 and
+    ''' Attivo 1, then adds the manager.
     ''' </summary>
     Sub InsertMailingList(ByVal NomeStanza As String)
         'Istanza l'oggetto-Command, definisce la stringa SqlCommand da eseguire
@@ -511,7 +512,7 @@ Public Class CreateRoom
 
         For Each ElementoLista In CheckBoxListUtenti.Items
 
-            If ElementoLista.Selected Then
+            If ElementoLista.Selected AndAlso ElementoLista.Value <> DropDownListResponsabileDellaStanza.SelectedValue Then
 
                 'Istanza l'oggetto-connessione sulla stringa di connessione
                 ConnectionSql = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))

@@ -33,6 +33,8 @@ Public Class ListRoom
     'Può essere modificata in Progettazione Web Form.  Non modificarla mediante l'editor del codice.
     Private designerPlaceholderDeclaration As System.Object
     Private pagedData As New PagedDataSource
+    ' Set when the room could not be deleted: its users and lists are then left as they are.
+    Private StanzaNonCancellata As Boolean
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
         'CODEGEN: il metodo che segue è richiesto da Progettazione Web Form
         'Non modificarlo nell'editor del codice.
@@ -88,6 +90,7 @@ Public Class ListRoom
         Try
             Comandi.ExecuteNonQuery()
         Catch ex As Exception
+            StanzaNonCancellata = True
             Dim GestoreErroriSito As New HandlingError
             GestoreErroriSito.ErrorToHandle(ex)
         Finally
@@ -97,6 +100,7 @@ Public Class ListRoom
     End Sub
 
     Private Sub UpdateUserRoom(ByVal Room As String)
+        If StanzaNonCancellata Then Exit Sub
 
         Dim Connessioni As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim Comandi As IDbCommand
@@ -153,12 +157,13 @@ Public Class ListRoom
             SmtpMail.SmtpServer = ConfigurationSettings.AppSettings("SMTPServer")
 
             SmtpMail.Send(Message)
-            DeleteUserRoom(Room)
         Catch ex As Exception
             Dim GestoreErroriSito As New HandlingError
             GestoreErroriSito.ErrorToHandle(ex)
         Finally
             Connessioni.Close()
+            ' The room is gone whether or not the notice went out: its users and lists go too.
+            DeleteUserRoom(Room)
         End Try
 
     End Sub

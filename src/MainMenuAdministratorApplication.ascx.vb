@@ -65,11 +65,9 @@ Public Class MainMenuAdministratorApplication
         'Gestione del caricamento del calendario
         'nella prima pagina viene mostrat
         'il calendario delle Campagne Pubbliche
-        If Not Me.Page.IsPostBack Then
-            ' Only the first load fills the arrays here. On postbacks they are filled only by the
-            ' handlers that call the loaders.
-            PopulateCalendarioEventi("Pubblico")
-        End If
+        ' Every request fills the arrays, postbacks too, with the set shown: public until the
+        ' button below switches it.
+        PopulateCalendarioEventi(IIf(Me.ViewState("EventidelMese") = "", "Pubblico", Me.ViewState("EventidelMese")))
         'qui termina il codice della prima pagina
     End Sub
    
@@ -140,6 +138,7 @@ Public Class MainMenuAdministratorApplication
         Catch ex As Exception
             Dim obj As New HandlingError
             obj.ErrorToHandle(ex)
+        Finally
             objRiferimento.Close()
         End Try
     End Sub
@@ -195,7 +194,10 @@ Public Class MainMenuAdministratorApplication
 
     Private Sub LinkButtonGenereEvento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LinkButtonGenereEvento.Click
         ' The button text records which set is shown, because it always names the other set.
-        ' Clicking it loads the set it named and then flips the text.
+        ' Clicking it loads the set it named, in place of the one Page_Load loaded, and then
+        ' flips the text.
+        Array.Clear(holidays, 0, holidays.Length)
+        Array.Clear(EventsType, 0, EventsType.Length)
         If LinkButtonGenereEvento.Text = "Visualizza gli Eventi Pubblici" Then
             LinkButtonGenereEvento.Text = "Visualizza gli Eventi Privati"
             'pubblica i dati 
