@@ -20,17 +20,31 @@ Public Class AdminNewsEventsDocumentsTests
 
     <Fact>
     Public Sub NewsWithImageForARoomIsMailedAndListedThreeAPageOnTheHome()
-        Dim room = "Stanza" & Tag, title = "News" & Tag, image = "http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif"
+        Dim room = "Stanza" & Tag, title = "News" & Tag, reader = "p" & Tag & "@esempio.it", away = "off" & Tag & "@esempio.it"
         Dim member = NewRoom(room)
+        Behind.Execute("INSERT INTO UtentiMailingList (Username, ListaPubblica) VALUES (@p0, 1)", reader)
+        Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza, Attivo) VALUES (@p0, @p1, 0)", away, room)
         Dim browser = Admin("CreateNews.aspx")
+        ' The public list's box, ticked and then hidden by the choice of a room, mails no one.
+        browser.Pick("RadioButtonList1", "Pubblic")
+        browser.Pick("CheckBox3", "on")
         browser.Pick("RadioButtonList1", "OneRoom")
         browser.Post("__EVENTTARGET=CheckBox1", Fields("DropDownListStanze", room, "CheckBox1", "on"))
         browser.Post("Button1", Fields("TextBox1", title, "TextBox2", "Sotto", "TextBox3", "Testo di " & title), "MyFile", Tag & ".gif", Gif, "image/gif")
-        Assert.Contains("src=""" & image & """", browser.Html)
+        Dim image = Regex.Match(browser.Html, "src=""(http://127\.0\.0\.1:8080/ImmaginiNews/[0-9a-f]{32}_" & Tag & "\.gif)""").Groups(1).Value
+        Assert.NotEqual("", image)
         Assert.Contains("inviata alla Mailing List della Stanza " & room, browser.Post("Button2"))
-        Assert.Equal(room & "|" & image & "|1", CStr(Behind.Scalar("SELECT Stanza || '|' || LinkImmagine || '|' || MailingListStanza FROM News WHERE Titolo = @p0", title)))
+        Assert.Equal(room & "|" & image & "|1|0", CStr(Behind.Scalar("SELECT Stanza || '|' || LinkImmagine || '|' || MailingListStanza || '|' || MailingListPubblica FROM News WHERE Titolo = @p0", title)))
         Assert.Equal(Gif, browser.GetBytes(image))
         Assert.Contains("Testo di " & title, Behind.MailsTo(member).Single())
+        Assert.Empty(Behind.MailsTo(reader))
+        Assert.Empty(Behind.MailsTo(away))
+        ' A later image of the same name is kept apart from this one.
+        Dim other = CType(Gif.Clone(), Byte())
+        other(13) = &HFE
+        browser.Get("AdministratorApplication/CreateNews.aspx")
+        Assert.DoesNotContain(image, browser.Post("Button1", Fields("TextBox1", "Altra" & Tag, "TextBox2", "Sotto", "TextBox3", "Testo"), "MyFile", Tag & ".gif", other, "image/gif"))
+        Assert.Equal(Gif, browser.GetBytes(image))
         For i As Integer = 1 To 3
             Behind.Execute("INSERT INTO News (Autore, Titolo, SottoTitolo, Notizia, DataInserimento, LinkImmagine) VALUES ('admin', 'Dopo', 's', 't', '2026-01-01', '')")
         Next
@@ -50,16 +64,30 @@ Public Class AdminNewsEventsDocumentsTests
         Dim browser = Admin("CreateNews.aspx")
         browser.Pick("RadioButtonList1", "Pubblic")
         browser.Pick("CheckBox3", "on")
-        browser.Post("Button1", Fields("TextBox1", title, "TextBox2", "Sotto", "TextBox3", "Testo pubblico"), "MyFile")
+        browser.Post("Button1", Fields("TextBox1", title, "TextBox2", "Sotto", "TextBox3", "Testo <b>pubblico</b>"), "MyFile")
         Assert.Contains("inviata alla Mailing List Pubblica", browser.Post("Button2"))
-        Assert.Contains("RemoveMailingList.aspx", Behind.MailsTo(reader).Single())
+        Dim mail = Behind.MailsTo(reader).Single()
+        Assert.Contains("RemoveMailingList.aspx", mail)
+        Assert.Contains("Testo <b>pubblico</b>", mail)
         Assert.Contains(title, New Browser().Get("PubblicNewsToShow.aspx"))
+        ' The intranet list: the active subscribers of the rooms, each once; not the public list.
+        Dim member = NewRoom("Uno" & Tag), away = "off" & Tag & "@esempio.it"
+        Behind.Execute("INSERT INTO Stanze (NomeStanza) VALUES (@p1); INSERT INTO UtentiMailingList (Username, MailingListStanza) VALUES (@p0, @p1); " &
+            "INSERT INTO UtentiMailingList (Username, MailingListStanza, Attivo) VALUES (@p2, @p1, 0)", member, "Due" & Tag, away)
+        browser.Get("AdministratorApplication/CreateNews.aspx")
+        browser.Pick("RadioButtonList1", "AllRoom")
+        browser.Pick("CheckBox2", "on")
+        browser.Post("Button1", Fields("TextBox1", "Intranet" & Tag, "TextBox2", "Sotto", "TextBox3", "Testo"), "MyFile")
+        Assert.Contains("inviata alla Mailing List Intranet", browser.Post("Button2"))
+        Assert.Single(Regex.Matches(Regex.Match(Behind.MailsTo(member).Single(), "X-RcptTo:.*").Value, Regex.Escape(member)))
+        Assert.Single(Behind.MailsTo(reader))
+        Assert.Empty(Behind.MailsTo(away))
     End Sub
 
     <Fact>
     Public Sub PublicEventMarksItsDayInTheMenuCalendarButCannotEndBeforeItStarts()
-        Dim browser = Admin("CreateEvents.aspx")
-        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString(), "CheckBoxEventoPubblico", "on"))
+        Dim browser = Admin("CreateEvents.aspx"), today = (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", today, "CheckBoxEventoPubblico", "on"))
         Dim form = Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "Descrizione dell'ufficio & " & Tag, "DropDownListOraEvento", "14", "DropDownListOraFineEvento", "09")
         Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", form))
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Evento" & Tag))
@@ -68,7 +96,22 @@ Public Class AdminNewsEventsDocumentsTests
         Assert.Equal("Pubblico|14 00|16 00|" & DateTime.Today.ToString("yyyy-MM-dd"), CStr(Behind.Scalar("SELECT EventoPubblico || Stanza || '|' || " &
             "OraInizioEvento || '|' || OraFineEvento || '|' || substr(DataEvento, 1, 10) FROM Eventi WHERE TitoloEvento = @p0", "Evento" & Tag)))
         ' The box gets the description encoded once ("dell&#39;ufficio &amp;"), and the attribute encodes that again.
-        Assert.Matches("background-color:Green;[^>]*><a[^>]*>" & DateTime.Today.Day & "</a><a[^>]*Tip\('Descrizione dell&amp;#39;ufficio &amp;amp; " & Tag, browser.Get("AdministratorApplication/CreateEvents.aspx"))
+        Dim mark = "background-color:Green;[^>]*><a[^>]*>" & DateTime.Today.Day & "</a><a[^>]*Tip\('Descrizione dell&amp;#39;ufficio &amp;amp; " & Tag
+        Assert.Matches(mark, browser.Get("AdministratorApplication/CreateEvents.aspx"))
+        ' The menu's calendar keeps its marks when another day is chosen in it.
+        browser.Get("AdministratorApplication/default.aspx")
+        Assert.Matches(mark, browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", (CInt(today) - 1).ToString())))
+        ' The full-day box fixes 09 00 to 18 00 (a browser does not post the locked lists); unticked, it
+        ' leaves every hour to choose by hand.
+        browser.Get("AdministratorApplication/CreateEvents.aspx")
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", today, "CheckBoxEventoPubblico", "on"))
+        browser.Post("__EVENTTARGET=CheckBox1", Fields("CheckBox1", "on"))
+        browser.Post("ButtonEvento", Fields("TextBoxEvento", "Intero" & Tag, "TextBoxDescrizioneEvento", "d", "DropDownListOraEvento", Nothing,
+            "DropdownlistMinutiEvento", Nothing, "DropDownListOraFineEvento", Nothing, "DropDownListMinutiFineEvento", Nothing))
+        browser.Post("__EVENTTARGET=CheckBox1", Fields("CheckBox1", Nothing))
+        browser.Post("ButtonEvento", Fields("TextBoxEvento", "Mattina" & Tag, "TextBoxDescrizioneEvento", "d", "DropDownListOraEvento", "08", "DropDownListOraFineEvento", "16"))
+        Assert.Equal("09 00|18 00|08 00|16 00", CStr(Behind.Scalar("SELECT (SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p0) || '|' || " &
+            "(SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p1)", "Intero" & Tag, "Mattina" & Tag)))
     End Sub
 
     <Fact>
@@ -111,11 +154,18 @@ Public Class AdminNewsEventsDocumentsTests
     <Fact>
     Public Sub UploadsTooLargeOfAWrongTypeOrWithANamePresentAreRefused()
         Dim browser = Admin("CreateNews.aspx")
-        Dim news = Fields("Button1", "x", "TextBox1", "t", "TextBox2", "s", "TextBox3", "n")
+        Dim news = Fields("Button1", "x", "TextBox1", "Grande" & Tag, "TextBox2", "s", "TextBox3", "n")
         browser.Post("", news, "MyFile", "big" & Tag & ".gif", Gif.Concat(New Byte(120480) {}).ToArray(), "image/gif")
         Assert.Contains("Il File è di dimensioni troppo elevate", browser.Html)
+        ' The refused image is neither previewed nor stored with the news.
+        Assert.DoesNotContain("big" & Tag, browser.Html)
+        browser.Post("Button2")
+        Assert.EndsWith("/spacer.gif", CStr(Behind.Scalar("SELECT LinkImmagine FROM News WHERE Titolo = @p0", "Grande" & Tag)))
         browser.Get("AdministratorApplication/CreateNews.aspx")
         browser.Post("", news, "MyFile", "txt" & Tag & ".gif", Gif, "text/plain")
+        Assert.Contains("Non hai inserito un\'immagine valida", browser.Html)
+        browser.Get("AdministratorApplication/CreateNews.aspx")
+        browser.Post("", news, "MyFile", "rotta" & Tag & ".gif", Text.Encoding.UTF8.GetBytes("non è un'immagine"), "image/gif")
         Assert.Contains("Non hai inserito un\'immagine valida", browser.Html)
         Assert.Empty(IO.Directory.GetFiles(SiteFixture.Data & "ImmaginiNews", "*" & Tag & ".gif"))
         NewRoom("Doppio" & Tag)
@@ -126,6 +176,8 @@ Public Class AdminNewsEventsDocumentsTests
         Assert.Contains("Esiste già un Documento con questo nome", browser.Html)
         browser.Post("", form, "MyFile", "Prog" & Tag & ".exe", Gif, "application/x-msdownload")
         Assert.Contains("Hai inserito un tipo di File che non è supportato", browser.Html)
+        browser.Post("", form, "MyFile", "Dati" & Tag & ".csv", Gif, "text/plain")
+        Assert.Contains("Hai inserito un tipo di File che non è supportato", browser.Html)
         browser.Post("", form, "MyFile", "Grande" & Tag & ".pdf", New Byte(10485760) {}, "application/pdf")
         Assert.Contains("Il File non deve superare i 10 megabytes", browser.Html)
         Assert.Equal(1L, Behind.Scalar("SELECT COUNT(*) FROM Documenti WHERE NomeDocumento LIKE @p0", "%" & Tag))
@@ -133,17 +185,28 @@ Public Class AdminNewsEventsDocumentsTests
 
     <Fact>
     Public Sub MailGoesToTheChosenRoomAndToThePublicList()
-        Dim member = NewRoom("Posta" & Tag), reader = "p" & Tag & "@esempio.it"
+        Dim room = "Posta dell'ufficio " & Tag, member = NewRoom(room), reader = "p" & Tag & "@esempio.it", away = "off" & Tag & "@esempio.it"
         Behind.Execute("INSERT INTO UtentiMailingList (Username, ListaPubblica) VALUES (@p0, 1)", reader)
+        Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza, Attivo) VALUES (@p0, @p1, 0)", away, room)
         Dim browser = Admin("CreateMailingList.aspx")
         Dim mail = Fields("TextBoxTitolo", "Oggetto" & Tag, "TextBoxMail1", "Messaggio" & Tag, "DropDownList1", "Seleziona una Stanza ed invia una Mail")
         browser.Post("__EVENTTARGET=DropDownList1", mail)
-        Assert.Contains("inviato a tutti gli utenti della Stanza Posta" & Tag, browser.Pick("DropDownListStanze", "Posta" & Tag))
+        Assert.Contains("alert('Il messaggio è stato inviato a tutti gli utenti della Stanza Posta dell\u0027ufficio " & Tag & "');", browser.Pick("DropDownListStanze", room))
         Assert.Contains("Subject: Aggiornamenti LorleNo  Oggetto" & Tag, Behind.MailsTo(member).Single())
+        Assert.Empty(Behind.MailsTo(away))
         mail("DropDownList1") = "Invia una Mail alla Mailing List Pubblica"
         browser.Get("AdministratorApplication/CreateMailingList.aspx")
         Assert.Contains("inviato alla Mailing List Pubblica", browser.Post("Button1", mail))
         Assert.Contains("Messaggio" & Tag, Behind.MailsTo(reader).Single())
+        ' The intranet list: the active subscribers of the rooms, each once; not the public list.
+        Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza) VALUES (@p0, 'Altra')", member)
+        mail("DropDownList1") = "Invia una Mail alla Mailing List della Intranet"
+        mail("TextBoxMail1") = "Intranet" & Tag
+        browser.Get("AdministratorApplication/CreateMailingList.aspx")
+        Assert.Contains("inviato alla Mailing List Intranet", browser.Post("Button1", mail))
+        Assert.Single(Regex.Matches(Regex.Match(Behind.MailsTo(member).Single(Function(m) m.Contains("Intranet" & Tag)), "X-RcptTo:.*").Value, Regex.Escape(member)))
+        Assert.Single(Behind.MailsTo(reader))
+        Assert.Empty(Behind.MailsTo(away))
     End Sub
 
     <Fact>

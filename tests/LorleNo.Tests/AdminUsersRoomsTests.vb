@@ -112,11 +112,25 @@ Public Class AdminUsersRoomsTests
     <Fact>
     Public Sub RoomIsCreatedWithAnExistingManagerAndMembers()
         Dim manager As String = NewUser("capo"), member As String = NewUser("socio"), room As String = "Creata " & Tag
+        ' Resetting the form keeps the administrator signed in.
+        Go("CreateRoom.aspx")
+        Post("Button1")
+        Post("ButtonCancellazioneModulo")
+        Assert.Equal("/AdministratorApplication/CreateRoom.aspx", Admin.Address.AbsolutePath)
         RoomForm(room, manager, member)
         Post("ButtonCreazioneDefinitiva")
         Assert.Equal(manager, Value("UsernameResponsabileStanza FROM Stanze WHERE NomeStanza", room))
         Assert.True(InRoom(room, manager, "AdministratorRoom", "111") AndAlso InRoom(room, member, "User", "000"))
         Assert.Equal(2L, Count("UtentiMailingList WHERE MailingListStanza = @p0", room))
+        ' The manager left at the list's first entry, and also ticked among the members, is the manager only.
+        Go("CreateRoom.aspx")
+        Dim first As String = Regex.Match(Post("Button1"), "DropDownListResponsabileDellaStanza""[^>]*>\s*<option[^>]*value=""([^""]*)""").Groups(1).Value
+        RoomForm("Seconda " & Tag, Nothing, first)
+        Post("ButtonCreazioneDefinitiva")
+        Assert.Equal(first, Value("UsernameResponsabileStanza FROM Stanze WHERE NomeStanza", "Seconda " & Tag))
+        Assert.True(InRoom("Seconda " & Tag, first, "AdministratorRoom", "111") AndAlso Count("UtentiStanze WHERE Stanza = @p0", "Seconda " & Tag) = 1)
+        Assert.Equal(1L, Count("UtentiMailingList WHERE MailingListStanza = @p0", "Seconda " & Tag))
+        Behind.Execute("DELETE FROM UtentiStanze WHERE Stanza = @p0; DELETE FROM UtentiMailingList WHERE MailingListStanza = @p0; DELETE FROM Stanze WHERE NomeStanza = @p0", "Seconda " & Tag)
     End Sub
 
     <Fact>
@@ -163,7 +177,14 @@ Public Class AdminUsersRoomsTests
         Assert.Equal("?Page=1", Admin.Address.Query)
         Admin.Post("__EVENTTARGET=Linkbutton2")
         Assert.Equal("?Page=0", Admin.Address.Query)
-        Go(Link(Find("ListRoom.aspx", member), "ListRoom\.aspx\?IDRoomToDelete=\d+&amp;NomeStanza=" & Regex.Escape(WebUtility.UrlEncode(room))))
+        Dim remove As String = Link(Find("ListRoom.aspx", member), "ListRoom\.aspx\?IDRoomToDelete=\d+&amp;NomeStanza=" & Regex.Escape(WebUtility.UrlEncode(room)))
+        ' A room that could not be deleted keeps its members and lists, and no one is told it is gone.
+        Behind.Execute("CREATE TRIGGER Ferma BEFORE DELETE ON Stanze BEGIN SELECT RAISE(ABORT, 'ferma'); END")
+        Go(remove)
+        Behind.Execute("DROP TRIGGER Ferma")
+        Assert.Equal(3L, Count("Stanze WHERE NomeStanza = @p0", room) + Count("UtentiStanze WHERE Stanza = @p0", room) + Count("UtentiMailingList WHERE MailingListStanza = @p0", room))
+        Assert.DoesNotContain(Behind.MailsTo("MailingListPubblica@LorleNo.example"), Function(m) m.Contains("La Stanza " & room & " ed i relativi"))
+        Go(remove)
         Assert.Equal(0L, Count("Stanze WHERE NomeStanza = @p0", room) + Count("UtentiStanze WHERE Stanza = @p0", room) + Count("UtentiMailingList WHERE MailingListStanza = @p0", room))
         Assert.Contains(Behind.MailsTo("MailingListPubblica@LorleNo.example"), Function(m) m.Contains("La Stanza " & room & " ed i relativi Ruoli sono stati cancellati") AndAlso m.Contains(member))
         Behind.Execute("DELETE FROM Stanze WHERE NomeStanza LIKE @p0", "Elenco_ " & Tag)
