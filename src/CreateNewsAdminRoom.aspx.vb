@@ -66,10 +66,10 @@ Public Class CreateNewsAdminRoom
         PanelsecondNewsVisible.Visible = True
         'controllo se è stata inserita l'immagine altrimenti la metto uguale al contorno
         If System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString <> "" Then
+            Me.ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
             Me.ViewState("Image") = System.Configuration.ConfigurationSettings _
                                     .AppSettings("strLink") _
-                                    & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
-            Me.ViewState("NameImage") = System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+                                    & Me.ViewState("NameImage")
             Image1.Visible = True
             Image1.ImageUrl = CType(Me.ViewState("Image"), String)
             TempImage()
@@ -294,7 +294,7 @@ Public Class CreateNewsAdminRoom
             If MyFile.PostedFile.ContentLength > 120480 Then
                 Page.RegisterStartupScript("codice", "<script>alert('Il File è di dimensioni troppo elevate. Max " & 120480 / 1024 & "KB ');</script>")
             Else
-                If MyFile.PostedFile.ContentType.StartsWith("image") = False Then
+                If MyFile.PostedFile.ContentType.StartsWith("image") = False OrElse Array.IndexOf(New String() {".gif", ".jpg", ".jpeg", ".png", ".bmp"}, LCase(System.IO.Path.GetExtension(MyFile.PostedFile.FileName))) < 0 Then
                     Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
                 Else
                     Dim objImage As System.Drawing.Image = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
@@ -305,7 +305,7 @@ Public Class CreateNewsAdminRoom
                         Try
                             Dim Persorso As String = System.Configuration.ConfigurationSettings.AppSettings("strUserIMG")
                             Dim pathUserFiles As String = MyFile.PostedFile.FileName
-                            Dim Outstr As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+                            Dim Outstr As String = Me.ViewState("NameImage")
 
                             Me.MyFile.PostedFile.SaveAs(Persorso & Outstr)
                         Catch ex As Exception

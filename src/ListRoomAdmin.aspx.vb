@@ -91,9 +91,9 @@ Public Class ListRoomAdminRoom
                 .To = "MailingListPubblica@LorleNo.example"
                 .Subject = "Aggiornamenti LorleNo "
                 .BodyFormat = System.Web.Mail.MailFormat.Html
-                ' Removes the last trailing comma, so "anna,luca," becomes "anna,luca". Members go
-                ' in Bcc, so no member sees the other addresses.
-                .Bcc = Left(strListUsersMail, Len(strListUsersMail) - 1)
+                ' Removes the last trailing comma, so "anna,luca," becomes "anna,luca"; a room
+                ' without members gives "". Members go in Bcc, so no member sees the other addresses.
+                .Bcc = Left(strListUsersMail, Math.Max(Len(strListUsersMail) - 1, 0))
                 .Body = strBody
                 .Priority = System.Web.Mail.MailPriority.High
             End With

@@ -68,13 +68,13 @@ Public Class MainMenuAdministratorRoom
         'Definisco la proprieta Css del Calendario
         Me.CalendarioEventoSpeciale.TitleStyle.CssClass = "CapitalizeCalendar"
 
-        ' On postback the arrays stay empty here. A handler that runs after Load and before
-        ' render must refill them, or DayRender draws no events.
+        ' On postback the arrays start empty again: they are refilled with the kind of event
+        ' last chosen (public until a toggle), so DayRender keeps drawing the events.
         If Page.IsPostBack Then
-
+            Call PopulateCalendarioEventi(value:=IIf(ViewState("EventidelMese") = "", "Pubblico", ViewState("EventidelMese")))
         Else
 
-            ' Only the first visit loads the calendar here, and it always shows public events.
+            ' The first visit always shows public events.
             Call PopulateCalendarioEventi(value:="Pubblico")
 
         End If
@@ -93,7 +93,8 @@ Public Class MainMenuAdministratorRoom
         Dim ObjectClass As New LorleNoNamespace.LorleNoClassLibrary
 
         Dim ConStringEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
-        QueryString = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[EventoPubblico] = @EventoPubblico)"
+        ' Private events are those of the current room only, as PopulateCalendarioEventi shows them.
+        QueryString = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[EventoPubblico] = @EventoPubblico) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
 
         Dim CmdGenerico As IDbCommand = New SqlClient.SqlCommand()
         CmdGenerico.CommandText = QueryString
@@ -107,6 +108,13 @@ Public Class MainMenuAdministratorRoom
         paramEventoPubblico.Value = ViewState("EventidelMese")
         paramEventoPubblico.DbType = DbType.String
         CmdGenerico.Parameters.Add(paramEventoPubblico)
+
+        'Parametro 2
+        Dim paramStanza As IDataParameter = New SqlClient.SqlParameter()
+        paramStanza.ParameterName = "@Stanza"
+        paramStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
+        paramStanza.DbType = DbType.String
+        CmdGenerico.Parameters.Add(paramStanza)
         ConStringEventi.Open()
 
         ' The connection is opened and the reader created outside the Try. An error in either
@@ -262,6 +270,10 @@ Public Class MainMenuAdministratorRoom
     End Function
 
     Private Sub LinkButtonGenereEvento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LinkButtonGenereEvento.Click
+
+        ' Load filled the arrays with the kind shown so far: empty them for the other kind.
+        Array.Clear(Me.holidays, 0, Me.holidays.Length)
+        Array.Clear(Me.EventsType, 0, Me.EventsType.Length)
 
         ' The button text is the only record of the current mode. It always offers the
         ' opposite of what is being shown.

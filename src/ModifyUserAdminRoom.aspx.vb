@@ -181,16 +181,16 @@ Public Class ModifyUserAdminRoom
             TextBoxRuoloAzienda.Enabled = True
             TextBoxNote.Enabled = True
             ButtonModificaUtente.Enabled = True
-            TextBoxNome.Text = MyDataSet.Tables(0).Rows(0)("Nome")
-            TextBoxCognome.Text = MyDataSet.Tables(0).Rows(0)("Cognome")
+            TextBoxNome.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Nome"))
+            TextBoxCognome.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Cognome"))
             ' The username box is filled from the list text, not from the row, so it always equals
             ' the ViewState value just stored.
             TextBoxUsername.Text = DropDownListUtente.SelectedItem.Text.ToString()
-            TextBoxTelefono.Text = MyDataSet.Tables(0).Rows(0)("Telefono")
-            TextBoxCellulare.Text = MyDataSet.Tables(0).Rows(0)("Cellulare")
-            TextBoxAzienda.Text = MyDataSet.Tables(0).Rows(0)("Azienda")
-            TextBoxRuoloAzienda.Text = MyDataSet.Tables(0).Rows(0)("RuoloAzienda")
-            TextBoxNote.Text = MyDataSet.Tables(0).Rows(0)("Note")
+            TextBoxTelefono.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Telefono"))
+            TextBoxCellulare.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Cellulare"))
+            TextBoxAzienda.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Azienda"))
+            TextBoxRuoloAzienda.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("RuoloAzienda"))
+            TextBoxNote.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Note"))
         Catch myExeption As IndexOutOfRangeException
         Catch ex As Exception
             Dim standardHandlerError As New HandlingError
@@ -227,8 +227,10 @@ Public Class ModifyUserAdminRoom
         'USERNAME UTENTE
         paramUsername = New SqlParameter
         paramUsername.ParameterName = "@Username"
-        ' Values are trimmed and HTML-encoded before saving, so "A&B" is stored as "A&amp;B".
-        paramUsername.Value = Server.HtmlEncode(Trim(TextBoxUsername.Text.ToString))
+        ' The username is trimmed only, as it is stored in the other tables and at sign-up. The
+        ' other values are trimmed and HTML-encoded before saving, so "A&B" is stored as
+        ' "A&amp;B"; they are decoded when loaded into the boxes.
+        paramUsername.Value = Trim(TextBoxUsername.Text.ToString)
         paramUsername.DbType = DbType.String
         commSelect.Parameters.Add(paramUsername)
 
@@ -326,7 +328,7 @@ Public Class ModifyUserAdminRoom
                     ' only if its own UPDATE did not throw. There is no shared transaction, so a
                     ' failure stops the chain with Utenti and the earlier tables already holding
                     ' the new name and the later ones the old.
-                    UpdateStanze(TextBoxUsername.Text.ToString)
+                    UpdateStanze(Trim(TextBoxUsername.Text.ToString))
                 Else
                     ' This alert only appears when the name is unchanged. A rename gets its
                     ' message from AdvertUser under the same "codice" key.
@@ -344,7 +346,7 @@ Public Class ModifyUserAdminRoom
     'The function to update the Database
     Public Sub UpdateStanze(ByVal User As String)
         ' The first cascade step moves the renamed user's room memberships, across all rooms, to
-        ' the new name. User is the raw textbox text as passed in.
+        ' the new name. User is the trimmed textbox text as passed in.
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
@@ -543,10 +545,9 @@ Public Class ModifyUserAdminRoom
         Dim paramUserToCheck As IDataParameter
         Dim strSQL As String
 
-        strSQL = "UPDATE [Documenti] SET [UsernameCreatoreDocumento]=@UsernameCreatoreDocumento, [UsernameUltimoRevisore]=@UsernameUltimoRevisore"
-        ' Both the creator and the last reviewer must equal the old name. A row where only one of
-        ' them matches keeps the old name in both columns.
-        strSQL = strSQL & " WHERE (([Documenti].[UsernameCreatoreDocumento] = @UserToCheck) AND ([Documenti].[UsernameUltimoRevisore] = @UserToCheck))"
+        strSQL = "UPDATE [Documenti] SET [UsernameCreatoreDocumento]=CASE WHEN [Documenti].[UsernameCreatoreDocumento] = @UserToCheck THEN @UsernameCreatoreDocumento ELSE [Documenti].[UsernameCreatoreDocumento] END, [UsernameUltimoRevisore]=CASE WHEN [Documenti].[UsernameUltimoRevisore] = @UserToCheck THEN @UsernameUltimoRevisore ELSE [Documenti].[UsernameUltimoRevisore] END"
+        ' Each of the creator and the last reviewer takes the new name where it holds the old one.
+        strSQL = strSQL & " WHERE (([Documenti].[UsernameCreatoreDocumento] = @UserToCheck) OR ([Documenti].[UsernameUltimoRevisore] = @UserToCheck))"
 
         commSelect = New SqlCommand
         commSelect.CommandText = strSQL

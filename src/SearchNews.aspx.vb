@@ -66,7 +66,7 @@ Public Class SearchNewsAdminRoom
             End If
 
             If TextBoxNotizia.Text.ToString <> "" Then
-                ViewState("QueryString") = "DECLARE @Cerca varchar(10);SET @Cerca = @Valore;SELECT [News].* FROM News WHERE Attiva = 1 AND CHARINDEX( @Cerca, Notizia COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([News].[Stanza] = @Stanza)"
+                ViewState("QueryString") = "DECLARE @Cerca varchar(8000);SET @Cerca = @Valore;SELECT [News].* FROM News WHERE Attiva = 1 AND CHARINDEX( @Cerca, Notizia COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([News].[Stanza] = @Stanza)"
                 ViewState("QueryValue") = Trim(TextBoxNotizia.Text.ToString)
             End If
 

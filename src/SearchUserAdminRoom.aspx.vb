@@ -86,11 +86,10 @@ Public Class SearchUserAdminRoom
                 ViewState("QueryValue") = Trim(TextBoxCognome.Text.ToString())
             End If
             If TextBoxAzienda.Text.ToString() <> "" Then
-                ' The company term goes through a varchar(10) variable, so only its first ten
-                ' characters are searched: "Costruzioni Srl" becomes "Costruzion". CHARINDEX under
-                ' a case-insensitive collation matches it anywhere inside Azienda, so "costr" also
-                ' finds "Rossi Costruzioni".
-                ViewState("QueryString") = "DECLARE @Cerca varchar(10);" & _
+                ' The company term goes through a varchar(100) variable, the size of Azienda, so
+                ' it is searched whole. CHARINDEX under a case-insensitive collation matches it
+                ' anywhere inside Azienda, so "costr" also finds "Rossi Costruzioni".
+                ViewState("QueryString") = "DECLARE @Cerca varchar(100);" & _
                     "SET @Cerca = @Valore; " & _
                     "SELECT [Utenti].* FROM [Utenti] " & _
                     "WHERE CHARINDEX( @Cerca, Azienda COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 " & _

@@ -52,6 +52,14 @@ Public Class RoomAdministratorTests
         ' A room event as the members' CreateEvents stores it, HtmlEncoded, shows encoded once in the box.
         Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Festa', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00')", "Festa dell&#39;ufficio &amp; " & Tag, Room, DateTime.Today.ToString("yyyy-MM-dd"))
         Assert.Contains("Tip('Festa dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Post("__EVENTTARGET=MainMenu1$LinkButtonGenereEvento"))
+        ' Picking a day keeps the private events marked; the next month shows the room's private events only.
+        Dim first As Date = New Date(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(1)
+        Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Gita', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00')", "Gita " & Tag, Room, first.ToString("yyyy-MM-dd"))
+        Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Gita', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00')", "Altrui " & Tag, "Altra " & Tag, first.ToString("yyyy-MM-dd"))
+        Assert.Contains("Tip('Festa dell", browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", (DateTime.Today - New Date(2000, 1, 1)).Days.ToString())))
+        Dim html As String = browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", "V" & (first - New Date(2000, 1, 1)).Days))
+        Assert.Contains("Tip('Gita " & Tag, html)
+        Assert.DoesNotContain("Altrui " & Tag, html)
     End Sub
 
     <Fact>
@@ -79,14 +87,16 @@ Public Class RoomAdministratorTests
     <Fact>
     Public Sub NewsIsWrittenWithImageAndMailSearchedReadAndTakenOff()
         Dim title As String = "Gita" & Tag, browser As Browser = Enter("CreateNews.aspx")
-        Upload(browser, "foto" & Tag & ".gif", "Button1", "x", "TextBox1", title, "TextBox2", "Al lago", "TextBox3", "Si parte alle nove", "CheckBox1", "on")
+        Upload(browser, "foto" & Tag & ".gif", "Button1", "x", "TextBox1", title, "TextBox2", "Al lago", "TextBox3", "Si parte alle nove <i>puntuali</i>", "CheckBox1", "on")
         Assert.Contains("La News verrà inviata nella Mailing List della Stanza " & Room, browser.Html)
         Assert.Contains("è stata inviata alla Mailing List della Stanza " & Room, browser.Post("Button2"))
-        Assert.Equal(Capo & "|http://127.0.0.1:8080/ImmaginiNews/foto" & Tag & ".gif|1", Value("SELECT Autore || '|' || LinkImmagine || '|' || Attiva FROM News WHERE Titolo = @p0 AND Stanza = @p1", title, Room))
-        Assert.True(IO.File.Exists(SiteFixture.Data & "ImmaginiNews/foto" & Tag & ".gif"))
-        Assert.Contains("Si parte alle nove", Behind.MailsTo(Anna).Single())
+        ' The image is saved under a name of its own (no other news' image of the same name is overwritten).
+        Dim image As String = Regex.Match(Value("SELECT Autore || '|' || LinkImmagine || '|' || Attiva FROM News WHERE Titolo = @p0 AND Stanza = @p1", title, Room), "^" & Regex.Escape(Capo & "|http://127.0.0.1:8080/ImmaginiNews/") & "([0-9a-f]{32}_foto" & Tag & "\.gif)\|1$").Groups(1).Value
+        Assert.True(image <> "" AndAlso IO.File.Exists(SiteFixture.Data & "ImmaginiNews/" & image))
+        Assert.Contains("Si parte alle nove <i>puntuali</i>", Behind.MailsTo(Anna).Single())
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxUsrName", Capo))
-        Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "alle nove"))
+        Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "Si parte alle nove"))
+        Assert.DoesNotContain(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "Si parte alle dieci"))
         Dim html As String = browser.Search(Area & "SearchNews.aspx", "TextBoxTitolo", "Gita")
         Assert.Contains("Si parte alle nove", browser.Post(browser.Target(title, "LinkButtonLeggi")))
         browser.Get(Area & Regex.Match(html, "SearchNews.aspx\?IDNewsToDelete=\d+").Value)
@@ -108,6 +118,8 @@ Public Class RoomAdministratorTests
     <Fact>
     Public Sub MembersAreAddedGivenRightsAndRemovedEachWithAMail()
         Dim browser As Browser = Enter("CreatePlainUserForRoom.aspx")
+        browser.Post("ButtonInsertUser")
+        Assert.Equal("0", Value("SELECT COUNT(*) FROM UtentiStanze WHERE UsernameUtente = 'Seleziona un Utente'"))
         Assert.Contains("è stato inserito", browser.Post("ButtonInsertUser", Fields("DropDownListUtente", Carla, "CheckBoxListPermessiUtente$1", "News", "CheckBoxListPermessiUtente$2", "Documenti")))
         Assert.Equal("011", Rights(Carla))
         Assert.Contains("Sei abilitato all'inserimento di Documenti nella Stanza " & Room, Behind.MailsTo(Carla).Single())
@@ -132,11 +144,19 @@ Public Class RoomAdministratorTests
         browser.Post("__EVENTTARGET=btnPrev")
         Assert.Equal("?Page=" & (last - 1), browser.Address.Query)
         Assert.Contains("fa parte delle seguenti Stanze</b><br/>" & Room, browser.Search(Area & "SearchUser.aspx", "TextBoxCognome", "Zz" & Tag & "a"))
+        ' A document Anna created and Bruno revised last; the new name is typed with spaces around it.
+        Behind.Execute("INSERT INTO Documenti (NomeDocumento, NomeDocumentoOriginale, EstensioneFileDocumento, StanzaRelativaAlDocumento, UsernameCreatoreDocumento, DataCreazione, UsernameUltimoRevisore) VALUES (@p0, @p0, 'pdf', @p1, @p2, '2026-01-01', @p3)", "Nota" & Tag, Room, Anna, Bruno)
         browser.Get(Area & "ModifyUser.aspx")
         browser.Pick("DropDownListUtente", Anna)
-        browser.Post("ButtonModificaUtente", Fields("TextBoxUsername", "nuova" & Anna, "TextBoxTelefono", "06 123"))
+        browser.Post("ButtonModificaUtente", Fields("TextBoxUsername", " nuova" & Anna & " ", "TextBoxTelefono", "06 123", "TextBoxAzienda", "Rossi & Figli"))
         Assert.Equal("06 123|" & Room, Value("SELECT Telefono || '|' || Stanza FROM Utenti, UtentiStanze WHERE Username = @p0 AND UsernameUtente = @p0", "nuova" & Anna))
         Assert.Contains("La nuova Username è nuova" & Anna, Behind.MailsTo("nuova" & Anna).Single())
+        Assert.Equal("nuova" & Anna & "|" & Bruno, Value("SELECT UsernameCreatoreDocumento || '|' || UsernameUltimoRevisore FROM Documenti WHERE NomeDocumento = @p0", "Nota" & Tag))
+        ' Saved again as loaded, the company keeps its one encoding.
+        browser.Get(Area & "ModifyUser.aspx")
+        browser.Pick("DropDownListUtente", "nuova" & Anna)
+        browser.Post("ButtonModificaUtente")
+        Assert.Equal("Rossi &amp; Figli", Value("SELECT Azienda FROM Utenti WHERE Username = @p0", "nuova" & Anna))
     End Sub
 
     <Fact>
