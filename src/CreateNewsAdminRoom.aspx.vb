@@ -261,7 +261,7 @@ Public Class CreateNewsAdminRoom
 
             Body &= Trim(Server.HtmlEncode(TextBox1.Text.ToString)) & "<br/>"
             Body &= Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/>"
-            Body &= Trim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
+            Body &= Trim(Left(TextBox3.Text.ToString, 5000)) & "<br/>"
 
             If Me.ViewState("Image") <> "" Then
                 Body = Body + "<img id=""notizia"" src=""" + Me.ViewState("Image") + """  border=""0"" />" + "<br/>"
