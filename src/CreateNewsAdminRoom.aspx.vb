@@ -73,6 +73,10 @@ Public Class CreateNewsAdminRoom
             Image1.Visible = True
             Image1.ImageUrl = CType(Me.ViewState("Image"), String)
             TempImage()
+            If Not System.IO.File.Exists(System.Configuration.ConfigurationSettings.AppSettings("strUserIMG") & Me.ViewState("NameImage")) Then
+                Me.ViewState("Image") = System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "APP_Skin/img/spacer.gif"
+                Image1.Visible = False
+            End If
         Else
             Me.ViewState("Image") = System.Configuration.ConfigurationSettings _
                                     .AppSettings("strPathHome") _
@@ -281,9 +285,9 @@ Public Class CreateNewsAdminRoom
             End With
             Web.Mail.SmtpMail.SmtpServer = System.Configuration.ConfigurationSettings.AppSettings("SMTPServer")
             Web.Mail.SmtpMail.Send(mail)
-            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & Stanza & "');top.location.href = ""CreateNews.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & HttpUtility.JavaScriptStringEncode(Stanza) & "');top.location.href = ""CreateNews.aspx"";</script>")
         Catch ex As ArgumentException
-            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & Stanza & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & HttpUtility.JavaScriptStringEncode(Stanza) & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
         Finally
             sqlConn.Close()
         End Try

@@ -101,6 +101,11 @@ Public Class RoomAdministratorTests
         Assert.Contains("Si parte alle nove", browser.Post(browser.Target(title, "LinkButtonLeggi")))
         browser.Get(Area & Regex.Match(html, "SearchNews.aspx\?IDNewsToDelete=\d+").Value)
         Assert.Equal("0", Value("SELECT Attiva FROM News WHERE Titolo = @p0", title))
+        ' A file that is not an image leaves the news without one.
+        browser.Get(Area & "CreateNews.aspx")
+        Upload(browser, "nota" & Tag & ".txt", "Button1", "x", "TextBox1", "Senza" & Tag, "TextBox2", "s", "TextBox3", "t")
+        browser.Post("Button2")
+        Assert.Equal("http://127.0.0.1:8080/APP_Skin/img/spacer.gif", Value("SELECT LinkImmagine FROM News WHERE Titolo = @p0", "Senza" & Tag))
     End Sub
 
     <Fact>
