@@ -92,8 +92,8 @@ Public Class ListRoomAdminRoom
                 .Subject = "Aggiornamenti LorleNo "
                 .BodyFormat = System.Web.Mail.MailFormat.Html
                 ' Removes the last trailing comma, so "anna,luca," becomes "anna,luca"; a room
-                ' without members gives "". Members go in Bcc, so no member sees the other addresses.
-                .Bcc = Left(strListUsersMail, Math.Max(Len(strListUsersMail) - 1, 0))
+                ' without members has no Bcc. Members go in Bcc, so no member sees the other addresses.
+                If Len(strListUsersMail) > 0 Then .Bcc = Left(strListUsersMail, Len(strListUsersMail) - 1)
                 .Body = strBody
                 .Priority = System.Web.Mail.MailPriority.High
             End With
