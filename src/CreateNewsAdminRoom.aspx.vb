@@ -66,13 +66,17 @@ Public Class CreateNewsAdminRoom
         PanelsecondNewsVisible.Visible = True
         'controllo se è stata inserita l'immagine altrimenti la metto uguale al contorno
         If System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString <> "" Then
+            Me.ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
             Me.ViewState("Image") = System.Configuration.ConfigurationSettings _
                                     .AppSettings("strLink") _
-                                    & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
-            Me.ViewState("NameImage") = System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+                                    & Me.ViewState("NameImage")
             Image1.Visible = True
             Image1.ImageUrl = CType(Me.ViewState("Image"), String)
             TempImage()
+            If Not System.IO.File.Exists(System.Configuration.ConfigurationSettings.AppSettings("strUserIMG") & Me.ViewState("NameImage")) Then
+                Me.ViewState("Image") = System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "APP_Skin/img/spacer.gif"
+                Image1.Visible = False
+            End If
         Else
             Me.ViewState("Image") = System.Configuration.ConfigurationSettings _
                                     .AppSettings("strPathHome") _
@@ -261,7 +265,7 @@ Public Class CreateNewsAdminRoom
 
             Body &= Trim(Server.HtmlEncode(TextBox1.Text.ToString)) & "<br/>"
             Body &= Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/>"
-            Body &= Trim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
+            Body &= Trim(Left(TextBox3.Text.ToString, 5000)) & "<br/>"
 
             If Me.ViewState("Image") <> "" Then
                 Body = Body + "<img id=""notizia"" src=""" + Me.ViewState("Image") + """  border=""0"" />" + "<br/>"
@@ -281,9 +285,9 @@ Public Class CreateNewsAdminRoom
             End With
             Web.Mail.SmtpMail.SmtpServer = System.Configuration.ConfigurationSettings.AppSettings("SMTPServer")
             Web.Mail.SmtpMail.Send(mail)
-            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & Stanza & "');top.location.href = ""CreateNews.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & HttpUtility.JavaScriptStringEncode(Stanza) & "');top.location.href = ""CreateNews.aspx"";</script>")
         Catch ex As ArgumentException
-            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & Stanza & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & HttpUtility.JavaScriptStringEncode(Stanza) & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
         Finally
             sqlConn.Close()
         End Try
@@ -294,7 +298,7 @@ Public Class CreateNewsAdminRoom
             If MyFile.PostedFile.ContentLength > 120480 Then
                 Page.RegisterStartupScript("codice", "<script>alert('Il File è di dimensioni troppo elevate. Max " & 120480 / 1024 & "KB ');</script>")
             Else
-                If MyFile.PostedFile.ContentType.StartsWith("image") = False Then
+                If MyFile.PostedFile.ContentType.StartsWith("image") = False OrElse Array.IndexOf(New String() {".gif", ".jpg", ".jpeg", ".png", ".bmp"}, LCase(System.IO.Path.GetExtension(MyFile.PostedFile.FileName))) < 0 Then
                     Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
                 Else
                     Dim objImage As System.Drawing.Image = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
@@ -305,7 +309,7 @@ Public Class CreateNewsAdminRoom
                         Try
                             Dim Persorso As String = System.Configuration.ConfigurationSettings.AppSettings("strUserIMG")
                             Dim pathUserFiles As String = MyFile.PostedFile.FileName
-                            Dim Outstr As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+                            Dim Outstr As String = Me.ViewState("NameImage")
 
                             Me.MyFile.PostedFile.SaveAs(Persorso & Outstr)
                         Catch ex As Exception
