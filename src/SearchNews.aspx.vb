@@ -32,6 +32,7 @@ Public Class SearchNewsAdminRoom
             Session.Abandon()
             Response.Redirect(ConfigurationSettings.AppSettings("strPathHome") & "default.aspx")
         End If
+        If Session("ChiaveModulo") = "" Then Session("ChiaveModulo") = Guid.NewGuid().ToString()
     End Sub
 
 #End Region
@@ -44,9 +45,10 @@ Public Class SearchNewsAdminRoom
             doPaging()
         End If
 
-        If Request.QueryString("IDNewsToDelete") <> "" Then
+        If ViewState("ChiaveModulo") = Session("ChiaveModulo") AndAlso Request.Form("__EVENTTARGET") Like "*$LinkButtonDelete" AndAlso Request.QueryString("IDNewsToDelete") <> "" Then
             Me.CommandBtn_Delete(Request.QueryString("IDNewsToDelete").ToString)
         End If
+        ViewState("ChiaveModulo") = Session("ChiaveModulo")
     End Sub
 
     Private Sub ImageButtonSearch_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButtonSearch.Click

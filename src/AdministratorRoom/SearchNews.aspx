@@ -40,7 +40,7 @@
         <p><b><%# Eval("Titolo") %></b> - <%# Eval("SottoTitolo") %><br />
           di <%# Eval("Autore") %>, <%# Eval("DataInserimento") %>
           <asp:LinkButton ID="LinkButtonLeggi" runat="server" Text="Leggi" OnCommand="CommandBtn_Click" CommandArgument='<%# Eval("IDNews") %>' />
-          <a href='SearchNews.aspx?IDNewsToDelete=<%# Eval("IDNews") %>'>Elimina</a></p>
+          <asp:LinkButton ID="LinkButtonDelete" runat="server" Text="Elimina" PostBackUrl='<%# "SearchNews.aspx?IDNewsToDelete=" & Eval("IDNews") %>' OnClientClick="return confirm('Sei sicuro di voler procedere?');" /></p>
       </ItemTemplate>
     </asp:DataList>
     <p><asp:LinkButton ID="Linkbutton1" runat="server" Text="Prima" OnClick="First_Click" />

@@ -85,11 +85,13 @@ Public Class RoomAdministratorTests
         Assert.Equal(Capo & "|http://127.0.0.1:8080/ImmaginiNews/foto" & Tag & ".gif|1", Value("SELECT Autore || '|' || LinkImmagine || '|' || Attiva FROM News WHERE Titolo = @p0 AND Stanza = @p1", title, Room))
         Assert.True(IO.File.Exists(SiteFixture.Data & "ImmaginiNews/foto" & Tag & ".gif"))
         Assert.Contains("Si parte alle nove", Behind.MailsTo(Anna).Single())
+        browser.Get(Area & "SearchNews.aspx?IDNewsToDelete=" & Value("SELECT IDNews FROM News WHERE Titolo = @p0", title))
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxUsrName", Capo))
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "alle nove"))
         Dim html As String = browser.Search(Area & "SearchNews.aspx", "TextBoxTitolo", "Gita")
         Assert.Contains("Si parte alle nove", browser.Post(browser.Target(title, "LinkButtonLeggi")))
-        browser.Get(Area & Regex.Match(html, "SearchNews.aspx\?IDNewsToDelete=\d+").Value)
+        Dim button As Match = Regex.Match(Net.WebUtility.HtmlDecode(html), "WebForm_DoPostback\(""([^""]*)"",""[^""]*"",""(SearchNews\.aspx\?IDNewsToDelete=\d+)""")
+        browser.Post("__EVENTTARGET=" & button.Groups(1).Value, action:=button.Groups(2).Value)
         Assert.Equal("0", Value("SELECT Attiva FROM News WHERE Titolo = @p0", title))
     End Sub
 
