@@ -94,12 +94,14 @@ Public Class RoomAdministratorTests
         Dim image As String = Regex.Match(Value("SELECT Autore || '|' || LinkImmagine || '|' || Attiva FROM News WHERE Titolo = @p0 AND Stanza = @p1", title, Room), "^" & Regex.Escape(Capo & "|http://127.0.0.1:8080/ImmaginiNews/") & "([0-9a-f]{32}_foto" & Tag & "\.gif)\|1$").Groups(1).Value
         Assert.True(image <> "" AndAlso IO.File.Exists(SiteFixture.Data & "ImmaginiNews/" & image))
         Assert.Contains("Si parte alle nove <i>puntuali</i>", Behind.MailsTo(Anna).Single())
+        browser.Get(Area & "SearchNews.aspx?IDNewsToDelete=" & Value("SELECT IDNews FROM News WHERE Titolo = @p0", title))
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxUsrName", Capo))
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "Si parte alle nove"))
         Assert.DoesNotContain(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "Si parte alle dieci"))
         Dim html As String = browser.Search(Area & "SearchNews.aspx", "TextBoxTitolo", "Gita")
         Assert.Contains("Si parte alle nove", browser.Post(browser.Target(title, "LinkButtonLeggi")))
-        browser.Get(Area & Regex.Match(html, "SearchNews.aspx\?IDNewsToDelete=\d+").Value)
+        Dim button As Match = Regex.Match(Net.WebUtility.HtmlDecode(html), "WebForm_DoPostback\(""([^""]*)"",""[^""]*"",""(SearchNews\.aspx\?IDNewsToDelete=\d+)""")
+        browser.Post("__EVENTTARGET=" & button.Groups(1).Value, action:=button.Groups(2).Value)
         Assert.Equal("0", Value("SELECT Attiva FROM News WHERE Titolo = @p0", title))
         ' A file that is not an image leaves the news without one.
         browser.Get(Area & "CreateNews.aspx")
