@@ -6,7 +6,7 @@
 CREATE TABLE [Utenti] (
     [IDUtente] int IDENTITY(1,1) NOT NULL PRIMARY KEY,
     [Username] nvarchar(100) NOT NULL,
-    [Password] nvarchar(50) NOT NULL,
+    [Password] nvarchar(100) NOT NULL, -- in the form of LorleNoClassLibrary.HashPassword (66 characters)
     [Nome] nvarchar(50) NOT NULL,
     [Cognome] nvarchar(50) NOT NULL,
     [Telefono] nvarchar(20) NOT NULL,
@@ -141,8 +141,8 @@ INSERT INTO [Ruoli] ([RuoloLorleNo], [MessaggioBenvenuto]) VALUES
     (N'AdministratorRoom', N'Come amministratore di stanza gestisci gli utenti della tua stanza, le news e i documenti.'),
     (N'User', N'Nella tua stanza trovi le news, gli eventi e i documenti condivisi con i colleghi.');
 
--- The application administrator: username admin, password admin.
+-- The application administrator: username admin, password admin (stored hashed, as HashPassword does).
 INSERT INTO [Utenti] ([Username], [Password], [Nome], [Cognome], [Telefono], [Cellulare], [Azienda], [RuoloAzienda], [Note], [UltimoInserimentoPassword], [Attivo])
-    VALUES (N'admin', N'admin', N'Amministratore', N'Applicazione', N'', N'', N'', N'Amministratore', N'', NULL, 1);
+    VALUES (N'admin', N'PBKDF2$10000$JlQ+TyU063ji6ZVyDJuACg==$++YXjA9Z/xzeWaueCh8ZJ+L0vtA=', N'Amministratore', N'Applicazione', N'', N'', N'', N'Amministratore', N'', NULL, 1);
 INSERT INTO [UtentiStanze] ([UsernameUtente], [Stanza], [RuoloLorleNo], [AbilitatoInserimentoEventi], [AbilitatoInserimentoNews], [AbilitatoInserimentoDocumenti])
     VALUES (N'admin', N'', N'AdministratorApplication', 1, 1, 1);

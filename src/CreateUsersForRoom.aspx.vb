@@ -144,7 +144,7 @@ Dim Obj1 As New LorleNoClassLibrary
     MioSqlCommand.Parameters.Add(SqlParamUserName)
     SqlParamPassword = New SqlParameter
     SqlParamPassword.ParameterName = "@Password"
-    SqlParamPassword.Value = RandomPassword
+    SqlParamPassword.Value = LorleNoClassLibrary.HashPassword(RandomPassword)
     SqlParamPassword.DbType = DbType.StringFixedLength
     MioSqlCommand.Parameters.Add(SqlParamPassword)
     SqlParamNome = New SqlParameter
@@ -306,7 +306,7 @@ Dim Obj1 As New LorleNoClassLibrary
         Dim Corpo As String = ConfigurationSettings.AppSettings("TestoHeader")
         Dim Destinatario As String
         Corpo = Corpo & "Benvenuto " & TextBoxNome.Text.ToString & ",<br/> La tua Username è: " & Trim(TextBoxUsername.Text.ToLower.ToString) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
-        Corpo = Corpo & " seguendo questo <a href='" & ConfigurationSettings.AppSettings("strPathHome") & "ModifyPassword.aspx?Password=" & RandomPassword.ToString() & "' >link</a><br/>"
+        Corpo = Corpo & " seguendo questo <a href='" & ConfigurationSettings.AppSettings("strPathHome") & "ModifyPassword.aspx' >link</a><br/>"
         Corpo = Corpo & "<br/><br/>" & ConfigurationSettings.AppSettings("TestoFooter")
 
         Dim MyMail As New MailMessage
@@ -326,7 +326,7 @@ Dim Obj1 As New LorleNoClassLibrary
             SmtpMail.Send(MyMail)
             Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito nella Stanza creata\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & Destinatario & " "";</script>")
         Catch e As Exception
-            Response.Write(e.ToString)
+            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito ma la mail non è stata inviata: comunicagli tu la Password " & RandomPassword & "\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & Destinatario & " "";</script>")
         End Try
     End Sub
 

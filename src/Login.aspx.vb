@@ -34,7 +34,7 @@ Public Class Login
 
         Dim co As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim cms As IDbCommand = New SqlCommand()
-        cms.CommandText = "SELECT [Utenti].[Username] FROM [Utenti] WHERE (([Utenti].[Username] = @Username) AND ([Utenti].[Password] = @Password) AND ([Utenti].[Attivo] = 1))"
+        cms.CommandText = "SELECT [Utenti].[Username], [Utenti].[Password] FROM [Utenti] WHERE (([Utenti].[Username] = @Username) AND ([Utenti].[Attivo] = 1))"
         cms.Connection = co
 
         Dim paramUsername As IDataParameter = New SqlParameter()
@@ -43,16 +43,15 @@ Public Class Login
         paramUsername.DbType = DbType.String
         cms.Parameters.Add(paramUsername)
 
-        Dim paramPassword As IDataParameter = New SqlParameter()
-        paramPassword.ParameterName = "@Password"
-        paramPassword.Value = TextBoxPassword.Text
-        paramPassword.DbType = DbType.String
-        cms.Parameters.Add(paramPassword)
-
+        ' The stored password is a hash (LorleNoClassLibrary.HashPassword): it is checked here, not in the query.
         Dim Username As String
         co.Open()
         Try
-            Username = Convert.ToString(cms.ExecuteScalar())
+            Dim dr As IDataReader = cms.ExecuteReader()
+            If dr.Read() AndAlso LorleNoClassLibrary.CheckPassword(TextBoxPassword.Text, Convert.ToString(dr("Password"))) Then
+                Username = Convert.ToString(dr("Username"))
+            End If
+            dr.Close()
         Finally
             co.Close()
         End Try

@@ -1,9 +1,10 @@
+Imports LorleNo.LorleNoNamespace
 Imports System.Data.SqlClient
 Imports System.Configuration
 
 ''' <summary>
-''' A signed-in user changes his password; the current one comes prefilled from ?Password=, as the
-''' welcome mail links this page.
+''' A signed-in user changes his password (the welcome mail links this page); the current one is checked
+''' and the new one stored through LorleNoClassLibrary's CheckPassword and HashPassword.
 ''' </summary>
 Public Class ModifyPassword
     Inherits System.Web.UI.Page
@@ -20,10 +21,6 @@ Public Class ModifyPassword
         End If
     End Sub
 
-    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        If Not Page.IsPostBack Then TextBoxPassword.Attributes("value") = Request.QueryString("Password")
-    End Sub
-
     Private Sub ButtonModifica_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonModifica.Click
         If TextBoxNuovaPassword.Text = "" Or TextBoxNuovaPassword.Text <> TextBoxRipetiPassword.Text Then
             LabelMessaggio.Text = "La nuova Password e la sua ripetizione non coincidono"
@@ -32,10 +29,33 @@ Public Class ModifyPassword
 
         Dim co As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim cmd As IDbCommand = New SqlCommand()
+        cmd.CommandText = "SELECT [Utenti].[Password] FROM [Utenti] WHERE ([Utenti].[Username] = @Username)"
+        cmd.Connection = co
+
+        Dim paramUsername As IDataParameter = New SqlParameter()
+        paramUsername.ParameterName = "@Username"
+        paramUsername.Value = User.Identity.Name
+        paramUsername.DbType = DbType.String
+        cmd.Parameters.Add(paramUsername)
+
+        ' The current password is checked against the stored hash; the row changes only if it still holds that hash.
+        Dim stored As String
+        co.Open()
+        Try
+            stored = Convert.ToString(cmd.ExecuteScalar())
+        Finally
+            co.Close()
+        End Try
+        If Not LorleNoClassLibrary.CheckPassword(TextBoxPassword.Text, stored) Then
+            LabelMessaggio.Text = "La Password attuale non è corretta"
+            Exit Sub
+        End If
+
+        cmd = New SqlCommand()
         cmd.CommandText = "UPDATE [Utenti] SET [Password] = @NuovaPassword, [UltimoInserimentoPassword] = @Data WHERE (([Utenti].[Username] = @Username) AND ([Utenti].[Password] = @Password))"
         cmd.Connection = co
 
-        Dim values As Object() = {TextBoxNuovaPassword.Text, DateTime.Now, User.Identity.Name, TextBoxPassword.Text}
+        Dim values As Object() = {LorleNoClassLibrary.HashPassword(TextBoxNuovaPassword.Text), DateTime.Now, User.Identity.Name, stored}
         Dim names As String() = {"@NuovaPassword", "@Data", "@Username", "@Password"}
         For i As Integer = 0 To 3
             Dim param As IDataParameter = New SqlParameter()

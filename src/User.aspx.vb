@@ -287,7 +287,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
 
         PasswordInstance = New SqlParameter
         PasswordInstance.ParameterName = "@Password"
-        PasswordInstance.Value = RandomPassword
+        PasswordInstance.Value = LorleNoClassLibrary.HashPassword(RandomPassword)
         PasswordInstance.DbType = DbType.StringFixedLength
         cmd.Parameters.Add(PasswordInstance)
 
@@ -491,7 +491,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         Dim MailAddUsername As MailMessage
         'Creazione testo mail
         ReadHeader = ReadHeader & "Benvenuto " & CStr(Trim(TextBoxNome.Text.ToString)) & ",<br/> La tua Username è: " & CStr(Trim(TextBoxUsername.Text.ToLower.ToString)) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
-        ReadHeader = ReadHeader & " seguendo questo <a href='" + ConfigurationSettings.AppSettings("strPathHome") & "ModifyPassword.aspx?Password=" & RandomPassword.ToString() & "' >link</a><br/>"
+        ReadHeader = ReadHeader & " seguendo questo <a href='" + ConfigurationSettings.AppSettings("strPathHome") & "ModifyPassword.aspx' >link</a><br/>"
         ReadHeader = ReadHeader & "<br/><br/>" & ConfigurationSettings.AppSettings("TestoFooter")
         MessageUsername = New System.Web.Mail.MailMessage
         'Creazione mail
@@ -509,7 +509,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
             SmtpMail.Send(MessageUsername)
             Page.RegisterStartupScript("codice", "<script>alert('L\'Utente è stato inserito');top.location.href = ""CreateUsers.aspx"";</script>")
         Catch ex As Exception
-            Response.Write(ex.ToString())
+            Page.RegisterStartupScript("codice", "<script>alert('L\'Utente è stato inserito ma la mail non è stata inviata: comunicagli tu la Password " & RandomPassword & "');top.location.href = ""CreateUsers.aspx"";</script>")
         End Try
     End Sub
 

@@ -257,6 +257,32 @@ Public Class LorleNoClassLibrary
 
     End Function
 
+    ''' <summary>
+    ''' The form Utenti.Password is stored in: "PBKDF2$iterations$salt$hash", PBKDF2 (HMAC-SHA1,
+    ''' Rfc2898DeriveBytes) of the password with a random 16-byte salt, salt and hash in Base64.
+    ''' </summary>
+    Public Shared Function HashPassword(ByVal Password As String) As String
+        Dim salt(15) As Byte
+        Dim rng As New RNGCryptoServiceProvider
+        rng.GetBytes(salt)
+        Return Pbkdf2(Password, salt, 10000)
+    End Function
+
+    Private Shared Function Pbkdf2(ByVal Password As String, ByVal Salt As Byte(), ByVal Iterations As Integer) As String
+        Dim kdf As New Rfc2898DeriveBytes(Password, Salt, Iterations)
+        Return "PBKDF2$" & Iterations & "$" & Convert.ToBase64String(Salt) & "$" & Convert.ToBase64String(kdf.GetBytes(20))
+    End Function
+
+    ''' <summary>
+    ''' True when the password typed matches the stored one: a stored hash is compared through
+    ''' HashPassword's form; a row stored before passwords were hashed holds the password itself.
+    ''' </summary>
+    Public Shared Function CheckPassword(ByVal Password As String, ByVal Stored As String) As Boolean
+        Dim parts As String() = Stored.Split("$"c)
+        If parts.Length <> 4 OrElse parts(0) <> "PBKDF2" Then Return Stored <> "" AndAlso Password = Stored
+        Return Pbkdf2(Password, Convert.FromBase64String(parts(2)), CInt(parts(1))) = Stored
+    End Function
+
 End Class
 
 End Namespace

@@ -69,6 +69,14 @@ Public Class AdminUsersRoomsTests
         Return Behind.MailsTo(address).Any(Function(m) m.Contains(text))
     End Function
 
+    ' The password of the welcome mail, when the mail links the password page without it and Utenti holds it only hashed.
+    Private Shared Function MailedPassword(ByVal user As String) As String
+        Dim password As String = Behind.MailsTo(user).Select(Function(m) Regex.Match(m, "La tua Password è: (\w+)<br/>").Groups(1).Value).FirstOrDefault(Function(p) p <> "")
+        Dim stored As String = Value("Password FROM Utenti WHERE Username", user)
+        Assert.True(password <> "" AndAlso Mailed(user, "ModifyPassword.aspx' >link") AndAlso Not Mailed(user, "?Password=") AndAlso Not stored.Contains(password), stored)
+        Return password
+    End Function
+
     ' The person form of CreateUsers and CreateUsersForRoom, with more fields.
     Private Shared Function Person(ByVal user As String, ByVal ParamArray more As String()) As String()
         Return {"TextBoxNome", "anna", "TextBoxCognome", "rossi", "TextBoxUsername", user, "TextBoxTelefono", "061234", "TextBoxCellulare", "3331234",
@@ -103,10 +111,8 @@ Public Class AdminUsersRoomsTests
         Admin.Pick("DropDownListRuoloStanza", "User")
         Post("ButtonInserimentoUtente", Person(user, "DropDownListStanze", room, "CheckBoxListPermessiUtente$1", "News"))
         Assert.Contains("stato inserito", Post("ButtonInserimentoDefinitivo"))
-        Dim password As String = Value("Password FROM Utenti WHERE Username", user)
         Assert.True(InRoom(room, user, "User", "010") AndAlso Value("MailingListStanza FROM UtentiMailingList WHERE Username", user) = room)
-        Assert.True(Mailed(user, "La tua Password è: " & password & "<br/>") AndAlso Mailed(user, "ModifyPassword.aspx?Password=" & password))
-        Assert.Contains("Benvenuto " & user, New Browser().LogIn(user, password))
+        Assert.Contains("Benvenuto " & user, New Browser().LogIn(user, MailedPassword(user)))
     End Sub
 
     <Fact>
@@ -130,7 +136,8 @@ Public Class AdminUsersRoomsTests
         Post("ButtonInsertUser", "CheckBoxListPermessiUtente$0", "Eventi")
         Assert.Equal(manager, Value("UsernameResponsabileStanza FROM Stanze WHERE NomeStanza", room))
         Assert.True(InRoom(room, manager, "AdministratorRoom", "111") AndAlso InRoom(room, member, "User", "100"))
-        Assert.True(Mailed(manager, "La tua Password è: " & Value("Password FROM Utenti WHERE Username", manager)) AndAlso Mailed(member, "Sei stato inserito nella Stanza " & room))
+        Assert.True(Mailed(member, "Sei stato inserito nella Stanza " & room))
+        Assert.Contains("Benvenuto " & manager, New Browser().LogIn(manager, MailedPassword(manager)))
     End Sub
 
     <Fact>

@@ -13,6 +13,7 @@ Public Class LoginTests
         browser.LogIn("admin", "admin")
         Assert.EndsWith("/AdministratorApplication/default.aspx", browser.Address.AbsolutePath)
         Assert.Contains("Benvenuto admin", browser.Html)
+        Assert.StartsWith("PBKDF2$", CStr(Behind.Scalar("SELECT Password FROM Utenti WHERE Username = 'admin'")))
     End Sub
 
     <Fact>
@@ -44,12 +45,13 @@ Public Class LoginTests
         Dim username As String = NewUser("Qold123")
         Dim browser As New Browser()
         browser.LogIn(username, "Qold123")
-        browser.Get("ModifyPassword.aspx?Password=Qold123")
+        browser.Get("ModifyPassword.aspx")
         Dim change = Function(current As String, repeat As String) browser.Post("ButtonModifica",
             Fields("TextBoxPassword", current, "TextBoxNuovaPassword", "Qnew456", "TextBoxRipetiPassword", repeat))
         Assert.Contains("non coincidono", change("Qold123", "Qother"))
         Assert.Contains("attuale non", change("Qwrong", "Qnew456"))
         Assert.Contains("stata modificata", change("Qold123", "Qnew456"))
+        Assert.StartsWith("PBKDF2$", CStr(Behind.Scalar("SELECT Password FROM Utenti WHERE Username = @p0", username)))
         Dim other As New Browser()
         Assert.Contains("Username o Password errati", other.LogIn(username, "Qold123"))
         Assert.Contains("Benvenuto " & username, other.LogIn(username, "Qnew456"))
