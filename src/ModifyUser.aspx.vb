@@ -135,17 +135,18 @@ Public Class ModifyUser
             ' With no matching row, as for the placeholder, Rows(0) raises
             ' IndexOutOfRangeException, which is ignored. The boxes and button are already enabled
             ' and keep their earlier text. A DBNull column fails the string conversion and goes to
-            ' the general handler, leaving the later boxes unfilled.
-            TextBoxNome.Text = DataSetUsername.Tables(0).Rows(0).Item("Nome")
-            TextBoxCognome.Text = DataSetUsername.Tables(0).Rows(0).Item("Cognome")
+            ' the general handler, leaving the later boxes unfilled. The stored values are
+            ' HTML-encoded (the save encodes them), so the boxes get them decoded, as typed.
+            TextBoxNome.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Nome"))
+            TextBoxCognome.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Cognome"))
             ' The username comes from the list item, not from the row, so it matches exactly the
             ' key kept in view state.
             TextBoxUsername.Text = DropDownListUtente.SelectedItem.Text.ToString
-            TextBoxTelefono.Text = DataSetUsername.Tables(0).Rows(0).Item("Telefono")
-            TextBoxCellulare.Text = DataSetUsername.Tables(0).Rows(0).Item("Cellulare")
-            TextBoxAzienda.Text = DataSetUsername.Tables(0).Rows(0).Item("Azienda")
-            TextBoxRuoloAzienda.Text = DataSetUsername.Tables(0).Rows(0).Item("RuoloAzienda")
-            TextBoxNote.Text = DataSetUsername.Tables(0).Rows(0).Item("Note")
+            TextBoxTelefono.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Telefono"))
+            TextBoxCellulare.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Cellulare"))
+            TextBoxAzienda.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Azienda"))
+            TextBoxRuoloAzienda.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("RuoloAzienda"))
+            TextBoxNote.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Note"))
         Catch ex As IndexOutOfRangeException
         Catch ex As Exception
             Dim errorhandler As New HandlingError
@@ -168,8 +169,9 @@ Public Class ModifyUser
         CommandUpdateUtenti.Connection = ConnessioneDb
         Dim parameterUpdateutenti As IDataParameter = New SqlClient.SqlParameter
         parameterUpdateutenti.ParameterName = "@Username"
-        ' Stored values are HTML-encoded, so "A&B" is saved as "A&amp;B".
-        parameterUpdateutenti.Value = Server.HtmlEncode(Trim(TextBoxUsername.Text.ToString))
+        ' Stored values are HTML-encoded, so "A&B" is saved as "A&amp;B"; the username is not: it is
+        ' the key of the related tables and of the login, kept trimmed as typed, as at its creation.
+        parameterUpdateutenti.Value = Trim(TextBoxUsername.Text.ToString)
         parameterUpdateutenti.DbType = DbType.String
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutenti)
         Dim parameterUpdateutentiNome As IDataParameter = New SqlClient.SqlParameter
@@ -218,10 +220,9 @@ Public Class ModifyUser
         Try
             CommandUpdateUtenti.ExecuteNonQuery()
             ' A trimmed name that differs from the loaded one starts the rename chain. The chain
-            ' receives the text box value as typed, without the Trim and HtmlEncode applied to the
-            ' Utenti row.
+            ' receives the same trimmed name as the Utenti row.
             If Trim(TextBoxUsername.Text.ToString) <> ViewState("UserToCheck") Then
-                UpdateStanze(TextBoxUsername.Text.ToString)
+                UpdateStanze(Trim(TextBoxUsername.Text.ToString))
             Else
                 ' When the name is unchanged the success alert and top-frame reload are registered
                 ' here. After a rename they are registered only at the end of the chain, in
@@ -365,9 +366,9 @@ Public Class ModifyUser
 
     Sub UpdateDocumenti(ByVal User As String)
         Dim ConnessioneDB As IDbConnection = New SqlClient.SqlConnection(AppSettings("strConnessione"))
-        ' Only rows where the old name is both creator and last reviser are updated. A row
-        ' matching just one of the two columns keeps the old name in both.
-        Dim QuerystringUpdateDocumenti As String = "UPDATE [Documenti] SET [UsernameCreatoreDocumento]=@UsernameCreatoreDocumento, [UsernameUltimoRevisore]=@UsernameUltimoRevisore WHERE (([Documenti].[UsernameCreatoreDocumento] = @UserToCheck) AND ([Documenti].[UsernameUltimoRevisore] = @UserToCheck))"
+        ' Rows where the old name is creator or last reviser are updated; each of the two columns
+        ' takes the new name only where it holds the old one.
+        Dim QuerystringUpdateDocumenti As String = "UPDATE [Documenti] SET [UsernameCreatoreDocumento]=CASE WHEN [Documenti].[UsernameCreatoreDocumento] = @UserToCheck THEN @UsernameCreatoreDocumento ELSE [Documenti].[UsernameCreatoreDocumento] END, [UsernameUltimoRevisore]=CASE WHEN [Documenti].[UsernameUltimoRevisore] = @UserToCheck THEN @UsernameUltimoRevisore ELSE [Documenti].[UsernameUltimoRevisore] END WHERE (([Documenti].[UsernameCreatoreDocumento] = @UserToCheck) OR ([Documenti].[UsernameUltimoRevisore] = @UserToCheck))"
         Dim CommandUpdateDocumenti As IDbCommand = New SqlClient.SqlCommand
         CommandUpdateDocumenti.CommandText = QuerystringUpdateDocumenti
         CommandUpdateDocumenti.Connection = ConnessioneDb

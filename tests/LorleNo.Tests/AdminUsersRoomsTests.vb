@@ -225,13 +225,22 @@ Public Class AdminUsersRoomsTests
     Public Sub ModifiedUsernameReachesEveryTableAndTheUserIsMailed()
         Dim room As String = NewRoom("Modifiche"), old As String = NewUser("prima", room), renamed As String = Name("dopo")
         Behind.Execute("UPDATE Stanze SET UsernameResponsabileStanza = @p0 WHERE NomeStanza = @p1", old, room)
+        Behind.Execute("UPDATE Utenti SET Note = 'Rossi &amp; C.' WHERE Username = @p0", old)
         Content(room, old)
+        ' A document of the user that another revised last, and one of another that the user revised last.
+        Dim other As String = Name("altro")
+        Behind.Execute("INSERT INTO Documenti VALUES (NULL, 'd', 'd', '.txt', NULL, @p0, NULL, NULL, @p1, NULL, '2026-01-01', @p2, NULL, NULL); " &
+            "INSERT INTO Documenti VALUES (NULL, 'd', 'd', '.txt', NULL, @p0, NULL, NULL, @p2, NULL, '2026-01-01', @p1, NULL, NULL)", room, old, other)
         Go("ModifyUser.aspx")
         Admin.Pick("DropDownListUtente", old)
-        Post("ButtonModificaUtente", "TextBoxUsername", renamed, "TextBoxAzienda", "Nuova Srl")
+        Post("ButtonModificaUtente", "TextBoxUsername", " " & renamed & " ", "TextBoxAzienda", "Nuova Srl")
         Moved("Utenti.Username UtentiStanze.UsernameUtente UtentiMailingList.Username Stanze.UsernameResponsabileStanza News.Autore " &
-            "Documenti.UsernameCreatoreDocumento Documenti.UsernameUltimoRevisore ArchivioDocumenti.UsernameCreatoreDocumento", old, renamed)
-        Assert.Equal("prima Nuova Srl", Value("Nome || ' ' || Azienda FROM Utenti WHERE Username", renamed))
+            "ArchivioDocumenti.UsernameCreatoreDocumento", old, renamed)
+        Assert.Equal(0L, Count("Documenti WHERE UsernameCreatoreDocumento = @p0 OR UsernameUltimoRevisore = @p0", old))
+        For Each pair As String() In {New String() {renamed, renamed}, New String() {renamed, other}, New String() {other, renamed}}
+            Assert.Equal(1L, Count("Documenti WHERE UsernameCreatoreDocumento = @p0 AND UsernameUltimoRevisore = @p1", pair(0), pair(1)))
+        Next
+        Assert.Equal("prima Nuova Srl Rossi &amp; C.", Value("Nome || ' ' || Azienda || ' ' || Note FROM Utenti WHERE Username", renamed))
         Assert.True(Mailed(renamed, "La nuova Username è " & renamed))
     End Sub
 
