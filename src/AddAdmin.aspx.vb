@@ -75,6 +75,10 @@ Public Class AddAdmin
     End Sub
 
     Private Sub ButtonInsertAdmin_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInsertAdmin.Click
+        If radiobuttonlistUtenti.SelectedValue = "" Then
+            Page.RegisterStartupScript("codice", "<script>alert('Seleziona un Utente')</script>")
+            Exit Sub
+        End If
 
         Dim MyConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 

@@ -194,6 +194,8 @@ Public Class AdminUsersRoomsTests
         Go("Room.aspx")
         Post("Button1", "DropDownListStanze", room, "DropDownListRuoloStanza", "AdministratorRoom")
         Go(Link(Admin.Html, "GestAdminRoom\.aspx\?IDUtenteToDelete=[^']*"))
+        Assert.Contains("alert('Seleziona un Utente')", Post("ButtonInsertAdmin"))
+        Assert.Equal(0L, Count("UtentiStanze WHERE UsernameUtente = '' AND Stanza = @p0", room))
         Post("ButtonInsertAdmin", "radiobuttonlistUtenti", member)
         Assert.Equal(member, Value("UsernameResponsabileStanza FROM Stanze WHERE NomeStanza", room))
         Assert.True(InRoom(room, member, "AdministratorRoom", "111") AndAlso InRoom(room, boss, "User", "000"))
