@@ -109,7 +109,7 @@ Public Class CreateUsersForRoom
         CommandGara.Connection = MioConnection
         Dim SqlParamUserName As IDataParameter = New SqlParameter
         SqlParamUserName.ParameterName = "@Username"
-        SqlParamUserName.Value = TextBoxUsername.Text.ToString
+        SqlParamUserName.Value = Trim(TextBoxUsername.Text.ToString)
         SqlParamUserName.DbType = DbType.StringFixedLength
         CommandGara.Parameters.Add(SqlParamUserName)
         MioConnection.Open()
