@@ -69,6 +69,14 @@ Public Class AdminUsersRoomsTests
         Return Behind.MailsTo(address).Any(Function(m) m.Contains(text))
     End Function
 
+    ' The password of the welcome mail, when the mail links the password page without it and Utenti holds it only hashed.
+    Private Shared Function MailedPassword(ByVal user As String) As String
+        Dim password As String = Behind.MailsTo(user).Select(Function(m) Regex.Match(m, "La tua Password è: (\w+)<br/>").Groups(1).Value).FirstOrDefault(Function(p) p <> "")
+        Dim stored As String = Value("Password FROM Utenti WHERE Username", user)
+        Assert.True(password <> "" AndAlso Mailed(user, "ModifyPassword.aspx' >link") AndAlso Not Mailed(user, "?Password=") AndAlso Not stored.Contains(password), stored)
+        Return password
+    End Function
+
     ' The person form of CreateUsers and CreateUsersForRoom, with more fields.
     Private Shared Function Person(ByVal user As String, ByVal ParamArray more As String()) As String()
         Return {"TextBoxNome", "anna", "TextBoxCognome", "rossi", "TextBoxUsername", user, "TextBoxTelefono", "061234", "TextBoxCellulare", "3331234",
@@ -105,10 +113,8 @@ Public Class AdminUsersRoomsTests
         Admin.Pick("DropDownListRuoloStanza", "User")
         Post("ButtonInserimentoUtente", Person(user, "DropDownListStanze", room, "CheckBoxListPermessiUtente$1", "News"))
         Assert.Contains("stato inserito", Post("ButtonInserimentoDefinitivo"))
-        Dim password As String = Value("Password FROM Utenti WHERE Username", user)
         Assert.True(InRoom(room, user, "User", "010") AndAlso Value("MailingListStanza FROM UtentiMailingList WHERE Username", user) = room)
-        Assert.True(Mailed(user, "La tua Password è: " & password & "<br/>") AndAlso Mailed(user, "ModifyPassword.aspx?Password=" & password))
-        Assert.Contains("Benvenuto " & user, New Browser().LogIn(user, password))
+        Assert.Contains("Benvenuto " & user, New Browser().LogIn(user, MailedPassword(user)))
     End Sub
 
     <Fact>
@@ -146,7 +152,8 @@ Public Class AdminUsersRoomsTests
         Post("ButtonInsertUser", "CheckBoxListPermessiUtente$0", "Eventi")
         Assert.Equal(manager, Value("UsernameResponsabileStanza FROM Stanze WHERE NomeStanza", room))
         Assert.True(InRoom(room, manager, "AdministratorRoom", "111") AndAlso InRoom(room, member, "User", "100"))
-        Assert.True(Mailed(manager, "La tua Password è: " & Value("Password FROM Utenti WHERE Username", manager)) AndAlso Mailed(member, "Sei stato inserito nella Stanza " & room))
+        Assert.True(Mailed(member, "Sei stato inserito nella Stanza " & room))
+        Assert.Contains("Benvenuto " & manager, New Browser().LogIn(manager, MailedPassword(manager)))
     End Sub
 
     <Fact>
@@ -210,6 +217,8 @@ Public Class AdminUsersRoomsTests
         Go("Room.aspx")
         Post("Button1", "DropDownListStanze", room, "DropDownListRuoloStanza", "AdministratorRoom")
         Press(Admin.Html, "GestAdminRoom\.aspx\?IDUtenteToDelete=[^""]*")
+        Assert.Contains("alert('Seleziona un Utente')", Post("ButtonInsertAdmin"))
+        Assert.Equal(0L, Count("UtentiStanze WHERE UsernameUtente = '' AND Stanza = @p0", room))
         Post("ButtonInsertAdmin", "radiobuttonlistUtenti", member)
         Assert.Equal(member, Value("UsernameResponsabileStanza FROM Stanze WHERE NomeStanza", room))
         Assert.True(InRoom(room, member, "AdministratorRoom", "111") AndAlso InRoom(room, boss, "User", "000"))
@@ -242,13 +251,22 @@ Public Class AdminUsersRoomsTests
     Public Sub ModifiedUsernameReachesEveryTableAndTheUserIsMailed()
         Dim room As String = NewRoom("Modifiche"), old As String = NewUser("prima", room), renamed As String = Name("dopo")
         Behind.Execute("UPDATE Stanze SET UsernameResponsabileStanza = @p0 WHERE NomeStanza = @p1", old, room)
+        Behind.Execute("UPDATE Utenti SET Note = 'Rossi &amp; C.' WHERE Username = @p0", old)
         Content(room, old)
+        ' A document of the user that another revised last, and one of another that the user revised last.
+        Dim other As String = Name("altro")
+        Behind.Execute("INSERT INTO Documenti VALUES (NULL, 'd', 'd', '.txt', NULL, @p0, NULL, NULL, @p1, NULL, '2026-01-01', @p2, NULL, NULL); " &
+            "INSERT INTO Documenti VALUES (NULL, 'd', 'd', '.txt', NULL, @p0, NULL, NULL, @p2, NULL, '2026-01-01', @p1, NULL, NULL)", room, old, other)
         Go("ModifyUser.aspx")
         Admin.Pick("DropDownListUtente", old)
-        Post("ButtonModificaUtente", "TextBoxUsername", renamed, "TextBoxAzienda", "Nuova Srl")
+        Post("ButtonModificaUtente", "TextBoxUsername", " " & renamed & " ", "TextBoxAzienda", "Nuova Srl")
         Moved("Utenti.Username UtentiStanze.UsernameUtente UtentiMailingList.Username Stanze.UsernameResponsabileStanza News.Autore " &
-            "Documenti.UsernameCreatoreDocumento Documenti.UsernameUltimoRevisore ArchivioDocumenti.UsernameCreatoreDocumento", old, renamed)
-        Assert.Equal("prima Nuova Srl", Value("Nome || ' ' || Azienda FROM Utenti WHERE Username", renamed))
+            "ArchivioDocumenti.UsernameCreatoreDocumento", old, renamed)
+        Assert.Equal(0L, Count("Documenti WHERE UsernameCreatoreDocumento = @p0 OR UsernameUltimoRevisore = @p0", old))
+        For Each pair As String() In {New String() {renamed, renamed}, New String() {renamed, other}, New String() {other, renamed}}
+            Assert.Equal(1L, Count("Documenti WHERE UsernameCreatoreDocumento = @p0 AND UsernameUltimoRevisore = @p1", pair(0), pair(1)))
+        Next
+        Assert.Equal("prima Nuova Srl Rossi &amp; C.", Value("Nome || ' ' || Azienda || ' ' || Note FROM Utenti WHERE Username", renamed))
         Assert.True(Mailed(renamed, "La nuova Username è " & renamed))
     End Sub
 
@@ -270,6 +288,10 @@ Public Class AdminUsersRoomsTests
         Go("CreatePlainUserForPlainRoom.aspx?Stanza=" & WebUtility.UrlEncode(room))
         Admin.Pick("DropDownListUtente", user)
         Assert.Contains("già stato inserito", Post("ButtonInsertUser"))
+        RoomForm("Doppia " & Tag)
+        Post("ButtonCreaNuoviUtenti")
+        Post("ButtonInserimentoUtente", Person(" " & user & " "))
+        Assert.Contains("Esiste già un Utente con questo Username", Post("ButtonInserimentoDefinitivo"))
         Assert.Contains("Non è possibile cancellare l\'Amministratore", Press(Find("ListUser.aspx", "(admin)"), "ListUser\.aspx\?IDUtenteToDelete=admin"))
         Assert.Equal(2L, Count("Utenti WHERE Username IN ('admin', @p0)", user))
         Assert.True(InRoom(room, user, "User") AndAlso Count("Stanze WHERE NomeStanza = @p0", other) = 1)
