@@ -34,6 +34,8 @@ Public Class MainMenuUserRoom
         If Not Page.IsPostBack Then
             PopulateCalendarioEventi("Pubblico")
             CheckRightUser(System.Web.HttpContext.Current.User.Identity.Name.ToString)
+        Else
+            PopulateCalendarioEventi(IIf(Me.ViewState("EventidelMese") = "Privato", "Privato", "Pubblico"))
         End If
     End Sub
     Private Sub CheckRightUser(ByVal Username As String)
@@ -103,7 +105,7 @@ Public Class MainMenuUserRoom
         Dim obj As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
         Dim con As IDbConnection = New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim criteriaParam1 As IDataParameter
-        QueryString = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[EventoPubblico] = @EventoPubblico)"
+        QueryString = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[EventoPubblico] = @EventoPubblico) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
         Dim cmd As IDbCommand
         Dim rdr As IDataReader
         cmd = New SqlCommand
@@ -114,6 +116,11 @@ Public Class MainMenuUserRoom
         criteriaParam1.Value = Me.ViewState("EventidelMese")
         criteriaParam1.DbType = DbType.String
         cmd.Parameters.Add(criteriaParam1)
+        Dim stanzaParam As IDataParameter = New SqlParameter
+        stanzaParam.ParameterName = "@Stanza"
+        stanzaParam.Value = Convert.ToString(Session.Item("NomeStanzaUserRoom"))
+        stanzaParam.DbType = DbType.String
+        cmd.Parameters.Add(stanzaParam)
         con.Open()
         rdr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Try
@@ -160,6 +167,8 @@ Public Class MainMenuUserRoom
             cmd.Parameters.Add(stanzaParam)
         End If
         con.Open()
+        Array.Clear(holidays, 0, holidays.Length)
+        Array.Clear(EventsType, 0, EventsType.Length)
         rdr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While rdr.Read()
@@ -227,7 +236,7 @@ Public Class MainMenuUserRoom
         Dim con2 As IDbConnection = New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim criteriaParam2 As IDataParameter
         Dim strSQL2 As String
-        strSQL2 = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[DataEvento] = @DataEvento)"
+        strSQL2 = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[DataEvento] = @DataEvento) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
         Dim cmdSpeciale As IDbCommand
         Dim da2 As IDbDataAdapter
         Dim ds2 As DataSet
@@ -239,6 +248,11 @@ Public Class MainMenuUserRoom
         criteriaParam2.Value = CalendarioEventoSpeciale.SelectedDate.ToShortDateString
         criteriaParam2.DbType = DbType.DateTime
         cmdSpeciale.Parameters.Add(criteriaParam2)
+        Dim stanzaParam As IDataParameter = New SqlParameter
+        stanzaParam.ParameterName = "@Stanza"
+        stanzaParam.Value = Convert.ToString(Session.Item("NomeStanzaUserRoom"))
+        stanzaParam.DbType = DbType.String
+        cmdSpeciale.Parameters.Add(stanzaParam)
         da2 = New SqlDataAdapter
         da2.SelectCommand = cmdSpeciale
         ds2 = New DataSet

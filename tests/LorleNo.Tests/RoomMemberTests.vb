@@ -82,8 +82,17 @@ Public Class RoomMemberTests
         Assert.Contains("L\'Evento è stato fissato", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Riunione", "TextBoxDescrizioneEvento", "Riunione dell'ufficio & " & Tag,
             "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "12")))
         Assert.Equal("Privato|10 30|12 00", CStr(Behind.Scalar("SELECT EventoPubblico || '|' || OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE Stanza = @p0", Room)))
+        ' Another room's private events, today and in the next month, stay out of this room's calendar and day list.
+        Dim nextMonth As DateTime = New DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(1)
+        Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Altro', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00'), (NULL, 'Altro', @p0, 'Privato', 'User', @p1, @p3, '10 00', '12 00')",
+            "Altrui" & Tag, Room & " altra", DateTime.Today.ToString("yyyy-MM-dd 00:00:00.000"), nextMonth.AddDays(14).ToString("yyyy-MM-dd 00:00:00.000"))
         browser.Get("User/default.aspx")
         Assert.Contains("Tip('Riunione dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Post("__EVENTTARGET=MainMenu1$LinkButtonGenereEvento"))
+        browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
+        Assert.Contains("Tip('Riunione dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Html)
+        Assert.Contains("<td>Riunione</td>", browser.Html)
+        Assert.DoesNotContain("Altrui" & Tag, browser.Html)
+        Assert.DoesNotContain("Altrui" & Tag, browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", "V" & (nextMonth - New DateTime(2000, 1, 1)).Days)))
     End Sub
 
     <Fact>
