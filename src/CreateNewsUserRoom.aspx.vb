@@ -69,11 +69,15 @@ Public Class CreateNewsUserRoom
         PanelFirstNewsVisible.Visible = False
         PanelsecondNewsVisible.Visible = True
         If Path.GetFileName(MyFile.PostedFile.FileName).ToString() <> "" Then
-            Me.ViewState("Image") = ConfigurationSettings.AppSettings("strLink") & Path.GetFileName(MyFile.PostedFile.FileName).ToString()
-            Me.ViewState("NameImage") = Path.GetFileName(MyFile.PostedFile.FileName).ToString()
+            Me.ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & Path.GetFileName(MyFile.PostedFile.FileName).ToString()
+            Me.ViewState("Image") = ConfigurationSettings.AppSettings("strLink") & Me.ViewState("NameImage")
             Image1.Visible = True
             Image1.ImageUrl = Me.ViewState("Image")
             TempImage()
+            If Not File.Exists(ConfigurationSettings.AppSettings("strUserIMG") & Me.ViewState("NameImage")) Then
+                Me.ViewState("Image") = ConfigurationSettings.AppSettings("strPathHome") + "APP_Skin/img/spacer.gif"
+                Image1.Visible = False
+            End If
         Else
             Me.ViewState("Image") = ConfigurationSettings.AppSettings("strPathHome") + "APP_Skin/img/spacer.gif"
             Image1.Visible = False
@@ -245,7 +249,7 @@ Public Class CreateNewsUserRoom
             strTestoMail = ConfigurationSettings.AppSettings("TestoHeader")
             strTestoMail = strTestoMail & Trim(Server.HtmlEncode(TextBox1.Text.ToString)) & "<br/>"
             strTestoMail = strTestoMail & Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/>"
-            strTestoMail = strTestoMail & Trim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
+            strTestoMail = strTestoMail & Trim(Left(TextBox3.Text.ToString, 5000)) & "<br/>"
             If Me.ViewState("Image") <> "" Then
                 strTestoMail = strTestoMail & "<img id=" & Chr(34) & "notizia" & Chr(34) & " src=" & Chr(34) & Me.ViewState("Image") & Chr(34) & "  border=" & Chr(34) & "0" & Chr(34) & " />" & "<br/>"
                 strTestoMail = strTestoMail & ConfigurationSettings.AppSettings("TestoFooter") & "<br/>"
@@ -290,7 +294,7 @@ Public Class CreateNewsUserRoom
                     Try
                         UploadStr = ConfigurationSettings.AppSettings("strUserIMG")
                         filename = MyFile.PostedFile.FileName
-                        filename = Path.GetFileName(MyFile.PostedFile.FileName).ToString()
+                        filename = Convert.ToString(Me.ViewState("NameImage"))
                         MyFile.PostedFile.SaveAs(UploadStr & filename)
                     Catch ex As Exception
                         Dim ME1 As New HandlingError

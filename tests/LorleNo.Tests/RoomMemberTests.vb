@@ -65,13 +65,19 @@ Public Class RoomMemberTests
         Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza) VALUES (@p0, @p1)", Plain, Room)
         Dim browser As Browser = Enter(Member, "CreateNews.aspx")
         browser.Pick("CheckBox1", "on")
-        browser.Post("Button1", Fields("TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "Corpo" & Tag), "MyFile", Tag & ".gif", Gif, "image/gif")
-        Assert.Contains("src=""http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif""", browser.Html)
+        browser.Post("Button1", Fields("TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "<b>Corpo" & Tag & "</b>"), "MyFile", Tag & ".gif", Gif, "image/gif")
+        Dim image As String = Regex.Match(browser.Html, "src=""http://127.0.0.1:8080/ImmaginiNews/([^""]*" & Tag & ".gif)""").Groups(1).Value
+        ' Another preview of an image with the same name, then cancelled, leaves this one in place.
+        Dim other As Browser = Enter(Member, "CreateNews.aspx")
+        other.Post("Button1", Fields("TextBox1", "Altro" & Tag, "TextBox2", "Sotto", "TextBox3", "Altro"), "MyFile", Tag & ".gif", Gif, "image/gif")
+        other.Post("Button3")
+        Assert.True(IO.File.Exists(SiteFixture.Data & "ImmaginiNews/" & image))
         Assert.Contains("inviata alla Mailing List della Stanza " & Room, browser.Post("Button2"))
-        Assert.Equal(Member & "|" & Room & "|http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif|1",
+        Assert.Equal(Member & "|" & Room & "|http://127.0.0.1:8080/ImmaginiNews/" & image & "|1",
             CStr(Behind.Scalar("SELECT Autore || '|' || Stanza || '|' || LinkImmagine || '|' || MailingListStanza FROM News WHERE Titolo = @p0", "Titolo" & Tag)))
         Dim mail As String = IO.Directory.GetFiles(SiteFixture.Data & "Maildir/new").Select(Function(m) IO.File.ReadAllText(m)).Single(Function(m) m.Contains("Corpo" & Tag))
         Assert.Matches("(?m)^X-RcptTo:.*" & Regex.Escape(Plain), mail)
+        Assert.Contains("<b>Corpo" & Tag & "</b>", mail)
         Assert.Contains("Titolo" & Tag, browser.Get("User/default.aspx"))
     End Sub
 
@@ -177,6 +183,8 @@ Public Class RoomMemberTests
         Dim news As Dictionary(Of String, String) = Fields("Button1", "x", "TextBox1", "T", "TextBox2", "S", "TextBox3", "N")
         browser.Get("User/CreateNews.aspx")
         Assert.Contains("Non hai inserito un\'immagine valida", browser.Post("", news, "MyFile", Tag & ".gif", Gif, "text/plain"))
+        browser.Post("Button2")
+        Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM News WHERE Stanza = @p0 AND LinkImmagine LIKE '%ImmaginiNews%'", Room))
         browser.Get("User/CreateNews.aspx")
         browser.Pick("CheckBox1", "on")
         browser.Post("", news, "MyFile", "", {}, "text/plain")
