@@ -255,12 +255,16 @@ Public Class _CreateEventsUserRoom
 
     Private Sub ButtonEvento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonEvento.Click
 
-        ' Only the hour lists are compared, so equal hours pass whatever the minutes are. For
-        ' example, 10 30 to 10 15 compares 10 with 10, gets 0, and is saved.
-        If CInt(DropDownListOraEvento.SelectedItem.Text.ToString()).CompareTo(CInt(DropDownListOraFineEvento.SelectedItem.Text.ToString())) > 0 Then
+        ' Hours and minutes are compared together: 10 30 to 10 15 compares 1030 with 1015 and is refused.
+        If CInt(DropDownListOraEvento.SelectedItem.Text.ToString() & DropdownlistMinutiEvento.SelectedItem.Text.ToString()).CompareTo(CInt(DropDownListOraFineEvento.SelectedItem.Text.ToString() & DropDownListMinutiFineEvento.SelectedItem.Text.ToString())) > 0 Then
             Dim lblError As New Label()
             lblError.ForeColor = Drawing.Color.Red
             lblError.Text = "Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine"
+            PanelError.Controls.Add(lblError)
+        ElseIf CalendarioInserimentoData.SelectedDate < DateTime.Today Then
+            Dim lblError As New Label()
+            lblError.ForeColor = Drawing.Color.Red
+            lblError.Text = "Non puoi fissare un Evento in una data precedente ad oggi"
             PanelError.Controls.Add(lblError)
         Else
 
@@ -322,8 +326,7 @@ Public Class _CreateEventsUserRoom
 
             Dim prmDataEvento As New SqlParameter
             prmDataEvento.ParameterName = "@DataEvento"
-            ' If no day was picked, SelectedDate is DateTime.MinValue, and that value is sent as
-            ' short date text.
+            ' A past day and no day (DateTime.MinValue) were refused above.
             prmDataEvento.Value = CalendarioInserimentoData.SelectedDate.ToShortDateString
             prmDataEvento.DbType = DbType.DateTime
             objCommand.Parameters.Add(prmDataEvento)
@@ -368,8 +371,7 @@ Public Class _CreateEventsUserRoom
     End Sub
 
     ''' <summary>
-    ''' The warning leaves the selection in place, and ButtonEvento_Click does not check the date
-    ''' again.
+    ''' The warning leaves the selection in place; ButtonEvento_Click checks the date again.
     ''' </summary>
     Private Sub CalendarioInserimentoData_SelectionChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CalendarioInserimentoData.SelectionChanged
         If CalendarioInserimentoData.SelectedDate < DateTime.Today Then
