@@ -114,7 +114,7 @@ Public Class ListRoomUserRoom
                 .To = "MailingListPubblica@LorleNo.example"
                 .Subject = "Aggiornamenti LorleNo "
                 .BodyFormat = MailFormat.Html
-                .Bcc = Left(Recipients, Len(Recipients) - 1)
+                If Len(Recipients) > 0 Then .Bcc = Left(Recipients, Len(Recipients) - 1)
                 .Body = body
                 .Priority = MailPriority.High
             End With
