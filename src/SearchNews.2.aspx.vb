@@ -132,6 +132,7 @@ Public Class SearchNewsUserRoom
         Catch ex As Exception
             Dim myError As New HandlingError
             myError.ErrorToHandle(ex)
+            Return New DataTable()
         Finally
             myConnection.Close()
         End Try

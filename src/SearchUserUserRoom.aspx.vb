@@ -467,15 +467,16 @@ Public Class SearchUserUserRoom
         Dim objDataAdapter As IDbDataAdapter = New SqlDataAdapter
         objDataAdapter.SelectCommand = cmd
         Dim objDs As New DataSet
-        objDataAdapter.Fill(objDs)
-        ' CountItems is stored as a string.
-        ViewState("CountItems") = objDs.Tables(0).Rows.Count.ToString()
         Try
+            objDataAdapter.Fill(objDs)
+            ' CountItems is stored as a string.
+            ViewState("CountItems") = objDs.Tables(0).Rows.Count.ToString()
             ' Copy returns a table independent of the local DataSet.
             getTheData = objDs.Tables(0).Copy
         Catch ex As Exception
             Dim clsError As New HandlingError
             clsError.ErrorToHandle(ex)
+            getTheData = New DataTable()
         Finally
             db.Close()
         End Try

@@ -219,6 +219,7 @@ Public Class _defaultUserRoom
         Catch ex As Exception
             Dim myErr As HandlingError = New HandlingError
             myErr.ErrorToHandle(ex)
+            Return New DataTable()
         Finally
             theConnection.Close()
         End Try

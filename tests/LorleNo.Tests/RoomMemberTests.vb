@@ -133,6 +133,10 @@ Public Class RoomMemberTests
         Assert.DoesNotContain("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxTitolo", "Secondo" & Tag))
         Assert.DoesNotContain("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxNotizia", "BETA " & Tag))
         Assert.Contains("<div>beta " & Tag & "</div>", browser.Post(browser.Target("Secondo" & Tag, "LinkButtonApri")))
+        ' A search with every box empty, then a click on the list, leaves the member on the page.
+        browser.Post("", Fields("TextBoxNotizia", "", "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
+        browser.Post("__EVENTTARGET=btnFirst")
+        Assert.EndsWith("/User/SearchNews.aspx", browser.Address.AbsolutePath)
     End Sub
 
     <Fact>
@@ -170,6 +174,10 @@ Public Class RoomMemberTests
         Dim browser As Browser = Enter(Plain)
         Assert.DoesNotContain("(" & Member & ")", browser.Search("User/SearchUser.aspx", "TextBoxAzienda", Tag & " Srl"))
         Assert.Contains("(" & Member & ")", browser.Post("__EVENTTARGET=btnNext"))
+        ' A search with every box empty, then a click on the paging, leaves the member on the page.
+        browser.Post("", Fields("TextBoxAzienda", "", "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
+        browser.Post("__EVENTTARGET=btnFirst")
+        Assert.EndsWith("/User/SearchUser.aspx", browser.Address.AbsolutePath)
     End Sub
 
     <Fact>
