@@ -64,10 +64,9 @@ Public Class SearchNewsUserRoom
                 ViewState("ValoreRicerca") = Trim(TextBoxTitolo.Text.ToString)
             End If
             If Not (TextBoxNotizia.Text.ToString = "") Then
-                ' The search value is copied into a varchar(10) variable, so only its first 10
-                ' characters are searched; for "aggiornamento" the text looked for is
-                ' "aggiorname". The collation makes the match case-insensitive.
-                ViewState("QueryString") = "DECLARE @Cerca varchar(10);SET @Cerca = @Valore;SELECT [News].* FROM News WHERE Attiva = 1 AND CHARINDEX( @Cerca, Notizia COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([News].[Stanza] =  @Stanza)"
+                ' The search value is copied into a varchar(8000) variable, so the whole text is
+                ' searched. The collation makes the match case-insensitive.
+                ViewState("QueryString") = "DECLARE @Cerca varchar(8000);SET @Cerca = @Valore;SELECT [News].* FROM News WHERE Attiva = 1 AND CHARINDEX( @Cerca, Notizia COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([News].[Stanza] =  @Stanza)"
                 ViewState("ValoreRicerca") = Trim(TextBoxNotizia.Text.ToString)
             End If
             Dim Comando As IDbCommand = New SqlCommand()

@@ -86,10 +86,10 @@ Public Class SearchUserUserRoom
             End If
 
             If TextBoxAzienda.Text.ToString <> "" Then
-                ' @Cerca is varchar(10), so only the first ten characters of the company text are
-                ' searched. For example, "abcdefghijkl" is searched as "abcdefghij". CHARINDEX
-                ' with a case-insensitive collation matches that text anywhere inside Azienda.
-                ViewState("QueryString") = "DECLARE @Cerca varchar(10);" & _
+                ' @Cerca is varchar(100), the size of Azienda, so the whole company text is
+                ' searched. CHARINDEX with a case-insensitive collation matches that text anywhere
+                ' inside Azienda.
+                ViewState("QueryString") = "DECLARE @Cerca varchar(100);" & _
                "SET @Cerca = @Valore; " & _
                 "SELECT [Utenti].* FROM [Utenti] WHERE CHARINDEX( @Cerca, Azienda COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([Utenti].[Attivo] = 1)  Order By [Utenti].[Username] DESC"
                 ViewState("QueryValue") = Trim(TextBoxAzienda.Text.ToString)

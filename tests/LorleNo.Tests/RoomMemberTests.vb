@@ -127,11 +127,13 @@ Public Class RoomMemberTests
     Public Sub MemberSearchesNewsByAuthorTitleOrTextAndReadsOne()
         AddNews("Primo" & Tag, "alfa " & Tag)
         AddNews("Secondo" & Tag, "beta " & Tag)
+        AddNews("Terzo" & Tag, "beta " & Tag.Substring(0, 5))
         Dim browser As Browser = Enter(Plain)
         Assert.Contains("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxUsrName", Member))
         Assert.Contains("Secondo" & Tag, browser.Html)
         Assert.DoesNotContain("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxTitolo", "Secondo" & Tag))
         Assert.DoesNotContain("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxNotizia", "BETA " & Tag))
+        Assert.DoesNotContain("Terzo" & Tag, browser.Html)
         Assert.Contains("<div>beta " & Tag & "</div>", browser.Post(browser.Target("Secondo" & Tag, "LinkButtonApri")))
         ' A search with every box empty, then a click on the list, leaves the member on the page.
         browser.Post("", Fields("TextBoxNotizia", "", "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
@@ -156,12 +158,14 @@ Public Class RoomMemberTests
 
     <Fact>
     Public Sub MemberSearchesUsersByUsernameSurnameOrCompany()
+        Behind.Execute("INSERT INTO Utenti (Username, Password, Nome, Cognome, Telefono, Cellulare, Azienda, RuoloAzienda, Note) VALUES (@p0, 'pw', 'N', 'C', '', '', @p1, '', '')", "rmg" & Tag & "@prova.example", Tag & " Sas")
         Dim browser As Browser = Enter(Plain)
         Assert.DoesNotContain("(" & Plain & ")", browser.Search("User/SearchUser.aspx", "TextBoxUsrName", Member))
         Assert.Contains("(" & Member & ")", browser.Html)
         Assert.DoesNotContain("(" & Plain & ")", browser.Search("User/SearchUser.aspx", "TextBoxCognome", "Rm" & Tag & "1"))
         Assert.Contains("(" & Member & ")", browser.Search("User/SearchUser.aspx", "TextBoxAzienda", Tag & " Srl"))
         Assert.Contains("(" & Plain & ")", browser.Html)
+        Assert.DoesNotContain("rmg" & Tag, browser.Html)
         Assert.Contains("fa parte delle seguenti Stanze</b><br/>" & Room, browser.Html)
         Assert.DoesNotContain("(" & Member & ")", browser.Post(browser.Target(Member, "LinkButtonChiudi")))
     End Sub
