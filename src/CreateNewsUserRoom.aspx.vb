@@ -285,7 +285,12 @@ Public Class CreateNewsUserRoom
                 Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
             Else
                 Dim img As System.Drawing.Image
-                img = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
+                Try
+                    img = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
+                Catch ex As Exception
+                    Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
+                    Exit Sub
+                End Try
                 If (img.Width > 640 Or img.Height > 480) Then
                     Page.RegisterStartupScript("codice", "<script>alert('L\'immagine ha dimensioni superiori a quelle consentite. Max " & 640 & "x" & 480 & " ');</script>")
                 ElseIf Not HasImageExtension(img, Path.GetFileName(MyFile.PostedFile.FileName).ToString()) Then

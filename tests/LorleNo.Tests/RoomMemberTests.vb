@@ -206,6 +206,8 @@ Public Class RoomMemberTests
         browser.Post("Button2")
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM News WHERE Stanza = @p0 AND LinkImmagine LIKE '%ImmaginiNews%'", Room))
         browser.Get("User/CreateNews.aspx")
+        Assert.Contains("Non hai inserito un\'immagine valida", browser.Post("", news, "MyFile", Tag & ".svg", Text.Encoding.UTF8.GetBytes("<svg xmlns=""http://www.w3.org/2000/svg""/>"), "image/svg+xml"))
+        browser.Get("User/CreateNews.aspx")
         browser.Pick("CheckBox1", "on")
         browser.Post("", news, "MyFile", "", {}, "text/plain")
         Assert.Contains("non è stata inviata alla Mailing List della Stanza " & Room & " perché non contiene Utenti", browser.Post("Button2"))
