@@ -92,8 +92,11 @@ Public Class RoomMemberTests
         Dim nextMonth As DateTime = New DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(1)
         Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Altro', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00'), (NULL, 'Altro', @p0, 'Privato', 'User', @p1, @p3, '10 00', '12 00')",
             "Altrui" & Tag, Room & " altra", DateTime.Today.ToString("yyyy-MM-dd 00:00:00.000"), nextMonth.AddDays(14).ToString("yyyy-MM-dd 00:00:00.000"))
-        browser.Get("User/default.aspx")
+        Dim otherDay As DateTime = If(DateTime.Today.Day = 1, DateTime.Today.AddDays(1), DateTime.Today.AddDays(-1))
+        Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Festa', @p0, 'Pubblico', 'User', @p1, @p2, '10 00', '12 00')", "Festa" & Tag, Room, otherDay.ToString("yyyy-MM-dd 00:00:00.000"))
+        Assert.Contains("Tip('Festa" & Tag & "'", browser.Get("User/default.aspx"))
         Assert.Contains("Tip('Riunione dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Post("__EVENTTARGET=MainMenu1$LinkButtonGenereEvento"))
+        Assert.DoesNotContain("Festa" & Tag, browser.Html)
         browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
         Assert.Contains("Tip('Riunione dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Html)
         Assert.Contains("<td>Riunione</td>", browser.Html)
