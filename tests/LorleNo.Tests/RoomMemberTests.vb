@@ -65,13 +65,19 @@ Public Class RoomMemberTests
         Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza) VALUES (@p0, @p1)", Plain, Room)
         Dim browser As Browser = Enter(Member, "CreateNews.aspx")
         browser.Pick("CheckBox1", "on")
-        browser.Post("Button1", Fields("TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "Corpo" & Tag), "MyFile", Tag & ".gif", Gif, "image/gif")
-        Assert.Contains("src=""http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif""", browser.Html)
+        browser.Post("Button1", Fields("TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "<b>Corpo" & Tag & "</b>"), "MyFile", Tag & ".gif", Gif, "image/gif")
+        Dim image As String = Regex.Match(browser.Html, "src=""http://127.0.0.1:8080/ImmaginiNews/([^""]*" & Tag & ".gif)""").Groups(1).Value
+        ' Another preview of an image with the same name, then cancelled, leaves this one in place.
+        Dim other As Browser = Enter(Member, "CreateNews.aspx")
+        other.Post("Button1", Fields("TextBox1", "Altro" & Tag, "TextBox2", "Sotto", "TextBox3", "Altro"), "MyFile", Tag & ".gif", Gif, "image/gif")
+        other.Post("Button3")
+        Assert.True(IO.File.Exists(SiteFixture.Data & "ImmaginiNews/" & image))
         Assert.Contains("inviata alla Mailing List della Stanza " & Room, browser.Post("Button2"))
-        Assert.Equal(Member & "|" & Room & "|http://127.0.0.1:8080/ImmaginiNews/" & Tag & ".gif|1",
+        Assert.Equal(Member & "|" & Room & "|http://127.0.0.1:8080/ImmaginiNews/" & image & "|1",
             CStr(Behind.Scalar("SELECT Autore || '|' || Stanza || '|' || LinkImmagine || '|' || MailingListStanza FROM News WHERE Titolo = @p0", "Titolo" & Tag)))
         Dim mail As String = IO.Directory.GetFiles(SiteFixture.Data & "Maildir/new").Select(Function(m) IO.File.ReadAllText(m)).Single(Function(m) m.Contains("Corpo" & Tag))
         Assert.Matches("(?m)^X-RcptTo:.*" & Regex.Escape(Plain), mail)
+        Assert.Contains("<b>Corpo" & Tag & "</b>", mail)
         Assert.Contains("Titolo" & Tag, browser.Get("User/default.aspx"))
     End Sub
 
@@ -82,8 +88,20 @@ Public Class RoomMemberTests
         Assert.Contains("L\'Evento è stato fissato", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Riunione", "TextBoxDescrizioneEvento", "Riunione dell'ufficio & " & Tag,
             "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "12")))
         Assert.Equal("Privato|10 30|12 00", CStr(Behind.Scalar("SELECT EventoPubblico || '|' || OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE Stanza = @p0", Room)))
-        browser.Get("User/default.aspx")
+        ' Another room's private events, today and in the next month, stay out of this room's calendar and day list.
+        Dim nextMonth As DateTime = New DateTime(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(1)
+        Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Altro', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00'), (NULL, 'Altro', @p0, 'Privato', 'User', @p1, @p3, '10 00', '12 00')",
+            "Altrui" & Tag, Room & " altra", DateTime.Today.ToString("yyyy-MM-dd 00:00:00.000"), nextMonth.AddDays(14).ToString("yyyy-MM-dd 00:00:00.000"))
+        Dim otherDay As DateTime = If(DateTime.Today.Day = 1, DateTime.Today.AddDays(1), DateTime.Today.AddDays(-1))
+        Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Festa', @p0, 'Pubblico', 'User', @p1, @p2, '10 00', '12 00')", "Festa" & Tag, Room, otherDay.ToString("yyyy-MM-dd 00:00:00.000"))
+        Assert.Contains("Tip('Festa" & Tag & "'", browser.Get("User/default.aspx"))
         Assert.Contains("Tip('Riunione dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Post("__EVENTTARGET=MainMenu1$LinkButtonGenereEvento"))
+        Assert.DoesNotContain("Festa" & Tag, browser.Html)
+        browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
+        Assert.Contains("Tip('Riunione dell&amp;#39;ufficio &amp;amp; " & Tag & "'", browser.Html)
+        Assert.Contains("<td>Riunione</td>", browser.Html)
+        Assert.DoesNotContain("Altrui" & Tag, browser.Html)
+        Assert.DoesNotContain("Altrui" & Tag, browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", "V" & (nextMonth - New DateTime(2000, 1, 1)).Days)))
     End Sub
 
     <Fact>
@@ -112,12 +130,18 @@ Public Class RoomMemberTests
     Public Sub MemberSearchesNewsByAuthorTitleOrTextAndReadsOne()
         AddNews("Primo" & Tag, "alfa " & Tag)
         AddNews("Secondo" & Tag, "beta " & Tag)
+        AddNews("Terzo" & Tag, "beta " & Tag.Substring(0, 5))
         Dim browser As Browser = Enter(Plain)
         Assert.Contains("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxUsrName", Member))
         Assert.Contains("Secondo" & Tag, browser.Html)
         Assert.DoesNotContain("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxTitolo", "Secondo" & Tag))
         Assert.DoesNotContain("Primo" & Tag, browser.Search("User/SearchNews.aspx", "TextBoxNotizia", "BETA " & Tag))
+        Assert.DoesNotContain("Terzo" & Tag, browser.Html)
         Assert.Contains("<div>beta " & Tag & "</div>", browser.Post(browser.Target("Secondo" & Tag, "LinkButtonApri")))
+        ' A search with every box empty, then a click on the list, leaves the member on the page.
+        browser.Post("", Fields("TextBoxNotizia", "", "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
+        browser.Post("__EVENTTARGET=btnFirst")
+        Assert.EndsWith("/User/SearchNews.aspx", browser.Address.AbsolutePath)
     End Sub
 
     <Fact>
@@ -137,12 +161,14 @@ Public Class RoomMemberTests
 
     <Fact>
     Public Sub MemberSearchesUsersByUsernameSurnameOrCompany()
+        Behind.Execute("INSERT INTO Utenti (Username, Password, Nome, Cognome, Telefono, Cellulare, Azienda, RuoloAzienda, Note) VALUES (@p0, 'pw', 'N', 'C', '', '', @p1, '', '')", "rmg" & Tag & "@prova.example", Tag & " Sas")
         Dim browser As Browser = Enter(Plain)
         Assert.DoesNotContain("(" & Plain & ")", browser.Search("User/SearchUser.aspx", "TextBoxUsrName", Member))
         Assert.Contains("(" & Member & ")", browser.Html)
         Assert.DoesNotContain("(" & Plain & ")", browser.Search("User/SearchUser.aspx", "TextBoxCognome", "Rm" & Tag & "1"))
         Assert.Contains("(" & Member & ")", browser.Search("User/SearchUser.aspx", "TextBoxAzienda", Tag & " Srl"))
         Assert.Contains("(" & Plain & ")", browser.Html)
+        Assert.DoesNotContain("rmg" & Tag, browser.Html)
         Assert.Contains("fa parte delle seguenti Stanze</b><br/>" & Room, browser.Html)
         Assert.DoesNotContain("(" & Member & ")", browser.Post(browser.Target(Member, "LinkButtonChiudi")))
     End Sub
@@ -155,6 +181,10 @@ Public Class RoomMemberTests
         Dim browser As Browser = Enter(Plain)
         Assert.DoesNotContain("(" & Member & ")", browser.Search("User/SearchUser.aspx", "TextBoxAzienda", Tag & " Srl"))
         Assert.Contains("(" & Member & ")", browser.Post("__EVENTTARGET=btnNext"))
+        ' A search with every box empty, then a click on the paging, leaves the member on the page.
+        browser.Post("", Fields("TextBoxAzienda", "", "ImageButtonSearch.x", "1", "ImageButtonSearch.y", "1"))
+        browser.Post("__EVENTTARGET=btnFirst")
+        Assert.EndsWith("/User/SearchUser.aspx", browser.Address.AbsolutePath)
     End Sub
 
     <Fact>
@@ -164,10 +194,22 @@ Public Class RoomMemberTests
         Assert.Equal("/default.aspx", stranger.Address.AbsolutePath)
         Dim browser As Browser = Enter(Member, "CreateEvents.aspx")
         Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", Fields("TextBoxEvento", "E", "TextBoxDescrizioneEvento", "D", "DropDownListOraEvento", "15", "DropDownListOraFineEvento", "10")))
+        Dim eventDay As Func(Of Integer, Dictionary(Of String, String)) = Function(days) Fields("__EVENTARGUMENT", (DateTime.Today.AddDays(days) - New DateTime(2000, 1, 1)).Days.ToString())
+        Dim later As Dictionary(Of String, String) = Fields("TextBoxEvento", "E", "TextBoxDescrizioneEvento", "D", "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "10", "DropDownListMinutiFineEvento", "45")
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", eventDay(0))
+        Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", Fields("TextBoxEvento", "E", "TextBoxDescrizioneEvento", "D", "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "10", "DropDownListMinutiFineEvento", "15")))
+        browser.Get("User/CreateEvents.aspx")
+        Assert.Contains("Non puoi fissare un Evento in una data precedente ad oggi", browser.Post("ButtonEvento", later))
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", eventDay(-1))
+        Assert.Contains("Non puoi fissare un Evento in una data precedente ad oggi", browser.Post("ButtonEvento", later))
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE Stanza = @p0", Room))
         Dim news As Dictionary(Of String, String) = Fields("Button1", "x", "TextBox1", "T", "TextBox2", "S", "TextBox3", "N")
         browser.Get("User/CreateNews.aspx")
         Assert.Contains("Non hai inserito un\'immagine valida", browser.Post("", news, "MyFile", Tag & ".gif", Gif, "text/plain"))
+        browser.Post("Button2")
+        Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM News WHERE Stanza = @p0 AND LinkImmagine LIKE '%ImmaginiNews%'", Room))
+        browser.Get("User/CreateNews.aspx")
+        Assert.Contains("Non hai inserito un\'immagine valida", browser.Post("", news, "MyFile", Tag & ".svg", Text.Encoding.UTF8.GetBytes("<svg xmlns=""http://www.w3.org/2000/svg""/>"), "image/svg+xml"))
         browser.Get("User/CreateNews.aspx")
         browser.Pick("CheckBox1", "on")
         browser.Post("", news, "MyFile", "", {}, "text/plain")
