@@ -162,7 +162,7 @@ Public Class DownloadDocumentAdminRoom
                 Response.Clear()
                 Response.ClearHeaders()
                 Response.ClearContent()
-                Response.AddHeader("Content-Disposition", "attachment; filename=" + fileInfo.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray + fileInfo.FullName.Substring(fileInfo.Name.LastIndexOf("."))))
+                Response.AddHeader("Content-Disposition", "attachment; filename=" + fileInfo.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray))
                 Response.AddHeader("Content-Length", fileInfo.Length.ToString())
                 Response.ContentType = "application/octet-stream"
                 Response.WriteFile(fileInfo.FullName)
@@ -175,7 +175,7 @@ Public Class DownloadDocumentAdminRoom
             Dim myError As New HandlingError
             myError.ErrorToHandle(ex)
         Finally
-            Response.End()
+            If System.IO.File.Exists(URLFile) Then Response.End()
         End Try
     End Sub
 
@@ -256,7 +256,7 @@ Public Class DownloadDocumentAdminRoom
     Private Sub InserimentoDocumento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles InserimentoDocumento.Click
         Dim myconnection As IDbConnection = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim strSQL As String
-        strSQL = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) )"
+        strSQL = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento))"
 
         Dim myCommand As IDbCommand = New SqlClient.SqlCommand
         myCommand.CommandText = strSQL
@@ -268,6 +268,11 @@ Public Class DownloadDocumentAdminRoom
         myParam_NomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString)
         myParam_NomeDocumento.DbType = DbType.String
         myCommand.Parameters.Add(myParam_NomeDocumento)
+        Dim myParam_StanzaRelativaAlDocumento As IDataParameter = New SqlClient.SqlParameter
+        myParam_StanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
+        myParam_StanzaRelativaAlDocumento.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
+        myParam_StanzaRelativaAlDocumento.DbType = DbType.String
+        myCommand.Parameters.Add(myParam_StanzaRelativaAlDocumento)
         Dim name As String
         myconnection.Open()
         Dim MyreaderDocumentExist As IDataReader = myCommand.ExecuteReader(CommandBehavior.CloseConnection)
@@ -346,7 +351,7 @@ Public Class DownloadDocumentAdminRoom
     Sub UpdateDatabase(ByVal URLDocumentiAttivi As String, ByVal URLDocumentiArchivio As String)
         Dim myconnection As IDbConnection = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim strSQL As String
-        strSQL = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
+        strSQL = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento)"
 
         Dim myCommand As IDbCommand = New SqlClient.SqlCommand
         myCommand.CommandText = strSQL
@@ -387,6 +392,12 @@ Public Class DownloadDocumentAdminRoom
         myParam_DataModificaInserimento.Value = System.DateTime.Now
         myParam_DataModificaInserimento.DbType = DbType.DateTime
         myCommand.Parameters.Add(myParam_DataModificaInserimento)
+
+        Dim myParam_StanzaRelativaAlDocumento As IDataParameter = New SqlClient.SqlParameter
+        myParam_StanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
+        myParam_StanzaRelativaAlDocumento.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
+        myParam_StanzaRelativaAlDocumento.DbType = DbType.String
+        myCommand.Parameters.Add(myParam_StanzaRelativaAlDocumento)
 
         Dim rowsAffected As Integer = 0
         myconnection.Open()

@@ -224,7 +224,7 @@ Public Class FastDocumentArchiveAdminRoom
                 Response.Clear()
 
                 'la Seguente modifica è stata fatta a causa di alcuni problemi di compatibilità
-                Response.AddHeader("Content-Disposition", "attachment; filename=" & PercorsoAssoluto.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray() & PercorsoAssoluto.FullName.Substring(PercorsoAssoluto.Name.LastIndexOf("."))))
+                Response.AddHeader("Content-Disposition", "attachment; filename=" & PercorsoAssoluto.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
 
                 ' The length comes from the file on disk, so the client knows the full size
                 ' before the body arrives.
@@ -251,7 +251,7 @@ Public Class FastDocumentArchiveAdminRoom
 
         Finally
 
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
 
         End Try
 

@@ -73,92 +73,93 @@ Public Class CreateDocumentAdminRoom
 
     Private Sub ButtonInserimentoDocumento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInserimentoDocumento.Click
         If Not IsNothing(MyFile.PostedFile) Then
+            Dim Estensione As String = LCase(Path.GetExtension(MyFile.PostedFile.FileName.ToString()))
             If Len(MyFile.PostedFile.FileName.ToString()) > 200 Then
                 Page.RegisterStartupScript("codice", "<script>alert('Il nome del File non deve superare i 200 caratteri ');</script>")
 
             ElseIf MyFile.PostedFile.ContentLength > 10485760 Then
                 Page.RegisterStartupScript("codice", "<script>alert('Hai inserito un File di dimensioni superiori a quelle consentite dal sistema.\n Il File non deve superare i 10 megabytes ');</script>")
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/jpeg" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/jpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/pjpeg" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/pjpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/gif" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/gif" And Estensione = ".gif" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/tiff" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-tiff" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/png" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/png" And Estensione = ".png" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/bmp" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/bmp" And Estensione = ".bmp" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-windows-bmp" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-windows-bmp" And Estensione = ".bmp" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/msword" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/msword" And Estensione = ".doc" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/rtf" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/rtf" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rtf" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rtf" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "text/richtext" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "text/richtext" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "text/plain" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "text/plain" And Estensione = ".txt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/excel" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/excel" And Estensione = ".xls" Then
                 'EXCEPTION: Il browser Mozilla Firefox segnala erroneamente questo tipo di file come application/excel
                 'pertanto lo dobbiamo convertire come application/vnd.ms-excel
                 'Anche la estensione non viene incartata correttamente dal browser
                 ViewState("EstensioneFile") = "xls"
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-excel" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-excel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-excel" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-excel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-msexcel" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-msexcel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/mspowerpoint" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/mspowerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/powerpoint" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/powerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-powerpoint" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-powerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-compressed" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-compressed" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-zip-compressed" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-zip-compressed" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "multipart/x-zip" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "multipart/x-zip" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/zip" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/zip" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rar-compressed" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rar-compressed" And Estensione = ".rar" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/pdf" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/pdf" And Estensione = ".pdf" Then
                 InsertFile()
 
             ElseIf Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString = ".pdf" Then
@@ -666,7 +667,7 @@ Public Class CreateDocumentAdminRoom
                     'Qui si fa tale codice in modo che il nome di Download viene sistemato, evitando gli '_' con gli spazi veri
                     FilenameReplaced = Replace(FileRequest.Name.ToString(), "_", " ")
                     Response.Clear()
-                    Response.AddHeader("Content-Disposition", "attachment; filename=" & FileRequest.Name.Replace(" ", "%20").Trim(New String("'!@#$%^&*()_+".ToCharArray()) & FileRequest.FullName.Substring(FileRequest.Name.LastIndexOf("."))))
+                    Response.AddHeader("Content-Disposition", "attachment; filename=" & FileRequest.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
                     Response.AddHeader("Content-Length", FileRequest.Length.ToString)
                     Response.ContentType = "application/octet-stream"
                     Response.WriteFile(FileRequest.FullName)

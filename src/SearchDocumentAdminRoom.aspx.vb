@@ -84,7 +84,7 @@ Public Class SearchDocumentAdminRoom
             End If
 
             If TextBoxNomeDocumento.Text.ToString <> "" Then
-                ViewState("QueryString") = "DECLARE @Cerca varchar(10);SET @Cerca = @TestoCercato;SELECT [Documenti].* FROM [Documenti] WHERE CHARINDEX( @Cerca, NomeDocumentoOriginale COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By  [Documenti].[ID_Documento] DESC"
+                ViewState("QueryString") = "DECLARE @Cerca varchar(200);SET @Cerca = @TestoCercato;SELECT [Documenti].* FROM [Documenti] WHERE CHARINDEX( @Cerca, NomeDocumentoOriginale COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By  [Documenti].[ID_Documento] DESC"
             End If
 
             Dim cmdAll As IDbCommand
@@ -352,7 +352,7 @@ Public Class SearchDocumentAdminRoom
                 Response.ClearHeaders()
                 Response.ClearContent()
 
-                Response.AddHeader("Content-Disposition", "attachment; filename=" & objFile.Name.Replace(" ", "%20").Trim(CChar(New String("'!@#$%^&*()_+".ToCharArray()) & objFile.FullName.Substring(objFile.Name.LastIndexOf(".")))))
+                Response.AddHeader("Content-Disposition", "attachment; filename=" & objFile.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
                 Response.AddHeader("Content-Length", objFile.Length.ToString())
                 Response.ContentType = "application/octet-stream"
                 Response.WriteFile(objFile.FullName)
@@ -490,7 +490,7 @@ Public Class SearchDocumentAdminRoom
         Dim tempo As String
 
         Dim strSql As String
-        strSql = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) )"
+        strSql = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento))"
         cmd = New SqlCommand
         cmd.CommandText = strSql
         cmd.Connection = cn
@@ -501,6 +501,13 @@ Public Class SearchDocumentAdminRoom
         aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         aParameter.DbType = DbType.String
         cmd.Parameters.Add(aParameter)
+
+        Dim aParameterStanza As IDataParameter
+        aParameterStanza = New SqlParameter
+        aParameterStanza.ParameterName = "@StanzaRelativaAlDocumento"
+        aParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
+        aParameterStanza.DbType = DbType.String
+        cmd.Parameters.Add(aParameterStanza)
 
         cn.Open()
         dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
@@ -591,7 +598,7 @@ Public Class SearchDocumentAdminRoom
         cn = New SqlConnection(AppSettings("strConnessione"))
 
         Dim strSql As String
-        strSql = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
+        strSql = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento)"
 
         Dim cmd As IDbCommand
         cmd = New SqlCommand
@@ -639,6 +646,13 @@ Public Class SearchDocumentAdminRoom
         aParameter7.Value = Date.Now
         aParameter7.DbType = DbType.DateTime
         cmd.Parameters.Add(aParameter7)
+
+        Dim aParameterStanza As IDataParameter
+        aParameterStanza = New SqlParameter
+        aParameterStanza.ParameterName = "@StanzaRelativaAlDocumento"
+        aParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
+        aParameterStanza.DbType = DbType.String
+        cmd.Parameters.Add(aParameterStanza)
 
         Dim commandResult As Integer = 0
 
