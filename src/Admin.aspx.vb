@@ -182,7 +182,7 @@ Public Class DownloadDocumentAdminRoom
     'Mostra o nasconde la croce a seconda che il documento corrente sia presente in archivio o meno
     Sub ShowCross(ByVal [sender] As Object, ByVal e As DataGridItemEventArgs)
 
-        If e.Item.ItemType = ListItemType.Item Then
+        If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
             If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), System.Web.UI.WebControls.Label).Text.ToString) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
             Else : CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = True

@@ -422,6 +422,8 @@ Public Class CreateDocumentAdminRoom
             LabelWarningDatagrid.Visible = True
         Else
             LabelWarningDatagrid.Visible = True
+            DataGridDocumentiAttivi.DataSource = DataSet
+            DataGridDocumentiAttivi.DataBind()
             If DataSet.Tables(0).Rows.Count = 1 Then
                 LabelWarningDatagrid.Text = "E' già presente " & DataSet.Tables(0).Rows.Count.ToString & " Documento"
             Else
@@ -682,7 +684,7 @@ Public Class CreateDocumentAdminRoom
             End Try
 
         Finally
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
         End Try
     End Sub
 

@@ -180,19 +180,13 @@ Public Class SearchDocumentAdminRoom
         cn = New SqlConnection(AppSettings("strConnessione"))
 
         Dim mySQL As String
-        mySQL = "SELECT [Documenti].* FROM [Documenti] WHERE ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By [Documenti].[ID_Documento] DESC"
+        mySQL = CStr(ViewState("QueryString"))
 
         Dim cmdAll As IDbCommand
         cmdAll = New SqlCommand
         cmdAll.CommandText = mySQL
         cmdAll.Connection = cn
-
-        Dim aParameter As IDataParameter
-        aParameter = New SqlParameter
-        aParameter.ParameterName = "@StanzaRelativaAlDocumento"
-        aParameter.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
-        aParameter.DbType = DbType.String
-        cmdAll.Parameters.Add(aParameter)
+        AggiungiParametriRicerca(cmdAll)
 
         Dim adapter As IDbDataAdapter
         adapter = New SqlDataAdapter
@@ -367,14 +361,14 @@ Public Class SearchDocumentAdminRoom
             ErrHandling.ErrorToHandle(ex)
 
         Finally
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
         End Try
 
 
     End Sub
 
     Public Sub ShowCross(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
-        If e.Item.ItemType = ListItemType.Item Then
+        If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
             If CountRecordsArchiviedDocuments(CType(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString(), String)) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
             Else

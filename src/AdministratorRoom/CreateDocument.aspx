@@ -24,6 +24,21 @@
       <tr><td></td><td><asp:Button ID="ButtonInserimentoDocumento" runat="server" Text="Inserisci il Documento" /></td></tr>
     </table>
   </ajax:AjaxPanel>
+  <asp:DataGrid ID="DataGridDocumentiAttivi" runat="server" AutoGenerateColumns="False">
+    <Columns>
+      <asp:TemplateColumn HeaderText="Documento">
+        <ItemTemplate>
+          <asp:Image ID="ImageTipo" runat="server" ImageUrl='<%# ControllaTipoFile(Eval("EstensioneFileDocumento").ToString()) %>' ToolTip='<%# InformazioniTipoFile(Eval("EstensioneFileDocumento").ToString()) %>' />
+          <span><%# Server.HtmlEncode(Eval("NomeDocumento").ToString()) %></span><%# Server.HtmlEncode(Eval("EstensioneFileDocumento").ToString()) %>
+        </ItemTemplate>
+      </asp:TemplateColumn>
+      <asp:TemplateColumn>
+        <ItemTemplate>
+          <asp:LinkButton ID="LinkButtonScarica" runat="server" Text="Scarica" OnCommand="CommandBtn_Click" CommandArgument='<%# Eval("ID_Documento") %>' CausesValidation="False" />
+        </ItemTemplate>
+      </asp:TemplateColumn>
+    </Columns>
+  </asp:DataGrid>
   <p><asp:HyperLink ID="HyperLink1" runat="server" NavigateUrl="DownloadDocument.aspx" Text="Vai ai Documenti della Stanza" /></p>
 </td></tr></table>
 <uc:footer ID="footer1" runat="server" />

@@ -59,9 +59,16 @@ Public Class RoomAdministratorTests
         Dim name As String = "Relazione" & Tag, browser As Browser = Enter("CreateDocument.aspx")
         Assert.Contains("Il Documento " & name & ".pdf è stato inserito", Upload(browser, name & ".pdf", "ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "Prima"))
         browser.Get(Area & "CreateDocument.aspx")
+        ' The upload page lists the room's documents; each download keeps the file's own name.
+        Assert.Equal(name & ".pdf|Prima", browser.Post(browser.Target(">" & name & "<", "LinkButtonScarica")))
+        Assert.Equal("attachment; filename=" & name & ".pdf", browser.Reply.Content.Headers.ContentDisposition.ToString())
+        browser.Get(Area & "CreateDocument.aspx")
         Upload(browser, "Verbale" & Tag & ".zip", "ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "Altro")
         browser.Get(Area & "DownloadDocument.aspx")
+        ' The document of the second (alternating) row has a single version: no link to the archive.
+        Assert.Equal("__EVENTTARGET=", browser.Target(">" & name & "<", "LinkButton2"))
         Assert.Equal(name & ".pdf|Prima", browser.Post(browser.Target(">" & name & "<", "LinkButtonScarica")))
+        Assert.Equal("attachment; filename=" & name & ".pdf", browser.Reply.Content.Headers.ContentDisposition.ToString())
         browser.Get(Area & "DownloadDocument.aspx")
         browser.Post(browser.Target(">" & name & "<", "LinkButtonVersione"))
         Assert.Contains("Il Documento modificato è stato inserito", Upload(browser, name & ".pdf", "InserimentoDocumento", "x", "TextBoxNote", "Seconda"))
@@ -70,10 +77,43 @@ Public Class RoomAdministratorTests
         Assert.Contains("Versione 2 " & name, html)
         Assert.Equal("Seconda", Value("SELECT NoteDocumento FROM Documenti WHERE NomeDocumento = @p0", name))
         Assert.Equal(name & ".pdf|Prima", browser.Post(browser.Target("Versione 1 " & name, "LinkButtonScarica")))
+        Assert.Equal("attachment; filename=Versione%201%20" & name & ".pdf", browser.Reply.Content.Headers.ContentDisposition.ToString())
+        ' A new version saved under a name without extension downloads from every page, under that name.
+        browser.Get(Area & "DownloadDocument.aspx")
+        browser.Post(browser.Target(">" & name & "<", "LinkButtonVersione"))
+        Upload(browser, name, "InserimentoDocumento", "x", "TextBoxNote", "Terza")
+        For Each page As String In {"DownloadDocument.aspx", "CreateDocument.aspx", "SearchDocument.aspx", "FastDocumentArchive.aspx"}
+            If page = "SearchDocument.aspx" Then browser.Search(Area & page, "TextBoxUsrName", Capo) Else browser.Get(Area & page)
+            Dim shown As String = If(page = "FastDocumentArchive.aspx", "Versione 3 ", "") & name
+            Assert.Equal(name & "|Terza", browser.Post(browser.Target(If(shown = name, ">" & name & "<", shown), "LinkButtonScarica")))
+            Assert.Equal("attachment; filename=" & shown.Replace(" ", "%20"), browser.Reply.Content.Headers.ContentDisposition.ToString())
+        Next
         Assert.Contains(">" & name & "<", browser.Search(Area & "SearchDocument.aspx", "TextBoxUsrName", Capo))
         html = browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", "Verbale" & Tag)
         Assert.DoesNotContain(">" & name & "<", html)
         Assert.Contains(">Verbale" & Tag & "<", html)
+        ' The whole name is searched, not its first ten characters.
+        Assert.Contains("La ricerca non ha prodotto risultato", browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", "Verbale" & Tag & "bis"))
+        ' Files gone from the disk: each download page says so instead of coming back blank.
+        Behind.Execute("UPDATE Documenti SET URLDocumentiAttiviLorleNo = URLDocumentiAttiviLorleNo || '.perso' WHERE NomeDocumento = @p0", name)
+        Behind.Execute("UPDATE ArchivioDocumenti SET URLArchivioDocumentiLorleNo = URLArchivioDocumentiLorleNo || '.perso' WHERE NomeDocumentoOriginale = @p0", name)
+        For Each page As String In {"DownloadDocument.aspx", "CreateDocument.aspx"}
+            browser.Get(Area & page)
+            Assert.Contains("alert('Il File non è presente')", browser.Post(browser.Target(">" & name & "<", "LinkButtonScarica")))
+        Next
+        browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", name)
+        Assert.Contains("alert('Il File non è presente')", browser.Post(browser.Target(">" & name & "<", "LinkButtonScarica")))
+        browser.Get(Area & "FastDocumentArchive.aspx")
+        Assert.Contains("alert('Il File non è presente')", browser.Post(browser.Target("Versione 1 " & name, "LinkButtonScarica")))
+        ' A search of many documents pages within its own results.
+        For i As Integer = 0 To 10
+            Behind.Execute("INSERT INTO Documenti (NomeDocumento, NomeDocumentoOriginale, EstensioneFileDocumento, StanzaRelativaAlDocumento, UsernameCreatoreDocumento, DataCreazione) VALUES (@p0, @p0, '.txt', @p1, @p2, '2026-01-01')", "Foglio" & Tag & "n" & i, Room, Capo)
+        Next
+        html = browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", "Foglio" & Tag)
+        Assert.DoesNotContain(">Foglio" & Tag & "n0<", html)
+        html = browser.Post("__EVENTTARGET=" & Regex.Match(html, "__doPostBack\(&#39;([^&]*)&#39;,&#39;&#39;\)[^>]*>&gt;</a>").Groups(1).Value)
+        Assert.Contains(">Foglio" & Tag & "n0<", html)
+        Assert.DoesNotContain(">Verbale" & Tag & "<", html)
     End Sub
 
     <Fact>
@@ -160,11 +200,22 @@ Public Class RoomAdministratorTests
         Assert.Equal("/default.aspx", outsider.Address.AbsolutePath)
         Dim name As String = "Piano" & Tag, browser As Browser = Enter("CreateDocument.aspx")
         Assert.Contains("non è supportato", Upload(browser, name & ".exe", "ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "x"))
+        ' The type the browser declares counts only with a name of that type.
+        Assert.Contains("non è supportato", browser.Post("", Fields("ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "x"), "MyFile", name & ".htm", Text.Encoding.UTF8.GetBytes("<p>x</p>"), "text/plain"))
         Assert.Equal("0", Value("SELECT COUNT(*) FROM Documenti WHERE NomeDocumento = @p0", name))
         Upload(browser, name & ".pdf", "ButtonInserimentoDocumento", "x", "TextBoxNoteDocumento", "x")
         browser.Get(Area & "DownloadDocument.aspx")
         browser.Post(browser.Target(">" & name & "<", "LinkButtonVersione"))
         Assert.Contains("Hai modificato il nome del Documento", Upload(browser, "Altro" & Tag & ".pdf", "InserimentoDocumento", "x", "TextBoxNote", "x"))
+        ' The name of another room's document is refused too, from either page, and that document stays as it was.
+        Behind.Execute("INSERT INTO Documenti (NomeDocumento, NomeDocumentoOriginale, EstensioneFileDocumento, NoteDocumento, StanzaRelativaAlDocumento, UsernameCreatoreDocumento, DataCreazione) VALUES (@p0, @p0, '.pdf', 'Loro', @p1, @p2, '2026-01-01')", "Loro" & Tag, "Altra " & Tag, Carla)
+        browser.Get(Area & "DownloadDocument.aspx")
+        browser.Post(browser.Target(">" & name & "<", "LinkButtonVersione"))
+        Assert.Contains("Hai modificato il nome del Documento", Upload(browser, "Loro" & Tag & ".pdf", "InserimentoDocumento", "x", "TextBoxNote", "x"))
+        browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", name)
+        browser.Post(browser.Target(">" & name & "<", "LinkButtonVersione"))
+        Assert.Contains("Hai modificato il nome del Documento", Upload(browser, "Loro" & Tag & ".pdf", "InserimentoDocumento", "x", "TextBoxNote", "x"))
+        Assert.Equal("Loro", Value("SELECT NoteDocumento FROM Documenti WHERE NomeDocumento = @p0", "Loro" & Tag))
         Assert.Equal("1", Value("SELECT COUNT(*) FROM ArchivioDocumenti WHERE NomeDocumentoOriginale = @p0", name))
         Assert.Contains("La ricerca non ha prodotto risultato", browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", "Nessuno"))
     End Sub
