@@ -383,7 +383,7 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_UsernameRevisore As IDataParameter = New SqlClient.SqlParameter
         myParam_UsernameRevisore.ParameterName = "@UsernameUltimoRevisore"
-        myParam_UsernameRevisore.Value = Context.Request.UserHostAddress.ToString
+        myParam_UsernameRevisore.Value = Me.User.Identity.Name.ToString
         myParam_UsernameRevisore.DbType = DbType.String
         myCommand.Parameters.Add(myParam_UsernameRevisore)
 

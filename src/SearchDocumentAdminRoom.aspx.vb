@@ -630,7 +630,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter5 As IDataParameter
         aParameter5 = New SqlParameter
         aParameter5.ParameterName = "@UsernameUltimoRevisore"
-        aParameter5.Value = Context.Request.UserHostAddress.ToString
+        aParameter5.Value = CType(User.Identity.Name.ToString, String)
         aParameter5.DbType = DbType.String
         cmd.Parameters.Add(aParameter5)
 

@@ -76,12 +76,14 @@ Public Class RoomAdministratorTests
         Dim html As String = browser.Post(browser.Target(">" & name & "<", "LinkButton2"))
         Assert.Contains("Versione 2 " & name, html)
         Assert.Equal("Seconda", Value("SELECT NoteDocumento FROM Documenti WHERE NomeDocumento = @p0", name))
+        Assert.Equal(Capo, Value("SELECT UsernameUltimoRevisore FROM Documenti WHERE NomeDocumento = @p0", name))
         Assert.Equal(name & ".pdf|Prima", browser.Post(browser.Target("Versione 1 " & name, "LinkButtonScarica")))
         Assert.Equal("attachment; filename=Versione%201%20" & name & ".pdf", browser.Reply.Content.Headers.ContentDisposition.ToString())
-        ' A new version saved under a name without extension downloads from every page, under that name.
-        browser.Get(Area & "DownloadDocument.aspx")
+        ' A new version saved under a name without extension, from the search page, downloads from every page, under that name.
+        browser.Search(Area & "SearchDocument.aspx", "TextBoxUsrName", Capo)
         browser.Post(browser.Target(">" & name & "<", "LinkButtonVersione"))
-        Upload(browser, name, "InserimentoDocumento", "x", "TextBoxNote", "Terza")
+        Assert.Contains("Il Documento modificato è stato inserito", Upload(browser, name, "InserimentoDocumento", "x", "TextBoxNote", "Terza"))
+        Assert.Equal(Capo, Value("SELECT UsernameUltimoRevisore FROM Documenti WHERE NomeDocumento = @p0", name))
         For Each page As String In {"DownloadDocument.aspx", "CreateDocument.aspx", "SearchDocument.aspx", "FastDocumentArchive.aspx"}
             If page = "SearchDocument.aspx" Then browser.Search(Area & page, "TextBoxUsrName", Capo) Else browser.Get(Area & page)
             Dim shown As String = If(page = "FastDocumentArchive.aspx", "Versione 3 ", "") & name
