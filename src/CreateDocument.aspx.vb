@@ -810,7 +810,7 @@ Public Class Document
             End Try
 
         Finally
-            Response.End()
+            If System.IO.File.Exists(URLFile) Then Response.End()
 
 
         End Try

@@ -149,6 +149,10 @@ Public Class AdminNewsEventsDocumentsTests
         Dim download = Regex.Match(html, "__doPostBack\(&#39;([^&]*LinkButtonScarica)&#39;[^>]*>Secondo" & Tag & "<").Groups(1).Value
         Assert.Equal("Secondo", browser.Post("__EVENTTARGET=" & download))
         Assert.Equal("attachment; filename=Secondo" & Tag & ".txt", browser.Reply.Content.Headers.GetValues("Content-Disposition").Single())
+        ' A document whose file is gone from the disk is said to be missing.
+        IO.File.Delete(SiteFixture.Data & "DocumentiAttivi/Secondo" & Tag & ".txt")
+        browser.Get("AdministratorApplication/CreateDocument.aspx")
+        Assert.Contains("alert('Il File non è presente')", browser.Post("__EVENTTARGET=" & download))
     End Sub
 
     <Fact>
