@@ -86,63 +86,64 @@ Public Class CreateDocumentUserRoom
                 Exit Sub
             End If
             '-------------------------------------------------------------------------------------------------------------
-            ' Se il tipo di File corrisponde a tipi riconosciuti dal sistema procede all'inserimento
-            If MyFile.PostedFile.ContentType.ToString = "image/jpeg" Then ' Tipo Jpeg
+            ' Se il tipo di File e l'estensione del suo nome corrispondono a tipi riconosciuti dal sistema procede all'inserimento
+            Dim Estensione As String = LCase(Path.GetExtension(MyFile.PostedFile.FileName.ToString))
+            If MyFile.PostedFile.ContentType.ToString = "image/jpeg" AndAlso (Estensione = ".jpg" OrElse Estensione = ".jpeg") Then ' Tipo Jpeg
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/pjpeg" Then ' Tipo Pjpeg
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/pjpeg" AndAlso (Estensione = ".jpg" OrElse Estensione = ".jpeg") Then ' Tipo Pjpeg
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/gif" Then ' Tipo Gif
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/gif" AndAlso Estensione = ".gif" Then ' Tipo Gif
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/tiff" Then ' Tipo Tiff
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/tiff" AndAlso (Estensione = ".tif" OrElse Estensione = ".tiff") Then ' Tipo Tiff
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-tiff" Then ' Tipo X-Tiff
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-tiff" AndAlso (Estensione = ".tif" OrElse Estensione = ".tiff") Then ' Tipo X-Tiff
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/png" Then ' Tipo Png
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/png" AndAlso Estensione = ".png" Then ' Tipo Png
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/bmp" Then ' Tipo Bmp
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/bmp" AndAlso Estensione = ".bmp" Then ' Tipo Bmp
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-windows-bmp" Then ' Tipo Bmp
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-windows-bmp" AndAlso Estensione = ".bmp" Then ' Tipo Bmp
                 InsertFile()
                 ' Fine Tipi Immagine
                 '-------------------------------------------------------------------------------------------------------- 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/msword" Then ' Tipo Doc
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/msword" AndAlso Estensione = ".doc" Then ' Tipo Doc
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/rtf" Then ' Tipo Rtf
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/rtf" AndAlso Estensione = ".rtf" Then ' Tipo Rtf
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rtf" Then ' Tipo rtf
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rtf" AndAlso Estensione = ".rtf" Then ' Tipo rtf
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "text/richtext" Then ' Tipo Rtx
+            ElseIf MyFile.PostedFile.ContentType.ToString = "text/richtext" AndAlso (Estensione = ".rtx" OrElse Estensione = ".rtf") Then ' Tipo Rtx
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "text/plain" Then ' Tipo Txt
+            ElseIf MyFile.PostedFile.ContentType.ToString = "text/plain" AndAlso Estensione = ".txt" Then ' Tipo Txt
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/excel" Then ' Tipo Xls
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/excel" AndAlso Estensione = ".xls" Then ' Tipo Xls
                 Me.ViewState("EstensioneFile") = "xls" ' Notazione univoca
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-excel" Then ' Tipo Xls
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-excel" AndAlso Estensione = ".xls" Then ' Tipo Xls
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-excel" Then ' Tipo Xls
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-excel" AndAlso Estensione = ".xls" Then ' Tipo Xls
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-msexcel" Then ' Tipo Xls
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-msexcel" AndAlso Estensione = ".xls" Then ' Tipo Xls
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/mspowerpoint" Then ' Tipo Ppt
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/mspowerpoint" AndAlso Estensione = ".ppt" Then ' Tipo Ppt
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/powerpoint" Then ' Tipo Ppt
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/powerpoint" AndAlso Estensione = ".ppt" Then ' Tipo Ppt
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-powerpoint" Then ' Tipo PPT
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-powerpoint" AndAlso Estensione = ".ppt" Then ' Tipo PPT
                 InsertFile()
                 ' Fine Documenti di Testo
                 '--------------------------------------------------------------------------------------------------------------
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-compressed" Then ' Tipo Compresso
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-compressed" AndAlso (Estensione = ".zip" OrElse Estensione = ".rar") Then ' Tipo Compresso
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-zip-compressed" Then ' Tipo Zip 
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-zip-compressed" AndAlso Estensione = ".zip" Then ' Tipo Zip 
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "multipart/x-zip" Then ' Tipo Zip 
+            ElseIf MyFile.PostedFile.ContentType.ToString = "multipart/x-zip" AndAlso Estensione = ".zip" Then ' Tipo Zip 
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/zip" Then ' Tipo Zip 
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/zip" AndAlso Estensione = ".zip" Then ' Tipo Zip 
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rar-compressed" Then ' Tipo Rar
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rar-compressed" AndAlso Estensione = ".rar" Then ' Tipo Rar
                 InsertFile()
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/pdf" Then ' Tipo Pdf
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/pdf" AndAlso Estensione = ".pdf" Then ' Tipo Pdf
                 InsertFile()
             ElseIf Path.GetExtension(MyFile.PostedFile.FileName.ToString).ToString = ".pdf" Then ' Tipo Pdf
                 InsertFile()
@@ -591,7 +592,7 @@ Public Class CreateDocumentUserRoom
             ButtonInserimentoDocumento.Enabled = True
             ButtonInserimentoDocumento.Text = "Inserimento effettuato"
             ' Visualizza il messaggio per comunicare all'utente l'avvenuto inserimento
-            Page.RegisterStartupScript("codice", "<script>alert('Il Documento " + Path.GetFileName(MyFile.PostedFile.FileName.ToString) + " è stato inserito');top.location.href = ""CreateDocument.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('Il Documento " + HttpUtility.JavaScriptStringEncode(Path.GetFileName(MyFile.PostedFile.FileName.ToString)) + " è stato inserito');top.location.href = ""CreateDocument.aspx"";</script>")
         Catch ExceptionObject As Exception
             ' Chiama la classe che si occupa della gestione degli errori
             Dim HandleError As New HandlingError
@@ -668,7 +669,7 @@ Public Class CreateDocumentUserRoom
                 strFileDisplayNameCorrect = Replace(MyFileInfo.Name.ToString, "_", " ")
                 Response.Clear()
                 '*************************************
-                Response.AddHeader("Content-Disposition", "attachment; filename=" & MyFileInfo.Name.Replace(" ", "%20").Trim(New [Char]() {(New [String]("'!@#$%^&*()_+".ToCharArray()) & MyFileInfo.FullName.Substring(MyFileInfo.Name.LastIndexOf(".")))}))
+                Response.AddHeader("Content-Disposition", "attachment; filename=" & MyFileInfo.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
                 Response.AddHeader("Content-Length", MyFileInfo.Length.ToString())
                 Response.ContentType = "application/octet-stream"
                 '************************************* 
@@ -681,7 +682,7 @@ Public Class CreateDocumentUserRoom
             Dim HandleError As New HandlingError
             HandleError.ErrorToHandle(ExceptionObject)
         Finally
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
         End Try
         '************************************************** 
 

@@ -317,7 +317,7 @@ Public Class DownloadDocumentUserRoom
                     PulisciTitoloDocumento = PulisciTitoloDocumento.Replace(" ", "%20")
 
 
-                    Response.AddHeader("Content-Disposition", "attachment; filename=" & PulisciTitoloDocumento.Trim("'!@#$%^&*()_+".ToCharArray() + SelectedFile.FullName.Substring(SelectedFile.Name.LastIndexOf("."))))
+                    Response.AddHeader("Content-Disposition", "attachment; filename=" & PulisciTitoloDocumento.Trim("'!@#$%^&*()_+".ToCharArray()))
                     Response.AddHeader("Content-Length", SelectedFile.Length.ToString())
                     Response.ContentType = "application/octet-stream"
                     Response.WriteFile(SelectedFile.FullName)
@@ -336,7 +336,7 @@ Public Class DownloadDocumentUserRoom
             End Try
 
         Finally
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
         End Try
 
     End Sub
@@ -481,7 +481,7 @@ Public Class DownloadDocumentUserRoom
 
         'PREPARO IL COMANDO DI SELECT IN MONIERA DARE IN OUTPUT IL NOME DEL DOCUMENTO CON MODIFICATO O IL TITOLO
 
-        Dim sql As String = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) )"
+        Dim sql As String = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento))"
 
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         'SELEZIONO SOLO IL NOME DEL DOCUMENTO ORIGINALE
@@ -495,6 +495,7 @@ Public Class DownloadDocumentUserRoom
         objParameterNomeDocumversoIlDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         objParameterNomeDocumversoIlDocumento.DbType = DbType.String
         objAdoCommand.Parameters.Add(objParameterNomeDocumversoIlDocumento)
+        objAdoCommand.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
 
 
         myConnection.Open()
@@ -631,7 +632,7 @@ End Sub
         'INSERIMENTO DELLE INFORMAZIONI RELATIVE AL FILE DI UPLOAD NEL DATABASE IN MOMENTI DISTINTI 
 
         ' INSERIMENTO DEI VALORI DI UPDATE NELLA PRIMA PARTE DELL'UPLOAD DEI FILES
-        Dim sql As String = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
+        Dim sql As String = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento)"
 
         'INITIALIZE AD CONNECTION
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -648,6 +649,7 @@ End Sub
         objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         objParameterNomeDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterNomeDocumento)
+        MyCmd.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
 
 
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
@@ -761,7 +763,7 @@ End Sub
         'StanzaRelativaAlDocumento 
         objParameterStanzaRelativaAlDocumento = New SqlParameter
         objParameterStanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
-        objParameterStanzaRelativaAlDocumento.Value = Me.ViewState("StanzaRelativaAlDocumento")
+        objParameterStanzaRelativaAlDocumento.Value = Convert.ToString(Session("NomeStanzaUserRoom"))
         objParameterStanzaRelativaAlDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterStanzaRelativaAlDocumento)
 

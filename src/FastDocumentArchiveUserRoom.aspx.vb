@@ -196,7 +196,7 @@ Public Class FastDocumentArchiveUserRoom
                 Response.Clear()
                 ' Sending the file as an attachment makes the browser offer a download instead of
                 ' opening it in the page. Spaces in the name are sent as %20.
-                Response.AddHeader("Content-Disposition", "attachment; filename=" & AllDownload.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray + AllDownload.FullName.Substring(AllDownload.Name.LastIndexOf("."))))
+                Response.AddHeader("Content-Disposition", "attachment; filename=" & AllDownload.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray))
                 ' Content-Length must be the byte size on disk, or the client may cut the download
                 ' short or wait for more data.
                 Response.AddHeader("Content-Length", AllDownload.Length.ToString())
@@ -213,7 +213,7 @@ Public Class FastDocumentArchiveUserRoom
             Dim err As New HandlingError
             err.ErrorToHandle(ex)
         Finally
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
         End Try
     End Sub
 

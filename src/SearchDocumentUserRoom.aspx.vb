@@ -80,7 +80,7 @@ Public Class SearchDocumentUserRoom
             End If
             If TextBoxNomeDocumento.Text.ToString <> "" Then
                 ViewState.Item("ParametroRicerca") = Trim(TextBoxNomeDocumento.Text.ToString)
-                ViewState.Item("QueryString") = "DECLARE @Cerca varchar(10);" & _
+                ViewState.Item("QueryString") = "DECLARE @Cerca varchar(200);" & _
                 "SET @Cerca = @ParametroRicerca;" & _
                            "SELECT [Documenti].* FROM [Documenti] WHERE " & _
                      "CHARINDEX( @Cerca, NomeDocumentoOriginale COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 " & _
@@ -327,7 +327,7 @@ Public Class SearchDocumentUserRoom
                 Response.ClearHeaders()
                 Response.ClearContent()
 
-                Response.AddHeader("Content-Disposition", "attachment; filename=" & fi.Name.Replace(" ", "%20").Trim(CChar(New String("'!@#$%^&*()_+".ToCharArray) + fi.FullName.Substring(fi.Name.LastIndexOf("."))))) ' Aggiunge un header: con tutte queste istruzioni
+                Response.AddHeader("Content-Disposition", "attachment; filename=" & fi.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray)) ' Aggiunge un header: con tutte queste istruzioni
                 Response.AddHeader("Content-Length", fi.Length.ToString)
 
                 Response.ContentType = "application/octet-stream"
@@ -443,7 +443,7 @@ Public Class SearchDocumentUserRoom
         Dim Output As IDataReader
         Dim CollectSQLParametric1 As IDataParameter ' Creo il primo parametro per fare la WhereClause
         Dim QueryString As String = _
-        "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) )"
+        "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento))"
         Dim NomeDocumento As String ' Dichiara questa variabile.....
         'Definisco il commandObject di tipo comando
         objComando = New SqlCommand
@@ -455,6 +455,7 @@ Public Class SearchDocumentUserRoom
         CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         CollectSQLParametric1.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParametric1)
+        AggiungiParametroStanza(objComando)
         '**********************************************
         'Riempie il loop sull'oggetto di input e receiver
         '**********************************************
@@ -546,7 +547,7 @@ Public Class SearchDocumentUserRoom
              "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, " & _
              "[URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, " & _
              "[URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, " & _
-             "[UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
+             "[UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento)"
         'Crea la Connessione
         objComando = New SqlCommand
         objComando.CommandText = QueryString
@@ -557,6 +558,7 @@ Public Class SearchDocumentUserRoom
         CollectSQLParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         CollectSQLParameterNomeDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterNomeDocumento)
+        AggiungiParametroStanza(objComando)
 
         CollectSQLParameterNoteDocumento = New SqlParameter
         CollectSQLParameterNoteDocumento.ParameterName = "@NoteDocumento"
@@ -650,7 +652,7 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParameterStanzaRelativaAlDocumento = New SqlParameter
         CollectSQLParameterStanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
-        CollectSQLParameterStanzaRelativaAlDocumento.Value() = ViewState("StanzaRelativaAlDocumento")
+        CollectSQLParameterStanzaRelativaAlDocumento.Value() = Convert.ToString(Session("NomeStanzaUserRoom"))
         CollectSQLParameterStanzaRelativaAlDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterStanzaRelativaAlDocumento)
 
