@@ -427,6 +427,8 @@ Public Class CreateDocumentUserRoom
             Exit Sub
         Else
             LabelWarningDatagrid.Visible = True
+            DataGridDocumentiAttivi.DataSource = MyDataSet
+            DataGridDocumentiAttivi.DataBind()
             If MyDataSet.Tables(0).Rows.Count = 1 Then
                 LabelWarningDatagrid.Text = "E' già presente " & MyDataSet.Tables(0).Rows.Count.ToString & " Documento"
             Else

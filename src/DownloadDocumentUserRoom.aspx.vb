@@ -448,7 +448,7 @@ Public Class DownloadDocumentUserRoom
 
             Dim MyRow As DataRow = ds.Tables(0).Rows(0)
 
-            TextBoxNote.Text = MyRow("NoteDocumento").ToString()
+            TextBoxNote.Text = Server.HtmlDecode(MyRow("NoteDocumento").ToString())
 
 
             PanelInserimentoDocumenti.Visible = True

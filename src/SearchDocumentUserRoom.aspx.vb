@@ -159,11 +159,10 @@ Public Class SearchDocumentUserRoom
     '*****************************************************************************
     'Nome Sub: PopulateDatagridDocumentiAttiviPaging
     'Descrizione: Effettua la query all'interno della tabella documenti 
-    'selezionando i documenti della stanza corrente, 
-    'per il DataBinding con Paging
+    'selezionando tutti i documenti della stanza corrente
+    '(il paging, MyDataGrid_Page, rilega la ricerca con PopulateDatagridDocumentiAttivi)
     'INPUT: Nessuno
-    'OUTPUT: DtsDati valore pubblico che passa il valore alla subroutine 
-    'MyDataGrid_Page 
+    'OUTPUT: DtsDati
     '***************************************************************************** 
     Public Function PopulateDatagridDocumentiAttiviPaging() As DataSet
         Dim strSQL As String = "SELECT [Documenti].* " & _
@@ -342,7 +341,7 @@ Public Class SearchDocumentUserRoom
             Dim errore As New HandlingError
             errore.ErrorToHandle(ex)
         Finally
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
         End Try
     End Sub
     'Rimpiazza un bottone da Attivo a Disattivo in base alla presenza di record archiviati
@@ -420,7 +419,7 @@ Public Class SearchDocumentUserRoom
 
             Dim DaRighe As DataRow
             DaRighe = DtsDati.Tables(0).Rows(0)
-            TextBoxNote.Text = DaRighe("NoteDocumento").ToString
+            TextBoxNote.Text = Server.HtmlDecode(DaRighe("NoteDocumento").ToString)
             PanelInserimentoDocumenti.Visible = True
             DataGridDocumentiAttivi.Visible = False
         Catch ex As Exception
@@ -715,8 +714,7 @@ Public Class SearchDocumentUserRoom
 
     Public Sub BindGrid()
         ' Bind Grid with added paging information
-        DataGridDocumentiAttivi.DataSource = PopulateDatagridDocumentiAttiviPaging()
-        DataGridDocumentiAttivi.DataBind()
+        PopulateDatagridDocumentiAttivi()
     End Sub
 
     Private Sub ImageButton1_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton1.Click

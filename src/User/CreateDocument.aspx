@@ -25,7 +25,16 @@
   <ajax:AjaxPanel ID="AjaxPanel1" runat="server">
     <p><asp:Label ID="LabelWarningDatagrid" runat="server" Visible="False" Text="Non sono ancora presenti Documenti nella Stanza" />
     <asp:HyperLink ID="HyperLink1" runat="server" NavigateUrl="DownloadDocument.aspx" Text="Vai ai Documenti della Stanza" /></p>
-    <asp:DataGrid ID="DataGridDocumentiAttivi" runat="server" Visible="False" />
+    <asp:DataGrid ID="DataGridDocumentiAttivi" runat="server" AutoGenerateColumns="False">
+      <Columns>
+        <asp:TemplateColumn HeaderText="Documento">
+          <ItemTemplate>
+            <asp:Image ID="ImageTipo" runat="server" ImageUrl='<%# ControllaTipoFile(Eval("EstensioneFileDocumento").ToString()) %>' ToolTip='<%# InformazioniTipoFile(Eval("EstensioneFileDocumento").ToString()) %>' />
+            <asp:LinkButton ID="LinkButtonScarica" runat="server" Text='<%# Eval("NomeDocumento") %>' OnCommand="CommandBtn_Click" CommandArgument='<%# Eval("ID_Documento") %>' CausesValidation="False" />
+          </ItemTemplate>
+        </asp:TemplateColumn>
+      </Columns>
+    </asp:DataGrid>
   </ajax:AjaxPanel>
 </td></tr></table>
 <uc:footer ID="footer1" runat="server" />
