@@ -681,7 +681,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterUsernameUltimoRevisore = New SqlParameter
         objParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        objParameterUsernameUltimoRevisore.Value = Context.Request.UserHostAddress.ToString()
+        objParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name.ToString()
         objParameterUsernameUltimoRevisore.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterUsernameUltimoRevisore)
 

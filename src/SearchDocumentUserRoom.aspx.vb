@@ -577,10 +577,10 @@ Public Class SearchDocumentUserRoom
         CollectSQLParameterURLDocumentiArchivio.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterURLDocumentiArchivio)
 
-        'Popola l'Username dell'ultimo revisore con l'indirizzo del client
+        'Popola l'Username dell'ultimo revisore con l'utente collegato
         CollectSQLParameterUsernameUltimoRevisore = New SqlParameter
         CollectSQLParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        CollectSQLParameterUsernameUltimoRevisore.Value = Context.Request.UserHostAddress.ToString
+        CollectSQLParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name.ToString
         CollectSQLParameterUsernameUltimoRevisore.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterUsernameUltimoRevisore)
 

@@ -89,23 +89,84 @@ Public Class RoomMemberTests
     <Fact>
     Public Sub MemberUploadsDownloadsRevisesArchivesAndSearchesDocuments()
         Dim browser As Browser = Enter(Member, "CreateDocument.aspx")
+        Dim CreateDocumentLink = Function(name As String) "__EVENTTARGET=" & Regex.Match(browser.Html, "__doPostBack\(&#39;([^&]*LinkButtonScarica)&#39;[^>]*>" & name & "<").Groups(1).Value
         For Each name As String In {"A", "B"}
-            Assert.Contains("Il Documento " & name & Tag & ".txt è stato inserito", browser.Post("ButtonInserimentoDocumento", Fields("TextBoxNoteDocumento", "Note " & name), "MyFile", name & Tag & ".txt", Text.Encoding.UTF8.GetBytes("uno " & name), "text/plain"))
+            Assert.Contains("Il Documento " & name & Tag & ".txt è stato inserito", browser.Post("ButtonInserimentoDocumento", Fields("TextBoxNoteDocumento", "Note " & name & " & C"), "MyFile", name & Tag & ".txt", Text.Encoding.UTF8.GetBytes("uno " & name), "text/plain"))
             browser.Get("User/CreateDocument.aspx")
         Next
         Assert.Contains("Sono già presenti 2 Documenti", browser.Html)
+        ' The page lists the room's documents, each downloaded under its own name; a file no longer on disk is told.
+        Assert.Equal("uno B", browser.Post(CreateDocumentLink("B" & Tag)))
+        Assert.Equal("attachment; filename=B" & Tag & ".txt", browser.Reply.Content.Headers.GetValues("Content-Disposition").Single())
+        Behind.Execute("INSERT INTO Documenti (NomeDocumento, NomeDocumentoOriginale, EstensioneFileDocumento, NoteDocumento, StanzaRelativaAlDocumento, URLDocumentiAttiviLorleNo, UsernameCreatoreDocumento, DataCreazione) " &
+            "VALUES (@p0, @p0, '.txt', 'Persa', @p1, @p2, @p3, '2026-01-01'), ('Altro' || @p4, 'Altro' || @p4, '.txt', 'Altra', @p5, @p6, @p3, '2026-01-01')",
+            "Perso" & Tag, Room, SiteFixture.Data & "DocumentiAttivi/Perso" & Tag & ".txt", Member, Tag, Room & " bis", SiteFixture.Data & "DocumentiAttivi/Altro" & Tag & ".txt")
+        browser.Get("User/CreateDocument.aspx")
+        Assert.Contains("alert('Il File non è presente')", browser.Post(CreateDocumentLink("Perso" & Tag)))
+        ' The type declared must match the name's extension; a name with an apostrophe is told in the alert.
+        browser.Get("User/CreateDocument.aspx")
+        Assert.Contains("Hai inserito un tipo di File che non è supportato", browser.Post("ButtonInserimentoDocumento", Fields("TextBoxNoteDocumento", "N"), "MyFile", "Dati" & Tag & ".csv", Gif, "text/plain"))
+        For Each name As String In {"Verbale dell'ufficio ", "Verbale dell'anno "}
+            browser.Get("User/CreateDocument.aspx")
+            Assert.Contains("alert('Il Documento " & name.Replace("'", "\u0027") & Tag & ".txt è stato inserito')", browser.Post("ButtonInserimentoDocumento", Fields("TextBoxNoteDocumento", "N"), "MyFile", name & Tag & ".txt", Gif, "text/plain"))
+        Next
         browser = Enter(Plain, "DownloadDocument.aspx")
-        Assert.Contains("Note A</textarea>", browser.Post(browser.Target("A" & Tag, "LinkButtonVersione")))
+        Assert.Contains("Note A &amp; C</textarea>", browser.Post(browser.Target("A" & Tag, "LinkButtonVersione")))
+        ' A file named as another room's document is no new version of it.
+        Assert.Contains("Hai modificato il nome del Documento", browser.Post("InserimentoDocumento", Fields("TextBoxNote", "Mia"), "MyFile", "Altro" & Tag & ".txt", Gif, "text/plain"))
         Assert.Contains("Il Documento modificato è stato inserito", browser.Post("InserimentoDocumento", Fields("TextBoxNote", "Note A2"), "MyFile", "A" & Tag & ".txt", Text.Encoding.UTF8.GetBytes("due A"), "text/plain"))
+        Assert.Equal("Note A2|" & Plain, CStr(Behind.Scalar("SELECT NoteDocumento || '|' || UsernameUltimoRevisore FROM Documenti WHERE NomeDocumento = @p0", "A" & Tag)))
         browser.Get("User/DownloadDocument.aspx")
         Assert.Equal("due A", browser.Post(browser.Target("A" & Tag, "LinkButtonScarica")))
+        Assert.Equal("attachment; filename=A" & Tag & ".txt", browser.Reply.Content.Headers.GetValues("Content-Disposition").Single())
+        browser.Get("User/DownloadDocument.aspx")
+        Assert.Contains("alert('Il File non è presente')", browser.Post(browser.Target("Perso" & Tag, "LinkButtonScarica")))
         browser.Get("User/DownloadDocument.aspx")
         Assert.Contains("Versione 2 A" & Tag, browser.Post(browser.Target("A" & Tag, "LinkButton2")))
         Assert.Equal("uno A", browser.Post(browser.Target("Versione 1 A" & Tag, "LinkButtonScarica")))
+        Assert.Equal("attachment; filename=Versione%201%20A" & Tag & ".txt", browser.Reply.Content.Headers.GetValues("Content-Disposition").Single())
         Assert.Contains("A" & Tag, browser.Search("User/SearchDocument.aspx", "TextBoxUsrName", Member))
         Assert.Contains("B" & Tag, browser.Html)
         Assert.DoesNotContain("A" & Tag, browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "b" & Tag))
         Assert.Equal("uno B", browser.Post(browser.Target("B" & Tag, "LinkButtonScarica")))
+        Assert.DoesNotContain("ufficio", browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "Verbale dell'anno " & Tag))
+        Assert.Contains("Verbale dell'anno " & Tag, browser.Html)
+        browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "Perso" & Tag)
+        Assert.Contains("alert('Il File non è presente')", browser.Post(browser.Target("Perso" & Tag, "LinkButtonScarica")))
+        ' A new version from the search keeps its notes as written; one named as another room's document is refused.
+        browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "B" & Tag)
+        Assert.Contains("Note B &amp; C</textarea>", browser.Post(browser.Target("B" & Tag, "LinkButtonVersione")))
+        Assert.Contains("Hai modificato il nome del Documento", browser.Post("InserimentoDocumento", Nothing, "MyFile", "Altro" & Tag & ".txt", Gif, "text/plain"))
+        Assert.Contains("Il Documento modificato è stato inserito", browser.Post("InserimentoDocumento", Fields("TextBoxNote", browser.FormFields()("TextBoxNote").Trim()), "MyFile", "B" & Tag & ".txt", Text.Encoding.UTF8.GetBytes("due B"), "text/plain"))
+        Assert.Equal("Note B &amp; C|" & Plain, CStr(Behind.Scalar("SELECT NoteDocumento || '|' || UsernameUltimoRevisore FROM Documenti WHERE NomeDocumento = @p0", "B" & Tag)))
+        Assert.Equal("Altra", CStr(Behind.Scalar("SELECT NoteDocumento FROM Documenti WHERE NomeDocumento = @p0", "Altro" & Tag)))
+        Assert.False(IO.File.Exists(SiteFixture.Data & "DocumentiAttivi/Altro" & Tag & ".txt"))
+        ' A document without archived versions gets its first one in its room; a file without extension downloads under its name.
+        For Each content As String In {"uno P", "due P"}
+            browser.Get("User/DownloadDocument.aspx")
+            browser.Post(browser.Target("Perso" & Tag, "LinkButtonVersione"))
+            Assert.Contains("Il Documento modificato è stato inserito", browser.Post("InserimentoDocumento", Nothing, "MyFile", "Perso" & Tag, Text.Encoding.UTF8.GetBytes(content), "text/plain"))
+            Assert.Equal(Room, CStr(Behind.Scalar("SELECT DISTINCT StanzaRelativaAlDocumento FROM ArchivioDocumenti WHERE NomeDocumentoOriginale = @p0", "Perso" & Tag)))
+        Next
+        browser.Get("User/DownloadDocument.aspx")
+        Assert.Equal("due P", browser.Post(browser.Target("Perso" & Tag, "LinkButtonScarica")))
+        Assert.Equal("attachment; filename=Perso" & Tag, browser.Reply.Content.Headers.GetValues("Content-Disposition").Single())
+        browser.Get("User/DownloadDocument.aspx")
+        browser.Post(browser.Target("Perso" & Tag, "LinkButton2"))
+        Assert.Equal("uno P", browser.Post(browser.Target("Versione 1 Perso" & Tag, "LinkButtonScarica")))
+        Assert.Equal("attachment; filename=Versione%201%20Perso" & Tag, browser.Reply.Content.Headers.GetValues("Content-Disposition").Single())
+        browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "Perso" & Tag)
+        Assert.Equal("due P", browser.Post(browser.Target("Perso" & Tag, "LinkButtonScarica")))
+        browser = Enter(Member, "CreateDocument.aspx")
+        Assert.Equal("due P", browser.Post(CreateDocumentLink("Perso" & Tag)))
+        ' The search results are paged within the same search.
+        For i As Integer = 1 To 11
+            Behind.Execute("INSERT INTO Documenti (NomeDocumento, NomeDocumentoOriginale, EstensioneFileDocumento, StanzaRelativaAlDocumento, UsernameCreatoreDocumento, DataCreazione) VALUES (@p0, @p0, '.txt', @p1, @p2, '2026-01-01')", "Foglio" & i.ToString("00") & Tag, Room, Member)
+        Next
+        Assert.DoesNotContain("Foglio01" & Tag, browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "Foglio"))
+        Dim page2 As String = browser.Post("__EVENTTARGET=" & Regex.Match(browser.Html, "__doPostBack\(&#39;(DataGridDocumentiAttivi[^&]*)&#39;,&#39;&#39;\)"">&gt;<").Groups(1).Value)
+        Assert.Contains("Foglio01" & Tag, page2)
+        Assert.DoesNotContain("B" & Tag, page2)
     End Sub
 
     <Fact>
