@@ -571,7 +571,7 @@ Public Class DownloadDocumentUserRoom
                 '' INCREMENTO IL CONTATORE 
                 Counter = Counter + 1
 
-                ' INSERISCO IN UNA VARIABILE DI IMMISSIONE DEI VALORI NEL DATABASE IL NOME DEL DOCUMENTO ARCHIVIATO
+                ' MEMORIZZO LA STANZA DELLE VERSIONI ARCHIVIATE (L'INSERIMENTO NELL'ARCHIVIO USA LA STANZA DELLA SESSIONE)
                 Me.ViewState("StanzaRelativaAlDocumento") = dr1("StanzaRelativaAlDocumento")
 
 
