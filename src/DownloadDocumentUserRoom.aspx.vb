@@ -317,7 +317,7 @@ Public Class DownloadDocumentUserRoom
                     PulisciTitoloDocumento = PulisciTitoloDocumento.Replace(" ", "%20")
 
 
-                    Response.AddHeader("Content-Disposition", "attachment; filename=" & PulisciTitoloDocumento.Trim("'!@#$%^&*()_+".ToCharArray() + SelectedFile.FullName.Substring(SelectedFile.Name.LastIndexOf("."))))
+                    Response.AddHeader("Content-Disposition", "attachment; filename=" & PulisciTitoloDocumento.Trim("'!@#$%^&*()_+".ToCharArray()))
                     Response.AddHeader("Content-Length", SelectedFile.Length.ToString())
                     Response.ContentType = "application/octet-stream"
                     Response.WriteFile(SelectedFile.FullName)
@@ -336,7 +336,7 @@ Public Class DownloadDocumentUserRoom
             End Try
 
         Finally
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
         End Try
 
     End Sub
@@ -448,7 +448,7 @@ Public Class DownloadDocumentUserRoom
 
             Dim MyRow As DataRow = ds.Tables(0).Rows(0)
 
-            TextBoxNote.Text = MyRow("NoteDocumento").ToString()
+            TextBoxNote.Text = Server.HtmlDecode(MyRow("NoteDocumento").ToString())
 
 
             PanelInserimentoDocumenti.Visible = True
@@ -481,7 +481,7 @@ Public Class DownloadDocumentUserRoom
 
         'PREPARO IL COMANDO DI SELECT IN MONIERA DARE IN OUTPUT IL NOME DEL DOCUMENTO CON MODIFICATO O IL TITOLO
 
-        Dim sql As String = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) )"
+        Dim sql As String = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento))"
 
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         'SELEZIONO SOLO IL NOME DEL DOCUMENTO ORIGINALE
@@ -495,6 +495,7 @@ Public Class DownloadDocumentUserRoom
         objParameterNomeDocumversoIlDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         objParameterNomeDocumversoIlDocumento.DbType = DbType.String
         objAdoCommand.Parameters.Add(objParameterNomeDocumversoIlDocumento)
+        objAdoCommand.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
 
 
         myConnection.Open()
@@ -570,7 +571,7 @@ Public Class DownloadDocumentUserRoom
                 '' INCREMENTO IL CONTATORE 
                 Counter = Counter + 1
 
-                ' INSERISCO IN UNA VARIABILE DI IMMISSIONE DEI VALORI NEL DATABASE IL NOME DEL DOCUMENTO ARCHIVIATO
+                ' MEMORIZZO LA STANZA DELLE VERSIONI ARCHIVIATE (L'INSERIMENTO NELL'ARCHIVIO USA LA STANZA DELLA SESSIONE)
                 Me.ViewState("StanzaRelativaAlDocumento") = dr1("StanzaRelativaAlDocumento")
 
 
@@ -631,7 +632,7 @@ End Sub
         'INSERIMENTO DELLE INFORMAZIONI RELATIVE AL FILE DI UPLOAD NEL DATABASE IN MOMENTI DISTINTI 
 
         ' INSERIMENTO DEI VALORI DI UPDATE NELLA PRIMA PARTE DELL'UPLOAD DEI FILES
-        Dim sql As String = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
+        Dim sql As String = "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, [URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, [URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, [UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento)"
 
         'INITIALIZE AD CONNECTION
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -648,6 +649,7 @@ End Sub
         objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         objParameterNomeDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterNomeDocumento)
+        MyCmd.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
 
 
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
@@ -679,7 +681,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterUsernameUltimoRevisore = New SqlParameter
         objParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        objParameterUsernameUltimoRevisore.Value = Context.Request.UserHostAddress.ToString()
+        objParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name.ToString()
         objParameterUsernameUltimoRevisore.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterUsernameUltimoRevisore)
 
@@ -761,7 +763,7 @@ End Sub
         'StanzaRelativaAlDocumento 
         objParameterStanzaRelativaAlDocumento = New SqlParameter
         objParameterStanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
-        objParameterStanzaRelativaAlDocumento.Value = Me.ViewState("StanzaRelativaAlDocumento")
+        objParameterStanzaRelativaAlDocumento.Value = Convert.ToString(Session("NomeStanzaUserRoom"))
         objParameterStanzaRelativaAlDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterStanzaRelativaAlDocumento)
 

@@ -80,7 +80,7 @@ Public Class SearchDocumentUserRoom
             End If
             If TextBoxNomeDocumento.Text.ToString <> "" Then
                 ViewState.Item("ParametroRicerca") = Trim(TextBoxNomeDocumento.Text.ToString)
-                ViewState.Item("QueryString") = "DECLARE @Cerca varchar(10);" & _
+                ViewState.Item("QueryString") = "DECLARE @Cerca varchar(200);" & _
                 "SET @Cerca = @ParametroRicerca;" & _
                            "SELECT [Documenti].* FROM [Documenti] WHERE " & _
                      "CHARINDEX( @Cerca, NomeDocumentoOriginale COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 " & _
@@ -159,11 +159,10 @@ Public Class SearchDocumentUserRoom
     '*****************************************************************************
     'Nome Sub: PopulateDatagridDocumentiAttiviPaging
     'Descrizione: Effettua la query all'interno della tabella documenti 
-    'selezionando i documenti della stanza corrente, 
-    'per il DataBinding con Paging
+    'selezionando tutti i documenti della stanza corrente
+    '(il paging, MyDataGrid_Page, rilega la ricerca con PopulateDatagridDocumentiAttivi)
     'INPUT: Nessuno
-    'OUTPUT: DtsDati valore pubblico che passa il valore alla subroutine 
-    'MyDataGrid_Page 
+    'OUTPUT: DtsDati
     '***************************************************************************** 
     Public Function PopulateDatagridDocumentiAttiviPaging() As DataSet
         Dim strSQL As String = "SELECT [Documenti].* " & _
@@ -327,7 +326,7 @@ Public Class SearchDocumentUserRoom
                 Response.ClearHeaders()
                 Response.ClearContent()
 
-                Response.AddHeader("Content-Disposition", "attachment; filename=" & fi.Name.Replace(" ", "%20").Trim(CChar(New String("'!@#$%^&*()_+".ToCharArray) + fi.FullName.Substring(fi.Name.LastIndexOf("."))))) ' Aggiunge un header: con tutte queste istruzioni
+                Response.AddHeader("Content-Disposition", "attachment; filename=" & fi.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray)) ' Aggiunge un header: con tutte queste istruzioni
                 Response.AddHeader("Content-Length", fi.Length.ToString)
 
                 Response.ContentType = "application/octet-stream"
@@ -342,7 +341,7 @@ Public Class SearchDocumentUserRoom
             Dim errore As New HandlingError
             errore.ErrorToHandle(ex)
         Finally
-            Response.End()
+            If File.Exists(URLFile) Then Response.End()
         End Try
     End Sub
     'Rimpiazza un bottone da Attivo a Disattivo in base alla presenza di record archiviati
@@ -420,7 +419,7 @@ Public Class SearchDocumentUserRoom
 
             Dim DaRighe As DataRow
             DaRighe = DtsDati.Tables(0).Rows(0)
-            TextBoxNote.Text = DaRighe("NoteDocumento").ToString
+            TextBoxNote.Text = Server.HtmlDecode(DaRighe("NoteDocumento").ToString)
             PanelInserimentoDocumenti.Visible = True
             DataGridDocumentiAttivi.Visible = False
         Catch ex As Exception
@@ -443,7 +442,7 @@ Public Class SearchDocumentUserRoom
         Dim Output As IDataReader
         Dim CollectSQLParametric1 As IDataParameter ' Creo il primo parametro per fare la WhereClause
         Dim QueryString As String = _
-        "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) )"
+        "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento))"
         Dim NomeDocumento As String ' Dichiara questa variabile.....
         'Definisco il commandObject di tipo comando
         objComando = New SqlCommand
@@ -455,6 +454,7 @@ Public Class SearchDocumentUserRoom
         CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         CollectSQLParametric1.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParametric1)
+        AggiungiParametroStanza(objComando)
         '**********************************************
         'Riempie il loop sull'oggetto di input e receiver
         '**********************************************
@@ -546,7 +546,7 @@ Public Class SearchDocumentUserRoom
              "UPDATE [Documenti] SET [NoteDocumento]=@NoteDocumento, " & _
              "[URLDocumentiAttiviLorleNo]=@URLDocumentiAttiviLorleNo, " & _
              "[URLArchivioDocumentiLorleNo]=@URLArchivioDocumentiLorleNo, " & _
-             "[UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento)"
+             "[UsernameUltimoRevisore]=@UsernameUltimoRevisore, [DataUltimaModifica]=@DataUltimaModifica WHERE ([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento)"
         'Crea la Connessione
         objComando = New SqlCommand
         objComando.CommandText = QueryString
@@ -557,6 +557,7 @@ Public Class SearchDocumentUserRoom
         CollectSQLParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
         CollectSQLParameterNomeDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterNomeDocumento)
+        AggiungiParametroStanza(objComando)
 
         CollectSQLParameterNoteDocumento = New SqlParameter
         CollectSQLParameterNoteDocumento.ParameterName = "@NoteDocumento"
@@ -576,10 +577,10 @@ Public Class SearchDocumentUserRoom
         CollectSQLParameterURLDocumentiArchivio.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterURLDocumentiArchivio)
 
-        'Popola l'Username dell'ultimo revisore con l'indirizzo del client
+        'Popola l'Username dell'ultimo revisore con l'utente collegato
         CollectSQLParameterUsernameUltimoRevisore = New SqlParameter
         CollectSQLParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        CollectSQLParameterUsernameUltimoRevisore.Value = Context.Request.UserHostAddress.ToString
+        CollectSQLParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name.ToString
         CollectSQLParameterUsernameUltimoRevisore.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterUsernameUltimoRevisore)
 
@@ -650,7 +651,7 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParameterStanzaRelativaAlDocumento = New SqlParameter
         CollectSQLParameterStanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
-        CollectSQLParameterStanzaRelativaAlDocumento.Value() = ViewState("StanzaRelativaAlDocumento")
+        CollectSQLParameterStanzaRelativaAlDocumento.Value() = Convert.ToString(Session("NomeStanzaUserRoom"))
         CollectSQLParameterStanzaRelativaAlDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterStanzaRelativaAlDocumento)
 
@@ -713,8 +714,7 @@ Public Class SearchDocumentUserRoom
 
     Public Sub BindGrid()
         ' Bind Grid with added paging information
-        DataGridDocumentiAttivi.DataSource = PopulateDatagridDocumentiAttiviPaging()
-        DataGridDocumentiAttivi.DataBind()
+        PopulateDatagridDocumentiAttivi()
     End Sub
 
     Private Sub ImageButton1_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton1.Click
