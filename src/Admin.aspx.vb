@@ -234,7 +234,7 @@ Public Class DownloadDocumentAdminRoom
         myDataAdapter.Fill(myDataSet)
         Try
             Dim row As DataRow = myDataSet.Tables(0).Rows(0)
-            TextBoxNote.Text = row("NoteDocumento").ToString
+            TextBoxNote.Text = Server.HtmlDecode(row("NoteDocumento").ToString)
             PanelInserimentoDocumenti.Visible = True
             DataGridDocumentiAttivi.Visible = False
         Catch ex As Exception
@@ -442,7 +442,7 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_StanzaRelativaAlDocumento As IDataParameter = New SqlClient.SqlParameter
         myParam_StanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
-        myParam_StanzaRelativaAlDocumento.Value = Me.ViewState("StanzaRelativaAlDocumento")
+        myParam_StanzaRelativaAlDocumento.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         myParam_StanzaRelativaAlDocumento.DbType = DbType.String
         myCommand.Parameters.Add(myParam_StanzaRelativaAlDocumento)
 

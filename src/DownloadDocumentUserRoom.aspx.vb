@@ -347,7 +347,7 @@ Public Class DownloadDocumentUserRoom
 
     Public Sub ShowCross(sender As Object, e As DataGridItemEventArgs)
 
-        If e.Item.ItemType = ListItemType.Item Then
+        If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
 
             If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString()) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False

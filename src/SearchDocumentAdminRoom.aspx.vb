@@ -453,7 +453,7 @@ Public Class SearchDocumentAdminRoom
         Try
 
             Dim dr As DataRow = ds.Tables(0).Rows(0)
-            TextBoxNote.Text = dr("NoteDocumento").ToString
+            TextBoxNote.Text = Server.HtmlDecode(dr("NoteDocumento").ToString)
             PanelInserimentoDocumenti.Visible = True
             DataGridDocumentiAttivi.Visible = False
 
@@ -704,7 +704,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter4 As IDataParameter
         aParameter4 = New SqlParameter
         aParameter4.ParameterName = "@StanzaRelativaAlDocumento"
-        aParameter4.Value = ViewState("StanzaRelativaAlDocumento")
+        aParameter4.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         aParameter4.DbType = DbType.String
         cmd.Parameters.Add(aParameter4)
 

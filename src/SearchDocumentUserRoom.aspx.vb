@@ -346,7 +346,7 @@ Public Class SearchDocumentUserRoom
     End Sub
     'Rimpiazza un bottone da Attivo a Disattivo in base alla presenza di record archiviati
     Public Sub ShowCross(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
-        If e.Item.ItemType() = ListItemType.Item Then
+        If e.Item.ItemType() = ListItemType.Item Or e.Item.ItemType() = ListItemType.AlternatingItem Then
             If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString()) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
             Else

@@ -104,6 +104,15 @@ Public Class RoomAdministratorTests
         Assert.Contains(">Verbale" & Tag & "<", html)
         ' The whole name is searched, not its first ten characters.
         Assert.Contains("La ricerca non ha prodotto risultato", browser.Search(Area & "SearchDocument.aspx", "TextBoxNomeDocumento", "Verbale" & Tag & "bis"))
+        ' A document without archived versions gets its first one in its room; its notes reload as written and stay so.
+        For Each page As String In {"DownloadDocument.aspx", "SearchDocument.aspx"}
+            Dim draft As String = "Bozza" & Tag & page.Substring(0, 1)
+            Behind.Execute("INSERT INTO Documenti (NomeDocumento, NomeDocumentoOriginale, EstensioneFileDocumento, NoteDocumento, StanzaRelativaAlDocumento, UsernameCreatoreDocumento, DataCreazione) VALUES (@p0, @p0, '.pdf', 'Nota &amp; C', @p1, @p2, '2026-01-01')", draft, Room, Capo)
+            If page = "SearchDocument.aspx" Then browser.Search(Area & page, "TextBoxNomeDocumento", draft) Else browser.Get(Area & page)
+            Assert.Contains("Nota &amp; C</textarea>", browser.Post(browser.Target(">" & draft & "<", "LinkButtonVersione")))
+            Assert.Contains("Il Documento modificato è stato inserito", Upload(browser, draft & ".pdf", "InserimentoDocumento", "x", "TextBoxNote", browser.FormFields()("TextBoxNote").Trim()))
+            Assert.Equal(Room & "|Nota &amp; C", Value("SELECT a.StanzaRelativaAlDocumento || '|' || d.NoteDocumento FROM ArchivioDocumenti a, Documenti d WHERE a.NomeDocumentoOriginale = @p0 AND d.NomeDocumento = @p0", draft))
+        Next
         ' Files gone from the disk: each download page says so instead of coming back blank.
         Behind.Execute("UPDATE Documenti SET URLDocumentiAttiviLorleNo = URLDocumentiAttiviLorleNo || '.perso' WHERE NomeDocumento = @p0", name)
         Behind.Execute("UPDATE ArchivioDocumenti SET URLArchivioDocumentiLorleNo = URLArchivioDocumentiLorleNo || '.perso' WHERE NomeDocumentoOriginale = @p0", name)

@@ -128,7 +128,9 @@ Public Class RoomMemberTests
             browser.Get("User/CreateDocument.aspx")
             Assert.Contains("alert('Il Documento " & name.Replace("'", "\u0027") & Tag & ".txt è stato inserito')", browser.Post("ButtonInserimentoDocumento", Fields("TextBoxNoteDocumento", "N"), "MyFile", name & Tag & ".txt", Gif, "text/plain"))
         Next
+        ' No document has a second version yet: no row, alternating or not, links the archive.
         browser = Enter(Plain, "DownloadDocument.aspx")
+        Assert.DoesNotContain("LinkButton2", browser.Html)
         Assert.Contains("Note A &amp; C</textarea>", browser.Post(browser.Target("A" & Tag, "LinkButtonVersione")))
         ' A file named as another room's document is no new version of it.
         Assert.Contains("Hai modificato il nome del Documento", browser.Post("InserimentoDocumento", Fields("TextBoxNote", "Mia"), "MyFile", "Altro" & Tag & ".txt", Gif, "text/plain"))
@@ -147,6 +149,7 @@ Public Class RoomMemberTests
         Assert.Contains("B" & Tag, browser.Html)
         Assert.DoesNotContain("A" & Tag, browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "b" & Tag))
         Assert.Equal("uno B", browser.Post(browser.Target("B" & Tag, "LinkButtonScarica")))
+        Assert.DoesNotContain("LinkButton2", browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "Verbale dell"))
         Assert.DoesNotContain("ufficio", browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "Verbale dell'anno " & Tag))
         Assert.Contains("Verbale dell'anno " & Tag, browser.Html)
         browser.Search("User/SearchDocument.aspx", "TextBoxNomeDocumento", "Perso" & Tag)
