@@ -315,9 +315,9 @@ Public Class MainMenuAdministratorRoom
     Private Sub CalendarioEventoSpeciale_SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CalendarioEventoSpeciale.SelectionChanged
 
         Dim ConStringEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
-        ' Lists every event on the selected day, public or private, whatever the calendar is
-        ' showing. Equality matches only rows whose DataEvento has no time part.
-        Dim SelectString As String = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[DataEvento] = @DataEvento)"
+        ' Lists the events on the selected day, public or private of the current room, whatever
+        ' the calendar is showing. Equality matches only rows whose DataEvento has no time part.
+        Dim SelectString As String = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[DataEvento] = @DataEvento) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
 
         Dim CmdGenerico As IDbCommand = New SqlClient.SqlCommand()
         CmdGenerico.CommandText = SelectString
@@ -330,6 +330,12 @@ Public Class MainMenuAdministratorRoom
         paramDataEvento.DbType = DbType.DateTime
         CmdGenerico.Parameters.Add(paramDataEvento)
 
+        'Parametro 2
+        Dim paramStanza As IDataParameter = New SqlClient.SqlParameter()
+        paramStanza.ParameterName = "@Stanza"
+        paramStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
+        paramStanza.DbType = DbType.String
+        CmdGenerico.Parameters.Add(paramStanza)
 
         'Crea l'Adapter
         Dim DtaGenerico As IDbDataAdapter = New SqlClient.SqlDataAdapter()
