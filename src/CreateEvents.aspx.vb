@@ -254,14 +254,22 @@ Public Class _default1
     ''' </summary>
     Private Sub ButtonEvento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonEvento.Click
 
-        ' Only the hour fields are compared; minutes are not checked. Example: start 14 and end 09
-        ' gives 14.CompareTo(9) = 1, so the message is shown and nothing is inserted.
-        If CType(DropDownListOraEvento.SelectedItem.Text.ToString, Int32).CompareTo(CType(DropDownListOraFineEvento.SelectedItem.Text.ToString, Int32)) > 0 Then
+        ' Hours and minutes are compared together. Example: start 10 30 and end 10 15 gives
+        ' 1030.CompareTo(1015) = 1, so the message is shown and nothing is inserted.
+        If CType(DropDownListOraEvento.SelectedItem.Text.ToString & DropdownlistMinutiEvento.SelectedItem.Text.ToString, Int32).CompareTo(CType(DropDownListOraFineEvento.SelectedItem.Text.ToString & DropDownListMinutiFineEvento.SelectedItem.Text.ToString, Int32)) > 0 Then
 
             Dim danger As New Label
 
             danger.ForeColor = Color.Red
             danger.Text = "Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine"
+            PanelError.Controls.Add(danger)
+
+        ElseIf CalendarioInserimentoData.SelectedDate < Date.Today Then
+
+            Dim danger As New Label
+
+            danger.ForeColor = Color.Red
+            danger.Text = "Non puoi fissare un Evento in una data precedente ad oggi"
             PanelError.Controls.Add(danger)
 
         Else
@@ -329,8 +337,7 @@ Public Class _default1
 
             DataParameter = New SqlClient.SqlParameter
             DataParameter.ParameterName = "@DataEvento"
-            ' SelectedDate is DateTime.MinValue when no day was picked, which is below the SQL
-            ' Server datetime range, so the insert fails and goes to the catch. The date travels
+            ' A past day and no day (DateTime.MinValue) were refused above. The date travels
             ' as a short date string and is converted using the current culture.
             DataParameter.Value = CalendarioInserimentoData.SelectedDate.ToShortDateString()
             DataParameter.DbType = DbType.DateTime
@@ -376,7 +383,8 @@ Public Class _default1
 #End Region
 
     Private Sub CalendarioInserimentoData_SelectionChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CalendarioInserimentoData.SelectionChanged
-        ' This only shows a message; the selected date stays as it is.
+        ' This only shows a message; the selected date stays as it is, and ButtonEvento_Click
+        ' checks it again.
         If CalendarioInserimentoData.SelectedDate < Date.Today Then
 
             Dim danger As New Label

@@ -88,8 +88,10 @@ Public Class AdminNewsEventsDocumentsTests
     Public Sub PublicEventMarksItsDayInTheMenuCalendarButCannotEndBeforeItStarts()
         Dim browser = Admin("CreateEvents.aspx"), today = (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()
         browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", today, "CheckBoxEventoPubblico", "on"))
-        Dim form = Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "Descrizione dell'ufficio & " & Tag, "DropDownListOraEvento", "14", "DropDownListOraFineEvento", "09")
+        Dim form = Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "Descrizione dell'ufficio & " & Tag, "DropDownListOraEvento", "14", "DropdownlistMinutiEvento", "00", "DropDownListOraFineEvento", "09", "DropDownListMinutiFineEvento", "00")
         Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", form))
+        Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "d",
+            "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "10", "DropDownListMinutiFineEvento", "15")))
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Evento" & Tag))
         form("DropDownListOraFineEvento") = "16"
         Assert.Contains("è stato fissato", browser.Post("ButtonEvento", form))
@@ -112,6 +114,10 @@ Public Class AdminNewsEventsDocumentsTests
         browser.Post("ButtonEvento", Fields("TextBoxEvento", "Mattina" & Tag, "TextBoxDescrizioneEvento", "d", "DropDownListOraEvento", "08", "DropDownListOraFineEvento", "16"))
         Assert.Equal("09 00|18 00|08 00|16 00", CStr(Behind.Scalar("SELECT (SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p0) || '|' || " &
             "(SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p1)", "Intero" & Tag, "Mattina" & Tag)))
+        ' A past day is refused on save too.
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (CInt(today) - 1).ToString()))
+        Assert.Contains("Non puoi fissare un Evento in una data precedente ad oggi", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Passato" & Tag, "TextBoxDescrizioneEvento", "d")))
+        Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Passato" & Tag))
     End Sub
 
     <Fact>
