@@ -118,14 +118,13 @@ Public Class _CreateEventsUserRoom
 
     Private Sub CheckBox1_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CheckBox1.CheckedChanged
         If CheckBox1.Checked = True Then
-            ' This rewrites the text of whichever item is selected and does not change the
-            ' selection. The save handler reads SelectedItem.Text, so "09", "00", "18" and "00"
-            ' are what get stored.
-            DropDownListOraEvento.SelectedItem.Text = "09"
-            DropdownlistMinutiEvento.SelectedItem.Text = "00"
+            ' These select the entries 09 00 and 18 00, whose text the save handler reads. The
+            ' lists keep their entries for a later choice by hand.
+            DropDownListOraEvento.SelectedValue = "09"
+            DropdownlistMinutiEvento.SelectedValue = "00"
 
-            DropDownListOraFineEvento.SelectedItem.Text = "18"
-            DropDownListMinutiFineEvento.SelectedItem.Text = "00"
+            DropDownListOraFineEvento.SelectedValue = "18"
+            DropDownListMinutiFineEvento.SelectedValue = "00"
 
 
             DropDownListOraEvento.Enabled = False

@@ -102,6 +102,16 @@ Public Class RoomMemberTests
         Assert.Contains("<td>Riunione</td>", browser.Html)
         Assert.DoesNotContain("Altrui" & Tag, browser.Html)
         Assert.DoesNotContain("Altrui" & Tag, browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", "V" & (nextMonth - New DateTime(2000, 1, 1)).Days)))
+        ' The full-day box fixes 09 00 to 18 00 over the hours chosen; unticked, it leaves every hour to choose by hand.
+        browser.Get("User/CreateEvents.aspx")
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
+        browser.Post("__EVENTTARGET=CheckBox1", Fields("CheckBox1", "on", "DropDownListOraEvento", "10", "DropDownListOraFineEvento", "12"))
+        browser.Post("ButtonEvento", Fields("TextBoxEvento", "Intero" & Tag, "TextBoxDescrizioneEvento", "d", "DropDownListOraEvento", Nothing,
+            "DropdownlistMinutiEvento", Nothing, "DropDownListOraFineEvento", Nothing, "DropDownListMinutiFineEvento", Nothing))
+        browser.Post("__EVENTTARGET=CheckBox1", Fields("CheckBox1", Nothing))
+        browser.Post("ButtonEvento", Fields("TextBoxEvento", "Mattina" & Tag, "TextBoxDescrizioneEvento", "d", "DropDownListOraEvento", "10", "DropDownListOraFineEvento", "12"))
+        Assert.Equal("09 00|18 00|10 00|12 00", CStr(Behind.Scalar("SELECT (SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p0) || '|' || " &
+            "(SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p1)", "Intero" & Tag, "Mattina" & Tag)))
     End Sub
 
     <Fact>
