@@ -242,7 +242,7 @@ Public Class CreateNewsAdminRoom
         Dim CpySqlString As String
         CpySqlString = "SELECT DISTINCT [UtentiMailingList].[Username] " & _
                        "FROM [UtentiMailingList] " & _
-                       "WHERE ([UtentiMailingList].[MailingListStanza] = @MailingListStanza)"
+                       "WHERE (([UtentiMailingList].[MailingListStanza] = @MailingListStanza) AND ([UtentiMailingList].[Attivo] = 1))"
         Dim CpyCmd As IDbCommand
         Dim PrRdr As IDataReader
         Dim pstStanza As IDataParameter

@@ -229,7 +229,7 @@ Public Class CreateNewsUserRoom
         Dim strSQL As String
         Dim ds As IDataReader
         Dim strTestoMail As String
-        strSQL = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE ([UtentiMailingList].[MailingListStanza] = @MailingListStanza)"
+        strSQL = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE (([UtentiMailingList].[MailingListStanza] = @MailingListStanza) AND ([UtentiMailingList].[Attivo] = 1))"
         objCommand = New SqlClient.SqlCommand()
         objCommand.CommandText = strSQL
         objCommand.Connection = objConnessione

@@ -125,7 +125,7 @@ Public Class RenameRoomAdminRoom
     Public Sub SendMailingListStanza(ByVal NomeStanza As String)
         Dim myConnection2 As System.Data.IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         ' DISTINCT keeps each username once in the Bcc list.
-        Dim SQL2 As String = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE ([UtentiMailingList].[MailingListStanza] = @MailingListStanza)"
+        Dim SQL2 As String = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE (([UtentiMailingList].[MailingListStanza] = @MailingListStanza) AND ([UtentiMailingList].[Attivo] = 1))"
         Dim myCommand2 As System.Data.IDbCommand = New SqlCommand
         myCommand2.CommandText = SQL2
         myCommand2.Connection = myConnection2
@@ -152,9 +152,8 @@ Public Class RenameRoomAdminRoom
                 .Subject = "Modifiche relative alla Stanza " + Convert.ToString(Session("NomeStanzaAdminRoom"))
                 .BodyFormat = Web.Mail.MailFormat.Html
                 ' Drops the trailing comma, so "a,b," becomes "a,b". With no subscribers the
-                ' length is 0, Left is given -1 and throws, so the catch handles it and no alert
-                ' is registered.
-                .Bcc = Strings.Left(MailUtenti, Len(MailUtenti) - 1)
+                ' mail goes without Bcc.
+                If Len(MailUtenti) > 0 Then .Bcc = Strings.Left(MailUtenti, Len(MailUtenti) - 1)
                 .Body = Testo
                 .Priority = Web.Mail.MailPriority.High
             End With

@@ -89,6 +89,7 @@ Public Class RoomAdministratorTests
     <Fact>
     Public Sub NewsIsWrittenWithImageAndMailSearchedReadAndTakenOff()
         Dim title As String = "Gita" & Tag, browser As Browser = Enter("CreateNews.aspx")
+        Behind.Execute("INSERT INTO UtentiMailingList VALUES (@p0, @p1, 0, 0)", Bruno, Room)
         Upload(browser, "foto" & Tag & ".gif", "Button1", "x", "TextBox1", title, "TextBox2", "Al lago", "TextBox3", "Si parte alle nove <i>puntuali</i>", "CheckBox1", "on")
         Assert.Contains("La News verrà inviata nella Mailing List della Stanza " & Room, browser.Html)
         Assert.Contains("è stata inviata alla Mailing List della Stanza " & Room, browser.Post("Button2"))
@@ -96,6 +97,7 @@ Public Class RoomAdministratorTests
         Dim image As String = Regex.Match(Value("SELECT Autore || '|' || LinkImmagine || '|' || Attiva FROM News WHERE Titolo = @p0 AND Stanza = @p1", title, Room), "^" & Regex.Escape(Capo & "|http://127.0.0.1:8080/ImmaginiNews/") & "([0-9a-f]{32}_foto" & Tag & "\.gif)\|1$").Groups(1).Value
         Assert.True(image <> "" AndAlso IO.File.Exists(SiteFixture.Data & "ImmaginiNews/" & image))
         Assert.Contains("Si parte alle nove <i>puntuali</i>", Behind.MailsTo(Anna).Single())
+        Assert.Empty(Behind.MailsTo(Bruno))
         browser.Get(Area & "SearchNews.aspx?IDNewsToDelete=" & Value("SELECT IDNews FROM News WHERE Titolo = @p0", title))
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxUsrName", Capo))
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "Si parte alle nove"))
@@ -177,6 +179,10 @@ Public Class RoomAdministratorTests
         Assert.Contains("Gli aggiornamenti sono stati effettuati", browser.Post("Button1", Fields("TextBoxDescrizioneStanza", "Nuova descrizione", "TextBoxMessaggioBenvenuto", "Nuovo benvenuto")))
         Assert.Equal("Nuova descrizione|Nuovo benvenuto", Value("SELECT DescrizioneStanza || '|' || MessaggioBenvenutoStanza FROM Stanze WHERE NomeStanza = @p0", Room))
         Assert.Contains("Descrizione della Stanza " & Room & " sono stati modificati", Behind.MailsTo(Anna).Single())
+        ' Anna leaves the list: the room has no active subscriber, the change is made all the same and no one is mailed.
+        Behind.Execute("UPDATE UtentiMailingList SET Attivo = 0 WHERE Username = @p0", Anna)
+        Assert.Contains("Gli aggiornamenti sono stati effettuati", browser.Post("Button1", Fields("TextBoxDescrizioneStanza", "Terza descrizione")))
+        Assert.Single(Behind.MailsTo(Anna))
     End Sub
 
     <Fact>

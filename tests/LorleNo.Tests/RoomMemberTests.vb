@@ -62,7 +62,7 @@ Public Class RoomMemberTests
 
     <Fact>
     Public Sub MemberWritesRoomNewsWithAnImageAndMailsItToTheRoomList()
-        Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza) VALUES (@p0, @p1)", Plain, Room)
+        Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza, Attivo) VALUES (@p0, @p1, 1), (@p2, @p1, 0)", Plain, Room, "rmc" & Tag & "@prova.example")
         Dim browser As Browser = Enter(Member, "CreateNews.aspx")
         browser.Pick("CheckBox1", "on")
         browser.Post("Button1", Fields("TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "<b>Corpo" & Tag & "</b>"), "MyFile", Tag & ".gif", Gif, "image/gif")
@@ -77,6 +77,7 @@ Public Class RoomMemberTests
             CStr(Behind.Scalar("SELECT Autore || '|' || Stanza || '|' || LinkImmagine || '|' || MailingListStanza FROM News WHERE Titolo = @p0", "Titolo" & Tag)))
         Dim mail As String = IO.Directory.GetFiles(SiteFixture.Data & "Maildir/new").Select(Function(m) IO.File.ReadAllText(m)).Single(Function(m) m.Contains("Corpo" & Tag))
         Assert.Matches("(?m)^X-RcptTo:.*" & Regex.Escape(Plain), mail)
+        Assert.Empty(Behind.MailsTo("rmc" & Tag & "@prova.example"))
         Assert.Contains("<b>Corpo" & Tag & "</b>", mail)
         Assert.Contains("Titolo" & Tag, browser.Get("User/default.aspx"))
     End Sub
