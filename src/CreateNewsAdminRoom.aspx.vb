@@ -301,7 +301,13 @@ Public Class CreateNewsAdminRoom
                 If MyFile.PostedFile.ContentType.StartsWith("image") = False OrElse Array.IndexOf(New String() {".gif", ".jpg", ".jpeg", ".png", ".bmp"}, LCase(System.IO.Path.GetExtension(MyFile.PostedFile.FileName))) < 0 Then
                     Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
                 Else
-                    Dim objImage As System.Drawing.Image = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
+                    Dim objImage As System.Drawing.Image
+                    Try
+                        objImage = System.Drawing.Image.FromStream(MyFile.PostedFile.InputStream)
+                    Catch ex As ArgumentException
+                        Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
+                        Exit Sub
+                    End Try
                     If (objImage.Width > 640) OrElse _
                               objImage.Height > 480 Then
                         Page.RegisterStartupScript("codice", "<script>alert('L\'immagine ha dimensioni superiori a quelle consentite. Max " & 640 & "x" & 480 & " ');</script>")

@@ -112,6 +112,9 @@ Public Class RoomAdministratorTests
         Upload(browser, "nota" & Tag & ".txt", "Button1", "x", "TextBox1", "Senza" & Tag, "TextBox2", "s", "TextBox3", "t")
         browser.Post("Button2")
         Assert.Equal("http://127.0.0.1:8080/APP_Skin/img/spacer.gif", Value("SELECT LinkImmagine FROM News WHERE Titolo = @p0", "Senza" & Tag))
+        ' Nor does a file declared an image that none can decode.
+        browser.Get(Area & "CreateNews.aspx")
+        Assert.Contains("Non hai inserito un\'immagine valida", browser.Post("", Fields("Button1", "x", "TextBox1", "Rotta" & Tag, "TextBox2", "s", "TextBox3", "t"), "MyFile", "rotta" & Tag & ".gif", Text.Encoding.UTF8.GetBytes("non è un'immagine"), "image/gif"))
     End Sub
 
     <Fact>
