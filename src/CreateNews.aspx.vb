@@ -633,8 +633,8 @@ Public Class CreateNews
         Try
             While StrDateReader.Read
                 ' Each address is followed by a comma, e.g. "a,b,"; the Bcc later drops the last
-                ' character to give "a,b". With no rows MailUtenti stays Nothing, Len gives 0 and
-                ' Left is called with -1, which raises ArgumentException.
+                ' character to give "a,b". With no rows MailUtenti stays Nothing and the mail goes
+                ' without Bcc.
                 MailUtenti = MailUtenti & StrDateReader("Username") & ","
             End While
             Dim strLinkRemove As String = System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx"
@@ -678,7 +678,7 @@ Public Class CreateNews
                 .BodyFormat = System.Web.Mail.MailFormat.Html
 
                 ' BCC del messaggio
-                .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
+                If Len(MailUtenti) > 0 Then .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
 
                 ' Body del messaggio
                 .Body = TestoHeader
@@ -769,7 +769,7 @@ Public Class CreateNews
                 .BodyFormat = System.Web.Mail.MailFormat.Html
 
                 ' BCC del messaggio
-                .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
+                If Len(MailUtenti) > 0 Then .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
 
                 ' Body del messaggio
                 .Body = TestoHeader

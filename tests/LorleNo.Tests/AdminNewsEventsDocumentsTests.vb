@@ -82,6 +82,13 @@ Public Class AdminNewsEventsDocumentsTests
         Assert.Single(Regex.Matches(Regex.Match(Behind.MailsTo(member).Single(), "X-RcptTo:.*").Value, Regex.Escape(member)))
         Assert.Single(Behind.MailsTo(reader))
         Assert.Empty(Behind.MailsTo(away))
+        ' With no active subscriber on the public list the news is saved and said sent, without an error.
+        Behind.Execute("UPDATE UtentiMailingList SET Attivo = 0 WHERE ListaPubblica = 1")
+        browser.Get("AdministratorApplication/CreateNews.aspx")
+        browser.Pick("RadioButtonList1", "Pubblic")
+        browser.Pick("CheckBox3", "on")
+        browser.Post("Button1", Fields("TextBox1", "Nessuno" & Tag, "TextBox2", "Sotto", "TextBox3", "Testo"), "MyFile")
+        Assert.Contains("inviata alla Mailing List Pubblica", browser.Post("Button2"))
     End Sub
 
     <Fact>
