@@ -129,7 +129,7 @@ Public Class MailingList
                 '---Specify the type of message - HTML or Text. 
                 .BodyFormat = MailFormat.Html
                 'Mail Address
-                .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
+                If Len(MailUtenti) > 0 Then .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
                 '---Set the message that you want to send. 
                 .Body = MessageBody
                 .Priority = MailPriority.High
@@ -189,7 +189,7 @@ Public Class MailingList
                 '---Specify the type of message - HTML or Text. 
                 .BodyFormat = MailFormat.Html
                 'Mail Address
-                .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
+                If Len(MailUtenti) > 0 Then .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
                 '---Set the message that you want to send. 
                 .Body = MessageBody
                 .Priority = MailPriority.High
@@ -247,7 +247,7 @@ Public Class MailingList
                 '---Specify the type of message - HTML or Text. 
                 .BodyFormat = MailFormat.Html
                 'Mail Address
-                .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
+                If Len(MailUtenti) > 0 Then .Bcc = Left(MailUtenti, Len(MailUtenti) - 1)
                 '---Set the message that you want to send. 
                 .Body = MessageBody
                 .Priority = MailPriority.High

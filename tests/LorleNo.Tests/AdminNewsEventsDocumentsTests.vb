@@ -220,6 +220,11 @@ Public Class AdminNewsEventsDocumentsTests
         Assert.Single(Regex.Matches(Regex.Match(Behind.MailsTo(member).Single(Function(m) m.Contains("Intranet" & Tag)), "X-RcptTo:.*").Value, Regex.Escape(member)))
         Assert.Single(Behind.MailsTo(reader))
         Assert.Empty(Behind.MailsTo(away))
+        ' A public list with no active subscriber gets the same answer, not an error.
+        Behind.Execute("UPDATE UtentiMailingList SET Attivo = 0 WHERE ListaPubblica = 1")
+        mail("DropDownList1") = "Invia una Mail alla Mailing List Pubblica"
+        browser.Get("AdministratorApplication/CreateMailingList.aspx")
+        Assert.Contains("inviato alla Mailing List Pubblica", browser.Post("Button1", mail))
     End Sub
 
     <Fact>
