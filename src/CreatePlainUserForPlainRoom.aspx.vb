@@ -133,6 +133,8 @@ Public Class CreatePlainUserForPlainRoom
     ''' reloads.
     ''' </summary>
     Private Sub ButtonInsertUser_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInsertUser.Click
+        ' The validator rejects the "Seleziona un Utente" prompt; the click still arrives, so stop here.
+        If Not Page.IsValid Then Exit Sub
 
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 

@@ -104,6 +104,8 @@ Public Class CreatePlainUserForRoom
     End Sub
 
     Private Sub ButtonInsertUser_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInsertUser.Click
+        ' The validators reject the "Seleziona" prompts; the click still arrives, so stop here.
+        If Not Page.IsValid Then Exit Sub
         Dim Connessione As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim userProfileDB As String
         Dim myParameterStanza As IDataParameter

@@ -172,8 +172,15 @@ Public Class AdminUsersRoomsTests
         Dim room As String = NewRoom("Aggiunta"), user As String = NewUser("ospite", NewRoom("Casa"))
         Go("CreatePlainUserForRoom.aspx")
         Admin.Pick("DropDownListStanze", room)
+        Post("ButtonInsertUser")
         Post("ButtonInsertUser", "DropDownListUtente", user, "CheckBoxListPermessiUtente$2", "Documenti")
         Assert.True(InRoom(room, user, "User", "001") AndAlso Mailed(user, "Sei abilitato all'inserimento di Documenti nella Stanza " & room))
+        ' On either page, the user prompt left chosen adds no one.
+        Go("CreatePlainUserForPlainRoom.aspx?Stanza=" & WebUtility.UrlEncode(room))
+        Admin.Pick("DropDownListUtente", user)
+        Admin.Pick("DropDownListUtente", "Seleziona un Utente")
+        Post("ButtonInsertUser")
+        Assert.Equal(0L, Count("UtentiStanze WHERE UsernameUtente = 'Seleziona un Utente'"))
     End Sub
 
     <Fact>
