@@ -253,6 +253,9 @@ Public Class _default1
     ''' Validates the hours, then stores the event with parameters rather than concatenated SQL.
     ''' </summary>
     Private Sub ButtonEvento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonEvento.Click
+        ' The validators reject the "Seleziona una Stanza" prompt of a private event; the click
+        ' still arrives, so stop here.
+        If Not Page.IsValid Then Exit Sub
 
         ' Hours and minutes are compared together. Example: start 10 30 and end 10 15 gives
         ' 1030.CompareTo(1015) = 1, so the message is shown and nothing is inserted.

@@ -125,6 +125,11 @@ Public Class AdminNewsEventsDocumentsTests
         browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (CInt(today) - 1).ToString()))
         Assert.Contains("Non puoi fissare un Evento in una data precedente ad oggi", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Passato" & Tag, "TextBoxDescrizioneEvento", "d")))
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Passato" & Tag))
+        ' A private event with the room prompt left chosen is not saved.
+        browser.Get("AdministratorApplication/CreateEvents.aspx")
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", today))
+        browser.Post("ButtonEvento", Fields("TextBoxEvento", "Nessuna" & Tag, "TextBoxDescrizioneEvento", "d"))
+        Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Nessuna" & Tag))
     End Sub
 
     <Fact>
