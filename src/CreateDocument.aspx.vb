@@ -130,6 +130,8 @@ Public Class Document
     End Sub
 
     Private Sub ButtonInserimentoDocumento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInserimentoDocumento.Click
+        ' The validators reject the "Seleziona una Stanza" prompt; the click still arrives, so stop here.
+        If Not Page.IsValid Then Exit Sub
         Dim strStartupScriptInsert As String
         strStartupScriptInsert = ""
 

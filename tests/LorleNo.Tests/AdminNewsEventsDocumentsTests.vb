@@ -196,6 +196,7 @@ Public Class AdminNewsEventsDocumentsTests
         Assert.Contains("Hai inserito un tipo di File che non è supportato", browser.Html)
         browser.Post("", form, "MyFile", "Dati" & Tag & ".csv", Gif, "text/plain")
         Assert.Contains("Hai inserito un tipo di File che non è supportato", browser.Html)
+        browser.Post("", Fields("ButtonInserimentoDocumento", "x", "DropdownlistStanze", "Seleziona una Stanza", "TextBoxNoteDocumento", "Nota"), "MyFile", "Senza" & Tag & ".pdf", Gif, "application/pdf")
         browser.Post("", form, "MyFile", "Grande" & Tag & ".pdf", New Byte(10485760) {}, "application/pdf")
         Assert.Contains("Il File non deve superare i 10 megabytes", browser.Html)
         Assert.Equal(1L, Behind.Scalar("SELECT COUNT(*) FROM Documenti WHERE NomeDocumento LIKE @p0", "%" & Tag))
