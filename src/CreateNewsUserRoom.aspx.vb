@@ -268,9 +268,9 @@ Public Class CreateNewsUserRoom
             End With
             SmtpMail.SmtpServer = ConfigurationSettings.AppSettings("SMTPServer")
             SmtpMail.Send(objMessage)
-            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & Stanza & "');top.location.href = ""CreateNews.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ed è stata inviata alla Mailing List della Stanza " & HttpUtility.JavaScriptStringEncode(Stanza) & "');top.location.href = ""CreateNews.aspx"";</script>")
         Catch ex As System.ArgumentException
-            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & Stanza & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita ma non è stata inviata alla Mailing List della Stanza " & HttpUtility.JavaScriptStringEncode(Stanza) & " perché non contiene Utenti');top.location.href = ""CreateNews.aspx"";</script>")
         Finally
             objConnessione.Close()
         End Try
