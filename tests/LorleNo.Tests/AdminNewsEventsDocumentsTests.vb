@@ -82,14 +82,23 @@ Public Class AdminNewsEventsDocumentsTests
         Assert.Single(Regex.Matches(Regex.Match(Behind.MailsTo(member).Single(), "X-RcptTo:.*").Value, Regex.Escape(member)))
         Assert.Single(Behind.MailsTo(reader))
         Assert.Empty(Behind.MailsTo(away))
+        ' With no active subscriber on the public list the news is saved and said sent, without an error.
+        Behind.Execute("UPDATE UtentiMailingList SET Attivo = 0 WHERE ListaPubblica = 1")
+        browser.Get("AdministratorApplication/CreateNews.aspx")
+        browser.Pick("RadioButtonList1", "Pubblic")
+        browser.Pick("CheckBox3", "on")
+        browser.Post("Button1", Fields("TextBox1", "Nessuno" & Tag, "TextBox2", "Sotto", "TextBox3", "Testo"), "MyFile")
+        Assert.Contains("inviata alla Mailing List Pubblica", browser.Post("Button2"))
     End Sub
 
     <Fact>
     Public Sub PublicEventMarksItsDayInTheMenuCalendarButCannotEndBeforeItStarts()
         Dim browser = Admin("CreateEvents.aspx"), today = (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()
         browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", today, "CheckBoxEventoPubblico", "on"))
-        Dim form = Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "Descrizione dell'ufficio & " & Tag, "DropDownListOraEvento", "14", "DropDownListOraFineEvento", "09")
+        Dim form = Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "Descrizione dell'ufficio & " & Tag, "DropDownListOraEvento", "14", "DropdownlistMinutiEvento", "00", "DropDownListOraFineEvento", "09", "DropDownListMinutiFineEvento", "00")
         Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", form))
+        Assert.Contains("Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Evento" & Tag, "TextBoxDescrizioneEvento", "d",
+            "DropDownListOraEvento", "10", "DropdownlistMinutiEvento", "30", "DropDownListOraFineEvento", "10", "DropDownListMinutiFineEvento", "15")))
         Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Evento" & Tag))
         form("DropDownListOraFineEvento") = "16"
         Assert.Contains("è stato fissato", browser.Post("ButtonEvento", form))
@@ -112,6 +121,15 @@ Public Class AdminNewsEventsDocumentsTests
         browser.Post("ButtonEvento", Fields("TextBoxEvento", "Mattina" & Tag, "TextBoxDescrizioneEvento", "d", "DropDownListOraEvento", "08", "DropDownListOraFineEvento", "16"))
         Assert.Equal("09 00|18 00|08 00|16 00", CStr(Behind.Scalar("SELECT (SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p0) || '|' || " &
             "(SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p1)", "Intero" & Tag, "Mattina" & Tag)))
+        ' A past day is refused on save too.
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (CInt(today) - 1).ToString()))
+        Assert.Contains("Non puoi fissare un Evento in una data precedente ad oggi", browser.Post("ButtonEvento", Fields("TextBoxEvento", "Passato" & Tag, "TextBoxDescrizioneEvento", "d")))
+        Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Passato" & Tag))
+        ' A private event with the room prompt left chosen is not saved.
+        browser.Get("AdministratorApplication/CreateEvents.aspx")
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", today))
+        browser.Post("ButtonEvento", Fields("TextBoxEvento", "Nessuna" & Tag, "TextBoxDescrizioneEvento", "d"))
+        Assert.Equal(0L, Behind.Scalar("SELECT COUNT(*) FROM Eventi WHERE TitoloEvento = @p0", "Nessuna" & Tag))
     End Sub
 
     <Fact>
@@ -182,6 +200,7 @@ Public Class AdminNewsEventsDocumentsTests
         Assert.Contains("Hai inserito un tipo di File che non è supportato", browser.Html)
         browser.Post("", form, "MyFile", "Dati" & Tag & ".csv", Gif, "text/plain")
         Assert.Contains("Hai inserito un tipo di File che non è supportato", browser.Html)
+        browser.Post("", Fields("ButtonInserimentoDocumento", "x", "DropdownlistStanze", "Seleziona una Stanza", "TextBoxNoteDocumento", "Nota"), "MyFile", "Senza" & Tag & ".pdf", Gif, "application/pdf")
         browser.Post("", form, "MyFile", "Grande" & Tag & ".pdf", New Byte(10485760) {}, "application/pdf")
         Assert.Contains("Il File non deve superare i 10 megabytes", browser.Html)
         Assert.Equal(1L, Behind.Scalar("SELECT COUNT(*) FROM Documenti WHERE NomeDocumento LIKE @p0", "%" & Tag))
@@ -211,6 +230,11 @@ Public Class AdminNewsEventsDocumentsTests
         Assert.Single(Regex.Matches(Regex.Match(Behind.MailsTo(member).Single(Function(m) m.Contains("Intranet" & Tag)), "X-RcptTo:.*").Value, Regex.Escape(member)))
         Assert.Single(Behind.MailsTo(reader))
         Assert.Empty(Behind.MailsTo(away))
+        ' A public list with no active subscriber gets the same answer, not an error.
+        Behind.Execute("UPDATE UtentiMailingList SET Attivo = 0 WHERE ListaPubblica = 1")
+        mail("DropDownList1") = "Invia una Mail alla Mailing List Pubblica"
+        browser.Get("AdministratorApplication/CreateMailingList.aspx")
+        Assert.Contains("inviato alla Mailing List Pubblica", browser.Post("Button1", mail))
     End Sub
 
     <Fact>

@@ -56,7 +56,9 @@ Public Class RoomAdministratorTests
         Dim first As Date = New Date(DateTime.Today.Year, DateTime.Today.Month, 1).AddMonths(1)
         Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Gita', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00')", "Gita " & Tag, Room, first.ToString("yyyy-MM-dd"))
         Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Gita', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00')", "Altrui " & Tag, "Altra " & Tag, first.ToString("yyyy-MM-dd"))
+        Behind.Execute("INSERT INTO Eventi VALUES (NULL, 'Gita', @p0, 'Privato', 'User', @p1, @p2, '10 00', '12 00')", "Altrui " & Tag, "Altra " & Tag, DateTime.Today.ToString("yyyy-MM-dd 00:00:00.000"))
         Assert.Contains("Tip('Festa dell", browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", (DateTime.Today - New Date(2000, 1, 1)).Days.ToString())))
+        Assert.DoesNotContain("Altrui " & Tag, browser.Html)
         Dim html As String = browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", "V" & (first - New Date(2000, 1, 1)).Days))
         Assert.Contains("Tip('Gita " & Tag, html)
         Assert.DoesNotContain("Altrui " & Tag, html)
@@ -138,6 +140,7 @@ Public Class RoomAdministratorTests
     <Fact>
     Public Sub NewsIsWrittenWithImageAndMailSearchedReadAndTakenOff()
         Dim title As String = "Gita" & Tag, browser As Browser = Enter("CreateNews.aspx")
+        Behind.Execute("INSERT INTO UtentiMailingList VALUES (@p0, @p1, 0, 0)", Bruno, Room)
         Upload(browser, "foto" & Tag & ".gif", "Button1", "x", "TextBox1", title, "TextBox2", "Al lago", "TextBox3", "Si parte alle nove <i>puntuali</i>", "CheckBox1", "on")
         Assert.Contains("La News verrà inviata nella Mailing List della Stanza " & Room, browser.Html)
         Assert.Contains("è stata inviata alla Mailing List della Stanza " & Room, browser.Post("Button2"))
@@ -145,6 +148,7 @@ Public Class RoomAdministratorTests
         Dim image As String = Regex.Match(Value("SELECT Autore || '|' || LinkImmagine || '|' || Attiva FROM News WHERE Titolo = @p0 AND Stanza = @p1", title, Room), "^" & Regex.Escape(Capo & "|http://127.0.0.1:8080/ImmaginiNews/") & "([0-9a-f]{32}_foto" & Tag & "\.gif)\|1$").Groups(1).Value
         Assert.True(image <> "" AndAlso IO.File.Exists(SiteFixture.Data & "ImmaginiNews/" & image))
         Assert.Contains("Si parte alle nove <i>puntuali</i>", Behind.MailsTo(Anna).Single())
+        Assert.Empty(Behind.MailsTo(Bruno))
         browser.Get(Area & "SearchNews.aspx?IDNewsToDelete=" & Value("SELECT IDNews FROM News WHERE Titolo = @p0", title))
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxUsrName", Capo))
         Assert.Contains(title, browser.Search(Area & "SearchNews.aspx", "TextBoxNotizia", "Si parte alle nove"))
@@ -159,6 +163,9 @@ Public Class RoomAdministratorTests
         Upload(browser, "nota" & Tag & ".txt", "Button1", "x", "TextBox1", "Senza" & Tag, "TextBox2", "s", "TextBox3", "t")
         browser.Post("Button2")
         Assert.Equal("http://127.0.0.1:8080/APP_Skin/img/spacer.gif", Value("SELECT LinkImmagine FROM News WHERE Titolo = @p0", "Senza" & Tag))
+        ' Nor does a file declared an image that none can decode.
+        browser.Get(Area & "CreateNews.aspx")
+        Assert.Contains("Non hai inserito un\'immagine valida", browser.Post("", Fields("Button1", "x", "TextBox1", "Rotta" & Tag, "TextBox2", "s", "TextBox3", "t"), "MyFile", "rotta" & Tag & ".gif", Text.Encoding.UTF8.GetBytes("non è un'immagine"), "image/gif"))
     End Sub
 
     <Fact>
@@ -226,6 +233,10 @@ Public Class RoomAdministratorTests
         Assert.Contains("Gli aggiornamenti sono stati effettuati", browser.Post("Button1", Fields("TextBoxDescrizioneStanza", "Nuova descrizione", "TextBoxMessaggioBenvenuto", "Nuovo benvenuto")))
         Assert.Equal("Nuova descrizione|Nuovo benvenuto", Value("SELECT DescrizioneStanza || '|' || MessaggioBenvenutoStanza FROM Stanze WHERE NomeStanza = @p0", Room))
         Assert.Contains("Descrizione della Stanza " & Room & " sono stati modificati", Behind.MailsTo(Anna).Single())
+        ' Anna leaves the list: the room has no active subscriber, the change is made all the same and no one is mailed.
+        Behind.Execute("UPDATE UtentiMailingList SET Attivo = 0 WHERE Username = @p0", Anna)
+        Assert.Contains("Gli aggiornamenti sono stati effettuati", browser.Post("Button1", Fields("TextBoxDescrizioneStanza", "Terza descrizione")))
+        Assert.Single(Behind.MailsTo(Anna))
     End Sub
 
     <Fact>

@@ -62,7 +62,7 @@ Public Class RoomMemberTests
 
     <Fact>
     Public Sub MemberWritesRoomNewsWithAnImageAndMailsItToTheRoomList()
-        Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza) VALUES (@p0, @p1)", Plain, Room)
+        Behind.Execute("INSERT INTO UtentiMailingList (Username, MailingListStanza, Attivo) VALUES (@p0, @p1, 1), (@p2, @p1, 0)", Plain, Room, "rmc" & Tag & "@prova.example")
         Dim browser As Browser = Enter(Member, "CreateNews.aspx")
         browser.Pick("CheckBox1", "on")
         browser.Post("Button1", Fields("TextBox1", "Titolo" & Tag, "TextBox2", "Sotto", "TextBox3", "<b>Corpo" & Tag & "</b>"), "MyFile", Tag & ".gif", Gif, "image/gif")
@@ -77,6 +77,7 @@ Public Class RoomMemberTests
             CStr(Behind.Scalar("SELECT Autore || '|' || Stanza || '|' || LinkImmagine || '|' || MailingListStanza FROM News WHERE Titolo = @p0", "Titolo" & Tag)))
         Dim mail As String = IO.Directory.GetFiles(SiteFixture.Data & "Maildir/new").Select(Function(m) IO.File.ReadAllText(m)).Single(Function(m) m.Contains("Corpo" & Tag))
         Assert.Matches("(?m)^X-RcptTo:.*" & Regex.Escape(Plain), mail)
+        Assert.Empty(Behind.MailsTo("rmc" & Tag & "@prova.example"))
         Assert.Contains("<b>Corpo" & Tag & "</b>", mail)
         Assert.Contains("Titolo" & Tag, browser.Get("User/default.aspx"))
     End Sub
@@ -102,6 +103,16 @@ Public Class RoomMemberTests
         Assert.Contains("<td>Riunione</td>", browser.Html)
         Assert.DoesNotContain("Altrui" & Tag, browser.Html)
         Assert.DoesNotContain("Altrui" & Tag, browser.Post("__EVENTTARGET=MainMenu1$CalendarioEventoSpeciale", Fields("__EVENTARGUMENT", "V" & (nextMonth - New DateTime(2000, 1, 1)).Days)))
+        ' The full-day box fixes 09 00 to 18 00 over the hours chosen; unticked, it leaves every hour to choose by hand.
+        browser.Get("User/CreateEvents.aspx")
+        browser.Post("__EVENTTARGET=CalendarioInserimentoData", Fields("__EVENTARGUMENT", (DateTime.Today - New DateTime(2000, 1, 1)).Days.ToString()))
+        browser.Post("__EVENTTARGET=CheckBox1", Fields("CheckBox1", "on", "DropDownListOraEvento", "10", "DropDownListOraFineEvento", "12"))
+        browser.Post("ButtonEvento", Fields("TextBoxEvento", "Intero" & Tag, "TextBoxDescrizioneEvento", "d", "DropDownListOraEvento", Nothing,
+            "DropdownlistMinutiEvento", Nothing, "DropDownListOraFineEvento", Nothing, "DropDownListMinutiFineEvento", Nothing))
+        browser.Post("__EVENTTARGET=CheckBox1", Fields("CheckBox1", Nothing))
+        browser.Post("ButtonEvento", Fields("TextBoxEvento", "Mattina" & Tag, "TextBoxDescrizioneEvento", "d", "DropDownListOraEvento", "10", "DropDownListOraFineEvento", "12"))
+        Assert.Equal("09 00|18 00|10 00|12 00", CStr(Behind.Scalar("SELECT (SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p0) || '|' || " &
+            "(SELECT OraInizioEvento || '|' || OraFineEvento FROM Eventi WHERE TitoloEvento = @p1)", "Intero" & Tag, "Mattina" & Tag)))
     End Sub
 
     <Fact>
