@@ -147,85 +147,86 @@ Public Class Document
 
                 Else
 
-                    If (MyFile.PostedFile.ContentType.ToString() = "image/jpeg") AndAlso Array.IndexOf(New String() {".jpg", ".jpeg", ".jpe"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    Dim Estensione As String = LCase(Path.GetExtension(MyFile.PostedFile.FileName))
+                    If (MyFile.PostedFile.ContentType.ToString() = "image/jpeg") AndAlso Array.IndexOf(New String() {".jpg", ".jpeg", ".jpe"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/pjpeg") AndAlso Array.IndexOf(New String() {".jpg", ".jpeg", ".jpe"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/pjpeg") AndAlso Array.IndexOf(New String() {".jpg", ".jpeg", ".jpe"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/gif") AndAlso Array.IndexOf(New String() {".gif"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/gif") AndAlso Array.IndexOf(New String() {".gif"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/tiff") AndAlso Array.IndexOf(New String() {".tif", ".tiff"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/tiff") AndAlso Array.IndexOf(New String() {".tif", ".tiff"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/x-tiff") AndAlso Array.IndexOf(New String() {".tif", ".tiff"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/x-tiff") AndAlso Array.IndexOf(New String() {".tif", ".tiff"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/png") AndAlso Array.IndexOf(New String() {".png"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/png") AndAlso Array.IndexOf(New String() {".png"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/bmp") AndAlso Array.IndexOf(New String() {".bmp"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/bmp") AndAlso Array.IndexOf(New String() {".bmp"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/x-windows-bmp") AndAlso Array.IndexOf(New String() {".bmp"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "image/x-windows-bmp") AndAlso Array.IndexOf(New String() {".bmp"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/msword") AndAlso Array.IndexOf(New String() {".doc"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/msword") AndAlso Array.IndexOf(New String() {".doc"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/rtf") AndAlso Array.IndexOf(New String() {".rtf"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/rtf") AndAlso Array.IndexOf(New String() {".rtf"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-rtf") AndAlso Array.IndexOf(New String() {".rtf"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-rtf") AndAlso Array.IndexOf(New String() {".rtf"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "text/richtext") AndAlso Array.IndexOf(New String() {".rtf", ".rtx"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "text/richtext") AndAlso Array.IndexOf(New String() {".rtf", ".rtx"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "text/plain") AndAlso Array.IndexOf(New String() {".txt"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "text/plain") AndAlso Array.IndexOf(New String() {".txt"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/excel") AndAlso Array.IndexOf(New String() {".xls"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/excel") AndAlso Array.IndexOf(New String() {".xls"}, Estensione) >= 0 Then
                         'Dato che in Component Art è presente un BUG mi vedo costretto
                         'a simulare in questo modo la compatibilità con i documenti Excel 5.0
                         Me.ViewState("EstensioneFile") = "xls"
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/vnd.ms-excel") AndAlso Array.IndexOf(New String() {".xls"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/vnd.ms-excel") AndAlso Array.IndexOf(New String() {".xls"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-excel") AndAlso Array.IndexOf(New String() {".xls"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-excel") AndAlso Array.IndexOf(New String() {".xls"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-msexcel") AndAlso Array.IndexOf(New String() {".xls"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-msexcel") AndAlso Array.IndexOf(New String() {".xls"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/mspowerpoint") AndAlso Array.IndexOf(New String() {".ppt", ".pps"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/mspowerpoint") AndAlso Array.IndexOf(New String() {".ppt", ".pps"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/powerpoint") AndAlso Array.IndexOf(New String() {".ppt", ".pps"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/powerpoint") AndAlso Array.IndexOf(New String() {".ppt", ".pps"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/vnd.ms-powerpoint") AndAlso Array.IndexOf(New String() {".ppt", ".pps"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/vnd.ms-powerpoint") AndAlso Array.IndexOf(New String() {".ppt", ".pps"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-compressed") AndAlso Array.IndexOf(New String() {".zip", ".rar"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-compressed") AndAlso Array.IndexOf(New String() {".zip", ".rar"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-zip-compressed") AndAlso Array.IndexOf(New String() {".zip"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-zip-compressed") AndAlso Array.IndexOf(New String() {".zip"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "multipart/x-zip") AndAlso Array.IndexOf(New String() {".zip"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "multipart/x-zip") AndAlso Array.IndexOf(New String() {".zip"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/zip") AndAlso Array.IndexOf(New String() {".zip"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/zip") AndAlso Array.IndexOf(New String() {".zip"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-rar-compressed") AndAlso Array.IndexOf(New String() {".rar"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/x-rar-compressed") AndAlso Array.IndexOf(New String() {".rar"}, Estensione) >= 0 Then
                         Call InsertFile()
 
-                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/pdf") AndAlso Array.IndexOf(New String() {".pdf"}, Path.GetExtension(MyFile.PostedFile.FileName).ToLower()) >= 0 Then
+                    ElseIf (MyFile.PostedFile.ContentType.ToString() = "application/pdf") AndAlso Array.IndexOf(New String() {".pdf"}, Estensione) >= 0 Then
                         Call InsertFile()
 
                         'Controllo estensione del File....Alcuni browser non Internet Explorer
