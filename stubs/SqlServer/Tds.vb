@@ -231,7 +231,7 @@ Public Class TdsReader
     Public Function TypedValue() As Object
         Dim t = B()
         Select Case t
-            Case &H30 : Return CLng(UInt(1))                            ' tinyint
+            Case &H30 : Return UInt(1)                                  ' tinyint
             Case &H32 : Return B() <> 0                                 ' bit
             Case &H34 : Return FixedInt(2)
             Case &H38 : Return FixedInt(4)
@@ -303,7 +303,7 @@ Public Class TdsReader
 
     Private Function Money(n As Integer) As Decimal
         If n = 4 Then Return CDec(I32()) / 10000D
-        Dim hi = CLng(I32()), lo = CLng(CUInt(I32() And &HFFFFFFFFL))
+        Dim hi = CLng(I32()), lo = I32() And &HFFFFFFFFL
         Return CDec((hi << 32) Or lo) / 10000D
     End Function
 
