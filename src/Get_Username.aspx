@@ -1,1 +1,1 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.GetAutoSuggestData11" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.Get_Username" %>

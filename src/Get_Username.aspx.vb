@@ -4,7 +4,7 @@ Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Configuration
 Imports System.Web
-Public Class GetAutoSuggestData11
+Public Class Get_Username
 	Inherits System.Web.UI.Page
 
 	Private msTextBoxID As String
