@@ -1,1 +1,1 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.GetAutoSuggestData33" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.Get_Azienda" %>

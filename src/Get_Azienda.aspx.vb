@@ -4,7 +4,7 @@ Imports System.Data
 Imports System.Data.SqlClient
 Imports System.Configuration
 Imports System.Web
-Public Class GetAutoSuggestData33
+Public Class Get_Azienda
 	Inherits System.Web.UI.Page
 
 	Private msTextBoxID As String
