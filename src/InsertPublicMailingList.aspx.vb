@@ -155,7 +155,6 @@ Public Class InsertPublicMailingList
 
         'Dichiaro 
         Dim TestoDestinazione As String
-        Dim TestoDestinazioneHtml As String
         Dim CellulareUser As String
         Dim TelefonoUser As String
         Dim UsernameToInsert As String
