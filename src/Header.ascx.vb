@@ -29,13 +29,13 @@ Public Class Header
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Built only on first load; with view state on, the items survive postbacks, and adding
         ' them again would duplicate every entry.
-        If Not Page.IsPostBack Then PopulateDropDownList(Web.HttpContext.Current.User.Identity.Name.ToString)
+        If Not Page.IsPostBack Then PopulateDropDownList(Web.HttpContext.Current.User.Identity.Name)
 
     End Sub
 
     Private Sub ImageButton1_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton1.Click
         ' Anonymous users get no database call, no sign-out and no redirect.
-        If Web.HttpContext.Current.User.Identity.IsAuthenticated Then RemoveUserOnline(Web.HttpContext.Current.User.Identity.Name.ToString)
+        If Web.HttpContext.Current.User.Identity.IsAuthenticated Then RemoveUserOnline(Web.HttpContext.Current.User.Identity.Name)
     End Sub
 
     ''' <summary>
@@ -214,9 +214,9 @@ Public Class Header
     End Function
 
     Private Sub DropDownList1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DropDownList1.SelectedIndexChanged
-        Dim Entry As String() = DropDownList1.SelectedValue.ToString.Split(New Char() {"|"c}, 2)
+        Dim Entry As String() = DropDownList1.SelectedValue.Split(New Char() {"|"c}, 2)
         If Entry.Length = 2 Then Response.Redirect(FormatUserAddressToRedirect(Entry(0), Entry(1)))
-        Response.Redirect(DropDownList1.SelectedValue.ToString)
+        Response.Redirect(DropDownList1.SelectedValue)
     End Sub
 
     Private Sub ImageButton2_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton2.Click

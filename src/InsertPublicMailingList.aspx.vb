@@ -119,7 +119,7 @@ Public Class InsertPublicMailingList
 
         'imposta il parametro username
         Username.ParameterName = "@Username"
-        Username.Value = (Trim(TextBoxUsername.Text.ToString))
+        Username.Value = (Trim(TextBoxUsername.Text))
         Username.DbType = DbType.String
         objCommand.Parameters.Add(Username)
 
@@ -141,7 +141,7 @@ Public Class InsertPublicMailingList
 
         If UtenteToInsert = "" Then
             'Non risulta inserito
-            SendMailUser(Trim(TextBoxUsername.Text.ToString))
+            SendMailUser(Trim(TextBoxUsername.Text))
 
         Else
             'Risulta già inserito
@@ -163,20 +163,20 @@ Public Class InsertPublicMailingList
         Dim AziendaUser As String
         Dim RuoloAziendaUser As String
 
-        UsernameToInsert = Trim(TextBoxUsername.Text.ToLower.ToString)
-        NomeUser = Trim(TextBoxNome.Text.ToString)
-        CognomeUser = Trim(TextBoxCognome.Text.ToString)
-        TelefonoUser = Trim(TextBoxTelefono.Text.ToString)
-        CellulareUser = Trim(TextBoxCellulare.Text.ToString)
-        AziendaUser = Trim(TextBoxAzienda.Text.ToString)
-        RuoloAziendaUser = Trim(TextBoxRuoloAzienda.Text.ToString)
+        UsernameToInsert = Trim(TextBoxUsername.Text.ToLower)
+        NomeUser = Trim(TextBoxNome.Text)
+        CognomeUser = Trim(TextBoxCognome.Text)
+        TelefonoUser = Trim(TextBoxTelefono.Text)
+        CellulareUser = Trim(TextBoxCellulare.Text)
+        AziendaUser = Trim(TextBoxAzienda.Text)
+        RuoloAziendaUser = Trim(TextBoxRuoloAzienda.Text)
 
         'Creo la Var Path che dovrà atterrare sull'objectWeb che immette l'user in libellomailinglist
         Dim Path As String = ConfigurationSettings.AppSettings("strPathHome") & "InsertMailingListFinal.aspx?UsernameToInsert=" & Server.UrlEncode(UsernameToInsert) & "&Nome=" & Server.UrlEncode(NomeUser) & "&Cognome=" & Server.UrlEncode(CognomeUser) & "&Telefono=" & Server.UrlEncode(TelefonoUser) & "&Cellulare=" & Server.UrlEncode(CellulareUser) & "&Azienda=" & Server.UrlEncode(AziendaUser) & "&RuoloAzienda=" & Server.UrlEncode(RuoloAziendaUser) & "&Firma=" & LorleNoNamespace.LorleNoClassLibrary.Firma(UsernameToInsert, NomeUser, CognomeUser, TelefonoUser, CellulareUser, AziendaUser, RuoloAziendaUser)
 
         'Creo la mail
         TestoDestinazione = ConfigurationSettings.AppSettings("TestoHeader")
-        TestoDestinazione = TestoDestinazione & "Benvenuto " & Server.HtmlEncode(Trim(TextBoxNome.Text.ToString)) & ",<br/>"
+        TestoDestinazione = TestoDestinazione & "Benvenuto " & Server.HtmlEncode(Trim(TextBoxNome.Text)) & ",<br/>"
         TestoDestinazione = TestoDestinazione & "Per terminare tua iscrizione alla Mailing List LorleNo segui questo "
         TestoDestinazione = TestoDestinazione & "<a href=""" & Server.HtmlEncode(Path) & """>link</a><br/>"
         TestoDestinazione = TestoDestinazione & "<br/>" & ConfigurationSettings.AppSettings("TestoFooter")
@@ -185,7 +185,7 @@ Public Class InsertPublicMailingList
         Dim MailToUser As New System.Web.Mail.MailMessage
 
         With MailToUser
-            .To = Trim(TextBoxUsername.Text.ToLower.ToString)
+            .To = Trim(TextBoxUsername.Text.ToLower)
             .From = "LorleNo@localhost"
             .Subject = "Benvenuto in LorleNo"
             .Body = TestoDestinazione

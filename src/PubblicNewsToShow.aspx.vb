@@ -174,7 +174,7 @@ Protected WithEvents LblCountNews As System.Web.UI.WebControls.Label
         'RetriveIng the Query String Page And check the exactly object current.
         Try
 
-            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page")).ToString
+            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page"))
 
         Catch ex As Exception
             pagedData.CurrentPageIndex = Nothing

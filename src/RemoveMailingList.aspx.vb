@@ -46,7 +46,7 @@ Public Class RemoveMailingList
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         If Not Page.IsValid Then Exit Sub
         'mostra il codice per invio mail
-            Call SendMailUser(UsernameToDelete.Text.ToLower.ToString)
+            Call SendMailUser(UsernameToDelete.Text.ToLower)
 
     End Sub
 
@@ -63,7 +63,7 @@ Public Class RemoveMailingList
         'Creazione del messaggio
         Dim objMail As New System.Web.Mail.MailMessage
         With objMail
-            .To = Trim(UsernameToDelete.Text.ToLower.ToString)
+            .To = Trim(UsernameToDelete.Text.ToLower)
             .From = "LorleNo@localhost"
             .Subject = "Rimozione Mailing List LorleNo"
             .Body = strTesto
