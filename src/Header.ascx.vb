@@ -53,7 +53,7 @@ Public Class Header
 
         Dim p1 As IDataParameter = New SqlParameter()
         p1.ParameterName = "@UtenteOnLine"
-        CType(p1, SqlParameter).Value = Username
+        p1.Value = Username
         p1.DbType = DbType.String
         cmd.Parameters.Add(p1)
 
@@ -83,13 +83,13 @@ Public Class Header
 
         Dim p1 As IDataParameter = New SqlParameter()
         p1.ParameterName = "@UtenteOffLine"
-        CType(p1, SqlParameter).Value = Username
+        p1.Value = Username
         p1.DbType = DbType.String
         cmd.Parameters.Add(p1)
 
         Dim p2 As IDataParameter = New SqlParameter()
         p2.ParameterName = "@Logout"
-        CType(p2, SqlParameter).Value = DateTime.Now
+        p2.Value = DateTime.Now
         p2.DbType = DbType.DateTime
         cmd.Parameters.Add(p2)
 
@@ -125,7 +125,7 @@ Public Class Header
 
         Dim Param1 As IDataParameter = New SqlParameter()
         Param1.ParameterName = "@UsernameUtente"
-        CType(Param1, SqlParameter).Value = UserName
+        Param1.Value = UserName
         Param1.DbType = DbType.String
         cmd.Parameters.Add(Param1)
 
