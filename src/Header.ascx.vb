@@ -43,13 +43,13 @@ Public Class Header
     ''' if the delete fails, no logout is recorded.
     ''' </summary>
     Public Sub RemoveUserOnline(ByVal Username As String)
-        Dim connString As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim conn As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim commandString As String = "DELETE FROM [LoginUtenti]" + _
             " WHERE ([LoginUtenti].[UtenteOnLine] = @UtenteOnLine)"
 
         Dim cmd As IDbCommand = New SqlCommand()
         cmd.CommandText = commandString
-        cmd.Connection = connString
+        cmd.Connection = conn
 
         Dim p1 As IDataParameter = New SqlParameter()
         p1.ParameterName = "@UtenteOnLine"
@@ -58,7 +58,7 @@ Public Class Header
         cmd.Parameters.Add(p1)
 
         ' Opened before the Try, so an open failure reaches the caller rather than HandlingError.
-        connString.Open()
+        conn.Open()
 
         Try
             cmd.ExecuteNonQuery()
@@ -67,19 +67,19 @@ Public Class Header
             Dim ErrorToHandle As New HandlingError
             ErrorToHandle.ErrorToHandle(ex)
         Finally
-            connString.Close()
+            conn.Close()
         End Try
     End Sub
 
     Public Sub InsertLogout(ByVal Username As String)
-        Dim connString As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim conn As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim commandString As String = "INSERT INTO [LoginUtenti]" + _
             " ([UtenteOffLine], [Logout])" + _
             " VALUES (@UtenteOffLine, @Logout)"
 
         Dim cmd As IDbCommand = New SqlCommand()
         cmd.CommandText = commandString
-        cmd.Connection = connString
+        cmd.Connection = conn
 
         Dim p1 As IDataParameter = New SqlParameter()
         p1.ParameterName = "@UtenteOffLine"
@@ -93,7 +93,7 @@ Public Class Header
         p2.DbType = DbType.DateTime
         cmd.Parameters.Add(p2)
 
-        connString.Open()
+        conn.Open()
 
         Try
             cmd.ExecuteNonQuery()
@@ -107,12 +107,12 @@ Public Class Header
             Dim ErrorToHandle As New HandlingError
             ErrorToHandle.ErrorToHandle(ex)
         Finally
-            connString.Close()
+            conn.Close()
         End Try
     End Sub
 
     Private Sub PopulateDropDownList(ByVal UserName As String)
-        Dim connString As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim conn As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         ' DISTINCT collapses repeated room and role pairs; application administrators are left
         ' out; ordering by role puts AdministratorRoom rows before User rows.
         Dim commandString As String = "SELECT DISTINCT [UtentiStanze].[Stanza], [UtentiStanze].[RuoloLorleNo]" + _
@@ -121,7 +121,7 @@ Public Class Header
             " ORDER BY [UtentiStanze].[RuoloLorleNo] ASC"
         Dim cmd As IDbCommand = New SqlCommand
         cmd.CommandText = commandString
-        cmd.Connection = connString
+        cmd.Connection = conn
 
         Dim Param1 As IDataParameter = New SqlParameter()
         Param1.ParameterName = "@UsernameUtente"
@@ -130,7 +130,7 @@ Public Class Header
         cmd.Parameters.Add(Param1)
 
         'ApreConnessione
-        connString.Open()
+        conn.Open()
 
         'INIZIO TRY
         Dim Reader As IDataReader
@@ -165,7 +165,7 @@ Public Class Header
             Dim ErrorToHandle As New HandlingError
             ErrorToHandle.ErrorToHandle(ex)
         Finally
-            connString.Close()
+            conn.Close()
         End Try
         'FINE TRY
     End Sub
