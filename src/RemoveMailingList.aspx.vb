@@ -87,15 +87,15 @@ Public Class RemoveMailingList
         Dim strSql As String = "UPDATE [UtentiPublicMailingList] SET [Attivo]=0 WHERE " & _
                                 "([UtentiPublicMailingList].[Username] = @Username)"
         Dim cmd As IDbCommand = New SqlCommand
-        Dim ParamNews As IDataParameter
+        Dim ParamUsername As IDataParameter
         cmd.CommandText = strSql
         cmd.Connection = cn
-        ParamNews = New SqlParameter
+        ParamUsername = New SqlParameter
 
-        ParamNews.ParameterName = "@Username"
-        ParamNews.Value = User
-        ParamNews.DbType = DbType.String
-        cmd.Parameters.Add(ParamNews)
+        ParamUsername.ParameterName = "@Username"
+        ParamUsername.Value = User
+        ParamUsername.DbType = DbType.String
+        cmd.Parameters.Add(ParamUsername)
         cn.Open()
 
         Try
@@ -121,15 +121,15 @@ Public Class RemoveMailingList
         Dim strSql As String = "UPDATE [UtentiMailingList] SET [Attivo]=0 WHERE " & _
                                 "([UtentiMailingList].[Username] = @Username)"
         Dim cmd As IDbCommand = New SqlCommand
-        Dim ParamNews As IDataParameter
+        Dim ParamUsername As IDataParameter
         cmd.CommandText = strSql
         cmd.Connection = cn
-        ParamNews = New SqlParameter
+        ParamUsername = New SqlParameter
 
-        ParamNews.ParameterName = "@Username"
-        ParamNews.Value = User
-        ParamNews.DbType = DbType.String
-        cmd.Parameters.Add(ParamNews)
+        ParamUsername.ParameterName = "@Username"
+        ParamUsername.Value = User
+        ParamUsername.DbType = DbType.String
+        cmd.Parameters.Add(ParamUsername)
         cn.Open()
 
         Try
