@@ -140,7 +140,7 @@ Public Class InsertMailingListFinal
         End Try
     End Sub
 
-    Private Sub InsertMailingList(ByVal value As String)
+    Private Sub InsertMailingList(ByVal Username As String)
 
         'Creo un'istanza dell'oggetto connessione al DB
         Dim objConnection As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -158,7 +158,7 @@ Public Class InsertMailingListFinal
 
         'Inserimento di tutti i parametri
         MyParam.ParameterName = "@Username"
-        MyParam.Value = value
+        MyParam.Value = Username
         MyParam.DbType = DbType.String
         objCommand.Parameters.Add(MyParam)
 

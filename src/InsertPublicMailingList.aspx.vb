@@ -151,7 +151,7 @@ Public Class InsertPublicMailingList
 
     End Sub
 
-    Sub SendMailUser(ByVal value As String)
+    Sub SendMailUser(ByVal Username As String)
 
         'Dichiaro 
         Dim TestoDestinazione As String

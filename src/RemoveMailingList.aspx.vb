@@ -50,9 +50,9 @@ Public Class RemoveMailingList
 
     End Sub
 
-    Public Sub SendMailUser(ByVal value As String)
+    Public Sub SendMailUser(ByVal Username As String)
         Dim strlink As String
-        strlink = Configuration.ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx?UsernameToDelete=" & System.Web.HttpUtility.UrlEncode(value) & "&Firma=" & LorleNoNamespace.LorleNoClassLibrary.Firma(value)
+        strlink = Configuration.ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx?UsernameToDelete=" & System.Web.HttpUtility.UrlEncode(Username) & "&Firma=" & LorleNoNamespace.LorleNoClassLibrary.Firma(Username)
 
         Dim strTesto As String = Configuration.ConfigurationSettings.AppSettings("TestoHeader")
         strTesto = strTesto + "Gentile Utente,<br/>"
