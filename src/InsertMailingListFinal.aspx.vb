@@ -72,11 +72,11 @@ Public Class InsertMailingListFinal
         Dim objConnection As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         'Definisco la stringa di testo del comando da eseguire sul DB
-        Dim fldValue As String = "INSERT INTO [UtentiPublicMailingList] ([Username], [Nome], [Cognome], [Telefono], [Cellulare], [Azienda], [RuoloAzienda], [Attivo]) VALUES (@Username, @Nome, @Cognome, @Telefono, @Cellulare, @Azienda, @RuoloAzienda, 1)"
+        Dim strSQL As String = "INSERT INTO [UtentiPublicMailingList] ([Username], [Nome], [Cognome], [Telefono], [Cellulare], [Azienda], [RuoloAzienda], [Attivo]) VALUES (@Username, @Nome, @Cognome, @Telefono, @Cellulare, @Azienda, @RuoloAzienda, 1)"
         'Creo un'istanza dell'oggetto comando connesso al DB e inserisco stringa di testo
         Dim objCommand As IDbCommand = New SqlClient.SqlCommand()
         'Imposto la stringa di testo in CommandText
-        objCommand.CommandText = fldValue
+        objCommand.CommandText = strSQL
         'Imposto l'oggetto connessione al DB in Connection
         objCommand.Connection = objConnection
         'Dichiaro e inizializzo i parametri (prevengono le SQL Injections)
@@ -146,11 +146,11 @@ Public Class InsertMailingListFinal
         Dim objConnection As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         'Definisco la stringa di testo del comando da eseguire sul DB
-        Dim fldValue As String = "INSERT INTO [UtentiMailingList] ([Username], [ListaPubblica], [Attivo]) VALUES (@Username, 1, 1)"
+        Dim strSQL As String = "INSERT INTO [UtentiMailingList] ([Username], [ListaPubblica], [Attivo]) VALUES (@Username, 1, 1)"
         'Creo un'istanza dell'oggetto comando connesso al DB e inserisco stringa di testo
         Dim objCommand As IDbCommand = New SqlClient.SqlCommand()
         'Imposto la stringa di testo in CommandText
-        objCommand.CommandText = fldValue
+        objCommand.CommandText = strSQL
         'Imposto l'oggetto connessione al DB in Connection
         objCommand.Connection = objConnection
         'Dichiaro e inizializzo i parametri (prevengono le SQL Injections)
