@@ -181,17 +181,12 @@ Public Class InsertMailingListFinal
 
     Sub SendMailUser()
 
-        Dim Header As String
         Dim Body As String
-        Dim Footer As String
 
-        Header = ConfigurationSettings.AppSettings("TestoHeader")
-
-        Body = Header
+        Body = ConfigurationSettings.AppSettings("TestoHeader")
         Body = Body & "Benvenuto " & Server.HtmlEncode(Request.QueryString("Nome").ToString) & ",<br/>"
         Body = Body & "La tua iscrizione alla MailingList LorleNo è avvenuta con successo"
-        Footer = ConfigurationSettings.AppSettings("TestoFooter")
-        Body = Body & "<br/>" & Footer
+        Body = Body & "<br/>" & ConfigurationSettings.AppSettings("TestoFooter")
 
         'Creo un'istanza della classe mail
         Dim emailUser As New System.Web.Mail.MailMessage()
