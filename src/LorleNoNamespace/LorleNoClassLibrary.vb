@@ -164,9 +164,9 @@ Public Class LorleNoClassLibrary
         Return mydate.Day
     End Function
 
-    Public Function RenderMonth(ByVal Mounth As String) As String
+    Public Function RenderMonth(ByVal Month As String) As String
         Dim mydate As New DateTime
-        mydate = Mounth
+        mydate = Month
         Return mydate.Month
     End Function
 
