@@ -90,14 +90,14 @@ Public Class LorleNoClassLibrary
         paramRuoloUtenti.DbType = DbType.String
         cms.Parameters.Add(paramRuoloUtenti)
 
-        Dim RuoloAdmGroup As String
+        Dim RuoloUtentiStanzeReturn As String
         co.Open()
         Dim dr As IDataReader = cms.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While dr.Read()
-                RuoloAdmGroup = dr("RuoloLorleNo")
+                RuoloUtentiStanzeReturn = dr("RuoloLorleNo")
             End While
-            If RuoloAdmGroup <> "" Then
+            If RuoloUtentiStanzeReturn <> "" Then
                 Return True
             Else
                 Return False
@@ -136,14 +136,14 @@ Public Class LorleNoClassLibrary
         paramRuoloUtenti.DbType = DbType.String
         cms.Parameters.Add(paramRuoloUtenti)
 
-        Dim RuoloAdmGroup As String
+        Dim RuoloUtentiStanzeReturn As String
         co.Open()
         Dim dr As IDataReader = cms.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While dr.Read()
-                RuoloAdmGroup = dr("RuoloLorleNo")
+                RuoloUtentiStanzeReturn = dr("RuoloLorleNo")
             End While
-            If RuoloAdmGroup <> "" Then
+            If RuoloUtentiStanzeReturn <> "" Then
                 Return True
             Else
                 Return False
