@@ -52,7 +52,7 @@ Protected WithEvents LblCountNews As System.Web.UI.WebControls.Label
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         If Page.IsPostBack = False Then
             MagicAjax.AjaxCallHelper.SetAjaxCallTimerInterval(60000)
-            Call CountRoom()
+            Call CountNews()
         End If
 
         If Page.IsPostBack = True Then
@@ -64,7 +64,7 @@ Protected WithEvents LblCountNews As System.Web.UI.WebControls.Label
 #Region "Function to Counting Number of news"
 
     'Funzione per contare quante news ci sono:
-    Public Sub CountRoom()
+    Public Sub CountNews()
         Dim cn As IDbConnection = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim strSql As String = "SELECT [News].[IDNews] FROM [News] WHERE " & _
                             "(([News].[AreaPubblica] = 1) AND ([News].[Attiva] = 1))" & _
