@@ -10,7 +10,7 @@ Imports System.Configuration
 Public Class Login
     Inherits System.Web.UI.Page
 
-    Dim Object1 As New LorleNoClassLibrary
+    Dim objLorleNoClassLibrary As New LorleNoClassLibrary
 
     Protected WithEvents PanelLogin As System.Web.UI.WebControls.Panel
     Protected WithEvents PanelHome As System.Web.UI.WebControls.Panel
@@ -63,7 +63,7 @@ Public Class Login
 
         System.Web.Security.FormsAuthentication.SetAuthCookie(Username, False)
         AddUserOnline(Username)
-        If Object1.CheckAdminApplication(Username) Then
+        If objLorleNoClassLibrary.CheckAdminApplication(Username) Then
             Session("AdministratorApplication") = "True"
             Response.Redirect("AdministratorApplication/default.aspx")
         End If
