@@ -29,13 +29,13 @@ Public Class Header
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Built only on first load; with view state on, the items survive postbacks, and adding
         ' them again would duplicate every entry.
-        If Not Page.IsPostBack Then PopulateDropDownList(Web.HttpContext.Current.User.Identity.Name.ToString)
+        If Not Page.IsPostBack Then PopulateDropDownList(Web.HttpContext.Current.User.Identity.Name)
 
     End Sub
 
     Private Sub ImageButton1_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton1.Click
         ' Anonymous users get no database call, no sign-out and no redirect.
-        If Web.HttpContext.Current.User.Identity.IsAuthenticated Then RemoveUserOnline(Web.HttpContext.Current.User.Identity.Name.ToString)
+        If Web.HttpContext.Current.User.Identity.IsAuthenticated Then RemoveUserOnline(Web.HttpContext.Current.User.Identity.Name)
     End Sub
 
     ''' <summary>
@@ -43,22 +43,22 @@ Public Class Header
     ''' if the delete fails, no logout is recorded.
     ''' </summary>
     Public Sub RemoveUserOnline(ByVal Username As String)
-        Dim connString As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim conn As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim commandString As String = "DELETE FROM [LoginUtenti]" + _
             " WHERE ([LoginUtenti].[UtenteOnLine] = @UtenteOnLine)"
 
         Dim cmd As IDbCommand = New SqlCommand()
         cmd.CommandText = commandString
-        cmd.Connection = connString
+        cmd.Connection = conn
 
         Dim p1 As IDataParameter = New SqlParameter()
         p1.ParameterName = "@UtenteOnLine"
-        CType(p1, SqlParameter).Value = Username
+        p1.Value = Username
         p1.DbType = DbType.String
         cmd.Parameters.Add(p1)
 
         ' Opened before the Try, so an open failure reaches the caller rather than HandlingError.
-        connString.Open()
+        conn.Open()
 
         Try
             cmd.ExecuteNonQuery()
@@ -67,33 +67,33 @@ Public Class Header
             Dim ErrorToHandle As New HandlingError
             ErrorToHandle.ErrorToHandle(ex)
         Finally
-            connString.Close()
+            conn.Close()
         End Try
     End Sub
 
     Public Sub InsertLogout(ByVal Username As String)
-        Dim connString As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim conn As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim commandString As String = "INSERT INTO [LoginUtenti]" + _
             " ([UtenteOffLine], [Logout])" + _
             " VALUES (@UtenteOffLine, @Logout)"
 
         Dim cmd As IDbCommand = New SqlCommand()
         cmd.CommandText = commandString
-        cmd.Connection = connString
+        cmd.Connection = conn
 
         Dim p1 As IDataParameter = New SqlParameter()
         p1.ParameterName = "@UtenteOffLine"
-        CType(p1, SqlParameter).Value = Username
+        p1.Value = Username
         p1.DbType = DbType.String
         cmd.Parameters.Add(p1)
 
         Dim p2 As IDataParameter = New SqlParameter()
         p2.ParameterName = "@Logout"
-        CType(p2, SqlParameter).Value = DateTime.Now
+        p2.Value = DateTime.Now
         p2.DbType = DbType.DateTime
         cmd.Parameters.Add(p2)
 
-        connString.Open()
+        conn.Open()
 
         Try
             cmd.ExecuteNonQuery()
@@ -107,12 +107,12 @@ Public Class Header
             Dim ErrorToHandle As New HandlingError
             ErrorToHandle.ErrorToHandle(ex)
         Finally
-            connString.Close()
+            conn.Close()
         End Try
     End Sub
 
     Private Sub PopulateDropDownList(ByVal UserName As String)
-        Dim connString As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim conn As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         ' DISTINCT collapses repeated room and role pairs; application administrators are left
         ' out; ordering by role puts AdministratorRoom rows before User rows.
         Dim commandString As String = "SELECT DISTINCT [UtentiStanze].[Stanza], [UtentiStanze].[RuoloLorleNo]" + _
@@ -121,16 +121,16 @@ Public Class Header
             " ORDER BY [UtentiStanze].[RuoloLorleNo] ASC"
         Dim cmd As IDbCommand = New SqlCommand
         cmd.CommandText = commandString
-        cmd.Connection = connString
+        cmd.Connection = conn
 
         Dim Param1 As IDataParameter = New SqlParameter()
         Param1.ParameterName = "@UsernameUtente"
-        CType(Param1, SqlParameter).Value = UserName
+        Param1.Value = UserName
         Param1.DbType = DbType.String
         cmd.Parameters.Add(Param1)
 
         'ApreConnessione
-        connString.Open()
+        conn.Open()
 
         'INIZIO TRY
         Dim Reader As IDataReader
@@ -165,7 +165,7 @@ Public Class Header
             Dim ErrorToHandle As New HandlingError
             ErrorToHandle.ErrorToHandle(ex)
         Finally
-            connString.Close()
+            conn.Close()
         End Try
         'FINE TRY
     End Sub
@@ -214,9 +214,9 @@ Public Class Header
     End Function
 
     Private Sub DropDownList1_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DropDownList1.SelectedIndexChanged
-        Dim Entry As String() = DropDownList1.SelectedValue.ToString.Split(New Char() {"|"c}, 2)
+        Dim Entry As String() = DropDownList1.SelectedValue.Split(New Char() {"|"c}, 2)
         If Entry.Length = 2 Then Response.Redirect(FormatUserAddressToRedirect(Entry(0), Entry(1)))
-        Response.Redirect(DropDownList1.SelectedValue.ToString)
+        Response.Redirect(DropDownList1.SelectedValue)
     End Sub
 
     Private Sub ImageButton2_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton2.Click

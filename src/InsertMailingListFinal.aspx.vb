@@ -72,11 +72,11 @@ Public Class InsertMailingListFinal
         Dim objConnection As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         'Definisco la stringa di testo del comando da eseguire sul DB
-        Dim fldValue As String = "INSERT INTO [UtentiPublicMailingList] ([Username], [Nome], [Cognome], [Telefono], [Cellulare], [Azienda], [RuoloAzienda], [Attivo]) VALUES (@Username, @Nome, @Cognome, @Telefono, @Cellulare, @Azienda, @RuoloAzienda, 1)"
+        Dim strSQL As String = "INSERT INTO [UtentiPublicMailingList] ([Username], [Nome], [Cognome], [Telefono], [Cellulare], [Azienda], [RuoloAzienda], [Attivo]) VALUES (@Username, @Nome, @Cognome, @Telefono, @Cellulare, @Azienda, @RuoloAzienda, 1)"
         'Creo un'istanza dell'oggetto comando connesso al DB e inserisco stringa di testo
         Dim objCommand As IDbCommand = New SqlClient.SqlCommand()
         'Imposto la stringa di testo in CommandText
-        objCommand.CommandText = fldValue
+        objCommand.CommandText = strSQL
         'Imposto l'oggetto connessione al DB in Connection
         objCommand.Connection = objConnection
         'Dichiaro e inizializzo i parametri (prevengono le SQL Injections)
@@ -140,17 +140,17 @@ Public Class InsertMailingListFinal
         End Try
     End Sub
 
-    Private Sub InsertMailingList(ByVal value As String)
+    Private Sub InsertMailingList(ByVal Username As String)
 
         'Creo un'istanza dell'oggetto connessione al DB
         Dim objConnection As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         'Definisco la stringa di testo del comando da eseguire sul DB
-        Dim fldValue As String = "INSERT INTO [UtentiMailingList] ([Username], [ListaPubblica], [Attivo]) VALUES (@Username, 1, 1)"
+        Dim strSQL As String = "INSERT INTO [UtentiMailingList] ([Username], [ListaPubblica], [Attivo]) VALUES (@Username, 1, 1)"
         'Creo un'istanza dell'oggetto comando connesso al DB e inserisco stringa di testo
         Dim objCommand As IDbCommand = New SqlClient.SqlCommand()
         'Imposto la stringa di testo in CommandText
-        objCommand.CommandText = fldValue
+        objCommand.CommandText = strSQL
         'Imposto l'oggetto connessione al DB in Connection
         objCommand.Connection = objConnection
         'Dichiaro e inizializzo i parametri (prevengono le SQL Injections)
@@ -158,7 +158,7 @@ Public Class InsertMailingListFinal
 
         'Inserimento di tutti i parametri
         MyParam.ParameterName = "@Username"
-        MyParam.Value = value
+        MyParam.Value = Username
         MyParam.DbType = DbType.String
         objCommand.Parameters.Add(MyParam)
 
@@ -181,17 +181,12 @@ Public Class InsertMailingListFinal
 
     Sub SendMailUser()
 
-        Dim Header As String
         Dim Body As String
-        Dim Footer As String
 
-        Header = ConfigurationSettings.AppSettings("TestoHeader")
-
-        Body = Header
+        Body = ConfigurationSettings.AppSettings("TestoHeader")
         Body = Body & "Benvenuto " & Server.HtmlEncode(Request.QueryString("Nome").ToString) & ",<br/>"
         Body = Body & "La tua iscrizione alla MailingList LorleNo è avvenuta con successo"
-        Footer = ConfigurationSettings.AppSettings("TestoFooter")
-        Body = Body & "<br/>" & Footer
+        Body = Body & "<br/>" & ConfigurationSettings.AppSettings("TestoFooter")
 
         'Creo un'istanza della classe mail
         Dim emailUser As New System.Web.Mail.MailMessage()

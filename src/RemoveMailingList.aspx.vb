@@ -46,13 +46,13 @@ Public Class RemoveMailingList
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         If Not Page.IsValid Then Exit Sub
         'mostra il codice per invio mail
-            Call SendMailUser(UsernameToDelete.Text.ToLower.ToString)
+            Call SendMailUser(UsernameToDelete.Text.ToLower)
 
     End Sub
 
-    Public Sub SendMailUser(ByVal value As String)
+    Public Sub SendMailUser(ByVal Username As String)
         Dim strlink As String
-        strlink = Configuration.ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx?UsernameToDelete=" & System.Web.HttpUtility.UrlEncode(value) & "&Firma=" & LorleNoNamespace.LorleNoClassLibrary.Firma(value)
+        strlink = Configuration.ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx?UsernameToDelete=" & System.Web.HttpUtility.UrlEncode(Username) & "&Firma=" & LorleNoNamespace.LorleNoClassLibrary.Firma(Username)
 
         Dim strTesto As String = Configuration.ConfigurationSettings.AppSettings("TestoHeader")
         strTesto = strTesto + "Gentile Utente,<br/>"
@@ -63,7 +63,7 @@ Public Class RemoveMailingList
         'Creazione del messaggio
         Dim objMail As New System.Web.Mail.MailMessage
         With objMail
-            .To = Trim(UsernameToDelete.Text.ToLower.ToString)
+            .To = Trim(UsernameToDelete.Text.ToLower)
             .From = "LorleNo@localhost"
             .Subject = "Rimozione Mailing List LorleNo"
             .Body = strTesto
@@ -87,15 +87,15 @@ Public Class RemoveMailingList
         Dim strSql As String = "UPDATE [UtentiPublicMailingList] SET [Attivo]=0 WHERE " & _
                                 "([UtentiPublicMailingList].[Username] = @Username)"
         Dim cmd As IDbCommand = New SqlCommand
-        Dim ParamNews As IDataParameter
+        Dim ParamUsername As IDataParameter
         cmd.CommandText = strSql
         cmd.Connection = cn
-        ParamNews = New SqlParameter
+        ParamUsername = New SqlParameter
 
-        ParamNews.ParameterName = "@Username"
-        ParamNews.Value = User
-        ParamNews.DbType = DbType.String
-        cmd.Parameters.Add(ParamNews)
+        ParamUsername.ParameterName = "@Username"
+        ParamUsername.Value = User
+        ParamUsername.DbType = DbType.String
+        cmd.Parameters.Add(ParamUsername)
         cn.Open()
 
         Try
@@ -121,15 +121,15 @@ Public Class RemoveMailingList
         Dim strSql As String = "UPDATE [UtentiMailingList] SET [Attivo]=0 WHERE " & _
                                 "([UtentiMailingList].[Username] = @Username)"
         Dim cmd As IDbCommand = New SqlCommand
-        Dim ParamNews As IDataParameter
+        Dim ParamUsername As IDataParameter
         cmd.CommandText = strSql
         cmd.Connection = cn
-        ParamNews = New SqlParameter
+        ParamUsername = New SqlParameter
 
-        ParamNews.ParameterName = "@Username"
-        ParamNews.Value = User
-        ParamNews.DbType = DbType.String
-        cmd.Parameters.Add(ParamNews)
+        ParamUsername.ParameterName = "@Username"
+        ParamUsername.Value = User
+        ParamUsername.DbType = DbType.String
+        cmd.Parameters.Add(ParamUsername)
         cn.Open()
 
         Try

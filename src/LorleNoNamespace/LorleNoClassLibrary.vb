@@ -90,14 +90,14 @@ Public Class LorleNoClassLibrary
         paramRuoloUtenti.DbType = DbType.String
         cms.Parameters.Add(paramRuoloUtenti)
 
-        Dim RuoloAdmGroup As String
+        Dim RuoloUtentiStanzeReturn As String
         co.Open()
         Dim dr As IDataReader = cms.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While dr.Read()
-                RuoloAdmGroup = dr("RuoloLorleNo")
+                RuoloUtentiStanzeReturn = dr("RuoloLorleNo")
             End While
-            If RuoloAdmGroup <> "" Then
+            If RuoloUtentiStanzeReturn <> "" Then
                 Return True
             Else
                 Return False
@@ -136,14 +136,14 @@ Public Class LorleNoClassLibrary
         paramRuoloUtenti.DbType = DbType.String
         cms.Parameters.Add(paramRuoloUtenti)
 
-        Dim RuoloAdmGroup As String
+        Dim RuoloUtentiStanzeReturn As String
         co.Open()
         Dim dr As IDataReader = cms.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While dr.Read()
-                RuoloAdmGroup = dr("RuoloLorleNo")
+                RuoloUtentiStanzeReturn = dr("RuoloLorleNo")
             End While
-            If RuoloAdmGroup <> "" Then
+            If RuoloUtentiStanzeReturn <> "" Then
                 Return True
             Else
                 Return False
@@ -164,9 +164,9 @@ Public Class LorleNoClassLibrary
         Return mydate.Day
     End Function
 
-    Public Function RenderMonth(ByVal Mounth As String) As String
+    Public Function RenderMonth(ByVal Month As String) As String
         Dim mydate As New DateTime
-        mydate = Mounth
+        mydate = Month
         Return mydate.Month
     End Function
 
