@@ -12,7 +12,7 @@ Imports System.Web.Security
 
 Imports System.Globalization
 
-Public Class _CreateEventsUserRoom
+Public Class CreateEventsUserRoom
     Inherits System.Web.UI.Page
 
 
