@@ -1,5 +1,4 @@
 Imports Microsoft.VisualBasic
-Imports Common
 Imports System
 Imports System.Configuration
 Imports System.Data
