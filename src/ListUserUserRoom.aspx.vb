@@ -82,7 +82,6 @@ Public Class ListUserUserRoom
         Dim Prm2 As IDataParameter
 
         Dim UtenteMyAdapter As IDbDataAdapter
-        Dim UtenteMyDataView As DataView
         Dim UtenteMyDataSet As DataSet
         Dim UtenteSQLCmd As IDbCommand
 
@@ -133,7 +132,6 @@ Public Class ListUserUserRoom
         Dim Prm2 As IDataParameter
 
         Dim UtenteMyAdapter As IDbDataAdapter
-        Dim UtenteMyDataView As DataView
         Dim UtenteMyDataReader As IDataReader
         Dim UtenteMyDataSet As DataSet
         Dim UtenteSQLCmd As IDbCommand
@@ -193,7 +191,6 @@ Public Class ListUserUserRoom
         Dim Prm2 As IDataParameter
 
         Dim UtenteMyAdapter As IDbDataAdapter
-        Dim UtenteMyDataView As DataView
         Dim UtenteMyDataReader As IDataReader
         Dim UtenteMyDataSet As DataSet
         Dim UtenteSQLCmd As IDbCommand
@@ -257,7 +254,6 @@ Public Class ListUserUserRoom
         Dim Prm2 As IDataParameter
 
         Dim UtenteMyAdapter As IDbDataAdapter
-        Dim UtenteMyDataView As DataView
         Dim UtenteMyDataReader As IDataReader
         Dim UtenteMyDataSet As DataSet
         Dim UtenteSQLCmd As IDbCommand
