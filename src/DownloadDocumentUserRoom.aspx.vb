@@ -267,14 +267,14 @@ Public Class DownloadDocumentUserRoom
         myConnection.Open()
         Dim dr1 As IDataReader = objAdoCommand.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim DirName As String
-        Dim DirLocation As String
+        Dim IdFile As String
+        Dim URLFile As String
 
         While dr1.Read()
 
-            DirName = CType(dr1("ID_Documento"), String)
+            IdFile = CType(dr1("ID_Documento"), String)
 
-            DirLocation = CType(dr1("URLDocumentiAttiviLorleNo"), String)
+            URLFile = CType(dr1("URLDocumentiAttiviLorleNo"), String)
 
 
         End While
@@ -284,7 +284,7 @@ Public Class DownloadDocumentUserRoom
 
         Try
 
-            DownloadFiles(DirName, DirLocation)
+            DownloadFiles(IdFile, URLFile)
 
         Catch objException As Exception
             Dim HandlingErrorInstance As New HandlingError
@@ -487,14 +487,14 @@ Public Class DownloadDocumentUserRoom
         'SELEZIONO SOLO IL NOME DEL DOCUMENTO ORIGINALE
         Dim objAdoCommand As IDbCommand = New SqlCommand(sql, myConnection)
 
-        Dim objParameterNomeDocumversoIlDocumento As IDataParameter
+        Dim objParameterNomeDocumento As IDataParameter
 
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
-        objParameterNomeDocumversoIlDocumento = New SqlParameter
-        objParameterNomeDocumversoIlDocumento.ParameterName = "@NomeDocumento"
-        objParameterNomeDocumversoIlDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
-        objParameterNomeDocumversoIlDocumento.DbType = DbType.String
-        objAdoCommand.Parameters.Add(objParameterNomeDocumversoIlDocumento)
+        objParameterNomeDocumento = New SqlParameter
+        objParameterNomeDocumento.ParameterName = "@NomeDocumento"
+        objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        objParameterNomeDocumento.DbType = DbType.String
+        objAdoCommand.Parameters.Add(objParameterNomeDocumento)
         objAdoCommand.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
 
 
@@ -639,7 +639,7 @@ End Sub
 
         Dim MyCmd As IDbCommand = New SqlCommand(sql, myConnection)
 
-        Dim objParameterNomeDocumento, objParameternoteDocumento, objParameterDocumentiAttivi, objParameterDocumentiArchivio, objParameterUsernameUltimoRevisore, objParameterDataUltimaRevisore As IDataParameter
+        Dim objParameterNomeDocumento, objParameternoteDocumento, objParameterDocumentiAttivi, objParameterDocumentiArchivio, objParameterUsernameUltimoRevisore, objParameterDataUltimaModifica As IDataParameter
 
         'objParameterNomeDocumento
 
@@ -687,11 +687,11 @@ End Sub
 
         'DataUltimaModifica
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
-        objParameterDataUltimaRevisore = New SqlParameter
-        objParameterDataUltimaRevisore.ParameterName = "@DataUltimaModifica"
-        objParameterDataUltimaRevisore.Value = DateTime.Now
-        objParameterDataUltimaRevisore.DbType = DbType.DateTime
-        MyCmd.Parameters.Add(objParameterDataUltimaRevisore)
+        objParameterDataUltimaModifica = New SqlParameter
+        objParameterDataUltimaModifica.ParameterName = "@DataUltimaModifica"
+        objParameterDataUltimaModifica.Value = DateTime.Now
+        objParameterDataUltimaModifica.DbType = DbType.DateTime
+        MyCmd.Parameters.Add(objParameterDataUltimaModifica)
 
 
         Dim rowsAffected As Integer = 0
@@ -732,7 +732,7 @@ End Sub
 
         Dim MyCmd As IDbCommand = New SqlCommand(sql, myConnection)
 
-        Dim objParameterDataModifica, objParameterUsername, objParameterNomeFileDocumento, objParameterNomeDocumentoOriginale, objParameterEstensioneDocumento, objParameterStanzaRelativaAlDocumento, objParameterURLDocumentiAttivi, objParameterURLDocumentiArchivio As IDataParameter
+        Dim objParameterIPAddress, objParameterUsername, objParameterNomeFileDocumento, objParameterNomeDocumentoOriginale, objParameterEstensioneDocumento, objParameterStanzaRelativaAlDocumento, objParameterURLDocumentiAttivi, objParameterURLDocumentiArchivio As IDataParameter
 
 
         'NomeDocumentoArchiviato
@@ -794,11 +794,11 @@ End Sub
 
         'IPAddressCreatoreDocumento
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
-        objParameterDataModifica = New SqlParameter
-        objParameterDataModifica.ParameterName = "@IPAddressCreatoreDocumento"
-        objParameterDataModifica.Value = Context.Request.UserHostAddress.ToString()
-        objParameterDataModifica.DbType = DbType.String
-        MyCmd.Parameters.Add(objParameterDataModifica)
+        objParameterIPAddress = New SqlParameter
+        objParameterIPAddress.ParameterName = "@IPAddressCreatoreDocumento"
+        objParameterIPAddress.Value = Context.Request.UserHostAddress.ToString()
+        objParameterIPAddress.DbType = DbType.String
+        MyCmd.Parameters.Add(objParameterIPAddress)
 
         'DataCreazione
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
