@@ -192,17 +192,17 @@ Public Class MainMenuUserRoom
         Else
             Try
                 ' per ogni giorno cerco se è un giorno dedicato ad un evento
-                Dim issueDate As String = holidays(d.Date.Day, d.Date.Month, d.Date.Year)
+                Dim eventDescription As String = holidays(d.Date.Day, d.Date.Month, d.Date.Year)
                 ' The description is stored HtmlEncoded: decoded once, then encoded for Tip, the script string and the attribute.
-                Dim tipText As String = Server.HtmlEncode(Replace(Replace(Server.HtmlEncode(Server.HtmlDecode(issueDate)), "\", "\\"), "'", "\'"))
+                Dim tipText As String = Server.HtmlEncode(Replace(Replace(Server.HtmlEncode(Server.HtmlDecode(eventDescription)), "\", "\\"), "'", "\'"))
                 Dim myArrayEventDescription As String() = New String() {"<a href=""javascript:void(0);"" onmouseover=""Tip('", tipText, "', BALLOON, true, ABOVE, true, OFFSETX, 0, BALLOONIMGPATH, '", System.Configuration.ConfigurationSettings.AppSettings("strPathHome"), "APP__Code/js/tip_balloon/')"">&nbsp;</a>"}
-                Dim issueDateColor As String = EventsType(d.Date.Day, d.Date.Month, d.Date.Year)
+                Dim eventType As String = EventsType(d.Date.Day, d.Date.Month, d.Date.Year)
 
-                If issueDate <> "" Then
+                If eventDescription <> "" Then
                     c.Controls.Add(New LiteralControl(String.Concat(myArrayEventDescription)))
-                    If issueDateColor = "Pubblico" Then
+                    If eventType = "Pubblico" Then
                         c.BackColor = System.Drawing.Color.Green
-                    ElseIf issueDateColor = "Privato" Then
+                    ElseIf eventType = "Privato" Then
                         c.BackColor = System.Drawing.Color.Red
                     End If
 
