@@ -105,8 +105,8 @@ Public Class CreateNewsUserRoom
                 System.IO.File.Delete(ConfigurationSettings.AppSettings("strUserIMG") + Path.GetFileName(Convert.ToString(Me.ViewState("NameImage"))))
                 Response.Redirect("CreateNews.aspx")
             Catch ex As Exception
-                Dim ME1 As New HandlingError
-                ME1.ErrorToHandle(ex)
+                Dim objHandlingError As New HandlingError
+                objHandlingError.ErrorToHandle(ex)
             End Try
         Else
             Response.Redirect("CreateNews.aspx")
@@ -205,8 +205,8 @@ Public Class CreateNewsUserRoom
                 Page.RegisterStartupScript("codice", "<script>alert('La News è stata inserita');top.location.href = ""CreateNews.aspx"";</script>")
             End If
         Catch ex As Exception
-            Dim ME1 As New HandlingError
-            ME1.ErrorToHandle(ex)
+            Dim objHandlingError As New HandlingError
+            objHandlingError.ErrorToHandle(ex)
         Finally
             objConnessione.Close()
         End Try
@@ -227,7 +227,7 @@ Public Class CreateNewsUserRoom
         Dim objCommand As IDbCommand
         Dim objParameter As IDataParameter
         Dim strSQL As String
-        Dim ds As IDataReader
+        Dim objDataReader As IDataReader
         Dim strTestoMail As String
         strSQL = "SELECT DISTINCT [UtentiMailingList].[Username] FROM [UtentiMailingList] WHERE (([UtentiMailingList].[MailingListStanza] = @MailingListStanza) AND ([UtentiMailingList].[Attivo] = 1))"
         objCommand = New SqlClient.SqlCommand()
@@ -241,10 +241,10 @@ Public Class CreateNewsUserRoom
         objCommand.Parameters.Add(objParameter)
 
         objConnessione.Open()
-        ds = objCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        objDataReader = objCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Try
-            While ds.Read()
-                MailUtenti = MailUtenti & ds("Username") & ","
+            While objDataReader.Read()
+                MailUtenti = MailUtenti & objDataReader("Username") & ","
             End While
             strTestoMail = ConfigurationSettings.AppSettings("TestoHeader")
             strTestoMail = strTestoMail & Trim(Server.HtmlEncode(TextBox1.Text.ToString)) & "<br/>"
@@ -302,8 +302,8 @@ Public Class CreateNewsUserRoom
                         filename = Convert.ToString(Me.ViewState("NameImage"))
                         MyFile.PostedFile.SaveAs(UploadStr & filename)
                     Catch ex As Exception
-                        Dim ME1 As New HandlingError
-                        ME1.ErrorToHandle(ex)
+                        Dim objHandlingError As New HandlingError
+                        objHandlingError.ErrorToHandle(ex)
                     End Try
 
                 End If
