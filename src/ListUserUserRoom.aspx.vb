@@ -183,7 +183,7 @@ Public Class ListUserUserRoom
 
     Function ListUserAdminRoom(ByVal user As String) As String
 
-        Dim ListAdminApplication As String
+        Dim AddRoom As String
         Dim counter As Integer
 
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -222,17 +222,17 @@ Public Class ListUserUserRoom
         myConnection.Open()
         UtenteMyDataReader = UtenteSQLCmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim Home = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
+        Dim Heading = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
 
         counter = 0
         Try
             Do While UtenteMyDataReader.Read()
                 counter += 1
-                ListAdminApplication = ListAdminApplication & UtenteMyDataReader("Stanza") & ","
+                AddRoom = AddRoom & UtenteMyDataReader("Stanza") & ","
                 If counter = 0 Then
                     ListUserAdminRoom = "L'Utente non è Amministratore di alcuna Stanza"
                 Else
-                    ListUserAdminRoom = Home + ListAdminApplication.Replace(",", "<br/>")
+                    ListUserAdminRoom = Heading + AddRoom.Replace(",", "<br/>")
                 End If
             Loop
         Catch Err As Exception
@@ -246,7 +246,7 @@ Public Class ListUserUserRoom
 
     Function ListUser(ByVal User As String) As String
 
-        Dim ListAdminApplication As String
+        Dim AddRoom As String
         Dim counter As Integer
 
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -285,17 +285,17 @@ Public Class ListUserUserRoom
         myConnection.Open()
         UtenteMyDataReader = UtenteSQLCmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim Home = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
+        Dim Heading = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
 
         counter = 0
         Try
             Do While UtenteMyDataReader.Read()
                 counter += 1
-                ListAdminApplication = ListAdminApplication & UtenteMyDataReader("Stanza") & ","
+                AddRoom = AddRoom & UtenteMyDataReader("Stanza") & ","
                 If counter = 0 Then
                     ListUser = "L'Utente non fa parte di alcuna Stanza"
                 Else
-                    ListUser = Home + ListAdminApplication.Replace(",", "<br/>")
+                    ListUser = Heading + AddRoom.Replace(",", "<br/>")
                 End If
             Loop
         Catch Err As Exception
