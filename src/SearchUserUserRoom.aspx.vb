@@ -267,11 +267,11 @@ Public Class SearchUserUserRoom
         db.Open()
         Dim reader As IDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Dim AddRoom As String
-        Dim minutitotali As String
+        Dim RoomList As String
         ' Room names are joined with commas and each comma is then turned into a line break. For
         ' example, rooms A and B give "A,B," and then "A<br/>B<br/>". A comma inside a room name
         ' also becomes a break. With no rows the function returns Nothing.
-        Dim Uscita As String = ("<b>" & "L'Utente è Amministratore delle seguenti Stanze" & "</b>" & "<br/>")
+        Dim Heading As String = ("<b>" & "L'Utente è Amministratore delle seguenti Stanze" & "</b>" & "<br/>")
         Dim cont As Integer = 0
 
         Try
@@ -280,9 +280,9 @@ Public Class SearchUserUserRoom
                 AddRoom = AddRoom & reader("Stanza") & ","
 
                 If cont = 0 Then
-                    minutitotali = "L'Utente non è Amministratore di alcuna Stanza"
+                    RoomList = "L'Utente non è Amministratore di alcuna Stanza"
                 Else
-                    minutitotali = Uscita + AddRoom.Replace(",", "<br/>")
+                    RoomList = Heading + AddRoom.Replace(",", "<br/>")
 
                 End If
 
@@ -296,7 +296,7 @@ Public Class SearchUserUserRoom
             db.Close()
         End Try
 
-        Return minutitotali
+        Return RoomList
 
 
     End Function
@@ -336,9 +336,9 @@ Public Class SearchUserUserRoom
         db.Open()
         Dim reader As IDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Dim AddRoom As String
-        Dim minutitotali As String
+        Dim RoomList As String
         ' Built the same way as ListUserAdminRoom, but for rows with the role "User".
-        Dim Uscita As String = ("<b>" & "L'Utente fa parte delle seguenti Stanze" & "</b>" & "<br/>")
+        Dim Heading As String = ("<b>" & "L'Utente fa parte delle seguenti Stanze" & "</b>" & "<br/>")
         cont = 0
 
         Try
@@ -348,9 +348,9 @@ Public Class SearchUserUserRoom
                 AddRoom = AddRoom & reader("Stanza") & ","
 
                 If cont = 0 Then
-                    minutitotali = "L'Utente non fa parte di alcuna Stanza"
+                    RoomList = "L'Utente non fa parte di alcuna Stanza"
                 Else
-                    minutitotali = Uscita + AddRoom.Replace(",", "<br/>")
+                    RoomList = Heading + AddRoom.Replace(",", "<br/>")
 
                 End If
 
@@ -363,7 +363,7 @@ Public Class SearchUserUserRoom
             db.Close()
         End Try
 
-        Return minutitotali
+        Return RoomList
     End Function
     Function IsOnline(ByVal User As String) As String
         'controllo se l'utente è online oppure offline
@@ -453,10 +453,10 @@ Public Class SearchUserUserRoom
     Function getTheData() As DataTable
         Dim db As IDbConnection
         db = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
-        Dim FoundedCours As String = ViewState("QueryString")
+        Dim strQuery As String = ViewState("QueryString")
 
         Dim cmd As IDbCommand = New SqlCommand
-        cmd.CommandText = FoundedCours
+        cmd.CommandText = strQuery
         cmd.Connection = db
         Dim Valore As IDataParameter = New SqlParameter
         Valore.ParameterName = "@Valore"
