@@ -191,8 +191,7 @@ Public Class SearchDocumentUserRoom
     End Function
 
     Public Function ControllaTipoFile(ByVal TipoFile As String) As String
-        Dim State As String = TipoFile
-        Select Case State
+        Select Case TipoFile
             Case ".doc"
                 Return "../APP_Skin/img/DocumentIcons/doc.gif"
 
@@ -240,8 +239,7 @@ Public Class SearchDocumentUserRoom
     End Function
 
     Public Function InformazioniTipoFile(ByVal TipoFile As String) As String
-        Dim State As String = TipoFile
-        Select Case State
+        Select Case TipoFile
             Case ".txt"
                 Return "Per visualizzare adeguatamente questo tipo di File è necessario un semplice lettore di File testo come Notepad"
 
