@@ -298,7 +298,6 @@ Public Class CreateNewsUserRoom
                 Else
                     Try
                         UploadStr = ConfigurationSettings.AppSettings("strUserIMG")
-                        filename = MyFile.PostedFile.FileName
                         filename = Convert.ToString(Me.ViewState("NameImage"))
                         MyFile.PostedFile.SaveAs(UploadStr & filename)
                     Catch ex As Exception
