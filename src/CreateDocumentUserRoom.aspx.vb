@@ -74,7 +74,7 @@ Public Class CreateDocumentUserRoom
         If IsNothing(MyFile.PostedFile) Then
             Exit Sub
         Else
-            If Len(MyFile.PostedFile.FileName.ToString) > 200 Then
+            If Len(MyFile.PostedFile.FileName) > 200 Then
                 'Stampa alert per informare l'utente che il nome del file è troppo lungo
                 Page.RegisterStartupScript("codice", "<script>alert('Il nome del File non deve superare i 200 caratteri ');</script>")
                 Exit Sub
@@ -87,7 +87,7 @@ Public Class CreateDocumentUserRoom
             End If
             '-------------------------------------------------------------------------------------------------------------
             ' Se il tipo di File e l'estensione del suo nome corrispondono a tipi riconosciuti dal sistema procede all'inserimento
-            Dim Estensione As String = LCase(Path.GetExtension(MyFile.PostedFile.FileName.ToString))
+            Dim Estensione As String = LCase(Path.GetExtension(MyFile.PostedFile.FileName))
             If MyFile.PostedFile.ContentType.ToString = "image/jpeg" AndAlso (Estensione = ".jpg" OrElse Estensione = ".jpeg") Then ' Tipo Jpeg
                 InsertFile()
             ElseIf MyFile.PostedFile.ContentType.ToString = "image/pjpeg" AndAlso (Estensione = ".jpg" OrElse Estensione = ".jpeg") Then ' Tipo Pjpeg
@@ -145,11 +145,11 @@ Public Class CreateDocumentUserRoom
                 InsertFile()
             ElseIf MyFile.PostedFile.ContentType.ToString = "application/pdf" AndAlso Estensione = ".pdf" Then ' Tipo Pdf
                 InsertFile()
-            ElseIf Path.GetExtension(MyFile.PostedFile.FileName.ToString).ToString = ".pdf" Then ' Tipo Pdf
+            ElseIf Path.GetExtension(MyFile.PostedFile.FileName) = ".pdf" Then ' Tipo Pdf
                 InsertFile()
-            ElseIf Path.GetExtension(MyFile.PostedFile.FileName.ToString).ToString = ".rar" Then ' Tipo Rar
+            ElseIf Path.GetExtension(MyFile.PostedFile.FileName) = ".rar" Then ' Tipo Rar
                 InsertFile()
-            ElseIf Path.GetExtension(MyFile.PostedFile.FileName.ToString).ToString = ".zip" Then ' Tipo Zip
+            ElseIf Path.GetExtension(MyFile.PostedFile.FileName) = ".zip" Then ' Tipo Zip
                 InsertFile()
                 ' Fine Documenti Compressi        
             Else
@@ -182,7 +182,7 @@ Public Class CreateDocumentUserRoom
         ' Aggiunta
         Parameter = New SqlParameter
         Parameter.ParameterName = "@NomeDocumento"
-        Parameter.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString
+        Parameter.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         Parameter.DbType = DbType.String
         MyCommand.Parameters.Add(Parameter)
         ' Apertura e gestione della connessione
@@ -228,7 +228,7 @@ Public Class CreateDocumentUserRoom
         ButtonInserimentoDocumento.Text = "Inserimento in corso..."
 
         Try
-            Dim strName As String = MyFile.PostedFile.FileName.ToString()
+            Dim strName As String = MyFile.PostedFile.FileName
             Dim strFileName As String = Path.GetFileName(strName)
             ' Assegna il nome del Documento originale al campo NomeDocumentoArchiviato
             Dim NomeDocumentoArchiviato As String = "Versione 1 " + strFileName
@@ -287,28 +287,28 @@ Public Class CreateDocumentUserRoom
         ' Aggiunge il ParameterNomeDocumento
         ParameterNomeDocumento = New SqlParameter
         ParameterNomeDocumento.ParameterName = "@NomeDocumento"
-        ParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString
+        ParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumento.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterNomeDocumento)
         '----------------------------------------------------------------
         ' Aggiunge il ParameterNomeDocumentoOriginale
         ParameterNomeDocumentoOriginale = New SqlParameter
         ParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        ParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString
+        ParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumentoOriginale.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterNomeDocumentoOriginale)
         '----------------------------------------------------------------
         ' Aggiunge il ParameterEstensioneFileDocumento
         ParameterEstensioneFileDocumento = New SqlParameter
         ParameterEstensioneFileDocumento.ParameterName = "@EstensioneFileDocumento"
-        ParameterEstensioneFileDocumento.Value = Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString
+        ParameterEstensioneFileDocumento.Value = Path.GetExtension(MyFile.PostedFile.FileName)
         ParameterEstensioneFileDocumento.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterEstensioneFileDocumento)
         '----------------------------------------------------------------
         ' Aggiunge il ParameterNoteDocumento 
         ParameterNoteDocumento = New SqlParameter
         ParameterNoteDocumento.ParameterName = "@NoteDocumento"
-        ParameterNoteDocumento.Value = Server.HtmlEncode(Trim(TextBoxNoteDocumento.Text.ToString))
+        ParameterNoteDocumento.Value = Server.HtmlEncode(Trim(TextBoxNoteDocumento.Text))
         ParameterNoteDocumento.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterNoteDocumento)
         '----------------------------------------------------------------
@@ -336,7 +336,7 @@ Public Class CreateDocumentUserRoom
         ' Aggiunge il ParameterCreatoreDocumento
         ParameterCreatoreDocumento = New SqlParameter
         ParameterCreatoreDocumento.ParameterName = "@UsernameCreatoreDocumento"
-        ParameterCreatoreDocumento.Value = Me.User.Identity.Name.ToString
+        ParameterCreatoreDocumento.Value = Me.User.Identity.Name
         ParameterCreatoreDocumento.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterCreatoreDocumento)
         '-----------------------------------------------------------------
@@ -357,7 +357,7 @@ Public Class CreateDocumentUserRoom
         ' Aggiunge il ParameterUltimoRevisore
         ParameterUltimoRevisore = New SqlParameter
         ParameterUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        ParameterUltimoRevisore.Value = Me.User.Identity.Name.ToString
+        ParameterUltimoRevisore.Value = Me.User.Identity.Name
         ParameterUltimoRevisore.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterUltimoRevisore)
         '-----------------------------------------------------------------------
@@ -524,21 +524,21 @@ Public Class CreateDocumentUserRoom
         ' Aggiunge il ParameterNomeDocumentoArchiviato
         ParameterNomeDocumentoArchiviato = New SqlParameter
         ParameterNomeDocumentoArchiviato.ParameterName = "@NomeDocumentoArchiviato"
-        ParameterNomeDocumentoArchiviato.Value = "Versione 1" + " " + Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString).ToString
+        ParameterNomeDocumentoArchiviato.Value = "Versione 1" + " " + Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumentoArchiviato.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterNomeDocumentoArchiviato)
         '-------------------------------------------------------------------------
         ' Aggiunge il ParameterNomeDocumentoOriginale
         ParameterNomeDocumentoOriginale = New SqlParameter
         ParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        ParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString).ToString
+        ParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumentoOriginale.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterNomeDocumentoOriginale)
         '-------------------------------------------------------------------------
         ' Aggiunge il ParameterEstensioneFileDocumento
         ParameterEstensioneFileDocumento = New SqlParameter
         ParameterEstensioneFileDocumento.ParameterName = "@EstensioneFileDocumento"
-        ParameterEstensioneFileDocumento.Value = Path.GetExtension(URLDocumentiArchivio).ToString
+        ParameterEstensioneFileDocumento.Value = Path.GetExtension(URLDocumentiArchivio)
         ParameterEstensioneFileDocumento.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterEstensioneFileDocumento)
         '-------------------------------------------------------------------------
@@ -566,7 +566,7 @@ Public Class CreateDocumentUserRoom
         ' Aggiunge il ParameterCreatoreDocumento
         ParameterCreatoreDocumento = New SqlParameter
         ParameterCreatoreDocumento.ParameterName = "@UsernameCreatoreDocumento"
-        ParameterCreatoreDocumento.Value = Me.User.Identity.Name.ToString
+        ParameterCreatoreDocumento.Value = Me.User.Identity.Name
         ParameterCreatoreDocumento.DbType = DbType.String
         MyCommand.Parameters.Add(ParameterCreatoreDocumento)
         '-----------------------------------------------------------------------------
@@ -594,7 +594,7 @@ Public Class CreateDocumentUserRoom
             ButtonInserimentoDocumento.Enabled = True
             ButtonInserimentoDocumento.Text = "Inserimento effettuato"
             ' Visualizza il messaggio per comunicare all'utente l'avvenuto inserimento
-            Page.RegisterStartupScript("codice", "<script>alert('Il Documento " + HttpUtility.JavaScriptStringEncode(Path.GetFileName(MyFile.PostedFile.FileName.ToString)) + " è stato inserito');top.location.href = ""CreateDocument.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('Il Documento " + HttpUtility.JavaScriptStringEncode(Path.GetFileName(MyFile.PostedFile.FileName)) + " è stato inserito');top.location.href = ""CreateDocument.aspx"";</script>")
         Catch ExceptionObject As Exception
             ' Chiama la classe che si occupa della gestione degli errori
             Dim HandleError As New HandlingError
@@ -668,7 +668,7 @@ Public Class CreateDocumentUserRoom
             Dim strFileDisplayNameCorrect As String
             ' Controlla se esiste il file fisicamente sul server e, se esiste, inizia la procedura del download direttamente dal browser 
             If MyFileInfo.Exists Then
-                strFileDisplayNameCorrect = Replace(MyFileInfo.Name.ToString, "_", " ")
+                strFileDisplayNameCorrect = Replace(MyFileInfo.Name, "_", " ")
                 Response.Clear()
                 '*************************************
                 Response.AddHeader("Content-Disposition", "attachment; filename=" & MyFileInfo.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
