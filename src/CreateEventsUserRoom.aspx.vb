@@ -254,7 +254,7 @@ Public Class CreateEventsUserRoom
     Private Sub ButtonEvento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonEvento.Click
 
         ' Hours and minutes are compared together: 10 30 to 10 15 compares 1030 with 1015 and is refused.
-        If CInt(DropDownListOraEvento.SelectedItem.Text.ToString() & DropdownlistMinutiEvento.SelectedItem.Text.ToString()).CompareTo(CInt(DropDownListOraFineEvento.SelectedItem.Text.ToString() & DropDownListMinutiFineEvento.SelectedItem.Text.ToString())) > 0 Then
+        If CInt(DropDownListOraEvento.SelectedItem.Text & DropdownlistMinutiEvento.SelectedItem.Text).CompareTo(CInt(DropDownListOraFineEvento.SelectedItem.Text & DropDownListMinutiFineEvento.SelectedItem.Text)) > 0 Then
             Dim lblError As New Label()
             lblError.ForeColor = Drawing.Color.Red
             lblError.Text = "Non puoi fissare l'ora dell'inizio di un Evento dopo l'ora della fine"
@@ -289,13 +289,13 @@ Public Class CreateEventsUserRoom
             prmTitoloEvento.ParameterName = "@TitoloEvento"
             ' Text is HTML-encoded before it is stored and trimmed after encoding, so pages that
             ' show it must not encode it a second time.
-            prmTitoloEvento.Value = Trim(Server.HtmlEncode(TextBoxEvento.Text.ToString))
+            prmTitoloEvento.Value = Trim(Server.HtmlEncode(TextBoxEvento.Text))
             prmTitoloEvento.DbType = DbType.StringFixedLength
             objCommand.Parameters.Add(prmTitoloEvento)
 
             Dim prmDescrizioneEvento As New SqlParameter
             prmDescrizioneEvento.ParameterName = "@DescrizioneEvento"
-            prmDescrizioneEvento.Value = Trim(Server.HtmlEncode(TextBoxDescrizioneEvento.Text.ToString))
+            prmDescrizioneEvento.Value = Trim(Server.HtmlEncode(TextBoxDescrizioneEvento.Text))
             prmDescrizioneEvento.DbType = DbType.String
             objCommand.Parameters.Add(prmDescrizioneEvento)
 
@@ -333,13 +333,13 @@ Public Class CreateEventsUserRoom
             prmOraInizioEvento.ParameterName = "@OraInizioEvento"
             ' Hour and minutes are joined with a space, so 9:30 is stored as the text "09 30".
             ' Code that reads OraInizioEvento or OraFineEvento must split on that space.
-            prmOraInizioEvento.Value = DropDownListOraEvento.SelectedItem.Text.ToString() & " " & DropdownlistMinutiEvento.SelectedItem.Text.ToString()
+            prmOraInizioEvento.Value = DropDownListOraEvento.SelectedItem.Text & " " & DropdownlistMinutiEvento.SelectedItem.Text
             prmOraInizioEvento.DbType = DbType.String
             objCommand.Parameters.Add(prmOraInizioEvento)
 
             Dim prmOraFineEvento As New SqlParameter
             prmOraFineEvento.ParameterName = "@OraFineEvento"
-            prmOraFineEvento.Value = DropDownListOraFineEvento.SelectedItem.Text.ToString() & " " & DropDownListMinutiFineEvento.SelectedItem.Text.ToString()
+            prmOraFineEvento.Value = DropDownListOraFineEvento.SelectedItem.Text & " " & DropDownListMinutiFineEvento.SelectedItem.Text
             prmOraFineEvento.DbType = DbType.String
             objCommand.Parameters.Add(prmOraFineEvento)
 
