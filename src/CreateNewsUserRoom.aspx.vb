@@ -68,8 +68,8 @@ Public Class CreateNewsUserRoom
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         PanelFirstNewsVisible.Visible = False
         PanelsecondNewsVisible.Visible = True
-        If Path.GetFileName(MyFile.PostedFile.FileName).ToString() <> "" Then
-            Me.ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & Path.GetFileName(MyFile.PostedFile.FileName).ToString()
+        If Path.GetFileName(MyFile.PostedFile.FileName) <> "" Then
+            Me.ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & Path.GetFileName(MyFile.PostedFile.FileName)
             Me.ViewState("Image") = ConfigurationSettings.AppSettings("strLink") & Me.ViewState("NameImage")
             Image1.Visible = True
             Image1.ImageUrl = Me.ViewState("Image")
@@ -83,9 +83,9 @@ Public Class CreateNewsUserRoom
             Image1.Visible = False
         End If
         ' inserisco il contenuto nelle label
-        Label4.Text = "<b>Titolo</b> " & Trim(Server.HtmlEncode(TextBox1.Text.ToString))
-        Label5.Text = "<b>Sottotitolo</b> " & Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/><br/><b>Testo Della Notizia</b><br/>"
-        Label6.Text = Trim(Server.HtmlDecode(Left(TextBox3.Text.ToString, 5000)))
+        Label4.Text = "<b>Titolo</b> " & Trim(Server.HtmlEncode(TextBox1.Text))
+        Label5.Text = "<b>Sottotitolo</b> " & Trim(Server.HtmlEncode(TextBox2.Text)) & "<br/><br/><b>Testo Della Notizia</b><br/>"
+        Label6.Text = Trim(Server.HtmlDecode(Left(TextBox3.Text, 5000)))
         Label6.CssClass = "scroll_box"
 
         Label7.Visible = True
@@ -126,25 +126,25 @@ Public Class CreateNewsUserRoom
 
         objParameter = New SqlClient.SqlParameter()
         objParameter.ParameterName = "@Autore"
-        objParameter.Value = Me.User.Identity.Name.ToString()
+        objParameter.Value = Me.User.Identity.Name
         objParameter.DbType = DbType.StringFixedLength
         objCommand.Parameters.Add(objParameter)
 
         objParameter = New SqlClient.SqlParameter()
         objParameter.ParameterName = "@Titolo"
-        objParameter.Value = Trim(Server.HtmlEncode(TextBox1.Text.ToString))
+        objParameter.Value = Trim(Server.HtmlEncode(TextBox1.Text))
         objParameter.DbType = DbType.StringFixedLength
         objCommand.Parameters.Add(objParameter)
 
         objParameter = New SqlClient.SqlParameter()
         objParameter.ParameterName = "@SottoTitolo"
-        objParameter.Value = Trim(Server.HtmlEncode(TextBox2.Text.ToString))
+        objParameter.Value = Trim(Server.HtmlEncode(TextBox2.Text))
         objParameter.DbType = DbType.StringFixedLength
         objCommand.Parameters.Add(objParameter)
 
         objParameter = New SqlClient.SqlParameter()
         objParameter.ParameterName = "@Notizia"
-        objParameter.Value = Trim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000)))
+        objParameter.Value = Trim(Server.HtmlEncode(Left(TextBox3.Text, 5000)))
         objParameter.DbType = DbType.String
         objCommand.Parameters.Add(objParameter)
 
@@ -247,9 +247,9 @@ Public Class CreateNewsUserRoom
                 MailUtenti = MailUtenti & objDataReader("Username") & ","
             End While
             strTestoMail = ConfigurationSettings.AppSettings("TestoHeader")
-            strTestoMail = strTestoMail & Trim(Server.HtmlEncode(TextBox1.Text.ToString)) & "<br/>"
-            strTestoMail = strTestoMail & Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/>"
-            strTestoMail = strTestoMail & Trim(Left(TextBox3.Text.ToString, 5000)) & "<br/>"
+            strTestoMail = strTestoMail & Trim(Server.HtmlEncode(TextBox1.Text)) & "<br/>"
+            strTestoMail = strTestoMail & Trim(Server.HtmlEncode(TextBox2.Text)) & "<br/>"
+            strTestoMail = strTestoMail & Trim(Left(TextBox3.Text, 5000)) & "<br/>"
             If Me.ViewState("Image") <> "" Then
                 strTestoMail = strTestoMail & "<img id=" & Chr(34) & "notizia" & Chr(34) & " src=" & Chr(34) & Me.ViewState("Image") & Chr(34) & "  border=" & Chr(34) & "0" & Chr(34) & " />" & "<br/>"
                 strTestoMail = strTestoMail & ConfigurationSettings.AppSettings("TestoFooter") & "<br/>"
@@ -293,7 +293,7 @@ Public Class CreateNewsUserRoom
                 End Try
                 If (img.Width > 640 Or img.Height > 480) Then
                     Page.RegisterStartupScript("codice", "<script>alert('L\'immagine ha dimensioni superiori a quelle consentite. Max " & 640 & "x" & 480 & " ');</script>")
-                ElseIf Not HasImageExtension(img, Path.GetFileName(MyFile.PostedFile.FileName).ToString()) Then
+                ElseIf Not HasImageExtension(img, Path.GetFileName(MyFile.PostedFile.FileName)) Then
                     Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")
                 Else
                     Try
