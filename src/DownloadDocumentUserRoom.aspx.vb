@@ -349,7 +349,7 @@ Public Class DownloadDocumentUserRoom
 
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
 
-            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString()) = False Then
+            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
 
             Else
@@ -492,7 +492,7 @@ Public Class DownloadDocumentUserRoom
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterNomeDocumento = New SqlParameter
         objParameterNomeDocumento.ParameterName = "@NomeDocumento"
-        objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         objParameterNomeDocumento.DbType = DbType.String
         objAdoCommand.Parameters.Add(objParameterNomeDocumento)
         objAdoCommand.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
@@ -554,7 +554,7 @@ Public Class DownloadDocumentUserRoom
         objParameterNomeDocumentoOriginale = New SqlParameter
         ' AGGIUNGO I PARAMETRI AL COMMAND
         objParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        objParameterNomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        objParameterNomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         objParameterNomeDocumentoOriginale.DbType = DbType.String
 
         objAdoCommand.Parameters.Add(objParameterNomeDocumentoOriginale)
@@ -592,7 +592,7 @@ Public Class DownloadDocumentUserRoom
         Try
 
             'PREPARO IL NOME DEL DOCUMENTO 
-            Dim NomeDocumentoOriginale As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()
+            Dim NomeDocumentoOriginale As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName)
 
             'PREPARO IL NOME FINA DEL DOCUMENTO DA INSERIRE CON IL CONTATORE COSI' DA RIVEDERE ANCHE UNA SERIE DI VERSIONI PER DOCUMENTI CHE HANNO COME TIPOLOGIA ALLEGATO STATO DI AVANZAMENTO TECNICO (SAL)
 
@@ -646,7 +646,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterNomeDocumento = New SqlParameter
         objParameterNomeDocumento.ParameterName = "@NomeDocumento"
-        objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         objParameterNomeDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterNomeDocumento)
         MyCmd.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
@@ -655,7 +655,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameternoteDocumento = New SqlParameter
         objParameternoteDocumento.ParameterName = "@NoteDocumento"
-        objParameternoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text.ToString()))
+        objParameternoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text))
         objParameternoteDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameternoteDocumento)
 
@@ -681,7 +681,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterUsernameUltimoRevisore = New SqlParameter
         objParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        objParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name.ToString()
+        objParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name
         objParameterUsernameUltimoRevisore.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterUsernameUltimoRevisore)
 
@@ -747,7 +747,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterNomeDocumentoOriginale = New SqlParameter
         objParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        objParameterNomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        objParameterNomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         objParameterNomeDocumentoOriginale.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterNomeDocumentoOriginale)
 
@@ -756,7 +756,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterEstensioneDocumento = New SqlParameter
         objParameterEstensioneDocumento.ParameterName = "@EstensioneFileDocumento"
-        objParameterEstensioneDocumento.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()).ToString()
+        objParameterEstensioneDocumento.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName))
         objParameterEstensioneDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterEstensioneDocumento)
 
@@ -788,7 +788,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterUsername = New SqlParameter
         objParameterUsername.ParameterName = "@UsernameCreatoreDocumento"
-        objParameterUsername.Value = Me.User.Identity.Name.ToString()
+        objParameterUsername.Value = Me.User.Identity.Name
         objParameterUsername.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterUsername)
 
