@@ -33,7 +33,7 @@ Public Class MainMenuUserRoom
         CalendarioEventoSpeciale.TitleStyle.CssClass = "CapitalizeCalendar"
         If Not Page.IsPostBack Then
             PopulateCalendarioEventi("Pubblico")
-            CheckRightUser(System.Web.HttpContext.Current.User.Identity.Name.ToString)
+            CheckRightUser(System.Web.HttpContext.Current.User.Identity.Name)
         Else
             PopulateCalendarioEventi(IIf(Me.ViewState("EventidelMese") = "Privato", "Privato", "Pubblico"))
         End If
