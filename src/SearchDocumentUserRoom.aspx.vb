@@ -71,15 +71,15 @@ Public Class SearchDocumentUserRoom
 
             Dim objConnessione As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
             Dim objComando As IDbCommand
-            If TextBoxUsrName.Text.ToString <> "" Then
-                ViewState.Item("ParametroRicerca") = TextBoxUsrName.Text.ToString
+            If TextBoxUsrName.Text <> "" Then
+                ViewState.Item("ParametroRicerca") = TextBoxUsrName.Text
                 ViewState.Item("QueryString") = _
                     "SELECT [Documenti].* FROM [Documenti] WHERE " & _
                     " ([Documenti].[UsernameCreatoreDocumento] = @ParametroRicerca) AND " & _
                     "([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By [Documenti].[ID_Documento] DESC"
             End If
-            If TextBoxNomeDocumento.Text.ToString <> "" Then
-                ViewState.Item("ParametroRicerca") = Trim(TextBoxNomeDocumento.Text.ToString)
+            If TextBoxNomeDocumento.Text <> "" Then
+                ViewState.Item("ParametroRicerca") = Trim(TextBoxNomeDocumento.Text)
                 ViewState.Item("QueryString") = "DECLARE @Cerca varchar(200);" & _
                 "SET @Cerca = @ParametroRicerca;" & _
                            "SELECT [Documenti].* FROM [Documenti] WHERE " & _
@@ -345,7 +345,7 @@ Public Class SearchDocumentUserRoom
     'Rimpiazza un bottone da Attivo a Disattivo in base alla presenza di record archiviati
     Public Sub ShowCross(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
         If e.Item.ItemType() = ListItemType.Item Or e.Item.ItemType() = ListItemType.AlternatingItem Then
-            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString()) = False Then
+            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
             Else
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = True
@@ -449,7 +449,7 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParametric1 = New SqlParameter
         CollectSQLParametric1.ParameterName = "@NomeDocumento"
-        CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         CollectSQLParametric1.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParametric1)
         AggiungiParametroStanza(objComando)
@@ -493,7 +493,7 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParametric1 = New SqlParameter
         CollectSQLParametric1.ParameterName = "@NomeDocumentoOriginale"
-        CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString
+        CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         CollectSQLParametric1.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParametric1)
         '****************************************
@@ -514,7 +514,7 @@ Public Class SearchDocumentUserRoom
     Public Sub InsertFileCartellaDocumentiAttivi()
         Try
             'Calcola il numero di Cicli
-            Dim NomeOriginaleDelDocumento As String = Path.GetFileName(MyFile.PostedFile.FileName.ToString).ToString
+            Dim NomeOriginaleDelDocumento As String = Path.GetFileName(MyFile.PostedFile.FileName)
             Dim NomeFileDaArchiviare As String = "Versione " & CountRecord().ToString & " " & NomeOriginaleDelDocumento
             ViewState("NomeDocumentoOriginale") = NomeOriginaleDelDocumento 'Predispone un nome originale del Documento nella cartella Documenti Attivi
             ViewState("NomeFileDaArchiviare") = NomeFileDaArchiviare 'Predispone un nome del documento nell'Archivio nel formato corretto
@@ -552,14 +552,14 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParameterNomeDocumento = New SqlParameter
         CollectSQLParameterNomeDocumento.ParameterName = "@NomeDocumento"
-        CollectSQLParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        CollectSQLParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         CollectSQLParameterNomeDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterNomeDocumento)
         AggiungiParametroStanza(objComando)
 
         CollectSQLParameterNoteDocumento = New SqlParameter
         CollectSQLParameterNoteDocumento.ParameterName = "@NoteDocumento"
-        CollectSQLParameterNoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text.ToString))
+        CollectSQLParameterNoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text))
         CollectSQLParameterNoteDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterNoteDocumento)
 
@@ -578,7 +578,7 @@ Public Class SearchDocumentUserRoom
         'Popola l'Username dell'ultimo revisore con l'utente collegato
         CollectSQLParameterUsernameUltimoRevisore = New SqlParameter
         CollectSQLParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        CollectSQLParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name.ToString
+        CollectSQLParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name
         CollectSQLParameterUsernameUltimoRevisore.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterUsernameUltimoRevisore)
 
@@ -636,14 +636,14 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParameterNomeDocumentoOriginale = New SqlParameter
         CollectSQLParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        CollectSQLParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString).ToString
+        CollectSQLParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         CollectSQLParameterNomeDocumentoOriginale.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterNomeDocumentoOriginale)
 
 
         CollectSQLParameterEstensioneFileDocumento = New SqlParameter
         CollectSQLParameterEstensioneFileDocumento.ParameterName = "@EstensioneFileDocumento"
-        CollectSQLParameterEstensioneFileDocumento.Value = Path.GetExtension(Path.GetFileName(MyFile.PostedFile.FileName.ToString).ToString).ToString ' Questo Specifica l'estensione del documento caricato
+        CollectSQLParameterEstensioneFileDocumento.Value = Path.GetExtension(Path.GetFileName(MyFile.PostedFile.FileName)) ' Questo Specifica l'estensione del documento caricato
         CollectSQLParameterEstensioneFileDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterEstensioneFileDocumento)
 
@@ -668,7 +668,7 @@ Public Class SearchDocumentUserRoom
         CollectSQLParameterUsernameCreatoreDocumento = New SqlParameter
         CollectSQLParameterUsernameCreatoreDocumento.ParameterName = "@UsernameCreatoreDocumento"
         'Memorizza il nome dell'Utente che inserisce 
-        CollectSQLParameterUsernameCreatoreDocumento.Value = Me.User.Identity.Name.ToString
+        CollectSQLParameterUsernameCreatoreDocumento.Value = Me.User.Identity.Name
         CollectSQLParameterUsernameCreatoreDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterUsernameCreatoreDocumento)
 
