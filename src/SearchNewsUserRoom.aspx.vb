@@ -53,21 +53,21 @@ Public Class SearchNewsUserRoom
             ' Each filled box overwrites the query and value set by the box before it, so text
             ' beats title and title beats author. With all three empty no query is set, Fill
             ' fails, and the Catch below hides it.
-            If Not (TextBoxUsrName.Text.ToString = "") Then
+            If Not (TextBoxUsrName.Text = "") Then
                 ViewState("QueryString") = "SELECT [News].* FROM News WHERE Attiva = 1 AND ([News].[Autore] = @Valore) AND ([News].[Stanza] = @Stanza)"
-                ViewState("ValoreRicerca") = Trim(TextBoxUsrName.Text.ToString)
+                ViewState("ValoreRicerca") = Trim(TextBoxUsrName.Text)
             End If
-            If Not (TextBoxTitolo.Text.ToString = "") Then
+            If Not (TextBoxTitolo.Text = "") Then
                 ' The '%' is appended inside SQL, so the title is still passed only as a parameter
                 ' and matches as a prefix.
                 ViewState("QueryString") = "SELECT [News].* FROM News WHERE Attiva = 1 AND ([News].[Titolo] LIKE @Valore + '%') AND ([News].[Stanza] = @Stanza)"
-                ViewState("ValoreRicerca") = Trim(TextBoxTitolo.Text.ToString)
+                ViewState("ValoreRicerca") = Trim(TextBoxTitolo.Text)
             End If
-            If Not (TextBoxNotizia.Text.ToString = "") Then
+            If Not (TextBoxNotizia.Text = "") Then
                 ' The search value is copied into a varchar(8000) variable, so the whole text is
                 ' searched. The collation makes the match case-insensitive.
                 ViewState("QueryString") = "DECLARE @Cerca varchar(8000);SET @Cerca = @Valore;SELECT [News].* FROM News WHERE Attiva = 1 AND CHARINDEX( @Cerca, Notizia COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([News].[Stanza] =  @Stanza)"
-                ViewState("ValoreRicerca") = Trim(TextBoxNotizia.Text.ToString)
+                ViewState("ValoreRicerca") = Trim(TextBoxNotizia.Text)
             End If
             Dim Comando As IDbCommand = New SqlCommand()
             Comando.CommandText = ViewState("QueryString")
