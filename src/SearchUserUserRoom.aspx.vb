@@ -72,27 +72,27 @@ Public Class SearchUserUserRoom
             ' When several boxes are filled, the last one checked wins: company overrides surname,
             ' and surname overrides username. The test uses the untrimmed text, so a box holding
             ' only spaces still selects its query, with an empty value.
-            If TextBoxUsrName.Text.ToString <> "" Then
+            If TextBoxUsrName.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Utenti].* FROM [Utenti]" & _
                 " WHERE (([Utenti].[Attivo] = 1) And ([Utenti].[Username] = @Valore))"
-                ViewState("QueryValue") = Trim(TextBoxUsrName.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxUsrName.Text)
             End If
 
 
-            If TextBoxCognome.Text.ToString <> "" Then
+            If TextBoxCognome.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Utenti].* FROM [Utenti]" & _
                 " WHERE (([Utenti].[Attivo] = 1) And ([Utenti].[Cognome] = @Valore))"
-                ViewState("QueryValue") = Trim(TextBoxCognome.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxCognome.Text)
             End If
 
-            If TextBoxAzienda.Text.ToString <> "" Then
+            If TextBoxAzienda.Text <> "" Then
                 ' @Cerca is varchar(100), the size of Azienda, so the whole company text is
                 ' searched. CHARINDEX with a case-insensitive collation matches that text anywhere
                 ' inside Azienda.
                 ViewState("QueryString") = "DECLARE @Cerca varchar(100);" & _
                "SET @Cerca = @Valore; " & _
                 "SELECT [Utenti].* FROM [Utenti] WHERE CHARINDEX( @Cerca, Azienda COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([Utenti].[Attivo] = 1)  Order By [Utenti].[Username] DESC"
-                ViewState("QueryValue") = Trim(TextBoxAzienda.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxAzienda.Text)
 
             End If
 
