@@ -59,7 +59,7 @@ Public Class _defaultUserRoom
             ' Start the timer 
             AjaxCallHelper.SetAjaxCallTimerInterval(60000)
 
-            ShowWelcomeMessage(Me.User.Identity.Name.ToString())
+            ShowWelcomeMessage(Me.User.Identity.Name)
             ' Convert.ToString turns a missing NomeStanzaUserRoom into "", so the queries then
             ' look for a room with an empty name.
             ShowDescrizioneStanza(Convert.ToString(Session("NomeStanzaUserRoom")))
@@ -153,7 +153,7 @@ Public Class _defaultUserRoom
         objConnection.Open()
         Dim dr As IDataReader = objCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Dim currentcontent As String
-        currentcontent = "Benvenuto " + User.ToString() + "<br/>"
+        currentcontent = "Benvenuto " + User + "<br/>"
         Try
             While dr.Read
                 Me.LabelWelcome.Text = currentcontent & dr("MessaggioBenvenuto")
