@@ -69,7 +69,7 @@ Public Class ListRoomUserRoom
 
     'DELETE
     Sub UpdateUserRoom(ByVal Room As String)
-        Dim strConnection As String = CType(ConfigurationSettings.AppSettings.Item("strConnessione"), String)
+        Dim strConnection As String = ConfigurationSettings.AppSettings.Item("strConnessione")
         Dim sqlCon As New SqlConnection(strConnection)
 
         Dim sqlSelect As String = "SELECT DISTINCT [UtentiStanze].[UsernameUtente] FROM [UtentiStanze] WHERE ([UtentiStanze].[Stanza] = @Stanza)"
@@ -141,7 +141,7 @@ Public Class ListRoomUserRoom
     'GESTIONE DELETE
 
     Sub DeleteUserRoom(ByVal Room As String)
-        Dim strConnection As String = CType(ConfigurationSettings.AppSettings.Item("strConnessione"), String)
+        Dim strConnection As String = ConfigurationSettings.AppSettings.Item("strConnessione")
         Dim sqlCon As New SqlConnection(strConnection)
 
         Dim sqlDelete As String = "DELETE FROM [UtentiStanze] WHERE ([UtentiStanze].[Stanza] = @Stanza)"
@@ -175,7 +175,7 @@ Public Class ListRoomUserRoom
     End Sub
 
     Sub DeleteMailingList(ByVal Room As String)
-        Dim strConnection As String = CType(ConfigurationSettings.AppSettings.Item("strConnessione"), String)
+        Dim strConnection As String = ConfigurationSettings.AppSettings.Item("strConnessione")
         Dim sqlCon As New SqlConnection(strConnection)
 
         Dim sqlDelete As String = "DELETE FROM [UtentiMailingList] WHERE ([UtentiMailingList].[MailingListStanza] = @MailingListStanza)"
@@ -209,7 +209,7 @@ Public Class ListRoomUserRoom
     End Sub
 
     Public Function getTheData() As DataTable
-        Dim strConnection As String = CType(ConfigurationSettings.AppSettings.Item("strConnessione"), String)
+        Dim strConnection As String = ConfigurationSettings.AppSettings.Item("strConnessione")
         Dim sqlCon As New SqlConnection(strConnection)
 
         Dim sqlSelect As String = "SELECT [Stanze].[IDStanza], [Stanze].[NomeStanza], [Stanze].[DescrizioneStanza], [Stanze].[MessaggioBenvenutoStanza], " & _
@@ -302,7 +302,7 @@ Public Class ListRoomUserRoom
     End Sub
 
     Public Function ListUserRoom(ByVal Room As String) As String
-        Dim strConnection As String = CType(ConfigurationSettings.AppSettings.Item("strConnessione"), String)
+        Dim strConnection As String = ConfigurationSettings.AppSettings.Item("strConnessione")
         Dim sqlCon As New SqlConnection(strConnection)
 
         Dim strTestoRuoli As String
