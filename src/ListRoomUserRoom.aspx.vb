@@ -250,7 +250,7 @@ Public Class ListRoomUserRoom
         pagedData.AllowPaging = True
         pagedData.PageSize = 5
         Try
-            pagedData.CurrentPageIndex = Integer.Parse(Request.QueryString.Item("Page")).ToString()
+            pagedData.CurrentPageIndex = Integer.Parse(Request.QueryString.Item("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try

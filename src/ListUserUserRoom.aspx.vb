@@ -446,7 +446,7 @@ Public Class ListUserUserRoom
         pagedData.AllowPaging = True
         pagedData.PageSize = 5
         Try
-            pagedData.CurrentPageIndex = System.Int32.Parse(Request.QueryString("Page")).ToString
+            pagedData.CurrentPageIndex = System.Int32.Parse(Request.QueryString("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try

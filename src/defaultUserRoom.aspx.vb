@@ -249,7 +249,7 @@ Public Class _defaultUserRoom
         Try
             ' A missing or non-numeric Page value makes Int32.Parse throw, which falls back to
             ' page 0. Page=2 selects the third page, i.e. items 7 to 9.
-            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page")).ToString
+            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try
