@@ -191,17 +191,17 @@ Public Class FastDocumentArchiveUserRoom
         'CODICE PER IL DOWNLOAD
         Try
 
-            Dim AllDownload As System.IO.FileInfo = New System.IO.FileInfo(URLFile)
-            If AllDownload.Exists Then
+            Dim SelectedFile As System.IO.FileInfo = New System.IO.FileInfo(URLFile)
+            If SelectedFile.Exists Then
                 Response.Clear()
                 ' Sending the file as an attachment makes the browser offer a download instead of
                 ' opening it in the page. Spaces in the name are sent as %20.
-                Response.AddHeader("Content-Disposition", "attachment; filename=" & AllDownload.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray))
+                Response.AddHeader("Content-Disposition", "attachment; filename=" & SelectedFile.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray))
                 ' Content-Length must be the byte size on disk, or the client may cut the download
                 ' short or wait for more data.
-                Response.AddHeader("Content-Length", AllDownload.Length.ToString())
+                Response.AddHeader("Content-Length", SelectedFile.Length.ToString())
                 Response.ContentType = "application/octet-stream"
-                Response.WriteFile(AllDownload.FullName)
+                Response.WriteFile(SelectedFile.FullName)
 
                 ' Response.End stops the page, so no page markup is appended after the file bytes.
                 Response.End()
