@@ -104,9 +104,9 @@ Public Class SearchDocumentUserRoom
                 Page.RegisterStartupScript("codice", "<script>alert('" & "La ricerca non ha prodotto risultato" & "');</script>")
                 ShowResult.Visible = False
             End If
-        Catch ins As Exception
+        Catch ex As Exception
             Dim errore As New HandlingError
-            errore.ErrorToHandle(ins)
+            errore.ErrorToHandle(ex)
         End Try
     End Sub
 
@@ -524,9 +524,9 @@ Public Class SearchDocumentUserRoom
             File.Copy(ConfigurationSettings.AppSettings("strConnessioneDocumentiAttivi") & NomeOriginaleDelDocumento, ConfigurationSettings.AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare)
             File.SetAttributes(ConfigurationSettings.AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare, FileAttributes.ReadOnly)
             UpdateDatabase(ConfigurationSettings.AppSettings("strConnessioneDocumentiAttivi") & NomeOriginaleDelDocumento, ConfigurationSettings.AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare)
-        Catch ins As Exception
+        Catch ex As Exception
             Dim errore As New HandlingError
-            errore.ErrorToHandle(ins)
+            errore.ErrorToHandle(ex)
         End Try
     End Sub
 
@@ -594,9 +594,9 @@ Public Class SearchDocumentUserRoom
             objComando.ExecuteNonQuery() 'Esegue il comando
             'L'insert invece viene allocato all'interno della seguente SUB
             InsertCartellaArchivio(URLDocumentiAttivi, URLDocumentiArchivio) 'Per Cartella Archivi.........
-        Catch sql As Exception
+        Catch ex As Exception
             Dim errore As New HandlingError
-            errore.ErrorToHandle(sql)
+            errore.ErrorToHandle(ex)
         Finally
             objConn.Close()
         End Try
@@ -688,9 +688,9 @@ Public Class SearchDocumentUserRoom
         Try
             objComando.ExecuteNonQuery()
             Page.RegisterStartupScript("codice", "<script>alert('" & "Il Documento modificato è stato inserito" & "');top.location.href = ""SearchDocument.aspx"";</script>")
-        Catch sql As Exception
+        Catch ex As Exception
             Dim errore As New HandlingError
-            errore.ErrorToHandle(sql)
+            errore.ErrorToHandle(ex)
         Finally
             objConn.Close()
         End Try
