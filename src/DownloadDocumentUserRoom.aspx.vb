@@ -267,14 +267,14 @@ Public Class DownloadDocumentUserRoom
         myConnection.Open()
         Dim dr1 As IDataReader = objAdoCommand.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim DirName As String
-        Dim DirLocation As String
+        Dim IdFile As String
+        Dim URLFile As String
 
         While dr1.Read()
 
-            DirName = CType(dr1("ID_Documento"), String)
+            IdFile = CType(dr1("ID_Documento"), String)
 
-            DirLocation = CType(dr1("URLDocumentiAttiviLorleNo"), String)
+            URLFile = CType(dr1("URLDocumentiAttiviLorleNo"), String)
 
 
         End While
@@ -284,7 +284,7 @@ Public Class DownloadDocumentUserRoom
 
         Try
 
-            DownloadFiles(DirName, DirLocation)
+            DownloadFiles(IdFile, URLFile)
 
         Catch objException As Exception
             Dim HandlingErrorInstance As New HandlingError
@@ -349,7 +349,7 @@ Public Class DownloadDocumentUserRoom
 
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
 
-            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString()) = False Then
+            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
 
             Else
@@ -487,14 +487,14 @@ Public Class DownloadDocumentUserRoom
         'SELEZIONO SOLO IL NOME DEL DOCUMENTO ORIGINALE
         Dim objAdoCommand As IDbCommand = New SqlCommand(sql, myConnection)
 
-        Dim objParameterNomeDocumversoIlDocumento As IDataParameter
+        Dim objParameterNomeDocumento As IDataParameter
 
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
-        objParameterNomeDocumversoIlDocumento = New SqlParameter
-        objParameterNomeDocumversoIlDocumento.ParameterName = "@NomeDocumento"
-        objParameterNomeDocumversoIlDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
-        objParameterNomeDocumversoIlDocumento.DbType = DbType.String
-        objAdoCommand.Parameters.Add(objParameterNomeDocumversoIlDocumento)
+        objParameterNomeDocumento = New SqlParameter
+        objParameterNomeDocumento.ParameterName = "@NomeDocumento"
+        objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
+        objParameterNomeDocumento.DbType = DbType.String
+        objAdoCommand.Parameters.Add(objParameterNomeDocumento)
         objAdoCommand.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
 
 
@@ -554,7 +554,7 @@ Public Class DownloadDocumentUserRoom
         objParameterNomeDocumentoOriginale = New SqlParameter
         ' AGGIUNGO I PARAMETRI AL COMMAND
         objParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        objParameterNomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        objParameterNomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         objParameterNomeDocumentoOriginale.DbType = DbType.String
 
         objAdoCommand.Parameters.Add(objParameterNomeDocumentoOriginale)
@@ -592,7 +592,7 @@ Public Class DownloadDocumentUserRoom
         Try
 
             'PREPARO IL NOME DEL DOCUMENTO 
-            Dim NomeDocumentoOriginale As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()
+            Dim NomeDocumentoOriginale As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName)
 
             'PREPARO IL NOME FINA DEL DOCUMENTO DA INSERIRE CON IL CONTATORE COSI' DA RIVEDERE ANCHE UNA SERIE DI VERSIONI PER DOCUMENTI CHE HANNO COME TIPOLOGIA ALLEGATO STATO DI AVANZAMENTO TECNICO (SAL)
 
@@ -639,14 +639,14 @@ End Sub
 
         Dim MyCmd As IDbCommand = New SqlCommand(sql, myConnection)
 
-        Dim objParameterNomeDocumento, objParameternoteDocumento, objParameterDocumentiAttivi, objParameterDocumentiArchivio, objParameterUsernameUltimoRevisore, objParameterDataUltimaRevisore As IDataParameter
+        Dim objParameterNomeDocumento, objParameternoteDocumento, objParameterDocumentiAttivi, objParameterDocumentiArchivio, objParameterUsernameUltimoRevisore, objParameterDataUltimaModifica As IDataParameter
 
         'objParameterNomeDocumento
 
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterNomeDocumento = New SqlParameter
         objParameterNomeDocumento.ParameterName = "@NomeDocumento"
-        objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        objParameterNomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         objParameterNomeDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterNomeDocumento)
         MyCmd.Parameters.Add(New SqlParameter("@StanzaRelativaAlDocumento", Convert.ToString(Session("NomeStanzaUserRoom"))))
@@ -655,7 +655,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameternoteDocumento = New SqlParameter
         objParameternoteDocumento.ParameterName = "@NoteDocumento"
-        objParameternoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text.ToString()))
+        objParameternoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text))
         objParameternoteDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameternoteDocumento)
 
@@ -681,17 +681,17 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterUsernameUltimoRevisore = New SqlParameter
         objParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        objParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name.ToString()
+        objParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name
         objParameterUsernameUltimoRevisore.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterUsernameUltimoRevisore)
 
         'DataUltimaModifica
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
-        objParameterDataUltimaRevisore = New SqlParameter
-        objParameterDataUltimaRevisore.ParameterName = "@DataUltimaModifica"
-        objParameterDataUltimaRevisore.Value = DateTime.Now
-        objParameterDataUltimaRevisore.DbType = DbType.DateTime
-        MyCmd.Parameters.Add(objParameterDataUltimaRevisore)
+        objParameterDataUltimaModifica = New SqlParameter
+        objParameterDataUltimaModifica.ParameterName = "@DataUltimaModifica"
+        objParameterDataUltimaModifica.Value = DateTime.Now
+        objParameterDataUltimaModifica.DbType = DbType.DateTime
+        MyCmd.Parameters.Add(objParameterDataUltimaModifica)
 
 
         Dim rowsAffected As Integer = 0
@@ -732,7 +732,7 @@ End Sub
 
         Dim MyCmd As IDbCommand = New SqlCommand(sql, myConnection)
 
-        Dim objParameterDataModifica, objParameterUsername, objParameterNomeFileDocumento, objParameterNomeDocumentoOriginale, objParameterEstensioneDocumento, objParameterStanzaRelativaAlDocumento, objParameterURLDocumentiAttivi, objParameterURLDocumentiArchivio As IDataParameter
+        Dim objParameterIPAddress, objParameterUsername, objParameterNomeFileDocumento, objParameterNomeDocumentoOriginale, objParameterEstensioneDocumento, objParameterStanzaRelativaAlDocumento, objParameterURLDocumentiAttivi, objParameterURLDocumentiArchivio As IDataParameter
 
 
         'NomeDocumentoArchiviato
@@ -747,7 +747,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterNomeDocumentoOriginale = New SqlParameter
         objParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        objParameterNomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        objParameterNomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         objParameterNomeDocumentoOriginale.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterNomeDocumentoOriginale)
 
@@ -756,7 +756,7 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterEstensioneDocumento = New SqlParameter
         objParameterEstensioneDocumento.ParameterName = "@EstensioneFileDocumento"
-        objParameterEstensioneDocumento.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()).ToString()
+        objParameterEstensioneDocumento.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName))
         objParameterEstensioneDocumento.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterEstensioneDocumento)
 
@@ -788,17 +788,17 @@ End Sub
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
         objParameterUsername = New SqlParameter
         objParameterUsername.ParameterName = "@UsernameCreatoreDocumento"
-        objParameterUsername.Value = Me.User.Identity.Name.ToString()
+        objParameterUsername.Value = Me.User.Identity.Name
         objParameterUsername.DbType = DbType.String
         MyCmd.Parameters.Add(objParameterUsername)
 
         'IPAddressCreatoreDocumento
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY
-        objParameterDataModifica = New SqlParameter
-        objParameterDataModifica.ParameterName = "@IPAddressCreatoreDocumento"
-        objParameterDataModifica.Value = Context.Request.UserHostAddress.ToString()
-        objParameterDataModifica.DbType = DbType.String
-        MyCmd.Parameters.Add(objParameterDataModifica)
+        objParameterIPAddress = New SqlParameter
+        objParameterIPAddress.ParameterName = "@IPAddressCreatoreDocumento"
+        objParameterIPAddress.Value = Context.Request.UserHostAddress.ToString()
+        objParameterIPAddress.DbType = DbType.String
+        MyCmd.Parameters.Add(objParameterIPAddress)
 
         'DataCreazione
         'SETTING PARAMETRI DI INPUT ALLA STORED PROCEDURE O ALLA QUERY

@@ -82,7 +82,6 @@ Public Class ListUserUserRoom
         Dim Prm2 As IDataParameter
 
         Dim UtenteMyAdapter As IDbDataAdapter
-        Dim UtenteMyDataView As DataView
         Dim UtenteMyDataSet As DataSet
         Dim UtenteSQLCmd As IDbCommand
 
@@ -133,7 +132,6 @@ Public Class ListUserUserRoom
         Dim Prm2 As IDataParameter
 
         Dim UtenteMyAdapter As IDbDataAdapter
-        Dim UtenteMyDataView As DataView
         Dim UtenteMyDataReader As IDataReader
         Dim UtenteMyDataSet As DataSet
         Dim UtenteSQLCmd As IDbCommand
@@ -185,7 +183,7 @@ Public Class ListUserUserRoom
 
     Function ListUserAdminRoom(ByVal user As String) As String
 
-        Dim ListAdminApplication As String
+        Dim AddRoom As String
         Dim counter As Integer
 
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -193,7 +191,6 @@ Public Class ListUserUserRoom
         Dim Prm2 As IDataParameter
 
         Dim UtenteMyAdapter As IDbDataAdapter
-        Dim UtenteMyDataView As DataView
         Dim UtenteMyDataReader As IDataReader
         Dim UtenteMyDataSet As DataSet
         Dim UtenteSQLCmd As IDbCommand
@@ -225,17 +222,17 @@ Public Class ListUserUserRoom
         myConnection.Open()
         UtenteMyDataReader = UtenteSQLCmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim Home = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
+        Dim Heading = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
 
         counter = 0
         Try
             Do While UtenteMyDataReader.Read()
                 counter += 1
-                ListAdminApplication = ListAdminApplication & UtenteMyDataReader("Stanza") & ","
+                AddRoom = AddRoom & UtenteMyDataReader("Stanza") & ","
                 If counter = 0 Then
                     ListUserAdminRoom = "L'Utente non è Amministratore di alcuna Stanza"
                 Else
-                    ListUserAdminRoom = Home + ListAdminApplication.Replace(",", "<br/>")
+                    ListUserAdminRoom = Heading + AddRoom.Replace(",", "<br/>")
                 End If
             Loop
         Catch Err As Exception
@@ -249,7 +246,7 @@ Public Class ListUserUserRoom
 
     Function ListUser(ByVal User As String) As String
 
-        Dim ListAdminApplication As String
+        Dim AddRoom As String
         Dim counter As Integer
 
         Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -257,7 +254,6 @@ Public Class ListUserUserRoom
         Dim Prm2 As IDataParameter
 
         Dim UtenteMyAdapter As IDbDataAdapter
-        Dim UtenteMyDataView As DataView
         Dim UtenteMyDataReader As IDataReader
         Dim UtenteMyDataSet As DataSet
         Dim UtenteSQLCmd As IDbCommand
@@ -289,17 +285,17 @@ Public Class ListUserUserRoom
         myConnection.Open()
         UtenteMyDataReader = UtenteSQLCmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim Home = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
+        Dim Heading = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
 
         counter = 0
         Try
             Do While UtenteMyDataReader.Read()
                 counter += 1
-                ListAdminApplication = ListAdminApplication & UtenteMyDataReader("Stanza") & ","
+                AddRoom = AddRoom & UtenteMyDataReader("Stanza") & ","
                 If counter = 0 Then
                     ListUser = "L'Utente non fa parte di alcuna Stanza"
                 Else
-                    ListUser = Home + ListAdminApplication.Replace(",", "<br/>")
+                    ListUser = Heading + AddRoom.Replace(",", "<br/>")
                 End If
             Loop
         Catch Err As Exception
@@ -450,7 +446,7 @@ Public Class ListUserUserRoom
         pagedData.AllowPaging = True
         pagedData.PageSize = 5
         Try
-            pagedData.CurrentPageIndex = System.Int32.Parse(Request.QueryString("Page")).ToString
+            pagedData.CurrentPageIndex = System.Int32.Parse(Request.QueryString("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try

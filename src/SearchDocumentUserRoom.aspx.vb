@@ -71,15 +71,15 @@ Public Class SearchDocumentUserRoom
 
             Dim objConnessione As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
             Dim objComando As IDbCommand
-            If TextBoxUsrName.Text.ToString <> "" Then
-                ViewState.Item("ParametroRicerca") = TextBoxUsrName.Text.ToString
+            If TextBoxUsrName.Text <> "" Then
+                ViewState.Item("ParametroRicerca") = TextBoxUsrName.Text
                 ViewState.Item("QueryString") = _
                     "SELECT [Documenti].* FROM [Documenti] WHERE " & _
                     " ([Documenti].[UsernameCreatoreDocumento] = @ParametroRicerca) AND " & _
                     "([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By [Documenti].[ID_Documento] DESC"
             End If
-            If TextBoxNomeDocumento.Text.ToString <> "" Then
-                ViewState.Item("ParametroRicerca") = Trim(TextBoxNomeDocumento.Text.ToString)
+            If TextBoxNomeDocumento.Text <> "" Then
+                ViewState.Item("ParametroRicerca") = Trim(TextBoxNomeDocumento.Text)
                 ViewState.Item("QueryString") = "DECLARE @Cerca varchar(200);" & _
                 "SET @Cerca = @ParametroRicerca;" & _
                            "SELECT [Documenti].* FROM [Documenti] WHERE " & _
@@ -104,9 +104,9 @@ Public Class SearchDocumentUserRoom
                 Page.RegisterStartupScript("codice", "<script>alert('" & "La ricerca non ha prodotto risultato" & "');</script>")
                 ShowResult.Visible = False
             End If
-        Catch ins As Exception
+        Catch ex As Exception
             Dim errore As New HandlingError
-            errore.ErrorToHandle(ins)
+            errore.ErrorToHandle(ex)
         End Try
     End Sub
 
@@ -191,8 +191,7 @@ Public Class SearchDocumentUserRoom
     End Function
 
     Public Function ControllaTipoFile(ByVal TipoFile As String) As String
-        Dim State As String = TipoFile
-        Select Case State
+        Select Case TipoFile
             Case ".doc"
                 Return "../APP_Skin/img/DocumentIcons/doc.gif"
 
@@ -240,8 +239,7 @@ Public Class SearchDocumentUserRoom
     End Function
 
     Public Function InformazioniTipoFile(ByVal TipoFile As String) As String
-        Dim State As String = TipoFile
-        Select Case State
+        Select Case TipoFile
             Case ".txt"
                 Return "Per visualizzare adeguatamente questo tipo di File è necessario un semplice lettore di File testo come Notepad"
 
@@ -347,7 +345,7 @@ Public Class SearchDocumentUserRoom
     'Rimpiazza un bottone da Attivo a Disattivo in base alla presenza di record archiviati
     Public Sub ShowCross(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
         If e.Item.ItemType() = ListItemType.Item Or e.Item.ItemType() = ListItemType.AlternatingItem Then
-            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString()) = False Then
+            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
             Else
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = True
@@ -451,7 +449,7 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParametric1 = New SqlParameter
         CollectSQLParametric1.ParameterName = "@NomeDocumento"
-        CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         CollectSQLParametric1.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParametric1)
         AggiungiParametroStanza(objComando)
@@ -495,7 +493,7 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParametric1 = New SqlParameter
         CollectSQLParametric1.ParameterName = "@NomeDocumentoOriginale"
-        CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString
+        CollectSQLParametric1.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         CollectSQLParametric1.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParametric1)
         '****************************************
@@ -516,7 +514,7 @@ Public Class SearchDocumentUserRoom
     Public Sub InsertFileCartellaDocumentiAttivi()
         Try
             'Calcola il numero di Cicli
-            Dim NomeOriginaleDelDocumento As String = Path.GetFileName(MyFile.PostedFile.FileName.ToString).ToString
+            Dim NomeOriginaleDelDocumento As String = Path.GetFileName(MyFile.PostedFile.FileName)
             Dim NomeFileDaArchiviare As String = "Versione " & CountRecord().ToString & " " & NomeOriginaleDelDocumento
             ViewState("NomeDocumentoOriginale") = NomeOriginaleDelDocumento 'Predispone un nome originale del Documento nella cartella Documenti Attivi
             ViewState("NomeFileDaArchiviare") = NomeFileDaArchiviare 'Predispone un nome del documento nell'Archivio nel formato corretto
@@ -526,9 +524,9 @@ Public Class SearchDocumentUserRoom
             File.Copy(ConfigurationSettings.AppSettings("strConnessioneDocumentiAttivi") & NomeOriginaleDelDocumento, ConfigurationSettings.AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare)
             File.SetAttributes(ConfigurationSettings.AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare, FileAttributes.ReadOnly)
             UpdateDatabase(ConfigurationSettings.AppSettings("strConnessioneDocumentiAttivi") & NomeOriginaleDelDocumento, ConfigurationSettings.AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare)
-        Catch ins As Exception
+        Catch ex As Exception
             Dim errore As New HandlingError
-            errore.ErrorToHandle(ins)
+            errore.ErrorToHandle(ex)
         End Try
     End Sub
 
@@ -554,14 +552,14 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParameterNomeDocumento = New SqlParameter
         CollectSQLParameterNomeDocumento.ParameterName = "@NomeDocumento"
-        CollectSQLParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        CollectSQLParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         CollectSQLParameterNomeDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterNomeDocumento)
         AggiungiParametroStanza(objComando)
 
         CollectSQLParameterNoteDocumento = New SqlParameter
         CollectSQLParameterNoteDocumento.ParameterName = "@NoteDocumento"
-        CollectSQLParameterNoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text.ToString))
+        CollectSQLParameterNoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text))
         CollectSQLParameterNoteDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterNoteDocumento)
 
@@ -580,7 +578,7 @@ Public Class SearchDocumentUserRoom
         'Popola l'Username dell'ultimo revisore con l'utente collegato
         CollectSQLParameterUsernameUltimoRevisore = New SqlParameter
         CollectSQLParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        CollectSQLParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name.ToString
+        CollectSQLParameterUsernameUltimoRevisore.Value = Me.User.Identity.Name
         CollectSQLParameterUsernameUltimoRevisore.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterUsernameUltimoRevisore)
 
@@ -596,9 +594,9 @@ Public Class SearchDocumentUserRoom
             objComando.ExecuteNonQuery() 'Esegue il comando
             'L'insert invece viene allocato all'interno della seguente SUB
             InsertCartellaArchivio(URLDocumentiAttivi, URLDocumentiArchivio) 'Per Cartella Archivi.........
-        Catch sql As Exception
+        Catch ex As Exception
             Dim errore As New HandlingError
-            errore.ErrorToHandle(sql)
+            errore.ErrorToHandle(ex)
         Finally
             objConn.Close()
         End Try
@@ -638,14 +636,14 @@ Public Class SearchDocumentUserRoom
 
         CollectSQLParameterNomeDocumentoOriginale = New SqlParameter
         CollectSQLParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        CollectSQLParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString).ToString
+        CollectSQLParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         CollectSQLParameterNomeDocumentoOriginale.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterNomeDocumentoOriginale)
 
 
         CollectSQLParameterEstensioneFileDocumento = New SqlParameter
         CollectSQLParameterEstensioneFileDocumento.ParameterName = "@EstensioneFileDocumento"
-        CollectSQLParameterEstensioneFileDocumento.Value = Path.GetExtension(Path.GetFileName(MyFile.PostedFile.FileName.ToString).ToString).ToString ' Questo Specifica l'estensione del documento caricato
+        CollectSQLParameterEstensioneFileDocumento.Value = Path.GetExtension(Path.GetFileName(MyFile.PostedFile.FileName)) ' Questo Specifica l'estensione del documento caricato
         CollectSQLParameterEstensioneFileDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterEstensioneFileDocumento)
 
@@ -670,7 +668,7 @@ Public Class SearchDocumentUserRoom
         CollectSQLParameterUsernameCreatoreDocumento = New SqlParameter
         CollectSQLParameterUsernameCreatoreDocumento.ParameterName = "@UsernameCreatoreDocumento"
         'Memorizza il nome dell'Utente che inserisce 
-        CollectSQLParameterUsernameCreatoreDocumento.Value = Me.User.Identity.Name.ToString
+        CollectSQLParameterUsernameCreatoreDocumento.Value = Me.User.Identity.Name
         CollectSQLParameterUsernameCreatoreDocumento.DbType = DbType.String
         objComando.Parameters.Add(CollectSQLParameterUsernameCreatoreDocumento)
 
@@ -690,9 +688,9 @@ Public Class SearchDocumentUserRoom
         Try
             objComando.ExecuteNonQuery()
             Page.RegisterStartupScript("codice", "<script>alert('" & "Il Documento modificato è stato inserito" & "');top.location.href = ""SearchDocument.aspx"";</script>")
-        Catch sql As Exception
+        Catch ex As Exception
             Dim errore As New HandlingError
-            errore.ErrorToHandle(sql)
+            errore.ErrorToHandle(ex)
         Finally
             objConn.Close()
         End Try

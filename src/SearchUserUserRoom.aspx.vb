@@ -72,27 +72,27 @@ Public Class SearchUserUserRoom
             ' When several boxes are filled, the last one checked wins: company overrides surname,
             ' and surname overrides username. The test uses the untrimmed text, so a box holding
             ' only spaces still selects its query, with an empty value.
-            If TextBoxUsrName.Text.ToString <> "" Then
+            If TextBoxUsrName.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Utenti].* FROM [Utenti]" & _
                 " WHERE (([Utenti].[Attivo] = 1) And ([Utenti].[Username] = @Valore))"
-                ViewState("QueryValue") = Trim(TextBoxUsrName.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxUsrName.Text)
             End If
 
 
-            If TextBoxCognome.Text.ToString <> "" Then
+            If TextBoxCognome.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Utenti].* FROM [Utenti]" & _
                 " WHERE (([Utenti].[Attivo] = 1) And ([Utenti].[Cognome] = @Valore))"
-                ViewState("QueryValue") = Trim(TextBoxCognome.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxCognome.Text)
             End If
 
-            If TextBoxAzienda.Text.ToString <> "" Then
+            If TextBoxAzienda.Text <> "" Then
                 ' @Cerca is varchar(100), the size of Azienda, so the whole company text is
                 ' searched. CHARINDEX with a case-insensitive collation matches that text anywhere
                 ' inside Azienda.
                 ViewState("QueryString") = "DECLARE @Cerca varchar(100);" & _
                "SET @Cerca = @Valore; " & _
                 "SELECT [Utenti].* FROM [Utenti] WHERE CHARINDEX( @Cerca, Azienda COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([Utenti].[Attivo] = 1)  Order By [Utenti].[Username] DESC"
-                ViewState("QueryValue") = Trim(TextBoxAzienda.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxAzienda.Text)
 
             End If
 
@@ -267,11 +267,11 @@ Public Class SearchUserUserRoom
         db.Open()
         Dim reader As IDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Dim AddRoom As String
-        Dim minutitotali As String
+        Dim RoomList As String
         ' Room names are joined with commas and each comma is then turned into a line break. For
         ' example, rooms A and B give "A,B," and then "A<br/>B<br/>". A comma inside a room name
         ' also becomes a break. With no rows the function returns Nothing.
-        Dim Uscita As String = ("<b>" & "L'Utente è Amministratore delle seguenti Stanze" & "</b>" & "<br/>")
+        Dim Heading As String = ("<b>" & "L'Utente è Amministratore delle seguenti Stanze" & "</b>" & "<br/>")
         Dim cont As Integer = 0
 
         Try
@@ -280,9 +280,9 @@ Public Class SearchUserUserRoom
                 AddRoom = AddRoom & reader("Stanza") & ","
 
                 If cont = 0 Then
-                    minutitotali = "L'Utente non è Amministratore di alcuna Stanza"
+                    RoomList = "L'Utente non è Amministratore di alcuna Stanza"
                 Else
-                    minutitotali = Uscita + AddRoom.Replace(",", "<br/>")
+                    RoomList = Heading + AddRoom.Replace(",", "<br/>")
 
                 End If
 
@@ -296,7 +296,7 @@ Public Class SearchUserUserRoom
             db.Close()
         End Try
 
-        Return minutitotali
+        Return RoomList
 
 
     End Function
@@ -336,9 +336,9 @@ Public Class SearchUserUserRoom
         db.Open()
         Dim reader As IDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Dim AddRoom As String
-        Dim minutitotali As String
+        Dim RoomList As String
         ' Built the same way as ListUserAdminRoom, but for rows with the role "User".
-        Dim Uscita As String = ("<b>" & "L'Utente fa parte delle seguenti Stanze" & "</b>" & "<br/>")
+        Dim Heading As String = ("<b>" & "L'Utente fa parte delle seguenti Stanze" & "</b>" & "<br/>")
         cont = 0
 
         Try
@@ -348,9 +348,9 @@ Public Class SearchUserUserRoom
                 AddRoom = AddRoom & reader("Stanza") & ","
 
                 If cont = 0 Then
-                    minutitotali = "L'Utente non fa parte di alcuna Stanza"
+                    RoomList = "L'Utente non fa parte di alcuna Stanza"
                 Else
-                    minutitotali = Uscita + AddRoom.Replace(",", "<br/>")
+                    RoomList = Heading + AddRoom.Replace(",", "<br/>")
 
                 End If
 
@@ -363,7 +363,7 @@ Public Class SearchUserUserRoom
             db.Close()
         End Try
 
-        Return minutitotali
+        Return RoomList
     End Function
     Function IsOnline(ByVal User As String) As String
         'controllo se l'utente è online oppure offline
@@ -453,10 +453,10 @@ Public Class SearchUserUserRoom
     Function getTheData() As DataTable
         Dim db As IDbConnection
         db = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
-        Dim FoundedCours As String = ViewState("QueryString")
+        Dim strQuery As String = ViewState("QueryString")
 
         Dim cmd As IDbCommand = New SqlCommand
-        cmd.CommandText = FoundedCours
+        cmd.CommandText = strQuery
         cmd.Connection = db
         Dim Valore As IDataParameter = New SqlParameter
         Valore.ParameterName = "@Valore"

@@ -59,7 +59,7 @@ Public Class _defaultUserRoom
             ' Start the timer 
             AjaxCallHelper.SetAjaxCallTimerInterval(60000)
 
-            ShowWelcomeMessage(Me.User.Identity.Name.ToString())
+            ShowWelcomeMessage(Me.User.Identity.Name)
             ' Convert.ToString turns a missing NomeStanzaUserRoom into "", so the queries then
             ' look for a room with an empty name.
             ShowDescrizioneStanza(Convert.ToString(Session("NomeStanzaUserRoom")))
@@ -153,7 +153,7 @@ Public Class _defaultUserRoom
         objConnection.Open()
         Dim dr As IDataReader = objCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Dim currentcontent As String
-        currentcontent = "Benvenuto " + User.ToString() + "<br/>"
+        currentcontent = "Benvenuto " + User + "<br/>"
         Try
             While dr.Read
                 Me.LabelWelcome.Text = currentcontent & dr("MessaggioBenvenuto")
@@ -249,7 +249,7 @@ Public Class _defaultUserRoom
         Try
             ' A missing or non-numeric Page value makes Int32.Parse throw, which falls back to
             ' page 0. Page=2 selects the third page, i.e. items 7 to 9.
-            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page")).ToString
+            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try
