@@ -134,17 +134,17 @@ Public Class DownloadDocumentAdminRoom
         myCommand.Parameters.Add(myParam_ID_Documento)
 
         myConnection.Open()
-        Dim name As String
-        Dim namefull As String
+        Dim IdFile As String
+        Dim URLFile As String
         Dim myReader As IDataReader
         myReader = myCommand.ExecuteReader(CommandBehavior.CloseConnection)
         While myReader.Read
-            name = myReader.Item("ID_Documento")
-            namefull = myReader.Item("URLDocumentiAttiviLorleNo")
+            IdFile = myReader.Item("ID_Documento")
+            URLFile = myReader.Item("URLDocumentiAttiviLorleNo")
         End While
         myReader.Close()
         Try
-            DownloadFiles(name, namefull)
+            DownloadFiles(IdFile, URLFile)
         Catch ex As Exception
             Dim myError As New HandlingError
             myError.ErrorToHandle(ex)
@@ -251,7 +251,7 @@ Public Class DownloadDocumentAdminRoom
         Response.Redirect("FastDocumentArchive.aspx")
     End Sub
 
-    Dim int As Integer
+    Dim NumeroVersione As Integer
 
     Private Sub InserimentoDocumento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles InserimentoDocumento.Click
         Dim myconnection As IDbConnection = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
@@ -313,12 +313,12 @@ Public Class DownloadDocumentAdminRoom
         connection.Open()
         Dim myReader As IDataReader = command.ExecuteReader(CommandBehavior.CloseConnection)
         'Stabilisco la versione da dare al documento
-        int = 1
+        NumeroVersione = 1
         Do While myReader.Read()
-            int = int + 1
+            NumeroVersione = NumeroVersione + 1
             ViewState("StanzaRelativaAlDocumento") = myReader.Item("StanzaRelativaAlDocumento")
         Loop
-        CountRecord = int
+        CountRecord = NumeroVersione
         connection.Close()
     End Function
 
