@@ -151,7 +151,7 @@ Public Class FastDocumentArchiveAdminRoom
     Sub CommandBtn_Click(ByVal sender As Object, ByVal e As CommandEventArgs)
 
         Dim conn As IDbConnection = New SqlConnection(AppSettings("strConnessione"))
-        Dim parTE_Utilizzo_CriteriRicercaTesto_ruolo As IDataParameter
+        Dim parID_Documento As IDataParameter
         Dim comTesto As IDbCommand
         Dim strTesto As String
         strTesto = "SELECT [ArchivioDocumenti].[ID_Documento], [ArchivioDocumenti].[URLArchivioDocumentiLorleNo] FROM [ArchivioDocumenti] WHERE " & _
@@ -162,14 +162,14 @@ Public Class FastDocumentArchiveAdminRoom
         comTesto.CommandText = strTesto
         comTesto.Connection = conn
 
-        parTE_Utilizzo_CriteriRicercaTesto_ruolo = New SqlParameter
-        parTE_Utilizzo_CriteriRicercaTesto_ruolo.ParameterName = "@ID_Documento"
+        parID_Documento = New SqlParameter
+        parID_Documento.ParameterName = "@ID_Documento"
         ' CommandArgument must hold a numeric ID. CDec throws on anything else, and this
         ' conversion sits outside any Try.
-        parTE_Utilizzo_CriteriRicercaTesto_ruolo.Value = CDec(e.CommandArgument)
-        parTE_Utilizzo_CriteriRicercaTesto_ruolo.DbType = DbType.Decimal
+        parID_Documento.Value = CDec(e.CommandArgument)
+        parID_Documento.DbType = DbType.Decimal
 
-        comTesto.Parameters.Add(parTE_Utilizzo_CriteriRicercaTesto_ruolo)
+        comTesto.Parameters.Add(parID_Documento)
 
         conn.Open()
 
@@ -178,14 +178,14 @@ Public Class FastDocumentArchiveAdminRoom
         ' already closed by the time the Finally below runs.
         ReaderFocus = comTesto.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim IntroValueSelections As String
+        Dim IdFile As String
         Dim URIFile As String
 
         ' If several rows come back, the last one wins. If none do, both values stay Nothing
         ' and the failure surfaces inside the Try of DownloadFiles.
         While ReaderFocus.Read()
 
-            IntroValueSelections = CStr(ReaderFocus.Item("ID_Documento"))
+            IdFile = CStr(ReaderFocus.Item("ID_Documento"))
             URIFile = CStr(ReaderFocus.Item("URLArchivioDocumentiLorleNo"))
 
         End While
@@ -193,7 +193,7 @@ Public Class FastDocumentArchiveAdminRoom
 
         Try
 
-            Call DownloadFiles(IntroValueSelections, URIFile)
+            Call DownloadFiles(IdFile, URIFile)
 
         Catch ex As Exception
 
@@ -261,29 +261,29 @@ Public Class FastDocumentArchiveAdminRoom
 
         Dim conn As IDbConnection = New SqlConnection(AppSettings("strConnessione"))
         Dim param As IDataParameter
-        Dim comIdManager As IDbCommand
+        Dim comArchivio As IDbCommand
         Dim dsTrova As DataSet
         Dim myda As IDbDataAdapter
 
         ' ID_Documento DESC puts the newest stored version first, assuming IDs grow with each
         ' insert.
-        Dim strManager As String = "SELECT [ArchivioDocumenti].* FROM [ArchivioDocumenti] WHERE (" & _
+        Dim strArchivio As String = "SELECT [ArchivioDocumenti].* FROM [ArchivioDocumenti] WHERE (" & _
                                     "[ArchivioDocumenti].[NomeDocumentoOriginale] = @NomeDocumentoOriginale) ORDER BY [ArchivioDocumenti].[ID_Documento] DESC"
 
-        comIdManager = New SqlCommand
+        comArchivio = New SqlCommand
 
-        comIdManager.CommandText = strManager
-        comIdManager.Connection = conn
+        comArchivio.CommandText = strArchivio
+        comArchivio.Connection = conn
 
         param = New SqlParameter
         param.ParameterName = "@NomeDocumentoOriginale"
         param.Value = Session.Item("NomeDocumentoOriginale")
         param.DbType = DbType.String
 
-        comIdManager.Parameters.Add(param)
+        comArchivio.Parameters.Add(param)
 
         myda = New SqlDataAdapter
-        myda.SelectCommand = comIdManager
+        myda.SelectCommand = comArchivio
 
         dsTrova = New DataSet
 
@@ -327,27 +327,27 @@ Public Class FastDocumentArchiveAdminRoom
 
         Dim conn As IDbConnection = New SqlConnection(AppSettings("strConnessione"))
         Dim param As IDataParameter
-        Dim comIdManager As IDbCommand
+        Dim comArchivio As IDbCommand
         Dim dsTrova As DataSet
         Dim myda As IDbDataAdapter
 
-        Dim strManager As String = "SELECT [ArchivioDocumenti].* FROM [ArchivioDocumenti] WHERE (" & _
+        Dim strArchivio As String = "SELECT [ArchivioDocumenti].* FROM [ArchivioDocumenti] WHERE (" & _
                                     "[ArchivioDocumenti].[NomeDocumentoOriginale] = @NomeDocumentoOriginale) ORDER BY [ArchivioDocumenti].[ID_Documento] DESC"
 
-        comIdManager = New SqlCommand
+        comArchivio = New SqlCommand
 
-        comIdManager.CommandText = strManager
-        comIdManager.Connection = conn
+        comArchivio.CommandText = strArchivio
+        comArchivio.Connection = conn
 
         param = New SqlParameter
         param.ParameterName = "@NomeDocumentoOriginale"
         param.Value = Session.Item("NomeDocumentoOriginale")
         param.DbType = DbType.String
 
-        comIdManager.Parameters.Add(param)
+        comArchivio.Parameters.Add(param)
 
         myda = New SqlDataAdapter
-        myda.SelectCommand = comIdManager
+        myda.SelectCommand = comArchivio
 
         dsTrova = New DataSet
 
