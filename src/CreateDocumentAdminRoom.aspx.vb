@@ -182,7 +182,7 @@ Public Class CreateDocumentAdminRoom
     Public Sub InsertFile()
         'Questa connessione serve a verificare se già è presente un Documento con lo stesso nome
 
-        Dim DBConn As IDataReader
+        Dim DBReader As IDataReader
         Dim DBCommand As IDbCommand
         Dim DBConnection As IDbConnection = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim Parameter As IDataParameter
@@ -202,13 +202,13 @@ Public Class CreateDocumentAdminRoom
 
         DBConnection.Open()
 
-        DBConn = DBCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        DBReader = DBCommand.ExecuteReader(CommandBehavior.CloseConnection)
 
         Dim FileEsistente As String
 
         Try
-            While DBConn.Read()
-                FileEsistente = DBConn("NomeDocumento")
+            While DBReader.Read()
+                FileEsistente = DBReader("NomeDocumento")
             End While
 
             If FileEsistente = "" Then
@@ -612,7 +612,7 @@ Public Class CreateDocumentAdminRoom
     End Function
 
     Public Sub CommandBtn_Click(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.CommandEventArgs)
-        Dim DBConn As IDataReader
+        Dim DBReader As IDataReader
         Dim DBCommand As IDbCommand
         Dim DBConnection As IDbConnection = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim Parameter1 As IDataParameter
@@ -632,21 +632,21 @@ Public Class CreateDocumentAdminRoom
 
         DBConnection.Open()
 
-        DBConn = DBCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        DBReader = DBCommand.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim IdBlocco As String
-        Dim ContenutoBlocco As String
+        Dim IdFile As String
+        Dim URLFile As String
 
         'Bisogna cancellare il VirtualPath, qui lo abbiamo messo perchè il Lab è in ambiente Docman
-        While DBConn.Read()
-            IdBlocco = DBConn("ID_Documento")
+        While DBReader.Read()
+            IdFile = DBReader("ID_Documento")
             'Bisogna cancellare il VirtualPath, qui lo abbiamo messo perchè il Lab è in ambiente Docman
-            ContenutoBlocco = DBConn("URLDocumentiAttiviLorleNo")
+            URLFile = DBReader("URLDocumentiAttiviLorleNo")
         End While
-        DBConn.Close()
+        DBReader.Close()
 
         Try
-            DownloadFiles(IdBlocco, ContenutoBlocco)
+            DownloadFiles(IdFile, URLFile)
         Catch ex As Exception
             Dim LogError As New HandlingError
             LogError.ErrorToHandle(ex)
