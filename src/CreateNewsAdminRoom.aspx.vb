@@ -313,11 +313,11 @@ Public Class CreateNewsAdminRoom
                         Page.RegisterStartupScript("codice", "<script>alert('L\'immagine ha dimensioni superiori a quelle consentite. Max " & 640 & "x" & 480 & " ');</script>")
                     Else
                         Try
-                            Dim Persorso As String = System.Configuration.ConfigurationSettings.AppSettings("strUserIMG")
+                            Dim Percorso As String = System.Configuration.ConfigurationSettings.AppSettings("strUserIMG")
                             Dim pathUserFiles As String = MyFile.PostedFile.FileName
-                            Dim Outstr As String = Me.ViewState("NameImage")
+                            Dim NomeImmagine As String = Me.ViewState("NameImage")
 
-                            Me.MyFile.PostedFile.SaveAs(Persorso & Outstr)
+                            Me.MyFile.PostedFile.SaveAs(Percorso & NomeImmagine)
                         Catch ex As Exception
                             Dim objErr As New LorleNo.HandlingError
                             objErr.ErrorToHandle(ex)
