@@ -206,14 +206,14 @@ Public Class CreatePlainUserForRoomAdminRoom
         cnDB.Open()
   
 	'Utilizziamo il DataReader che lavora velocemente ed evita l'utilizzo del Fill
-        Dim drVotazione As IDataReader = cmdDB.ExecuteReader(CommandBehavior.CloseConnection)
+        Dim drUtente As IDataReader = cmdDB.ExecuteReader(CommandBehavior.CloseConnection)
 		
 			Try
 				
 				' UsernameUtente stays empty only when no row matched, which means the user is not
 				' yet in this room.
-				while drVotazione.Read()
-					UsernameUtente = Convert.ToString(drVotazione("UsernameUtente"))
+				while drUtente.Read()
+					UsernameUtente = Convert.ToString(drUtente("UsernameUtente"))
 				end while
 				'Se non è stato ancora inserito procediamo
 				if UsernameUtente = "" then
