@@ -81,27 +81,27 @@ Public Class GestUserRoomAdminRoom
         Dim myDataSet As DataSet
 
         'Accendo alla connessione al db
-        Dim myTreeConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         ' Only members with role User are listed. DISTINCT drops rows that are equal in all six
         ' columns.
         Dim strSelect = "SELECT DISTINCT [UtentiStanze].[UsernameUtente], [UtentiStanze].[Stanza], [UtentiStanze].[RuoloLorleNo], [UtentiStanze].[AbilitatoInserimentoNews], [UtentiStanze].[AbilitatoInserimentoDocumenti], [UtentiStanze].[AbilitatoInserimentoEventi] FROM [UtentiStanze] WHERE (([UtentiStanze].[Stanza] = @Stanza) AND ([UtentiStanze].[RuoloLorleNo] = @RuoloLorleNo))"
-        Dim myTreeCommand As IDbCommand = New SqlCommand()
-        myTreeCommand.CommandText = strSelect
-        myTreeCommand.Connection = myTreeConnection
+        Dim myCommand As IDbCommand = New SqlCommand()
+        myCommand.CommandText = strSelect
+        myCommand.Connection = myConnection
         Dim ParameterStanza As IDataParameter
         ParameterStanza = New SqlParameter()
         ParameterStanza.ParameterName = "@Stanza"
         ParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         ParameterStanza.DbType = DbType.String
-        CType(myTreeCommand.Parameters, IList).Add(ParameterStanza)
+        CType(myCommand.Parameters, IList).Add(ParameterStanza)
         Dim ParameterRuoloLorleNo As IDataParameter
         ParameterRuoloLorleNo = New SqlParameter()
         ParameterRuoloLorleNo.ParameterName = "@RuoloLorleNo"
         ParameterRuoloLorleNo.Value = "User"
         ParameterRuoloLorleNo.DbType = DbType.String
-        CType(myTreeCommand.Parameters, IList).Add(ParameterRuoloLorleNo)
+        CType(myCommand.Parameters, IList).Add(ParameterRuoloLorleNo)
         myDataAdapter = New SqlDataAdapter()
-        myDataAdapter.SelectCommand = myTreeCommand
+        myDataAdapter.SelectCommand = myCommand
         myDataSet = New DataSet()
 
 
@@ -131,7 +131,7 @@ Public Class GestUserRoomAdminRoom
             Dim myError As New HandlingError()
             myError.ErrorToHandle(ex)
         Finally
-            myTreeConnection.Close()
+            myConnection.Close()
         End Try
 
 
@@ -145,32 +145,32 @@ Public Class GestUserRoomAdminRoom
         Else
             If DropDownListUtente.SelectedItem.Text.ToString() <> "Seleziona un Utente" Then
                 'Accendo alla connessione al db
-                Dim myHotelConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+                Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
                 ' The role condition limits the delete to the rows PopulateDropDownListUtente
                 ' lists, which are only those with role User.
-                Dim strSelect = "DELETE FROM [UtentiStanze] WHERE (([UtentiStanze].[UsernameUtente] = @UsernameUtente) AND ([UtentiStanze].[Stanza] = @Stanza) AND ([UtentiStanze].[RuoloLorleNo] = 'User'))"
+                Dim strDelete = "DELETE FROM [UtentiStanze] WHERE (([UtentiStanze].[UsernameUtente] = @UsernameUtente) AND ([UtentiStanze].[Stanza] = @Stanza) AND ([UtentiStanze].[RuoloLorleNo] = 'User'))"
 
-                Dim myHotelCommand As IDbCommand = New SqlCommand()
-                myHotelCommand.CommandText = strSelect
-                myHotelCommand.Connection = myHotelConnection
+                Dim myCommand As IDbCommand = New SqlCommand()
+                myCommand.CommandText = strDelete
+                myCommand.Connection = myConnection
 
                 Dim ParameterUsernameUtente As IDataParameter
                 ParameterUsernameUtente = New SqlParameter()
                 ParameterUsernameUtente.ParameterName = "@UsernameUtente"
                 ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
                 ParameterUsernameUtente.DbType = DbType.String
-                CType(myHotelCommand.Parameters, IList).Add(ParameterUsernameUtente)
+                CType(myCommand.Parameters, IList).Add(ParameterUsernameUtente)
 
                 Dim ParameterStanza As IDataParameter
                 ParameterStanza = New SqlParameter()
                 ParameterStanza.ParameterName = "@Stanza"
                 ParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
                 ParameterStanza.DbType = DbType.String
-                CType(myHotelCommand.Parameters, IList).Add(ParameterStanza)
+                CType(myCommand.Parameters, IList).Add(ParameterStanza)
 
-                myHotelConnection.Open()
+                myConnection.Open()
                 Try
-                    myHotelCommand.ExecuteNonQuery()
+                    myCommand.ExecuteNonQuery()
                     'avverti l'utente con la mail
                     AdvertUser(DropDownListUtente.SelectedValue.ToString())
 
@@ -178,7 +178,7 @@ Public Class GestUserRoomAdminRoom
                     Dim myError As New HandlingError()
                     myError.ErrorToHandle(ex)
                 Finally
-                    myHotelConnection.Close()
+                    myConnection.Close()
                 End Try
             End If
         End If
@@ -225,29 +225,29 @@ Public Class GestUserRoomAdminRoom
         CheckBoxListPermessiUtente.Enabled = True
 
         'Accendo alla connessione al db
-        Dim myTreeConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim strSelect = "SELECT [UtentiStanze].[AbilitatoInserimentoEventi], [UtentiStanze].[AbilitatoInserimentoNews], [UtentiStanze].[AbilitatoInserimentoDocumenti] FROM [UtentiStanze] WHERE (([UtentiStanze].[UsernameUtente] = @UsernameUtente) AND ([UtentiStanze].[Stanza] = @Stanza))"
 
-        Dim myTreeCommand As IDbCommand = New SqlCommand()
-        myTreeCommand.CommandText = strSelect
-        myTreeCommand.Connection = myTreeConnection
+        Dim myCommand As IDbCommand = New SqlCommand()
+        myCommand.CommandText = strSelect
+        myCommand.Connection = myConnection
         Dim ParameterUsernameUtente As IDataParameter
         ParameterUsernameUtente = New SqlParameter()
         ParameterUsernameUtente.ParameterName = "@UsernameUtente"
         ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
         ParameterUsernameUtente.DbType = DbType.String
-        CType(myTreeCommand.Parameters, IList).Add(ParameterUsernameUtente)
+        CType(myCommand.Parameters, IList).Add(ParameterUsernameUtente)
         Dim ParameterStanza As IDataParameter
         ParameterStanza = New SqlParameter()
         ParameterStanza.ParameterName = "@Stanza"
         ParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         ParameterStanza.DbType = DbType.String
-        CType(myTreeCommand.Parameters, IList).Add(ParameterStanza)
+        CType(myCommand.Parameters, IList).Add(ParameterStanza)
 
-        myTreeConnection.Open()
+        myConnection.Open()
         ' CloseConnection closes the connection when the reader is closed, and the Finally closes
         ' it as well.
-        Dim myData As IDataReader = myTreeCommand.ExecuteReader(CommandBehavior.CloseConnection)
+        Dim myData As IDataReader = myCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             ' If several rows match, the last one read sets the boxes. If none match, the boxes
             ' keep their previous state.
@@ -278,31 +278,31 @@ Public Class GestUserRoomAdminRoom
             Dim myError As New HandlingError()
             myError.ErrorToHandle(ex)
         Finally
-            myTreeConnection.Close()
+            myConnection.Close()
         End Try
 
     End Sub
 
     Private Sub LinkButton2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LinkButton2.Click
         'modifica i permessi dell'utente nella stanza
-        Dim myTreeConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         ' Unlike the DELETE, this matches every row of the user in the room, whatever its role.
-        Dim strSelect = "UPDATE [UtentiStanze] SET [AbilitatoInserimentoEventi]=@AbilitatoInserimentoEventi, [AbilitatoInserimentoNews]=@AbilitatoInserimentoNews, [AbilitatoInserimentoDocumenti]=@AbilitatoInserimentoDocumenti WHERE (([UtentiStanze].[UsernameUtente] = @UsernameUtente) AND ([UtentiStanze].[Stanza] = @Stanza))"
-        Dim myTreeCommand As IDbCommand = New SqlCommand()
-        myTreeCommand.CommandText = strSelect
-        myTreeCommand.Connection = myTreeConnection
+        Dim strUpdate = "UPDATE [UtentiStanze] SET [AbilitatoInserimentoEventi]=@AbilitatoInserimentoEventi, [AbilitatoInserimentoNews]=@AbilitatoInserimentoNews, [AbilitatoInserimentoDocumenti]=@AbilitatoInserimentoDocumenti WHERE (([UtentiStanze].[UsernameUtente] = @UsernameUtente) AND ([UtentiStanze].[Stanza] = @Stanza))"
+        Dim myCommand As IDbCommand = New SqlCommand()
+        myCommand.CommandText = strUpdate
+        myCommand.Connection = myConnection
         Dim ParameterUsernameUtente As IDataParameter
         ParameterUsernameUtente = New SqlParameter()
         ParameterUsernameUtente.ParameterName = "@UsernameUtente"
         ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
         ParameterUsernameUtente.DbType = DbType.String
-        CType(myTreeCommand.Parameters, IList).Add(ParameterUsernameUtente)
+        CType(myCommand.Parameters, IList).Add(ParameterUsernameUtente)
         Dim ParameterStanza As IDataParameter
         ParameterStanza = New SqlParameter()
         ParameterStanza.ParameterName = "@Stanza"
         ParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         ParameterStanza.DbType = DbType.String
-        CType(myTreeCommand.Parameters, IList).Add(ParameterStanza)
+        CType(myCommand.Parameters, IList).Add(ParameterStanza)
 
         Dim ParameterEventi As IDataParameter
         ParameterEventi = New SqlParameter()
@@ -310,26 +310,26 @@ Public Class GestUserRoomAdminRoom
         ' The checkbox state is sent as 1 or 0 through a Boolean parameter.
         ParameterEventi.Value = IIf(CheckBoxListPermessiUtente.Items(0).Selected = True, 1, 0)
         ParameterEventi.DbType = DbType.Boolean
-        CType(myTreeCommand.Parameters, IList).Add(ParameterEventi)
+        CType(myCommand.Parameters, IList).Add(ParameterEventi)
         Dim ParameterNews As IDataParameter
         ParameterNews = New SqlParameter()
         ParameterNews.ParameterName = "@AbilitatoInserimentoNews"
         ParameterNews.Value = IIf(CheckBoxListPermessiUtente.Items(1).Selected = True, 1, 0)
         ParameterNews.DbType = DbType.Boolean
-        CType(myTreeCommand.Parameters, IList).Add(ParameterNews)
+        CType(myCommand.Parameters, IList).Add(ParameterNews)
         Dim ParameterDocumento As IDataParameter
         ParameterDocumento = New SqlParameter()
         ParameterDocumento.ParameterName = "@AbilitatoInserimentoDocumenti"
         ParameterDocumento.Value = IIf(CheckBoxListPermessiUtente.Items(2).Selected = True, 1, 0)
         ParameterDocumento.DbType = DbType.Boolean
-        CType(myTreeCommand.Parameters, IList).Add(ParameterDocumento)
+        CType(myCommand.Parameters, IList).Add(ParameterDocumento)
 
 
         ' The mail is built from the check boxes, not read back from the table. It is sent even
         ' when the UPDATE matched no row, because ExecuteNonQuery does not fail on zero rows.
-        myTreeConnection.Open()
+        myConnection.Open()
         Try
-            myTreeCommand.ExecuteNonQuery()
+            myCommand.ExecuteNonQuery()
             Dim MessageMail As String
             MessageMail = "Gentile Utente<br/>" & _
                         "Sono state fatte le seguenti modifiche ai tuoi permessi su LorleNo<br/>"
@@ -356,7 +356,7 @@ Public Class GestUserRoomAdminRoom
             Dim myError As New HandlingError()
             myError.ErrorToHandle(ex)
         Finally
-            myTreeConnection.Close()
+            myConnection.Close()
         End Try
     End Sub
     Sub AdvertModifiedUser(ByVal UserMail As String, ByVal TestoMail As String)
