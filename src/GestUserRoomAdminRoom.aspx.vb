@@ -93,13 +93,13 @@ Public Class GestUserRoomAdminRoom
         ParameterStanza.ParameterName = "@Stanza"
         ParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         ParameterStanza.DbType = DbType.String
-        CType(myCommand.Parameters, IList).Add(ParameterStanza)
+        myCommand.Parameters.Add(ParameterStanza)
         Dim ParameterRuoloLorleNo As IDataParameter
         ParameterRuoloLorleNo = New SqlParameter()
         ParameterRuoloLorleNo.ParameterName = "@RuoloLorleNo"
         ParameterRuoloLorleNo.Value = "User"
         ParameterRuoloLorleNo.DbType = DbType.String
-        CType(myCommand.Parameters, IList).Add(ParameterRuoloLorleNo)
+        myCommand.Parameters.Add(ParameterRuoloLorleNo)
         myDataAdapter = New SqlDataAdapter()
         myDataAdapter.SelectCommand = myCommand
         myDataSet = New DataSet()
@@ -159,14 +159,14 @@ Public Class GestUserRoomAdminRoom
                 ParameterUsernameUtente.ParameterName = "@UsernameUtente"
                 ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
                 ParameterUsernameUtente.DbType = DbType.String
-                CType(myCommand.Parameters, IList).Add(ParameterUsernameUtente)
+                myCommand.Parameters.Add(ParameterUsernameUtente)
 
                 Dim ParameterStanza As IDataParameter
                 ParameterStanza = New SqlParameter()
                 ParameterStanza.ParameterName = "@Stanza"
                 ParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
                 ParameterStanza.DbType = DbType.String
-                CType(myCommand.Parameters, IList).Add(ParameterStanza)
+                myCommand.Parameters.Add(ParameterStanza)
 
                 myConnection.Open()
                 Try
@@ -236,13 +236,13 @@ Public Class GestUserRoomAdminRoom
         ParameterUsernameUtente.ParameterName = "@UsernameUtente"
         ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
         ParameterUsernameUtente.DbType = DbType.String
-        CType(myCommand.Parameters, IList).Add(ParameterUsernameUtente)
+        myCommand.Parameters.Add(ParameterUsernameUtente)
         Dim ParameterStanza As IDataParameter
         ParameterStanza = New SqlParameter()
         ParameterStanza.ParameterName = "@Stanza"
         ParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         ParameterStanza.DbType = DbType.String
-        CType(myCommand.Parameters, IList).Add(ParameterStanza)
+        myCommand.Parameters.Add(ParameterStanza)
 
         myConnection.Open()
         ' CloseConnection closes the connection when the reader is closed, and the Finally closes
@@ -296,13 +296,13 @@ Public Class GestUserRoomAdminRoom
         ParameterUsernameUtente.ParameterName = "@UsernameUtente"
         ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
         ParameterUsernameUtente.DbType = DbType.String
-        CType(myCommand.Parameters, IList).Add(ParameterUsernameUtente)
+        myCommand.Parameters.Add(ParameterUsernameUtente)
         Dim ParameterStanza As IDataParameter
         ParameterStanza = New SqlParameter()
         ParameterStanza.ParameterName = "@Stanza"
         ParameterStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         ParameterStanza.DbType = DbType.String
-        CType(myCommand.Parameters, IList).Add(ParameterStanza)
+        myCommand.Parameters.Add(ParameterStanza)
 
         Dim ParameterEventi As IDataParameter
         ParameterEventi = New SqlParameter()
@@ -310,19 +310,19 @@ Public Class GestUserRoomAdminRoom
         ' The checkbox state is sent as 1 or 0 through a Boolean parameter.
         ParameterEventi.Value = IIf(CheckBoxListPermessiUtente.Items(0).Selected = True, 1, 0)
         ParameterEventi.DbType = DbType.Boolean
-        CType(myCommand.Parameters, IList).Add(ParameterEventi)
+        myCommand.Parameters.Add(ParameterEventi)
         Dim ParameterNews As IDataParameter
         ParameterNews = New SqlParameter()
         ParameterNews.ParameterName = "@AbilitatoInserimentoNews"
         ParameterNews.Value = IIf(CheckBoxListPermessiUtente.Items(1).Selected = True, 1, 0)
         ParameterNews.DbType = DbType.Boolean
-        CType(myCommand.Parameters, IList).Add(ParameterNews)
+        myCommand.Parameters.Add(ParameterNews)
         Dim ParameterDocumento As IDataParameter
         ParameterDocumento = New SqlParameter()
         ParameterDocumento.ParameterName = "@AbilitatoInserimentoDocumenti"
         ParameterDocumento.Value = IIf(CheckBoxListPermessiUtente.Items(2).Selected = True, 1, 0)
         ParameterDocumento.DbType = DbType.Boolean
-        CType(myCommand.Parameters, IList).Add(ParameterDocumento)
+        myCommand.Parameters.Add(ParameterDocumento)
 
 
         ' The mail is built from the check boxes, not read back from the table. It is sent even
