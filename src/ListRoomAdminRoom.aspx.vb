@@ -161,10 +161,10 @@ Public Class ListRoomAdminRoom
     ''' opens and closes its own connection when the connection is closed.
     ''' </summary>
     Public Function getTheData() As DataTable 'Return DataTable
-        Dim SqlCommand As String = "SELECT [Stanze].[IDStanza], [Stanze].[NomeStanza], [Stanze].[DescrizioneStanza], [Stanze].[MessaggioBenvenutoStanza], [Stanze].[UsernameResponsabileStanza] FROM [Stanze] ORDER BY [Stanze].[NomeStanza] ASC"
+        Dim strSqlStanze As String = "SELECT [Stanze].[IDStanza], [Stanze].[NomeStanza], [Stanze].[DescrizioneStanza], [Stanze].[MessaggioBenvenutoStanza], [Stanze].[UsernameResponsabileStanza] FROM [Stanze] ORDER BY [Stanze].[NomeStanza] ASC"
         Dim iConn As IDbConnection = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim iCmd As IDbCommand = New SqlClient.SqlCommand
-        iCmd.CommandText = SqlCommand
+        iCmd.CommandText = strSqlStanze
         iCmd.Connection = iConn
         Dim iDA As IDbDataAdapter = New SqlClient.SqlDataAdapter
         iDA.SelectCommand = iCmd
@@ -250,10 +250,10 @@ Public Class ListRoomAdminRoom
     ''' "anna,luca," becomes "anna&lt;br/&gt;luca&lt;br/&gt;".
     ''' </summary>
     Public Function ListUserRoom(ByVal Room As String) As String
-        Dim SqlCommandUser As String = "SELECT DISTINCT [UtentiStanze].[UsernameUtente] FROM [UtentiStanze] WHERE ([UtentiStanze].[Stanza] = @Stanza) AND ([UtentiStanze].[RuoloLorleNo] = @RuoloLorleNo) AND ([UtentiStanze].[Attivo] = 1)"
+        Dim strSqlUtenti As String = "SELECT DISTINCT [UtentiStanze].[UsernameUtente] FROM [UtentiStanze] WHERE ([UtentiStanze].[Stanza] = @Stanza) AND ([UtentiStanze].[RuoloLorleNo] = @RuoloLorleNo) AND ([UtentiStanze].[Attivo] = 1)"
         Dim iConn As IDbConnection = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim iCmd As IDbCommand = New SqlClient.SqlCommand
-        iCmd.CommandText = SqlCommandUser
+        iCmd.CommandText = strSqlUtenti
         iCmd.Connection = iConn
         Dim p_Room As IDataParameter = New SqlClient.SqlParameter
         p_Room.ParameterName = "@Stanza"
