@@ -155,14 +155,14 @@ Public Class ListUserAdminRoom
     Dim myReader As IDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
     Dim Contatore As Integer = 0
-    Dim aSomma As String
+    Dim Risultato As String
     Try
       While myReader.Read()
         Contatore = Contatore + 1
         If Contatore = 0 Then
-          aSomma = ""
+          Risultato = ""
         Else
-          aSomma = "<b>L'Utente è l'Amministratore di LorleNo</b><br/>"
+          Risultato = "<b>L'Utente è l'Amministratore di LorleNo</b><br/>"
         End If
       End While
     Catch ex As Exception
@@ -171,7 +171,7 @@ Public Class ListUserAdminRoom
     Finally
       myConnection.Close()
     End Try
-    Return aSomma
+    Return Risultato
   End Function
 
   ''' <summary>
@@ -211,18 +211,18 @@ Public Class ListUserAdminRoom
     myConnection.Open()
     Dim myReader As IDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-    Dim aSomma As String
-    Dim asmm As String
+    Dim ElencoStanze As String
+    Dim Risultato As String
     Dim Stanze As String = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
     Dim Contatore As Integer = 0
     Try
       While myReader.Read()
         Contatore = Contatore + 1
-        aSomma = aSomma & myReader("Stanza") & ","
+        ElencoStanze = ElencoStanze & myReader("Stanza") & ","
         If Contatore = 0 Then
-          asmm = "L'Utente non è Amministratore di alcuna Stanza"
+          Risultato = "L'Utente non è Amministratore di alcuna Stanza"
         Else
-          asmm = Stanze & aSomma.Replace(",", "<br/>")
+          Risultato = Stanze & ElencoStanze.Replace(",", "<br/>")
         End If
       End While
     Catch ex As Exception
@@ -232,7 +232,7 @@ Public Class ListUserAdminRoom
     Finally
       myConnection.Close()
     End Try
-    Return asmm
+    Return Risultato
   End Function
 
 
@@ -272,19 +272,19 @@ Public Class ListUserAdminRoom
     myConnection.Open()
     Dim myReader As IDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-    Dim aSomma As String
+    Dim ElencoStanze As String
     Dim Stanze As String = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
-    Dim asmm As String
+    Dim Risultato As String
 
     Dim Contatore As Integer = 0
     Try
       While myReader.Read()
         Contatore = Contatore + 1
-        aSomma = aSomma & myReader("Stanza") & ","
+        ElencoStanze = ElencoStanze & myReader("Stanza") & ","
         If Contatore = 0 Then
-          asmm = "L'Utente non fa parte di alcuna Stanza"
+          Risultato = "L'Utente non fa parte di alcuna Stanza"
         Else
-          asmm = Stanze & aSomma.Replace(",", "<br/>")
+          Risultato = Stanze & ElencoStanze.Replace(",", "<br/>")
         End If
       End While
     Catch ex As Exception
@@ -294,7 +294,7 @@ Public Class ListUserAdminRoom
     Finally
       myConnection.Close()
     End Try
-    Return asmm
+    Return Risultato
   End Function
 
     
