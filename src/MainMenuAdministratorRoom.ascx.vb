@@ -92,13 +92,13 @@ Public Class MainMenuAdministratorRoom
         'prelevo i giorni dal database
         Dim ObjectClass As New LorleNoNamespace.LorleNoClassLibrary
 
-        Dim ConStringEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
+        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
         ' Private events are those of the current room only, as PopulateCalendarioEventi shows them.
         QueryString = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[EventoPubblico] = @EventoPubblico) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
 
         Dim CmdGenerico As IDbCommand = New SqlClient.SqlCommand()
         CmdGenerico.CommandText = QueryString
-        CmdGenerico.Connection = ConStringEventi
+        CmdGenerico.Connection = ConnEventi
 
         'Parametro 1
         Dim paramEventoPubblico As IDataParameter = New SqlClient.SqlParameter()
@@ -115,7 +115,7 @@ Public Class MainMenuAdministratorRoom
         paramStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         paramStanza.DbType = DbType.String
         CmdGenerico.Parameters.Add(paramStanza)
-        ConStringEventi.Open()
+        ConnEventi.Open()
 
         ' The connection is opened and the reader created outside the Try. An error in either
         ' one skips HandlingError and the Finally.
@@ -140,7 +140,7 @@ Public Class MainMenuAdministratorRoom
             ObjEccezione.ErrorToHandle(Eccezione)
 
         Finally
-            ConStringEventi.Close()
+            ConnEventi.Close()
         End Try
 
     End Sub
@@ -150,7 +150,7 @@ Public Class MainMenuAdministratorRoom
         'prelevo i giorni dal database
         Dim ObjectClass As New LorleNoNamespace.LorleNoClassLibrary
 
-        Dim ConStringEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
+        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
 
         ' Any value other than "Pubblico" or "Privato" leaves QueryString as it was.
         If value = "Pubblico" Then
@@ -162,7 +162,7 @@ Public Class MainMenuAdministratorRoom
 
         Dim CmdGenerico As IDbCommand = New SqlClient.SqlCommand()
         CmdGenerico.CommandText = QueryString
-        CmdGenerico.Connection = ConStringEventi
+        CmdGenerico.Connection = ConnEventi
 
         'Parametro 1
         Dim paramEventoPubblico As IDataParameter = New SqlClient.SqlParameter()
@@ -180,7 +180,7 @@ Public Class MainMenuAdministratorRoom
         paramStanza.DbType = DbType.String
         CmdGenerico.Parameters.Add(paramStanza)
 
-        ConStringEventi.Open()
+        ConnEventi.Open()
 
         Dim DtrDbGenerico As IDataReader = CmdGenerico.ExecuteReader(CommandBehavior.CloseConnection)
 
@@ -201,7 +201,7 @@ Public Class MainMenuAdministratorRoom
             ObjEccezione.ErrorToHandle(Eccezione)
 
         Finally
-            ConStringEventi.Close()
+            ConnEventi.Close()
         End Try
 
     End Sub
@@ -219,11 +219,11 @@ Public Class MainMenuAdministratorRoom
         End If
 
         Dim stringholiday As String
-        Dim stringholiday1 As String
+        Dim stringEventType As String
 
         Try
             stringholiday = Me.holidays(day.Date.Day, day.Date.Month, day.Date.Year)
-            stringholiday1 = Me.EventsType(day.Date.Day, day.Date.Month, day.Date.Year)
+            stringEventType = Me.EventsType(day.Date.Day, day.Date.Month, day.Date.Year)
 
             If stringholiday <> "" Then 'string ha un valore
 
@@ -233,11 +233,11 @@ Public Class MainMenuAdministratorRoom
 
                 ' Any other type value still gets the tooltip link but keeps the default
                 ' background.
-                If stringholiday1 = "Pubblico" Then
+                If stringEventType = "Pubblico" Then
 
                     cell.BackColor = System.Drawing.Color.Green
 
-                ElseIf stringholiday1 = "Privato" Then
+                ElseIf stringEventType = "Privato" Then
 
                     cell.BackColor = System.Drawing.Color.Red
 
@@ -314,14 +314,14 @@ Public Class MainMenuAdministratorRoom
 
     Private Sub CalendarioEventoSpeciale_SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CalendarioEventoSpeciale.SelectionChanged
 
-        Dim ConStringEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
+        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
         ' Lists the events on the selected day, public or private of the current room, whatever
         ' the calendar is showing. Equality matches only rows whose DataEvento has no time part.
         Dim SelectString As String = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[DataEvento] = @DataEvento) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
 
         Dim CmdGenerico As IDbCommand = New SqlClient.SqlCommand()
         CmdGenerico.CommandText = SelectString
-        CmdGenerico.Connection = ConStringEventi
+        CmdGenerico.Connection = ConnEventi
 
         'Parametro 1       
         Dim paramDataEvento As IDataParameter = New SqlClient.SqlParameter()
