@@ -92,7 +92,7 @@ Public Class MainMenuAdministratorRoom
         'prelevo i giorni dal database
         Dim ObjectClass As New LorleNoNamespace.LorleNoClassLibrary
 
-        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
+        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings.Item("strConnessione"))
         ' Private events are those of the current room only, as PopulateCalendarioEventi shows them.
         QueryString = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[EventoPubblico] = @EventoPubblico) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
 
@@ -150,7 +150,7 @@ Public Class MainMenuAdministratorRoom
         'prelevo i giorni dal database
         Dim ObjectClass As New LorleNoNamespace.LorleNoClassLibrary
 
-        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
+        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings.Item("strConnessione"))
 
         ' Any value other than "Pubblico" or "Privato" leaves QueryString as it was.
         If value = "Pubblico" Then
@@ -229,7 +229,7 @@ Public Class MainMenuAdministratorRoom
 
                 ' The description is placed inside a single-quoted JavaScript string, inside a
                 ' double-quoted onmouseover attribute. TooltipText escapes it for both layers.
-                cell.Controls.Add(New LiteralControl("<a href=" & Chr(34) & "javascript:void(0);" & Chr(34) & " onmouseover=" & Chr(34) & "Tip('" & TooltipText(stringholiday) & "', BALLOON, true, ABOVE, true, OFFSETX, 0, BALLOONIMGPATH, '" & CType(ConfigurationSettings.AppSettings.Item("strPathHome"), String) & "APP__Code/js/tip_balloon/')" & Chr(34) & ">&nbsp;</>"))
+                cell.Controls.Add(New LiteralControl("<a href=" & Chr(34) & "javascript:void(0);" & Chr(34) & " onmouseover=" & Chr(34) & "Tip('" & TooltipText(stringholiday) & "', BALLOON, true, ABOVE, true, OFFSETX, 0, BALLOONIMGPATH, '" & ConfigurationSettings.AppSettings.Item("strPathHome") & "APP__Code/js/tip_balloon/')" & Chr(34) & ">&nbsp;</>"))
 
                 ' Any other type value still gets the tooltip link but keeps the default
                 ' background.
@@ -314,7 +314,7 @@ Public Class MainMenuAdministratorRoom
 
     Private Sub CalendarioEventoSpeciale_SelectionChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles CalendarioEventoSpeciale.SelectionChanged
 
-        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(CType((ConfigurationSettings.AppSettings.Item("strConnessione")), String))
+        Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings.Item("strConnessione"))
         ' Lists the events on the selected day, public or private of the current room, whatever
         ' the calendar is showing. Equality matches only rows whose DataEvento has no time part.
         Dim SelectString As String = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[DataEvento] = @DataEvento) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
