@@ -119,14 +119,14 @@ Public Class ModifyUserAdminRoom
             DropDownListUtente.DataTextField = MyDataSet.Tables(0).Columns("UsernameUtente").ToString()
             DropDownListUtente.DataValueField = MyDataSet.Tables(0).Columns("UsernameUtente").ToString()
             DropDownListUtente.DataBind()
-            Dim SceltaCorrettaLanguage As New ListItem
-            SceltaCorrettaLanguage.Text = "Seleziona un Utente"
-            SceltaCorrettaLanguage.Value = "Seleziona un Utente"
+            Dim SceltaCorrettaUtente As New ListItem
+            SceltaCorrettaUtente.Text = "Seleziona un Utente"
+            SceltaCorrettaUtente.Value = "Seleziona un Utente"
             ' The placeholder is appended after DataBind, so it is the last item and starts
             ' selected. Picking any real user is then a change and raises SelectedIndexChanged.
             ' Its value is looked up like a username and finds no Utenti row.
-            SceltaCorrettaLanguage.Selected = True
-            DropDownListUtente.Items.Add(SceltaCorrettaLanguage)
+            SceltaCorrettaUtente.Selected = True
+            DropDownListUtente.Items.Add(SceltaCorrettaUtente)
         Catch ex As Exception
             Dim standardHandlerError As New HandlingError
             standardHandlerError.ErrorToHandle(ex)
@@ -191,7 +191,7 @@ Public Class ModifyUserAdminRoom
             TextBoxAzienda.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Azienda"))
             TextBoxRuoloAzienda.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("RuoloAzienda"))
             TextBoxNote.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Note"))
-        Catch myExeption As IndexOutOfRangeException
+        Catch myException As IndexOutOfRangeException
         Catch ex As Exception
             Dim standardHandlerError As New HandlingError
             standardHandlerError.ErrorToHandle(ex)
