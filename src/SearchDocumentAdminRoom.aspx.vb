@@ -27,7 +27,7 @@ Public Class SearchDocumentAdminRoom
 
 #End Region
 
-    Private int As Integer
+    Private NumeroVersione As Integer
 
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
         'CODEGEN: il codice richiesto da Progettazione Web Form. Non modificarlo con l'editor del codice.
@@ -291,7 +291,7 @@ Public Class SearchDocumentAdminRoom
         Dim cmd As IDbCommand
         Dim dr As IDataReader
 
-        Dim tempo As String
+        Dim IdFile As String
 
         Dim strSql As String
         strSql = "SELECT [Documenti].[ID_Documento], [Documenti].[URLDocumentiAttiviLorleNo] FROM [Documenti] WHERE ([Documenti].[ID_Documento] = @ID_Documento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento)"
@@ -317,15 +317,15 @@ Public Class SearchDocumentAdminRoom
         cn.Open()
         dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim rivolta As String
+        Dim URLFile As String
         While dr.Read()
-            tempo = CType(dr.Item("ID_Documento"), String)
-            rivolta = CType(dr.Item("URLDocumentiAttiviLorleNo"), String)
+            IdFile = CType(dr.Item("ID_Documento"), String)
+            URLFile = CType(dr.Item("URLDocumentiAttiviLorleNo"), String)
         End While
         dr.Close()
 
         Try
-            DownloadFiles(tempo, rivolta)
+            DownloadFiles(IdFile, URLFile)
         Catch ex As Exception
             Dim ErrHandling As New HandlingError()
             ErrHandling.ErrorToHandle(ex)
@@ -481,7 +481,7 @@ Public Class SearchDocumentAdminRoom
         Dim cmd As IDbCommand
         Dim dr As IDataReader
 
-        Dim tempo As String
+        Dim NomeDocumento As String
 
         Dim strSql As String
         strSql = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento))"
@@ -507,10 +507,10 @@ Public Class SearchDocumentAdminRoom
         dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While dr.Read()
-                tempo = CType(dr.Item("NomeDocumento"), String)
+                NomeDocumento = CType(dr.Item("NomeDocumento"), String)
             End While
 
-            If tempo <> "" Then
+            If NomeDocumento <> "" Then
                 InsertFileCartellaDocumentiAttivi()
             Else
                 Me.Page.RegisterStartupScript("codice", "<script>alert('Hai modificato il nome del Documento" & "\n" & " Inseriscilo ancora con il nome originale che è ricordato nella pagina presente')</script>")
@@ -548,14 +548,14 @@ Public Class SearchDocumentAdminRoom
 
         cn.Open()
         dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-        int = 1
+        NumeroVersione = 1
 
         While dr.Read()
-            int = int + 1
+            NumeroVersione = NumeroVersione + 1
             ViewState("StanzaRelativaAlDocumento") = dr.Item("StanzaRelativaAlDocumento")
         End While
 
-        CountRecord = int
+        CountRecord = NumeroVersione
         cn.Close()
 
     End Function
@@ -565,18 +565,18 @@ Public Class SearchDocumentAdminRoom
 
         Try
             Dim NomeFileDaAggiungereAArchivio As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()
-            Dim NomeFileverrADaArchiviare As String = "Versione " & CountRecord().ToString & " " & NomeFileDaAggiungereAArchivio
+            Dim NomeFileDaArchiviare As String = "Versione " & CountRecord().ToString & " " & NomeFileDaAggiungereAArchivio
             ViewState("NomeDocumentoOriginale") = NomeFileDaAggiungereAArchivio
-            ViewState("NomeFileDaArchiviare") = NomeFileverrADaArchiviare
+            ViewState("NomeFileDaArchiviare") = NomeFileDaArchiviare
 
             'salva il documento nella cartella dei documenti attivi
             MyFile.PostedFile.SaveAs(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio)
 
             'Copia il documento da archiviare nella cartella Archivio
-            System.IO.File.Copy(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio, AppSettings("strConnessioneArchivioDocumenti") & NomeFileverrADaArchiviare)
-            System.IO.File.SetAttributes(AppSettings("strConnessioneArchivioDocumenti") & NomeFileverrADaArchiviare, FileAttributes.ReadOnly)
+            System.IO.File.Copy(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio, AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare)
+            System.IO.File.SetAttributes(AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare, FileAttributes.ReadOnly)
 
-            UpdateDatabase(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio, AppSettings("strConnessioneArchivioDocumenti") & NomeFileverrADaArchiviare)
+            UpdateDatabase(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio, AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare)
 
         Catch ex As Exception
             Dim ErrHandling As New HandlingError()
