@@ -240,13 +240,13 @@ Public Class SearchUserAdminRoom
     ''' Lists the rooms in which the user has the AdministratorRoom role, as HTML for a label.
     ''' </summary>
     Function ListUserAdminRoom(ByVal user As String) As String
-        Dim ReturnValue As Integer
+        Dim Contatore As Integer
 
         Dim StringListRoom, ListRoom As String
         Dim DbProvider As IDbConnection
         DbProvider = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim User1 As IDataParameter
-        Dim AmmSche As IDataParameter
+        Dim RuoloLorleNo As IDataParameter
         ''''''''''''''''''Verifica se l'Utente passato come argomento è Admin di Stanza
         Dim SqlCmd9 As String = "SELECT [UtentiStanze].[Stanza] " & _
                                 "FROM [UtentiStanze] " & _
@@ -261,11 +261,11 @@ Public Class SearchUserAdminRoom
         User1.DbType = DbType.String
         Mycommand9.Parameters.Add(User1)
 
-        AmmSche = New SqlClient.SqlParameter
-        AmmSche.ParameterName = "@RuoloLorleNo"
-        AmmSche.Value = "AdministratorRoom"
-        AmmSche.DbType = DbType.String
-        Mycommand9.Parameters.Add(AmmSche)
+        RuoloLorleNo = New SqlClient.SqlParameter
+        RuoloLorleNo.ParameterName = "@RuoloLorleNo"
+        RuoloLorleNo.Value = "AdministratorRoom"
+        RuoloLorleNo.DbType = DbType.String
+        Mycommand9.Parameters.Add(RuoloLorleNo)
 
         Dim DbAdapter9 As IDbDataAdapter = New SqlClient.SqlDataAdapter()
 
@@ -278,15 +278,15 @@ Public Class SearchUserAdminRoom
         Dim DReader2 As IDataReader = Mycommand9.ExecuteReader(CommandBehavior.CloseConnection)
         Dim MessageAdminRoom As String = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
 
-        ReturnValue = 0
+        Contatore = 0
         Try
             While DReader2.Read
-                ReturnValue = ReturnValue + 1
+                Contatore = Contatore + 1
                 ' Each room is followed by a comma, and the commas are then turned into line
                 ' breaks. Rooms A and B give "A,B," and then "A<br/>B<br/>". A room name that
                 ' contains a comma is split across two lines.
                 StringListRoom = StringListRoom & DReader2("Stanza") & ","
-                If ReturnValue = 0 Then
+                If Contatore = 0 Then
                     ListRoom = "L'Utente non è Amministratore di alcuna Stanza"
                 Else
                     ListRoom = MessageAdminRoom + StringListRoom.Replace(",", "<br/>")
@@ -305,13 +305,13 @@ Public Class SearchUserAdminRoom
     ''' ListUserAdminRoom.
     ''' </summary>
     Function ListUser(ByVal User As String) As String
-        Dim ReturnValue As Integer
+        Dim Contatore As Integer
 
         Dim StringListRoom, ListRoom As String
         Dim DbProvider As IDbConnection
         DbProvider = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim User1 As IDataParameter
-        Dim AmmSche As IDataParameter
+        Dim RuoloLorleNo As IDataParameter
         ''''''''''''''''''''''''''CONTROLLO SE L'UTENTE PASSATO FA PARTE O NO DI UNA STANZA COME SEMPLICE UTENTE
 
         Dim SqlCmd9 As String = "SELECT [UtentiStanze].[Stanza] " & _
@@ -327,11 +327,11 @@ Public Class SearchUserAdminRoom
         User1.DbType = DbType.String
         Mycommand9.Parameters.Add(User1)
 
-        AmmSche = New SqlClient.SqlParameter
-        AmmSche.ParameterName = "@RuoloLorleNo"
-        AmmSche.Value = "User"
-        AmmSche.DbType = DbType.String
-        Mycommand9.Parameters.Add(AmmSche)
+        RuoloLorleNo = New SqlClient.SqlParameter
+        RuoloLorleNo.ParameterName = "@RuoloLorleNo"
+        RuoloLorleNo.Value = "User"
+        RuoloLorleNo.DbType = DbType.String
+        Mycommand9.Parameters.Add(RuoloLorleNo)
 
         Dim DbAdapter9 As IDbDataAdapter = New SqlClient.SqlDataAdapter()
 
@@ -344,12 +344,12 @@ Public Class SearchUserAdminRoom
         Dim DReader2 As IDataReader = Mycommand9.ExecuteReader(CommandBehavior.CloseConnection)
         Dim MessageUser As String = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
 
-        ReturnValue = 0
+        Contatore = 0
         Try
             While DReader2.Read
-                ReturnValue = ReturnValue + 1
+                Contatore = Contatore + 1
                 StringListRoom = StringListRoom & DReader2("Stanza") & ","
-                If ReturnValue = 0 Then
+                If Contatore = 0 Then
                     ListRoom = "L'Utente non fa parte di alcuna Stanza"
                 Else
                     ListRoom = MessageUser + StringListRoom.Replace(",", "<br/>")
