@@ -339,7 +339,7 @@ Public Class SearchDocumentAdminRoom
 
         Try
 
-            Dim objFile As New FileInfo(CStr(URLFile))
+            Dim objFile As New FileInfo(URLFile)
 
             If objFile.Exists Then
                 Response.Clear()
@@ -369,7 +369,7 @@ Public Class SearchDocumentAdminRoom
 
     Public Sub ShowCross(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
-            If CountRecordsArchiviedDocuments(CType(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString(), String)) = False Then
+            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
             Else
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = True
@@ -630,7 +630,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter5 As IDataParameter
         aParameter5 = New SqlParameter
         aParameter5.ParameterName = "@UsernameUltimoRevisore"
-        aParameter5.Value = CType(User.Identity.Name.ToString, String)
+        aParameter5.Value = User.Identity.Name
         aParameter5.DbType = DbType.String
         cmd.Parameters.Add(aParameter5)
 
@@ -725,7 +725,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter7 As IDataParameter
         aParameter7 = New SqlParameter
         aParameter7.ParameterName = "@UsernameCreatoreDocumento"
-        aParameter7.Value = CType(User.Identity.Name.ToString, String)
+        aParameter7.Value = User.Identity.Name
         aParameter7.DbType = DbType.String
         cmd.Parameters.Add(aParameter7)
 
