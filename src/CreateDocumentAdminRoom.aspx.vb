@@ -73,103 +73,103 @@ Public Class CreateDocumentAdminRoom
 
     Private Sub ButtonInserimentoDocumento_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ButtonInserimentoDocumento.Click
         If Not IsNothing(MyFile.PostedFile) Then
-            Dim Estensione As String = LCase(Path.GetExtension(MyFile.PostedFile.FileName.ToString()))
-            If Len(MyFile.PostedFile.FileName.ToString()) > 200 Then
+            Dim Estensione As String = LCase(Path.GetExtension(MyFile.PostedFile.FileName))
+            If Len(MyFile.PostedFile.FileName) > 200 Then
                 Page.RegisterStartupScript("codice", "<script>alert('Il nome del File non deve superare i 200 caratteri ');</script>")
 
             ElseIf MyFile.PostedFile.ContentLength > 10485760 Then
                 Page.RegisterStartupScript("codice", "<script>alert('Hai inserito un File di dimensioni superiori a quelle consentite dal sistema.\n Il File non deve superare i 10 megabytes ');</script>")
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/jpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
+            ElseIf MyFile.PostedFile.ContentType = "image/jpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/pjpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
+            ElseIf MyFile.PostedFile.ContentType = "image/pjpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/gif" And Estensione = ".gif" Then
+            ElseIf MyFile.PostedFile.ContentType = "image/gif" And Estensione = ".gif" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
+            ElseIf MyFile.PostedFile.ContentType = "image/tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
+            ElseIf MyFile.PostedFile.ContentType = "image/x-tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/png" And Estensione = ".png" Then
+            ElseIf MyFile.PostedFile.ContentType = "image/png" And Estensione = ".png" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/bmp" And Estensione = ".bmp" Then
+            ElseIf MyFile.PostedFile.ContentType = "image/bmp" And Estensione = ".bmp" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-windows-bmp" And Estensione = ".bmp" Then
+            ElseIf MyFile.PostedFile.ContentType = "image/x-windows-bmp" And Estensione = ".bmp" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/msword" And Estensione = ".doc" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/msword" And Estensione = ".doc" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/rtf" And Estensione = ".rtf" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/rtf" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rtf" And Estensione = ".rtf" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/x-rtf" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "text/richtext" And Estensione = ".rtf" Then
+            ElseIf MyFile.PostedFile.ContentType = "text/richtext" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "text/plain" And Estensione = ".txt" Then
+            ElseIf MyFile.PostedFile.ContentType = "text/plain" And Estensione = ".txt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/excel" And Estensione = ".xls" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/excel" And Estensione = ".xls" Then
                 'EXCEPTION: Il browser Mozilla Firefox segnala erroneamente questo tipo di file come application/excel
                 'pertanto lo dobbiamo convertire come application/vnd.ms-excel
                 'Anche la estensione non viene incartata correttamente dal browser
                 ViewState("EstensioneFile") = "xls"
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-excel" And Estensione = ".xls" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/vnd.ms-excel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-excel" And Estensione = ".xls" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/x-excel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-msexcel" And Estensione = ".xls" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/x-msexcel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/mspowerpoint" And Estensione = ".ppt" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/mspowerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/powerpoint" And Estensione = ".ppt" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/powerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-powerpoint" And Estensione = ".ppt" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/vnd.ms-powerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-compressed" And Estensione = ".zip" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/x-compressed" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-zip-compressed" And Estensione = ".zip" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/x-zip-compressed" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "multipart/x-zip" And Estensione = ".zip" Then
+            ElseIf MyFile.PostedFile.ContentType = "multipart/x-zip" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/zip" And Estensione = ".zip" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/zip" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rar-compressed" And Estensione = ".rar" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/x-rar-compressed" And Estensione = ".rar" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType.ToString = "application/pdf" And Estensione = ".pdf" Then
+            ElseIf MyFile.PostedFile.ContentType = "application/pdf" And Estensione = ".pdf" Then
                 InsertFile()
 
-            ElseIf Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString = ".pdf" Then
+            ElseIf Path.GetExtension(MyFile.PostedFile.FileName) = ".pdf" Then
                 InsertFile()
 
                 'Nel caso vada in Mozilla Firefox stranamente l'estensione .rar non viene tradotta correttamente
-            ElseIf Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString = ".rar" Then
+            ElseIf Path.GetExtension(MyFile.PostedFile.FileName) = ".rar" Then
                 InsertFile()
 
-            ElseIf Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString = ".zip" Then
+            ElseIf Path.GetExtension(MyFile.PostedFile.FileName) = ".zip" Then
                 InsertFile()
 
             Else
@@ -196,7 +196,7 @@ Public Class CreateDocumentAdminRoom
 
         Parameter = New SqlClient.SqlParameter()
         Parameter.ParameterName = "@NomeDocumento"
-        Parameter.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString
+        Parameter.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         Parameter.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter)
 
@@ -232,7 +232,7 @@ Public Class CreateDocumentAdminRoom
 
         'Bisogna cancellare il VirtualPath, qui lo abbiamo messo perchè il Lab è in ambiente Docman
         Try
-            Dim CustomFile As String = MyFile.PostedFile.FileName.ToString()
+            Dim CustomFile As String = MyFile.PostedFile.FileName
             Dim Filename As String = Path.GetFileName(CustomFile)
 
             'Qui è fondamentale la variabile FileNameArchiviato per due motivi
@@ -289,25 +289,25 @@ Public Class CreateDocumentAdminRoom
 
         Parameter8 = New SqlClient.SqlParameter()
         Parameter8.ParameterName = "@NomeDocumento"
-        Parameter8.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        Parameter8.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         Parameter8.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter8)
 
         Parameter9 = New SqlClient.SqlParameter()
         Parameter9.ParameterName = "@NomeDocumentoOriginale"
-        Parameter9.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        Parameter9.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         Parameter9.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter9)
 
         Parameter3 = New SqlClient.SqlParameter()
         Parameter3.ParameterName = "@EstensioneFileDocumento"
-        Parameter3.Value = Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString
+        Parameter3.Value = Path.GetExtension(MyFile.PostedFile.FileName)
         Parameter3.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter3)
 
         Parameter10 = New SqlClient.SqlParameter()
         Parameter10.ParameterName = "@NoteDocumento"
-        Parameter10.Value = Server.HtmlEncode(Trim(TextBoxNoteDocumento.Text.ToString))
+        Parameter10.Value = Server.HtmlEncode(Trim(TextBoxNoteDocumento.Text))
         Parameter10.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter10)
 
@@ -333,13 +333,13 @@ Public Class CreateDocumentAdminRoom
 
         Parameter1 = New SqlClient.SqlParameter()
         Parameter1.ParameterName = "@UsernameCreatoreDocumento"
-        Parameter1.Value = Me.User.Identity.Name.ToString()
+        Parameter1.Value = Me.User.Identity.Name
         Parameter1.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter1)
 
         Parameter2 = New SqlClient.SqlParameter()
         Parameter2.ParameterName = "@IPAddressCreatoreDocumento"
-        Parameter2.Value = Context.Request.UserHostAddress.ToString
+        Parameter2.Value = Context.Request.UserHostAddress
         Parameter2.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter2)
 
@@ -356,13 +356,13 @@ Public Class CreateDocumentAdminRoom
 
         Parameter5 = New SqlClient.SqlParameter()
         Parameter5.ParameterName = "@UsernameUltimoRevisore"
-        Parameter5.Value = Me.User.Identity.Name.ToString()
+        Parameter5.Value = Me.User.Identity.Name
         Parameter5.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter5)
 
         Parameter6 = New SqlClient.SqlParameter()
         Parameter6.ParameterName = "@IPAddressUltimoRevisore"
-        Parameter6.Value = Context.Request.UserHostAddress.ToString
+        Parameter6.Value = Context.Request.UserHostAddress
         Parameter6.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter6)
 
@@ -522,19 +522,19 @@ Public Class CreateDocumentAdminRoom
 
         Parameter7 = New SqlClient.SqlParameter()
         Parameter7.ParameterName = "@NomeDocumentoArchiviato"
-        Parameter7.Value = "Versione 1 " & Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        Parameter7.Value = "Versione 1 " & Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         Parameter7.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter7)
 
         Parameter8 = New SqlClient.SqlParameter()
         Parameter8.ParameterName = "@NomeDocumentoOriginale"
-        Parameter8.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        Parameter8.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         Parameter8.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter8)
 
         Parameter3 = New SqlClient.SqlParameter()
         Parameter3.ParameterName = "@EstensioneFileDocumento"
-        Parameter3.Value = Path.GetExtension(URLDocumentiArchivio).ToString
+        Parameter3.Value = Path.GetExtension(URLDocumentiArchivio)
         Parameter3.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter3)
 
@@ -560,14 +560,14 @@ Public Class CreateDocumentAdminRoom
 
         Parameter6 = New SqlClient.SqlParameter()
         Parameter6.ParameterName = "@UsernameCreatoreDocumento"
-        Parameter6.Value = Me.User.Identity.Name.ToString()
+        Parameter6.Value = Me.User.Identity.Name
         Parameter6.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter6)
 
 
         Parameter1 = New SqlClient.SqlParameter()
         Parameter1.ParameterName = "@IPAddressCreatoreDocumento"
-        Parameter1.Value = Context.Request.UserHostAddress.ToString
+        Parameter1.Value = Context.Request.UserHostAddress
         Parameter1.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter1)
 
@@ -583,7 +583,7 @@ Public Class CreateDocumentAdminRoom
             Dim recordIntegerAffected As Integer = DBCommand.ExecuteNonQuery()
             ButtonInserimentoDocumento.Enabled = True
             ButtonInserimentoDocumento.Text = "Inserimento effettuato"
-            Page.RegisterStartupScript("codice", "<script>alert('Il Documento " & EncodeJsString(Path.GetFileName(MyFile.PostedFile.FileName.ToString)) & " è stato inserito');top.location.href = ""CreateDocument.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('Il Documento " & EncodeJsString(Path.GetFileName(MyFile.PostedFile.FileName)) & " è stato inserito');top.location.href = ""CreateDocument.aspx"";</script>")
 
         Catch ex As Exception
             Dim LogError As New HandlingError
@@ -667,7 +667,7 @@ Public Class CreateDocumentAdminRoom
                 If FileRequest.Exists Then
 
                     'Qui si fa tale codice in modo che il nome di Download viene sistemato, evitando gli '_' con gli spazi veri
-                    FilenameReplaced = Replace(FileRequest.Name.ToString(), "_", " ")
+                    FilenameReplaced = Replace(FileRequest.Name, "_", " ")
                     Response.Clear()
                     Response.AddHeader("Content-Disposition", "attachment; filename=" & FileRequest.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
                     Response.AddHeader("Content-Length", FileRequest.Length.ToString)
