@@ -183,7 +183,7 @@ Public Class DownloadDocumentAdminRoom
     Sub ShowCross(ByVal [sender] As Object, ByVal e As DataGridItemEventArgs)
 
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
-            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), System.Web.UI.WebControls.Label).Text.ToString) = False Then
+            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), System.Web.UI.WebControls.Label).Text) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
             Else : CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = True
             End If
@@ -265,7 +265,7 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_NomeDocumento As IDataParameter = New SqlClient.SqlParameter
         myParam_NomeDocumento.ParameterName = "@NomeDocumento"
-        myParam_NomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString)
+        myParam_NomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         myParam_NomeDocumento.DbType = DbType.String
         myCommand.Parameters.Add(myParam_NomeDocumento)
         Dim myParam_StanzaRelativaAlDocumento As IDataParameter = New SqlClient.SqlParameter
@@ -306,7 +306,7 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_NomeDocumentoOriginale As IDataParameter = New SqlClient.SqlParameter
         myParam_NomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        myParam_NomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString).ToString
+        myParam_NomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         myParam_NomeDocumentoOriginale.DbType = DbType.String
         command.Parameters.Add(myParam_NomeDocumentoOriginale)
 
@@ -330,7 +330,7 @@ Public Class DownloadDocumentAdminRoom
         InserimentoDocumento.Text = "Inserimento in corso..."
 
         Try
-            Dim NomeFile As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString).ToString 'Logo.jpg estratto dal file selezionato
+            Dim NomeFile As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName) 'Logo.jpg estratto dal file selezionato
             Dim NomeFileDaArchiviare As String = "Versione " & CountRecord().ToString & " " & NomeFile 'Antepongo la versione al nomeFile contando quanti altri file con lo stesso nome sono presenti
             Me.ViewState("NomeDocumentoOriginale") = NomeFile 'Salvo il nome originale del Documento che carico
             Me.ViewState("NomeFileDaArchiviare") = NomeFileDaArchiviare
@@ -359,13 +359,13 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_NomeDocumento As IDataParameter = New SqlClient.SqlParameter
         myParam_NomeDocumento.ParameterName = "@NomeDocumento"
-        myParam_NomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString)
+        myParam_NomeDocumento.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         myParam_NomeDocumento.DbType = DbType.String
         myCommand.Parameters.Add(myParam_NomeDocumento)
 
         Dim myParam_NoteDocumento As IDataParameter = New SqlClient.SqlParameter
         myParam_NoteDocumento.ParameterName = "@NoteDocumento"
-        myParam_NoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text.ToString))
+        myParam_NoteDocumento.Value = Trim(Server.HtmlEncode(TextBoxNote.Text))
         myParam_NoteDocumento.DbType = DbType.String
         myCommand.Parameters.Add(myParam_NoteDocumento)
 
@@ -383,7 +383,7 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_UsernameRevisore As IDataParameter = New SqlClient.SqlParameter
         myParam_UsernameRevisore.ParameterName = "@UsernameUltimoRevisore"
-        myParam_UsernameRevisore.Value = Me.User.Identity.Name.ToString
+        myParam_UsernameRevisore.Value = Me.User.Identity.Name
         myParam_UsernameRevisore.DbType = DbType.String
         myCommand.Parameters.Add(myParam_UsernameRevisore)
 
@@ -430,13 +430,13 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_NomeDocumentoOriginale As IDataParameter = New SqlClient.SqlParameter
         myParam_NomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        myParam_NomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString).ToString
+        myParam_NomeDocumentoOriginale.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         myParam_NomeDocumentoOriginale.DbType = DbType.String
         myCommand.Parameters.Add(myParam_NomeDocumentoOriginale)
 
         Dim myParam_EstensioneFileDocumento As IDataParameter = New SqlClient.SqlParameter
         myParam_EstensioneFileDocumento.ParameterName = "@EstensioneFileDocumento"
-        myParam_EstensioneFileDocumento.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString).ToString).ToString
+        myParam_EstensioneFileDocumento.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName))
         myParam_EstensioneFileDocumento.DbType = DbType.String
         myCommand.Parameters.Add(myParam_EstensioneFileDocumento)
 
@@ -461,13 +461,13 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_UsernameRevisore As IDataParameter = New SqlClient.SqlParameter
         myParam_UsernameRevisore.ParameterName = "@UsernameCreatoreDocumento"
-        myParam_UsernameRevisore.Value = Me.User.Identity.Name.ToString
+        myParam_UsernameRevisore.Value = Me.User.Identity.Name
         myParam_UsernameRevisore.DbType = DbType.String
         myCommand.Parameters.Add(myParam_UsernameRevisore)
 
         Dim myParam_IPAddress As IDataParameter = New SqlClient.SqlParameter
         myParam_IPAddress.ParameterName = "@IPAddressCreatoreDocumento"
-        myParam_IPAddress.Value = Context.Request.UserHostAddress.ToString
+        myParam_IPAddress.Value = Context.Request.UserHostAddress
         myParam_IPAddress.DbType = DbType.String
         myCommand.Parameters.Add(myParam_IPAddress)
 
