@@ -73,17 +73,17 @@ Public Class SearchDocumentAdminRoom
         Try
 
             ViewState("QueryString") = ""
-            ViewState("UsernameCercato") = TextBoxUsrName.Text.ToString
-            ViewState("TestoCercato") = Trim(TextBoxNomeDocumento.Text.ToString)
+            ViewState("UsernameCercato") = TextBoxUsrName.Text
+            ViewState("TestoCercato") = Trim(TextBoxNomeDocumento.Text)
 
             Dim cn As IDbConnection
             cn = New SqlConnection(AppSettings("strConnessione"))
 
-            If TextBoxUsrName.Text.ToString <> "" Then
+            If TextBoxUsrName.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Documenti].* FROM [Documenti] WHERE  ([Documenti].[UsernameCreatoreDocumento] = @UsernameCreatoreDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By [Documenti].[ID_Documento] DESC"
             End If
 
-            If TextBoxNomeDocumento.Text.ToString <> "" Then
+            If TextBoxNomeDocumento.Text <> "" Then
                 ViewState("QueryString") = "DECLARE @Cerca varchar(200);SET @Cerca = @TestoCercato;SELECT [Documenti].* FROM [Documenti] WHERE CHARINDEX( @Cerca, NomeDocumentoOriginale COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By  [Documenti].[ID_Documento] DESC"
             End If
 
@@ -492,7 +492,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter As IDataParameter
         aParameter = New SqlParameter
         aParameter.ParameterName = "@NomeDocumento"
-        aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         aParameter.DbType = DbType.String
         cmd.Parameters.Add(aParameter)
 
@@ -542,7 +542,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter As IDataParameter
         aParameter = New SqlParameter
         aParameter.ParameterName = "@NomeDocumentoOriginale"
-        aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         aParameter.DbType = DbType.String
         cmd.Parameters.Add(aParameter)
 
@@ -564,7 +564,7 @@ Public Class SearchDocumentAdminRoom
     Sub InsertFileCartellaDocumentiAttivi()
 
         Try
-            Dim NomeFileDaAggiungereAArchivio As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()
+            Dim NomeFileDaAggiungereAArchivio As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName)
             Dim NomeFileDaArchiviare As String = "Versione " & CountRecord().ToString & " " & NomeFileDaAggiungereAArchivio
             ViewState("NomeDocumentoOriginale") = NomeFileDaAggiungereAArchivio
             ViewState("NomeFileDaArchiviare") = NomeFileDaArchiviare
@@ -602,14 +602,14 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter1 As IDataParameter
         aParameter1 = New SqlParameter
         aParameter1.ParameterName = "@NomeDocumento"
-        aParameter1.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        aParameter1.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         aParameter1.DbType = DbType.String
         cmd.Parameters.Add(aParameter1)
 
         Dim aParameter2 As IDataParameter
         aParameter2 = New SqlParameter
         aParameter2.ParameterName = "@NoteDocumento"
-        aParameter2.Value = Trim(Server.HtmlEncode(TextBoxNote.Text.ToString))
+        aParameter2.Value = Trim(Server.HtmlEncode(TextBoxNote.Text))
         aParameter2.DbType = DbType.String
         cmd.Parameters.Add(aParameter2)
 
@@ -690,14 +690,14 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter2 As IDataParameter
         aParameter2 = New SqlParameter
         aParameter2.ParameterName = "@NomeDocumentoOriginale"
-        aParameter2.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        aParameter2.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         aParameter2.DbType = DbType.String
         cmd.Parameters.Add(aParameter2)
 
         Dim aParameter3 As IDataParameter
         aParameter3 = New SqlParameter
         aParameter3.ParameterName = "@EstensioneFileDocumento"
-        aParameter3.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()).ToString()
+        aParameter3.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName))
         aParameter3.DbType = DbType.String
         cmd.Parameters.Add(aParameter3)
 
@@ -732,7 +732,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter8 As IDataParameter
         aParameter8 = New SqlParameter
         aParameter8.ParameterName = "@IPAddressCreatoreDocumento"
-        aParameter8.Value = Context.Request.UserHostAddress.ToString
+        aParameter8.Value = Context.Request.UserHostAddress
         aParameter8.DbType = DbType.String
         cmd.Parameters.Add(aParameter8)
 
