@@ -65,8 +65,8 @@ Public Class CreateNewsAdminRoom
         PanelFirstNewsVisible.Visible = False
         PanelsecondNewsVisible.Visible = True
         'controllo se è stata inserita l'immagine altrimenti la metto uguale al contorno
-        If System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString <> "" Then
-            Me.ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+        If System.IO.Path.GetFileName(MyFile.PostedFile.FileName) <> "" Then
+            Me.ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & System.IO.Path.GetFileName(MyFile.PostedFile.FileName)
             Me.ViewState("Image") = System.Configuration.ConfigurationSettings _
                                     .AppSettings("strLink") _
                                     & Me.ViewState("NameImage")
@@ -84,9 +84,9 @@ Public Class CreateNewsAdminRoom
             Image1.Visible = False
         End If
 
-        Label4.Text = "<b>Titolo</b> " & Trim(Server.HtmlEncode(TextBox1.Text.ToString))
-        Label5.Text = "<b>Sottotitolo</b> " & Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/><br/><b>Testo Della Notizia</b><br/>"
-        Label6.Text = Trim(Server.HtmlDecode(Left(TextBox3.Text.ToString, 5000)))
+        Label4.Text = "<b>Titolo</b> " & Trim(Server.HtmlEncode(TextBox1.Text))
+        Label5.Text = "<b>Sottotitolo</b> " & Trim(Server.HtmlEncode(TextBox2.Text)) & "<br/><br/><b>Testo Della Notizia</b><br/>"
+        Label6.Text = Trim(Server.HtmlDecode(Left(TextBox3.Text, 5000)))
         Label6.CssClass = "scroll_box"
         'codice per checkBox
 
@@ -137,25 +137,25 @@ Public Class CreateNewsAdminRoom
 
         autore = New SqlClient.SqlParameter
         autore.ParameterName = "@Autore"
-        autore.Value = User.Identity.Name.ToString
+        autore.Value = User.Identity.Name
         autore.DbType = DbType.StringFixedLength
         CpyCmd.Parameters.Add(autore)
 
         titolo = New SqlClient.SqlParameter
         titolo.ParameterName = "@Titolo"
-        titolo.Value = Trim(Server.HtmlEncode(TextBox1.Text.ToString))
+        titolo.Value = Trim(Server.HtmlEncode(TextBox1.Text))
         titolo.DbType = DbType.StringFixedLength
         CpyCmd.Parameters.Add(titolo)
 
         sottotitolo = New SqlClient.SqlParameter
         sottotitolo.ParameterName = "@SottoTitolo"
-        sottotitolo.Value = Trim(Server.HtmlEncode(TextBox2.Text.ToString))
+        sottotitolo.Value = Trim(Server.HtmlEncode(TextBox2.Text))
         sottotitolo.DbType = DbType.StringFixedLength
         CpyCmd.Parameters.Add(sottotitolo)
 
         notizia = New SqlClient.SqlParameter
         notizia.ParameterName = "@Notizia"
-        notizia.Value = Trim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000)))
+        notizia.Value = Trim(Server.HtmlEncode(Left(TextBox3.Text, 5000)))
         notizia.DbType = DbType.String
         CpyCmd.Parameters.Add(notizia)
 
@@ -263,9 +263,9 @@ Public Class CreateNewsAdminRoom
             Dim Body As String
             Body = System.Configuration.ConfigurationSettings.AppSettings("TestoHeader")
 
-            Body &= Trim(Server.HtmlEncode(TextBox1.Text.ToString)) & "<br/>"
-            Body &= Trim(Server.HtmlEncode(TextBox2.Text.ToString)) & "<br/>"
-            Body &= Trim(Left(TextBox3.Text.ToString, 5000)) & "<br/>"
+            Body &= Trim(Server.HtmlEncode(TextBox1.Text)) & "<br/>"
+            Body &= Trim(Server.HtmlEncode(TextBox2.Text)) & "<br/>"
+            Body &= Trim(Left(TextBox3.Text, 5000)) & "<br/>"
 
             If Me.ViewState("Image") <> "" Then
                 Body = Body + "<img id=""notizia"" src=""" + Me.ViewState("Image") + """  border=""0"" />" + "<br/>"

@@ -57,19 +57,19 @@ Public Class SearchNewsAdminRoom
             ViewState("QueryStanza") = Convert.ToString(Session("NomeStanzaAdminRoom"))
             Dim Connection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-            If TextBoxUsrName.Text.ToString <> "" Then
+            If TextBoxUsrName.Text <> "" Then
                 ViewState("QueryString") = "SELECT [News].* FROM News WHERE Attiva = 1 AND ([News].[Autore] = @Valore) AND ([News].[Stanza] = @Stanza)"
-                ViewState("QueryValue") = Trim(TextBoxUsrName.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxUsrName.Text)
             End If
 
-            If TextBoxTitolo.Text.ToString <> "" Then
+            If TextBoxTitolo.Text <> "" Then
                 ViewState("QueryString") = "SELECT [News].* FROM News WHERE Attiva = 1 AND ([News].[Titolo] LIKE @Valore + '%') AND ([News].[Stanza] = @Stanza)"
-                ViewState("QueryValue") = Trim(TextBoxTitolo.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxTitolo.Text)
             End If
 
-            If TextBoxNotizia.Text.ToString <> "" Then
+            If TextBoxNotizia.Text <> "" Then
                 ViewState("QueryString") = "DECLARE @Cerca varchar(8000);SET @Cerca = @Valore;SELECT [News].* FROM News WHERE Attiva = 1 AND CHARINDEX( @Cerca, Notizia COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([News].[Stanza] = @Stanza)"
-                ViewState("QueryValue") = Trim(TextBoxNotizia.Text.ToString)
+                ViewState("QueryValue") = Trim(TextBoxNotizia.Text)
             End If
 
             Dim Command As IDbCommand
