@@ -191,7 +191,7 @@ Public Class CreatePlainUserForRoomAdminRoom
 			parUsername = New SqlParameter
 			parUsername.ParameterName = "@UsernameUtente"
 			' Text and value are both bound to UsernameUtente, so either gives the username.
-			parUsername.Value = Me.DropDownListUtente.SelectedItem.Text.ToString
+			parUsername.Value = Me.DropDownListUtente.SelectedItem.Text
 			parUsername.DbType = DbType.String
 			cmdDB.Parameters.Add(parUsername)
 		
@@ -277,7 +277,7 @@ Public Class CreatePlainUserForRoomAdminRoom
 
 			parUsername = New SqlParameter
 			parUsername.ParameterName = "@UsernameUtente"
-			parUsername.Value = Me.DropDownListUtente.SelectedItem.Text.ToString
+			parUsername.Value = Me.DropDownListUtente.SelectedItem.Text
 			parUsername.DbType = DbType.String
 			cmdDB.Parameters.Add(parUsername)
 
@@ -368,7 +368,7 @@ Public Class CreatePlainUserForRoomAdminRoom
 				
 			'MODIFICA FEBBRAIO 2009 FINO A QUI
 			
-			Me.AdvertModifiedUser(DropDownListUtente.SelectedValue.ToString(),TestoMail)
+			Me.AdvertModifiedUser(DropDownListUtente.SelectedValue,TestoMail)
 			
 			
 

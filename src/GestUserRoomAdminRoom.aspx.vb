@@ -140,10 +140,10 @@ Public Class GestUserRoomAdminRoom
 
     Private Sub LinkButton1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LinkButton1.Click
         'rimuovi l'utente dalla stanza
-        If DropDownListUtente.SelectedItem.Text.ToString() = "Seleziona un Utente" Then
+        If DropDownListUtente.SelectedItem.Text = "Seleziona un Utente" Then
             Exit Sub
         Else
-            If DropDownListUtente.SelectedItem.Text.ToString() <> "Seleziona un Utente" Then
+            If DropDownListUtente.SelectedItem.Text <> "Seleziona un Utente" Then
                 'Accendo alla connessione al db
                 Dim myConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
                 ' The role condition limits the delete to the rows PopulateDropDownListUtente
@@ -157,7 +157,7 @@ Public Class GestUserRoomAdminRoom
                 Dim ParameterUsernameUtente As IDataParameter
                 ParameterUsernameUtente = New SqlParameter()
                 ParameterUsernameUtente.ParameterName = "@UsernameUtente"
-                ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
+                ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue
                 ParameterUsernameUtente.DbType = DbType.String
                 myCommand.Parameters.Add(ParameterUsernameUtente)
 
@@ -172,7 +172,7 @@ Public Class GestUserRoomAdminRoom
                 Try
                     myCommand.ExecuteNonQuery()
                     'avverti l'utente con la mail
-                    AdvertUser(DropDownListUtente.SelectedValue.ToString())
+                    AdvertUser(DropDownListUtente.SelectedValue)
 
                 Catch ex As Exception
                     Dim myError As New HandlingError()
@@ -234,7 +234,7 @@ Public Class GestUserRoomAdminRoom
         Dim ParameterUsernameUtente As IDataParameter
         ParameterUsernameUtente = New SqlParameter()
         ParameterUsernameUtente.ParameterName = "@UsernameUtente"
-        ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
+        ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue
         ParameterUsernameUtente.DbType = DbType.String
         myCommand.Parameters.Add(ParameterUsernameUtente)
         Dim ParameterStanza As IDataParameter
@@ -294,7 +294,7 @@ Public Class GestUserRoomAdminRoom
         Dim ParameterUsernameUtente As IDataParameter
         ParameterUsernameUtente = New SqlParameter()
         ParameterUsernameUtente.ParameterName = "@UsernameUtente"
-        ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString()
+        ParameterUsernameUtente.Value = DropDownListUtente.SelectedValue
         ParameterUsernameUtente.DbType = DbType.String
         myCommand.Parameters.Add(ParameterUsernameUtente)
         Dim ParameterStanza As IDataParameter
@@ -350,7 +350,7 @@ Public Class GestUserRoomAdminRoom
             End If
             MessageMail = MessageMail & ConfigurationSettings.AppSettings("TestoFooter")
             'avverti l'utente con la mail
-            AdvertModifiedUser(DropDownListUtente.SelectedValue.ToString(), MessageMail)
+            AdvertModifiedUser(DropDownListUtente.SelectedValue, MessageMail)
 
         Catch ex As Exception
             Dim myError As New HandlingError()

@@ -75,17 +75,17 @@ Public Class SearchUserAdminRoom
             DbProvider = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
             ' The test uses the untrimmed text, so a box holding only spaces still picks its
             ' query, with an empty search value after Trim.
-            If TextBoxUsrName.Text.ToString() <> "" Then
+            If TextBoxUsrName.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Utenti].* FROM [Utenti] WHERE (([Utenti].[Attivo] = 1) And ([Utenti].[Username] = @Valore))"
-                ViewState("QueryValue") = Trim(TextBoxUsrName.Text.ToString())
+                ViewState("QueryValue") = Trim(TextBoxUsrName.Text)
             End If
             ' Each filled box overwrites the query chosen above it, so company beats surname and
             ' surname beats username. Only one criterion is ever applied.
-            If TextBoxCognome.Text.ToString() <> "" Then
+            If TextBoxCognome.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Utenti].* FROM [Utenti] WHERE (([Utenti].[Attivo] = 1) And ([Utenti].[Cognome] = @Valore))"
-                ViewState("QueryValue") = Trim(TextBoxCognome.Text.ToString())
+                ViewState("QueryValue") = Trim(TextBoxCognome.Text)
             End If
-            If TextBoxAzienda.Text.ToString() <> "" Then
+            If TextBoxAzienda.Text <> "" Then
                 ' The company term goes through a varchar(100) variable, the size of Azienda, so
                 ' it is searched whole. CHARINDEX under a case-insensitive collation matches it
                 ' anywhere inside Azienda, so "costr" also finds "Rossi Costruzioni".
@@ -95,7 +95,7 @@ Public Class SearchUserAdminRoom
                     "WHERE CHARINDEX( @Cerca, Azienda COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 " & _
                     "AND ([Utenti].[Attivo] = 1) " & _
                     " Order By [Utenti].[Username] DESC"
-                ViewState("QueryValue") = Trim(TextBoxAzienda.Text.ToString())
+                ViewState("QueryValue") = Trim(TextBoxAzienda.Text)
 
             End If
             Dim Mycommand As IDbCommand = New SqlClient.SqlCommand
