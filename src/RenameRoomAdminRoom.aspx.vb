@@ -102,12 +102,12 @@ Public Class RenameRoomAdminRoom
         utCommand.Parameters.Add(utParam1)
         Dim utParam2 As System.Data.IDataParameter = New SqlParameter
         utParam2.ParameterName = "@DescrizioneStanza"
-        utParam2.Value = TextBoxDescrizioneStanza.Text.ToString
+        utParam2.Value = TextBoxDescrizioneStanza.Text
         utParam2.DbType = DbType.String
         utCommand.Parameters.Add(utParam2)
         Dim utParam3 As System.Data.IDataParameter = New SqlParameter
         utParam3.ParameterName = "@MessaggioBenvenutoStanza"
-        utParam3.Value = TextBoxMessaggioBenvenuto.Text.ToString
+        utParam3.Value = TextBoxMessaggioBenvenuto.Text
         utParam3.DbType = DbType.String
         utCommand.Parameters.Add(utParam3)
         myConnection.Open()
