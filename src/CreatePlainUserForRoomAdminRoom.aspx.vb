@@ -191,7 +191,7 @@ Public Class CreatePlainUserForRoomAdminRoom
 			parUsername = New SqlParameter
 			parUsername.ParameterName = "@UsernameUtente"
 			' Text and value are both bound to UsernameUtente, so either gives the username.
-			parUsername.Value = Me.DropDownListUtente.SelectedItem.Text.ToString
+			parUsername.Value = Me.DropDownListUtente.SelectedItem.Text
 			parUsername.DbType = DbType.String
 			cmdDB.Parameters.Add(parUsername)
 		
@@ -206,14 +206,14 @@ Public Class CreatePlainUserForRoomAdminRoom
         cnDB.Open()
   
 	'Utilizziamo il DataReader che lavora velocemente ed evita l'utilizzo del Fill
-        Dim drVotazione As IDataReader = cmdDB.ExecuteReader(CommandBehavior.CloseConnection)
+        Dim drUtente As IDataReader = cmdDB.ExecuteReader(CommandBehavior.CloseConnection)
 		
 			Try
 				
 				' UsernameUtente stays empty only when no row matched, which means the user is not
 				' yet in this room.
-				while drVotazione.Read()
-					UsernameUtente = Convert.ToString(drVotazione("UsernameUtente"))
+				while drUtente.Read()
+					UsernameUtente = Convert.ToString(drUtente("UsernameUtente"))
 				end while
 				'Se non è stato ancora inserito procediamo
 				if UsernameUtente = "" then
@@ -277,7 +277,7 @@ Public Class CreatePlainUserForRoomAdminRoom
 
 			parUsername = New SqlParameter
 			parUsername.ParameterName = "@UsernameUtente"
-			parUsername.Value = Me.DropDownListUtente.SelectedItem.Text.ToString
+			parUsername.Value = Me.DropDownListUtente.SelectedItem.Text
 			parUsername.DbType = DbType.String
 			cmdDB.Parameters.Add(parUsername)
 
@@ -368,7 +368,7 @@ Public Class CreatePlainUserForRoomAdminRoom
 				
 			'MODIFICA FEBBRAIO 2009 FINO A QUI
 			
-			Me.AdvertModifiedUser(DropDownListUtente.SelectedValue.ToString(),TestoMail)
+			Me.AdvertModifiedUser(DropDownListUtente.SelectedValue,TestoMail)
 			
 			
 

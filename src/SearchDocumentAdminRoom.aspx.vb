@@ -27,7 +27,7 @@ Public Class SearchDocumentAdminRoom
 
 #End Region
 
-    Private int As Integer
+    Private NumeroVersione As Integer
 
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
         'CODEGEN: il codice richiesto da Progettazione Web Form. Non modificarlo con l'editor del codice.
@@ -73,17 +73,17 @@ Public Class SearchDocumentAdminRoom
         Try
 
             ViewState("QueryString") = ""
-            ViewState("UsernameCercato") = TextBoxUsrName.Text.ToString
-            ViewState("TestoCercato") = Trim(TextBoxNomeDocumento.Text.ToString)
+            ViewState("UsernameCercato") = TextBoxUsrName.Text
+            ViewState("TestoCercato") = Trim(TextBoxNomeDocumento.Text)
 
             Dim cn As IDbConnection
             cn = New SqlConnection(AppSettings("strConnessione"))
 
-            If TextBoxUsrName.Text.ToString <> "" Then
+            If TextBoxUsrName.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Documenti].* FROM [Documenti] WHERE  ([Documenti].[UsernameCreatoreDocumento] = @UsernameCreatoreDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By [Documenti].[ID_Documento] DESC"
             End If
 
-            If TextBoxNomeDocumento.Text.ToString <> "" Then
+            If TextBoxNomeDocumento.Text <> "" Then
                 ViewState("QueryString") = "DECLARE @Cerca varchar(200);SET @Cerca = @TestoCercato;SELECT [Documenti].* FROM [Documenti] WHERE CHARINDEX( @Cerca, NomeDocumentoOriginale COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento) Order By  [Documenti].[ID_Documento] DESC"
             End If
 
@@ -291,7 +291,7 @@ Public Class SearchDocumentAdminRoom
         Dim cmd As IDbCommand
         Dim dr As IDataReader
 
-        Dim tempo As String
+        Dim IdFile As String
 
         Dim strSql As String
         strSql = "SELECT [Documenti].[ID_Documento], [Documenti].[URLDocumentiAttiviLorleNo] FROM [Documenti] WHERE ([Documenti].[ID_Documento] = @ID_Documento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento)"
@@ -317,15 +317,15 @@ Public Class SearchDocumentAdminRoom
         cn.Open()
         dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
-        Dim rivolta As String
+        Dim URLFile As String
         While dr.Read()
-            tempo = CType(dr.Item("ID_Documento"), String)
-            rivolta = CType(dr.Item("URLDocumentiAttiviLorleNo"), String)
+            IdFile = CType(dr.Item("ID_Documento"), String)
+            URLFile = CType(dr.Item("URLDocumentiAttiviLorleNo"), String)
         End While
         dr.Close()
 
         Try
-            DownloadFiles(tempo, rivolta)
+            DownloadFiles(IdFile, URLFile)
         Catch ex As Exception
             Dim ErrHandling As New HandlingError()
             ErrHandling.ErrorToHandle(ex)
@@ -339,7 +339,7 @@ Public Class SearchDocumentAdminRoom
 
         Try
 
-            Dim objFile As New FileInfo(CStr(URLFile))
+            Dim objFile As New FileInfo(URLFile)
 
             If objFile.Exists Then
                 Response.Clear()
@@ -369,7 +369,7 @@ Public Class SearchDocumentAdminRoom
 
     Public Sub ShowCross(ByVal sender As Object, ByVal e As DataGridItemEventArgs)
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
-            If CountRecordsArchiviedDocuments(CType(CType(e.Item.FindControl("Etichetta"), Label).Text.ToString(), String)) = False Then
+            If CountRecordsArchiviedDocuments(CType(e.Item.FindControl("Etichetta"), Label).Text) = False Then
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = False
             Else
                 CType(e.Item.FindControl("LinkButton2"), LinkButton).Visible = True
@@ -481,7 +481,7 @@ Public Class SearchDocumentAdminRoom
         Dim cmd As IDbCommand
         Dim dr As IDataReader
 
-        Dim tempo As String
+        Dim NomeDocumento As String
 
         Dim strSql As String
         strSql = "SELECT [Documenti].[NomeDocumento] FROM [Documenti] WHERE (([Documenti].[NomeDocumento] = @NomeDocumento) AND ([Documenti].[StanzaRelativaAlDocumento] = @StanzaRelativaAlDocumento))"
@@ -492,7 +492,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter As IDataParameter
         aParameter = New SqlParameter
         aParameter.ParameterName = "@NomeDocumento"
-        aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         aParameter.DbType = DbType.String
         cmd.Parameters.Add(aParameter)
 
@@ -507,10 +507,10 @@ Public Class SearchDocumentAdminRoom
         dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While dr.Read()
-                tempo = CType(dr.Item("NomeDocumento"), String)
+                NomeDocumento = CType(dr.Item("NomeDocumento"), String)
             End While
 
-            If tempo <> "" Then
+            If NomeDocumento <> "" Then
                 InsertFileCartellaDocumentiAttivi()
             Else
                 Me.Page.RegisterStartupScript("codice", "<script>alert('Hai modificato il nome del Documento" & "\n" & " Inseriscilo ancora con il nome originale che è ricordato nella pagina presente')</script>")
@@ -542,20 +542,20 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter As IDataParameter
         aParameter = New SqlParameter
         aParameter.ParameterName = "@NomeDocumentoOriginale"
-        aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        aParameter.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         aParameter.DbType = DbType.String
         cmd.Parameters.Add(aParameter)
 
         cn.Open()
         dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
-        int = 1
+        NumeroVersione = 1
 
         While dr.Read()
-            int = int + 1
+            NumeroVersione = NumeroVersione + 1
             ViewState("StanzaRelativaAlDocumento") = dr.Item("StanzaRelativaAlDocumento")
         End While
 
-        CountRecord = int
+        CountRecord = NumeroVersione
         cn.Close()
 
     End Function
@@ -564,19 +564,19 @@ Public Class SearchDocumentAdminRoom
     Sub InsertFileCartellaDocumentiAttivi()
 
         Try
-            Dim NomeFileDaAggiungereAArchivio As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()
-            Dim NomeFileverrADaArchiviare As String = "Versione " & CountRecord().ToString & " " & NomeFileDaAggiungereAArchivio
+            Dim NomeFileDaAggiungereAArchivio As String = System.IO.Path.GetFileName(MyFile.PostedFile.FileName)
+            Dim NomeFileDaArchiviare As String = "Versione " & CountRecord().ToString & " " & NomeFileDaAggiungereAArchivio
             ViewState("NomeDocumentoOriginale") = NomeFileDaAggiungereAArchivio
-            ViewState("NomeFileDaArchiviare") = NomeFileverrADaArchiviare
+            ViewState("NomeFileDaArchiviare") = NomeFileDaArchiviare
 
             'salva il documento nella cartella dei documenti attivi
             MyFile.PostedFile.SaveAs(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio)
 
             'Copia il documento da archiviare nella cartella Archivio
-            System.IO.File.Copy(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio, AppSettings("strConnessioneArchivioDocumenti") & NomeFileverrADaArchiviare)
-            System.IO.File.SetAttributes(AppSettings("strConnessioneArchivioDocumenti") & NomeFileverrADaArchiviare, FileAttributes.ReadOnly)
+            System.IO.File.Copy(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio, AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare)
+            System.IO.File.SetAttributes(AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare, FileAttributes.ReadOnly)
 
-            UpdateDatabase(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio, AppSettings("strConnessioneArchivioDocumenti") & NomeFileverrADaArchiviare)
+            UpdateDatabase(AppSettings("strConnessioneDocumentiAttivi") & NomeFileDaAggiungereAArchivio, AppSettings("strConnessioneArchivioDocumenti") & NomeFileDaArchiviare)
 
         Catch ex As Exception
             Dim ErrHandling As New HandlingError()
@@ -602,14 +602,14 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter1 As IDataParameter
         aParameter1 = New SqlParameter
         aParameter1.ParameterName = "@NomeDocumento"
-        aParameter1.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        aParameter1.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         aParameter1.DbType = DbType.String
         cmd.Parameters.Add(aParameter1)
 
         Dim aParameter2 As IDataParameter
         aParameter2 = New SqlParameter
         aParameter2.ParameterName = "@NoteDocumento"
-        aParameter2.Value = Trim(Server.HtmlEncode(TextBoxNote.Text.ToString))
+        aParameter2.Value = Trim(Server.HtmlEncode(TextBoxNote.Text))
         aParameter2.DbType = DbType.String
         cmd.Parameters.Add(aParameter2)
 
@@ -630,7 +630,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter5 As IDataParameter
         aParameter5 = New SqlParameter
         aParameter5.ParameterName = "@UsernameUltimoRevisore"
-        aParameter5.Value = CType(User.Identity.Name.ToString, String)
+        aParameter5.Value = User.Identity.Name
         aParameter5.DbType = DbType.String
         cmd.Parameters.Add(aParameter5)
 
@@ -690,14 +690,14 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter2 As IDataParameter
         aParameter2 = New SqlParameter
         aParameter2.ParameterName = "@NomeDocumentoOriginale"
-        aParameter2.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        aParameter2.Value = System.IO.Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         aParameter2.DbType = DbType.String
         cmd.Parameters.Add(aParameter2)
 
         Dim aParameter3 As IDataParameter
         aParameter3 = New SqlParameter
         aParameter3.ParameterName = "@EstensioneFileDocumento"
-        aParameter3.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName.ToString()).ToString()).ToString()
+        aParameter3.Value = System.IO.Path.GetExtension(System.IO.Path.GetFileName(MyFile.PostedFile.FileName))
         aParameter3.DbType = DbType.String
         cmd.Parameters.Add(aParameter3)
 
@@ -725,14 +725,14 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter7 As IDataParameter
         aParameter7 = New SqlParameter
         aParameter7.ParameterName = "@UsernameCreatoreDocumento"
-        aParameter7.Value = CType(User.Identity.Name.ToString, String)
+        aParameter7.Value = User.Identity.Name
         aParameter7.DbType = DbType.String
         cmd.Parameters.Add(aParameter7)
 
         Dim aParameter8 As IDataParameter
         aParameter8 = New SqlParameter
         aParameter8.ParameterName = "@IPAddressCreatoreDocumento"
-        aParameter8.Value = Context.Request.UserHostAddress.ToString
+        aParameter8.Value = Context.Request.UserHostAddress
         aParameter8.DbType = DbType.String
         cmd.Parameters.Add(aParameter8)
 

@@ -75,17 +75,17 @@ Public Class SearchUserAdminRoom
             DbProvider = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
             ' The test uses the untrimmed text, so a box holding only spaces still picks its
             ' query, with an empty search value after Trim.
-            If TextBoxUsrName.Text.ToString() <> "" Then
+            If TextBoxUsrName.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Utenti].* FROM [Utenti] WHERE (([Utenti].[Attivo] = 1) And ([Utenti].[Username] = @Valore))"
-                ViewState("QueryValue") = Trim(TextBoxUsrName.Text.ToString())
+                ViewState("QueryValue") = Trim(TextBoxUsrName.Text)
             End If
             ' Each filled box overwrites the query chosen above it, so company beats surname and
             ' surname beats username. Only one criterion is ever applied.
-            If TextBoxCognome.Text.ToString() <> "" Then
+            If TextBoxCognome.Text <> "" Then
                 ViewState("QueryString") = "SELECT [Utenti].* FROM [Utenti] WHERE (([Utenti].[Attivo] = 1) And ([Utenti].[Cognome] = @Valore))"
-                ViewState("QueryValue") = Trim(TextBoxCognome.Text.ToString())
+                ViewState("QueryValue") = Trim(TextBoxCognome.Text)
             End If
-            If TextBoxAzienda.Text.ToString() <> "" Then
+            If TextBoxAzienda.Text <> "" Then
                 ' The company term goes through a varchar(100) variable, the size of Azienda, so
                 ' it is searched whole. CHARINDEX under a case-insensitive collation matches it
                 ' anywhere inside Azienda, so "costr" also finds "Rossi Costruzioni".
@@ -95,7 +95,7 @@ Public Class SearchUserAdminRoom
                     "WHERE CHARINDEX( @Cerca, Azienda COLLATE SQL_Latin1_General_CP1_CI_AS) <> 0 " & _
                     "AND ([Utenti].[Attivo] = 1) " & _
                     " Order By [Utenti].[Username] DESC"
-                ViewState("QueryValue") = Trim(TextBoxAzienda.Text.ToString())
+                ViewState("QueryValue") = Trim(TextBoxAzienda.Text)
 
             End If
             Dim Mycommand As IDbCommand = New SqlClient.SqlCommand
@@ -240,13 +240,13 @@ Public Class SearchUserAdminRoom
     ''' Lists the rooms in which the user has the AdministratorRoom role, as HTML for a label.
     ''' </summary>
     Function ListUserAdminRoom(ByVal user As String) As String
-        Dim ReturnValue As Integer
+        Dim Contatore As Integer
 
         Dim StringListRoom, ListRoom As String
         Dim DbProvider As IDbConnection
         DbProvider = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim User1 As IDataParameter
-        Dim AmmSche As IDataParameter
+        Dim RuoloLorleNo As IDataParameter
         ''''''''''''''''''Verifica se l'Utente passato come argomento è Admin di Stanza
         Dim SqlCmd9 As String = "SELECT [UtentiStanze].[Stanza] " & _
                                 "FROM [UtentiStanze] " & _
@@ -261,11 +261,11 @@ Public Class SearchUserAdminRoom
         User1.DbType = DbType.String
         Mycommand9.Parameters.Add(User1)
 
-        AmmSche = New SqlClient.SqlParameter
-        AmmSche.ParameterName = "@RuoloLorleNo"
-        AmmSche.Value = "AdministratorRoom"
-        AmmSche.DbType = DbType.String
-        Mycommand9.Parameters.Add(AmmSche)
+        RuoloLorleNo = New SqlClient.SqlParameter
+        RuoloLorleNo.ParameterName = "@RuoloLorleNo"
+        RuoloLorleNo.Value = "AdministratorRoom"
+        RuoloLorleNo.DbType = DbType.String
+        Mycommand9.Parameters.Add(RuoloLorleNo)
 
         Dim DbAdapter9 As IDbDataAdapter = New SqlClient.SqlDataAdapter()
 
@@ -278,15 +278,15 @@ Public Class SearchUserAdminRoom
         Dim DReader2 As IDataReader = Mycommand9.ExecuteReader(CommandBehavior.CloseConnection)
         Dim MessageAdminRoom As String = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
 
-        ReturnValue = 0
+        Contatore = 0
         Try
             While DReader2.Read
-                ReturnValue = ReturnValue + 1
+                Contatore = Contatore + 1
                 ' Each room is followed by a comma, and the commas are then turned into line
                 ' breaks. Rooms A and B give "A,B," and then "A<br/>B<br/>". A room name that
                 ' contains a comma is split across two lines.
                 StringListRoom = StringListRoom & DReader2("Stanza") & ","
-                If ReturnValue = 0 Then
+                If Contatore = 0 Then
                     ListRoom = "L'Utente non è Amministratore di alcuna Stanza"
                 Else
                     ListRoom = MessageAdminRoom + StringListRoom.Replace(",", "<br/>")
@@ -305,13 +305,13 @@ Public Class SearchUserAdminRoom
     ''' ListUserAdminRoom.
     ''' </summary>
     Function ListUser(ByVal User As String) As String
-        Dim ReturnValue As Integer
+        Dim Contatore As Integer
 
         Dim StringListRoom, ListRoom As String
         Dim DbProvider As IDbConnection
         DbProvider = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim User1 As IDataParameter
-        Dim AmmSche As IDataParameter
+        Dim RuoloLorleNo As IDataParameter
         ''''''''''''''''''''''''''CONTROLLO SE L'UTENTE PASSATO FA PARTE O NO DI UNA STANZA COME SEMPLICE UTENTE
 
         Dim SqlCmd9 As String = "SELECT [UtentiStanze].[Stanza] " & _
@@ -327,11 +327,11 @@ Public Class SearchUserAdminRoom
         User1.DbType = DbType.String
         Mycommand9.Parameters.Add(User1)
 
-        AmmSche = New SqlClient.SqlParameter
-        AmmSche.ParameterName = "@RuoloLorleNo"
-        AmmSche.Value = "User"
-        AmmSche.DbType = DbType.String
-        Mycommand9.Parameters.Add(AmmSche)
+        RuoloLorleNo = New SqlClient.SqlParameter
+        RuoloLorleNo.ParameterName = "@RuoloLorleNo"
+        RuoloLorleNo.Value = "User"
+        RuoloLorleNo.DbType = DbType.String
+        Mycommand9.Parameters.Add(RuoloLorleNo)
 
         Dim DbAdapter9 As IDbDataAdapter = New SqlClient.SqlDataAdapter()
 
@@ -344,12 +344,12 @@ Public Class SearchUserAdminRoom
         Dim DReader2 As IDataReader = Mycommand9.ExecuteReader(CommandBehavior.CloseConnection)
         Dim MessageUser As String = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
 
-        ReturnValue = 0
+        Contatore = 0
         Try
             While DReader2.Read
-                ReturnValue = ReturnValue + 1
+                Contatore = Contatore + 1
                 StringListRoom = StringListRoom & DReader2("Stanza") & ","
-                If ReturnValue = 0 Then
+                If Contatore = 0 Then
                     ListRoom = "L'Utente non fa parte di alcuna Stanza"
                 Else
                     ListRoom = MessageUser + StringListRoom.Replace(",", "<br/>")
