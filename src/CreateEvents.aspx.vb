@@ -15,7 +15,7 @@ Imports LorleNo.LorleNoNamespace.HandlingError
 
 
 
-Public Class _default1
+Public Class CreateEvents
     Inherits System.Web.UI.Page
     ''' <summary>
     ''' Upper bounds are inclusive, so the indexes run 0 to 31, 0 to 12 and 0 to 9999. These are

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo._default1" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.CreateEvents" %>
 <!DOCTYPE html>
 <html>
 <head><title>LorleNo - Fissa un Evento</title><link href="../Stili.css" rel="stylesheet" /></head>
