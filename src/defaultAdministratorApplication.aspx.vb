@@ -6,7 +6,7 @@ Imports System.Drawing.Imaging
 Imports System.Drawing
 Imports System.Web.UI.WebControls
 
-Public Class _default2
+Public Class _defaultAdministratorApplication
     Inherits System.Web.UI.Page
 
     Dim Object1 As New LorleNoClassLibrary

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo._default2" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo._defaultAdministratorApplication" %>
 <!DOCTYPE html>
 <html>
 <head><title>LorleNo - Amministrazione</title><link href="../Stili.css" rel="stylesheet" /></head>
