@@ -1,4 +1,4 @@
-Partial Public Class FastDocumentArchive01
+Partial Public Class FastDocumentArchive
 
     '''<summary>
     '''Controllo DropDownListDocumento.

@@ -10,7 +10,7 @@ Imports System.Web.Security
 ''' <summary>
 ''' Lists every archived version of one document and serves the download of a chosen version.
 ''' </summary>
-Public Class FastDocumentArchive01
+Public Class FastDocumentArchive
     Inherits System.Web.UI.Page
 
 #Region " Codice generato da Progettazione Web Form "

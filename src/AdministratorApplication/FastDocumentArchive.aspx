@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.FastDocumentArchive01" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.FastDocumentArchive" %>
 <!DOCTYPE html>
 <html>
 <head><title>LorleNo - Archivio del Documento</title><link href="../Stili.css" rel="stylesheet" /></head>
