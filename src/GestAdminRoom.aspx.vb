@@ -5,7 +5,7 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.Security
 
-Public Class GestAdminRoom_aspx
+Public Class GestAdminRoom
     Inherits System.Web.UI.Page
 
     Protected WithEvents LblLastLogin As System.Web.UI.WebControls.Label

@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.GestAdminRoom_aspx" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="LorleNo.GestAdminRoom" %>
 <!DOCTYPE html>
 <html>
 <head><title>LorleNo - Responsabile della Stanza</title><link href="../Stili.css" rel="stylesheet" /></head>
