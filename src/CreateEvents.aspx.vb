@@ -9,8 +9,6 @@ Imports System.Web.UI.WebControls
 Imports System.Web.UI
 Imports System.Web.Security
 
-Imports LorleNo.LorleNoNamespace.DropdownlistData
-Imports LorleNo.LorleNoNamespace.HandlingError
 
 
 
