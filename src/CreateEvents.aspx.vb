@@ -278,10 +278,10 @@ Public Class CreateEvents
             'Codice originale per Sql parameter e command
 
             Dim DataParameter As System.Data.IDataParameter
-            Dim CitazioneParameter As System.Data.IDataParameter
-            Dim CommentoCitazioneParameter As System.Data.IDataParameter
+            Dim TitoloEventoParameter As System.Data.IDataParameter
+            Dim DescrizioneEventoParameter As System.Data.IDataParameter
+            Dim EventoPubblicoParameter As System.Data.IDataParameter
             Dim RuoloLorleNoParameter As System.Data.IDataParameter
-            Dim NomeAziendaParameter As System.Data.IDataParameter
             Dim StanzaParameter As System.Data.IDataParameter
             Dim OraInizioEventoParameter As System.Data.IDataParameter
             Dim OraFineEventoParameter As System.Data.IDataParameter
@@ -300,35 +300,35 @@ Public Class CreateEvents
             SqlCommand.CommandText = SQL
             SqlCommand.Connection = SqlConnectionException
 
-            CitazioneParameter = New SqlClient.SqlParameter
-            CitazioneParameter.ParameterName = "@TitoloEvento"
+            TitoloEventoParameter = New SqlClient.SqlParameter
+            TitoloEventoParameter.ParameterName = "@TitoloEvento"
             ' The title is HTML-encoded and then trimmed, so characters such as < and & are saved
             ' as entities.
-            CitazioneParameter.Value = Trim(Server.HtmlEncode(TextBoxEvento.Text.ToString))
+            TitoloEventoParameter.Value = Trim(Server.HtmlEncode(TextBoxEvento.Text.ToString))
             ' StringFixedLength maps to a fixed-length nchar parameter.
-            CitazioneParameter.DbType = DbType.StringFixedLength
-            SqlCommand.Parameters.Add(CitazioneParameter)
+            TitoloEventoParameter.DbType = DbType.StringFixedLength
+            SqlCommand.Parameters.Add(TitoloEventoParameter)
 
-            CommentoCitazioneParameter = New SqlClient.SqlParameter
-            CommentoCitazioneParameter.ParameterName = "@DescrizioneEvento"
-            CommentoCitazioneParameter.Value = Trim(Server.HtmlEncode(TextBoxDescrizioneEvento.Text.ToString))
-            CommentoCitazioneParameter.DbType = DbType.String
-            SqlCommand.Parameters.Add(CommentoCitazioneParameter)
+            DescrizioneEventoParameter = New SqlClient.SqlParameter
+            DescrizioneEventoParameter.ParameterName = "@DescrizioneEvento"
+            DescrizioneEventoParameter.Value = Trim(Server.HtmlEncode(TextBoxDescrizioneEvento.Text.ToString))
+            DescrizioneEventoParameter.DbType = DbType.String
+            SqlCommand.Parameters.Add(DescrizioneEventoParameter)
 
-            RuoloLorleNoParameter = New SqlClient.SqlParameter
-            RuoloLorleNoParameter.ParameterName = "@EventoPubblico"
+            EventoPubblicoParameter = New SqlClient.SqlParameter
+            EventoPubblicoParameter.ParameterName = "@EventoPubblico"
             ' Stored as "Pubblico" or "Privato". PopulateCalendarioEventi copies this value into
             ' EventsType for the event's date.
-            RuoloLorleNoParameter.Value = IIf(CheckBoxEventoPubblico.Checked = True, "Pubblico", "Privato")
+            EventoPubblicoParameter.Value = IIf(CheckBoxEventoPubblico.Checked = True, "Pubblico", "Privato")
+            EventoPubblicoParameter.DbType = DbType.String
+            SqlCommand.Parameters.Add(EventoPubblicoParameter)
+
+            RuoloLorleNoParameter = New SqlClient.SqlParameter
+            RuoloLorleNoParameter.ParameterName = "@RuoloLorleNo"
+            ' Every event from this page is saved with this fixed role value.
+            RuoloLorleNoParameter.Value = "AdministratorApplication"
             RuoloLorleNoParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(RuoloLorleNoParameter)
-
-            NomeAziendaParameter = New SqlClient.SqlParameter
-            NomeAziendaParameter.ParameterName = "@RuoloLorleNo"
-            ' Every event from this page is saved with this fixed role value.
-            NomeAziendaParameter.Value = "AdministratorApplication"
-            NomeAziendaParameter.DbType = DbType.String
-            SqlCommand.Parameters.Add(NomeAziendaParameter)
 
             StanzaParameter = New SqlClient.SqlParameter
             StanzaParameter.ParameterName = "@Stanza"
