@@ -192,17 +192,17 @@ Public Class AddAdmin
         parameterRuoloLorleNo.DbType = DbType.String
         myCommand.Parameters.Add(parameterRuoloLorleNo)
 
-        Dim parameterAbilitatoInserimentoNews As IDataParameter = New SqlParameter
-        parameterAbilitatoInserimentoNews.ParameterName = "@AbilitatoInserimentoEventi"
-        parameterAbilitatoInserimentoNews.Value = 1
-        parameterAbilitatoInserimentoNews.DbType = DbType.Boolean
-        myCommand.Parameters.Add(parameterAbilitatoInserimentoNews)
-
         Dim parameterAbilitatoInserimentoEventi As IDataParameter = New SqlParameter
-        parameterAbilitatoInserimentoEventi.ParameterName = "@AbilitatoInserimentoNews"
+        parameterAbilitatoInserimentoEventi.ParameterName = "@AbilitatoInserimentoEventi"
         parameterAbilitatoInserimentoEventi.Value = 1
         parameterAbilitatoInserimentoEventi.DbType = DbType.Boolean
         myCommand.Parameters.Add(parameterAbilitatoInserimentoEventi)
+
+        Dim parameterAbilitatoInserimentoNews As IDataParameter = New SqlParameter
+        parameterAbilitatoInserimentoNews.ParameterName = "@AbilitatoInserimentoNews"
+        parameterAbilitatoInserimentoNews.Value = 1
+        parameterAbilitatoInserimentoNews.DbType = DbType.Boolean
+        myCommand.Parameters.Add(parameterAbilitatoInserimentoNews)
 
         Dim parameterAbilitatoInserimentoDocumenti As IDataParameter = New SqlParameter
         parameterAbilitatoInserimentoDocumenti.ParameterName = "@AbilitatoInserimentoDocumenti"
