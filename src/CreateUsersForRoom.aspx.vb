@@ -275,16 +275,16 @@ Dim Obj1 As New LorleNoClassLibrary
         MioSqlCommand = New SqlCommand
         MioSqlCommand.CommandText = MioQuery
         MioSqlCommand.Connection = MioConnection
-        SqlParamMailingListStanza = New SqlParameter
-        SqlParamMailingListStanza.ParameterName = "@Username"
-        SqlParamMailingListStanza.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
-        SqlParamMailingListStanza.DbType = DbType.String
-        MioSqlCommand.Parameters.Add(SqlParamMailingListStanza)
         SqlParamUsernameUtente = New SqlParameter
-        SqlParamUsernameUtente.ParameterName = "@MailingListStanza"
-        SqlParamUsernameUtente.Value = value
+        SqlParamUsernameUtente.ParameterName = "@Username"
+        SqlParamUsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
         SqlParamUsernameUtente.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamUsernameUtente)
+        SqlParamMailingListStanza = New SqlParameter
+        SqlParamMailingListStanza.ParameterName = "@MailingListStanza"
+        SqlParamMailingListStanza.Value = value
+        SqlParamMailingListStanza.DbType = DbType.String
+        MioSqlCommand.Parameters.Add(SqlParamMailingListStanza)
         SqlParamListaPubblica = New SqlParameter
         SqlParamListaPubblica.ParameterName = "@ListaPubblica"
         SqlParamListaPubblica.Value = IIf(CheckBoxMailListPubblica.Checked = True, 1, 0)
