@@ -269,7 +269,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         Dim AziendaInstance As IDataParameter
         Dim RuoloAziendaInstance As IDataParameter
         Dim NoteInstance As IDataParameter
-        Dim UltimoAccessoInstance As IDataParameter
+        Dim UltimoInserimentoPasswordInstance As IDataParameter
         Dim AttivoInstance As IDataParameter
 
         'Valorizzazione query da eseguire e utilizzo del comando relativo nella connessione
@@ -333,11 +333,11 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         NoteInstance.DbType = DbType.String
         cmd.Parameters.Add(NoteInstance)
 
-        UltimoAccessoInstance = New SqlParameter
-        UltimoAccessoInstance.ParameterName = "@UltimoInserimentoPassword"
-        UltimoAccessoInstance.Value = CStr(Date.Today.ToShortDateString)
-        UltimoAccessoInstance.DbType = DbType.DateTime
-        cmd.Parameters.Add(UltimoAccessoInstance)
+        UltimoInserimentoPasswordInstance = New SqlParameter
+        UltimoInserimentoPasswordInstance.ParameterName = "@UltimoInserimentoPassword"
+        UltimoInserimentoPasswordInstance.Value = CStr(Date.Today.ToShortDateString)
+        UltimoInserimentoPasswordInstance.DbType = DbType.DateTime
+        cmd.Parameters.Add(UltimoInserimentoPasswordInstance)
 
         AttivoInstance = New SqlParameter
         AttivoInstance.ParameterName = "@Attivo"
