@@ -311,11 +311,11 @@ Public Class ModifyUser
         Dim CommandUpdateStanza As IDbCommand = New SqlClient.SqlCommand
         CommandUpdateStanza.CommandText = QuerystringUpdateStanze
         CommandUpdateStanza.Connection = ConnessioneDb
-        Dim ParameterDeleteStanzaUsernameResponsabileStanza As IDataParameter = New SqlClient.SqlParameter
-        ParameterDeleteStanzaUsernameResponsabileStanza.ParameterName = "@UsernameResponsabileStanza"
-        ParameterDeleteStanzaUsernameResponsabileStanza.Value = User
-        ParameterDeleteStanzaUsernameResponsabileStanza.DbType = DbType.String
-        CommandUpdateStanza.Parameters.Add(parameterdeletestanzausernameresponsabilestanza)
+        Dim ParameterUpdateStanzaUsernameResponsabileStanza As IDataParameter = New SqlClient.SqlParameter
+        ParameterUpdateStanzaUsernameResponsabileStanza.ParameterName = "@UsernameResponsabileStanza"
+        ParameterUpdateStanzaUsernameResponsabileStanza.Value = User
+        ParameterUpdateStanzaUsernameResponsabileStanza.DbType = DbType.String
+        CommandUpdateStanza.Parameters.Add(ParameterUpdateStanzaUsernameResponsabileStanza)
         Dim ParameterUpdateStanzaUserToCheck As IDataParameter = New SqlClient.SqlParameter
         ParameterUpdateStanzaUserToCheck.ParameterName = "@UserToCheck"
         ParameterUpdateStanzaUserToCheck.Value = Convert.ToString(ViewState("UserToCheck"))
