@@ -283,12 +283,12 @@ Public Class GestUserRoom
 
         'Dichiarazioni di connessione al DB e parametri
         Dim ModifyCMD As IDbCommand = New SqlCommand
-        Dim DeleteConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        Dim ModifyConnection As IDbConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
         Dim paramUsernameUtente, paramStanza, paramAbilitatoInserimentoEventi, paramAbilitatoInserimentoNews, paramAbilitatoInserimentoDocumenti As IDataParameter
 
         'Associazione della connessione al comando
         ModifyCMD.CommandText = ModifyUserPermissions
-        ModifyCMD.Connection = DeleteConnection
+        ModifyCMD.Connection = ModifyConnection
 
         'UsernameUtente
         paramUsernameUtente = New SqlParameter
@@ -327,7 +327,7 @@ Public Class GestUserRoom
         ModifyCMD.Parameters.Add(paramAbilitatoInserimentoDocumenti)
 
         'Esecuzione della Query
-        DeleteConnection.Open()
+        ModifyConnection.Open()
 
         Try
             ' The mail is built and sent only after the update succeeds; an update error skips the
@@ -363,7 +363,7 @@ Public Class GestUserRoom
             Dim myHandlingError As New HandlingError
             myHandlingError.ErrorToHandle(ex)
         Finally
-            DeleteConnection.Close()
+            ModifyConnection.Close()
         End Try
 
     End Sub
