@@ -304,7 +304,7 @@ Dim Obj1 As New LorleNoClassLibrary
 
     Public Sub SendMailUser()
         Dim Corpo As String = ConfigurationSettings.AppSettings("TestoHeader")
-        Dim Destinatario As String
+        Dim strUrl As String
         Corpo = Corpo & "Benvenuto " & TextBoxNome.Text.ToString & ",<br/> La tua Username è: " & Trim(TextBoxUsername.Text.ToLower.ToString) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
         Corpo = Corpo & " seguendo questo <a href='" & ConfigurationSettings.AppSettings("strPathHome") & "ModifyPassword.aspx' >link</a><br/>"
         Corpo = Corpo & "<br/><br/>" & ConfigurationSettings.AppSettings("TestoFooter")
@@ -319,14 +319,14 @@ Dim Obj1 As New LorleNoClassLibrary
             .Priority = MailPriority.High
         End With
         SmtpMail.SmtpServer = ConfigurationSettings.AppSettings("SMTPServer")
-        Destinatario = "CreatePlainUserForPlainRoom.aspx?Stanza=" & Convert.ToString(Session("NomeStanza"))
+        strUrl = "CreatePlainUserForPlainRoom.aspx?Stanza=" & Convert.ToString(Session("NomeStanza"))
 
 
         Try
             SmtpMail.Send(MyMail)
-            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito nella Stanza creata\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & Destinatario & " "";</script>")
+            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito nella Stanza creata\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & strUrl & " "";</script>")
         Catch e As Exception
-            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito ma la mail non è stata inviata: comunicagli tu la Password " & RandomPassword & "\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & Destinatario & " "";</script>")
+            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito ma la mail non è stata inviata: comunicagli tu la Password " & RandomPassword & "\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & strUrl & " "";</script>")
         End Try
     End Sub
 
