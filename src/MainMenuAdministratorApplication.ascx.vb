@@ -80,7 +80,7 @@ Public Class MainMenuAdministratorApplication
         ' A missing ViewState entry compares equal to "", so before the button is used this falls
         ' back to public events, as on the first load.
         If (Me.ViewState("EventidelMese") = "") Then ViewState("EventidelMese") = "Pubblico"
-        Dim objConnessione As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
         Dim objRiferimento As IDbConnection
         objRiferimento = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim myCommand As IDbCommand
@@ -101,8 +101,8 @@ Public Class MainMenuAdministratorApplication
             While objDR.Read
                 ' Each date holds a single slot, so when several events fall on the same day, the
                 ' last row read wins.
-                holidays(objConnessione.RenderDay((objDR("DataEvento"))), objConnessione.RenderMonth((objDR("DataEvento"))), objConnessione.RenderYear((objDR("DataEvento")))) = objDR("DescrizioneEvento")
-                EventsType(objConnessione.RenderDay((objDR("DataEvento"))), objConnessione.RenderMonth((objDR("DataEvento"))), objConnessione.RenderYear((objDR("DataEvento")))) = objDR("EventoPubblico")
+                holidays(objLorleNoClassLibrary.RenderDay((objDR("DataEvento"))), objLorleNoClassLibrary.RenderMonth((objDR("DataEvento"))), objLorleNoClassLibrary.RenderYear((objDR("DataEvento")))) = objDR("DescrizioneEvento")
+                EventsType(objLorleNoClassLibrary.RenderDay((objDR("DataEvento"))), objLorleNoClassLibrary.RenderMonth((objDR("DataEvento"))), objLorleNoClassLibrary.RenderYear((objDR("DataEvento")))) = objDR("EventoPubblico")
             End While
         Catch ex As Exception
             Dim obj As New HandlingError
@@ -113,7 +113,7 @@ Public Class MainMenuAdministratorApplication
 
     End Sub
     Private Sub PopulateCalendarioEventi(ByVal value As String)
-        Dim objConnessione As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
         Dim objRiferimento As IDbConnection
         objRiferimento = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim myCommand As IDbCommand
@@ -132,8 +132,8 @@ Public Class MainMenuAdministratorApplication
         objDR = myCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While objDR.Read
-                holidays(objConnessione.RenderDay((objDR("DataEvento"))), objConnessione.RenderMonth((objDR("DataEvento"))), objConnessione.RenderYear((objDR("DataEvento")))) = objDR("DescrizioneEvento")
-                EventsType(objConnessione.RenderDay((objDR("DataEvento"))), objConnessione.RenderMonth((objDR("DataEvento"))), objConnessione.RenderYear((objDR("DataEvento")))) = objDR("EventoPubblico")
+                holidays(objLorleNoClassLibrary.RenderDay((objDR("DataEvento"))), objLorleNoClassLibrary.RenderMonth((objDR("DataEvento"))), objLorleNoClassLibrary.RenderYear((objDR("DataEvento")))) = objDR("DescrizioneEvento")
+                EventsType(objLorleNoClassLibrary.RenderDay((objDR("DataEvento"))), objLorleNoClassLibrary.RenderMonth((objDR("DataEvento"))), objLorleNoClassLibrary.RenderYear((objDR("DataEvento")))) = objDR("EventoPubblico")
             End While
         Catch ex As Exception
             Dim obj As New HandlingError
