@@ -523,8 +523,8 @@ Public Class ListUser
        Sub CommandBtn_Delete(ByVal ID As String)
 
            Dim IDUtente As String = ID
-           Dim objAdvert As New LorleNoClassLibrary
-           If objAdvert.CheckAdminApplication(ID) = True Then
+           Dim objLorleNoClassLibrary As New LorleNoClassLibrary
+           If objLorleNoClassLibrary.CheckAdminApplication(ID) = True Then
                'Controllo sul ruolo,se è AdministratorApplication
                Page.RegisterStartupScript("codice", "<script>alert('Non è possibile cancellare l\'Amministratore dell\'Applicazione');</script>")
            Else

@@ -243,7 +243,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
     End Sub
 
     Public Sub InserimentoDefinitivo(ByVal User As String)
-        Dim Cash As New LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNoClassLibrary
         Dim cn As IDbConnection
 
         'Rende obbligatoria la scelta delle aree di competenza agli Amministratori della stanza
@@ -293,13 +293,13 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
 
         NomeInstance = New SqlParameter
         NomeInstance.ParameterName = "@Nome"
-        NomeInstance.Value = Cash.UpperCaseFirst(Trim(TextBoxNome.Text.ToString))
+        NomeInstance.Value = objLorleNoClassLibrary.UpperCaseFirst(Trim(TextBoxNome.Text.ToString))
         NomeInstance.DbType = DbType.StringFixedLength
         cmd.Parameters.Add(NomeInstance)
 
         CognomeInstance = New SqlParameter
         CognomeInstance.ParameterName = "@Cognome"
-        CognomeInstance.Value = Cash.UpperCaseFirst(Trim(TextBoxCognome.Text.ToString))
+        CognomeInstance.Value = objLorleNoClassLibrary.UpperCaseFirst(Trim(TextBoxCognome.Text.ToString))
         CognomeInstance.DbType = DbType.StringFixedLength
         cmd.Parameters.Add(CognomeInstance)
 
