@@ -40,15 +40,15 @@ Partial Public Class Room
 
     Private Sub PopulateDropDownListStanze()
         Dim objConnection As System.Data.IDbConnection
-        Dim objcCommand As System.Data.IDbCommand
+        Dim objCommand As System.Data.IDbCommand
         objConnection = New System.Data.SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim strSQL As String = "SELECT [Stanze].[NomeStanza] FROM [Stanze]"
-        objcCommand = New System.Data.SqlClient.SqlCommand
-        objcCommand.CommandText = strSQL
-        objcCommand.Connection = objConnection
+        objCommand = New System.Data.SqlClient.SqlCommand
+        objCommand.CommandText = strSQL
+        objCommand.Connection = objConnection
         Dim objDataAdapter As System.Data.IDbDataAdapter
         objDataAdapter = New System.Data.SqlClient.SqlDataAdapter
-        objDataAdapter.SelectCommand = objcCommand
+        objDataAdapter.SelectCommand = objCommand
         Dim objDataSet As System.Data.DataSet
         objDataSet = New System.Data.DataSet
         objDataAdapter.Fill(objDataSet)
