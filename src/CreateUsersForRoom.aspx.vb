@@ -104,16 +104,16 @@ Public Class CreateUsersForRoom
         Dim MioConnection As IDbConnection = New SqlConnection((ConfigurationSettings.AppSettings("strConnessione")))
 
         Dim SelQuery As String = "SELECT [Utenti].[Username] FROM [Utenti] WHERE ([Utenti].[Username] = @Username)"
-        Dim CommandGara As IDbCommand = New SqlCommand
-        CommandGara.CommandText = SelQuery
-        CommandGara.Connection = MioConnection
+        Dim SelCommand As IDbCommand = New SqlCommand
+        SelCommand.CommandText = SelQuery
+        SelCommand.Connection = MioConnection
         Dim SqlParamUserName As IDataParameter = New SqlParameter
         SqlParamUserName.ParameterName = "@Username"
         SqlParamUserName.Value = Trim(TextBoxUsername.Text.ToString)
         SqlParamUserName.DbType = DbType.StringFixedLength
-        CommandGara.Parameters.Add(SqlParamUserName)
+        SelCommand.Parameters.Add(SqlParamUserName)
         MioConnection.Open()
-        Dim Result As IDataReader = CommandGara.ExecuteReader(CommandBehavior.CloseConnection)
+        Dim Result As IDataReader = SelCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Dim RetuUsername
         While Result.Read()
             RetuUsername = Result("Username")
