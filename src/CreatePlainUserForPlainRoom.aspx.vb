@@ -163,15 +163,15 @@ Public Class CreatePlainUserForPlainRoom
         myConnection.Open()
         ' CloseConnection ties the connection to the reader, so closing the reader also closes the
         ' connection.
-        Dim UsernameUtente As IDataReader = _
+        Dim UsernameUtenteReader As IDataReader = _
             SelectCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             Dim UtenteTrovato As Boolean = False
 
-            While UsernameUtente.Read()
+            While UsernameUtenteReader.Read()
                 UtenteTrovato = True
                 Dim UsernameUtenteString As String
-                UsernameUtenteString = UsernameUtente("UsernameUtente")
+                UsernameUtenteString = UsernameUtenteReader("UsernameUtente")
                 'aggiungo la descrizione nel BD
                 If UsernameUtenteString = "" Then
                     UltimateInsert("pippo")
@@ -192,7 +192,7 @@ Public Class CreatePlainUserForPlainRoom
             ' No matching row means the user is not yet in this room. The reader is closed before
             ' the insert opens its own connection.
             If Not UtenteTrovato Then
-                UsernameUtente.Close()
+                UsernameUtenteReader.Close()
                 UltimateInsert("pippo")
             End If
         Catch Exc As Exception
