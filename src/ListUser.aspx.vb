@@ -207,18 +207,18 @@ Public Class ListUser
            objDataAdapter.Fill(objDataSet)
            objConnection.Open()
            objDataReader = objCommand.ExecuteReader(CommandBehavior.SingleResult)
-           Dim Administrator As String
+           Dim Stanze As String
            Dim AdminRoomLabel As String = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
            Dim i As Integer = 0
            Try
                While objDataReader.Read
                    i += 1
-                   Administrator &= objDataReader("Stanza") & ","
+                   Stanze &= objDataReader("Stanza") & ","
                    If i = 0 Then
                        objAdminRoom = "L'Utente non è Amministratore di alcuna Stanza"
 
                    Else
-                       objAdminRoom = AdminRoomLabel & Administrator.Replace(",", "<br/>")
+                       objAdminRoom = AdminRoomLabel & Stanze.Replace(",", "<br/>")
                    End If
 
                End While
@@ -237,7 +237,7 @@ Public Class ListUser
        Function ListUserRoom(ByVal User As String) As String
            Dim objConnection As IDbConnection
            objConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
-           Dim objAdminRoom As String
+           Dim objUserRoom As String
            Dim objDataReader As IDataReader
            Dim objDataSet As DataSet
            Dim objDataAdapter As IDbDataAdapter
@@ -268,22 +268,22 @@ Public Class ListUser
            objDataAdapter.Fill(objDataSet)
            objConnection.Open()
            objDataReader = objCommand.ExecuteReader(CommandBehavior.SingleResult)
-           Dim Administrator As String
-           Dim AdminRoomLabel As String = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
+           Dim Stanze As String
+           Dim UserRoomLabel As String = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
            Dim i As Integer = 0
            Try
                While objDataReader.Read
                    i += 1
-                   Administrator &= objDataReader("Stanza") & ","
+                   Stanze &= objDataReader("Stanza") & ","
                    If i = 0 Then
-                       objAdminRoom = "L'Utente non fa parte di alcuna Stanza"
+                       objUserRoom = "L'Utente non fa parte di alcuna Stanza"
 
                    Else
-                       objAdminRoom = AdminRoomLabel & Administrator.Replace(",", "<br/>")
+                       objUserRoom = UserRoomLabel & Stanze.Replace(",", "<br/>")
                    End If
 
                End While
-               Return objAdminRoom
+               Return objUserRoom
            Catch ex As Exception
                Dim objErr As New HandlingError
                Call objErr.ErrorToHandle(ex)
