@@ -123,7 +123,6 @@ Public Class ListUser
            Dim objConnection As IDbConnection
            objConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
            Dim objDataReader As IDataReader
-           Dim objAdmin As String
            Dim objDataSet As DataSet
            Dim objDataAdapter As IDbDataAdapter
            Dim objCommand As IDbCommand
