@@ -901,7 +901,7 @@ Public Class CreateNews
             ' Controllo che la dimensione sia minore di 120 k
             Const DimensioneMax As Integer = 120480
             If MyFile.PostedFile.ContentLength > DimensioneMax Then
-                Me.Page.RegisterStartupScript("codice", "<script>alert('Il File è di dimensioni troppo elevate. Max " & (120480 / 1024) & "KB ');</script>")
+                Me.Page.RegisterStartupScript("codice", "<script>alert('Il File è di dimensioni troppo elevate. Max " & (DimensioneMax / 1024) & "KB ');</script>")
             Else
                 ' controllo che sia il tipo di dato corretto (la collezione di MIME su IIS deve essere corretta)
                 If Not MyFile.PostedFile.ContentType.StartsWith("image") Then
