@@ -450,9 +450,7 @@ Public Class GestAdminRoom
         .BodyFormat = System.Web.Mail.MailFormat.Html
         .Priority = System.Web.Mail.MailPriority.High
         End With
-        Dim strSMTPServer As String = ConfigurationSettings.AppSettings("SMTPServer")
-        Dim mail As System.Web.Mail.SmtpMail
-        mail.SmtpServer = strSMTPServer
+        System.Web.Mail.SmtpMail.SmtpServer = ConfigurationSettings.AppSettings("SMTPServer")
 
         Try
             System.Web.Mail.SmtpMail.Send(objBody)
