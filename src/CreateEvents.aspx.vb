@@ -154,18 +154,18 @@ Public Class CreateEvents
 
         Dim dtrReader As IDataReader
         Dim SqlCommand As System.Data.IDbCommand
-        Dim SqlConnectionException As System.Data.IDbConnection
+        Dim SqlConnection As System.Data.IDbConnection
         Dim MyCustomLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
 
-        SqlConnectionException = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        SqlConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         Dim SQL As String = "SELECT [Eventi].* FROM [Eventi]"
 
         SqlCommand = New SqlClient.SqlCommand
         SqlCommand.CommandText = SQL
-        SqlCommand.Connection = SqlConnectionException
-        SqlConnectionException.Open()
+        SqlCommand.Connection = SqlConnection
+        SqlConnection.Open()
         ' CloseConnection closes the connection when the reader closes; the Finally also closes it
         ' directly.
         dtrReader = SqlCommand.ExecuteReader(CommandBehavior.CloseConnection)
@@ -180,13 +180,13 @@ Public Class CreateEvents
             End While
 
         Catch ex As Exception
-            Dim MyCustomLibraryException As New HandlingError
+            Dim MyHandlingError As New HandlingError
 
-            MyCustomLibraryException.ErrorToHandle(ex)
+            MyHandlingError.ErrorToHandle(ex)
 
         Finally
             'Sempre chiudere la connessione
-            SqlConnectionException.Close()
+            SqlConnection.Close()
         End Try
 
     End Sub
@@ -198,34 +198,34 @@ Public Class CreateEvents
     ''' </summary>
     Private Sub PopulateDropDownlistStanze()
         ' Dichiara le variabili necessarie per procedere, sin dall'inizio, per poter chiudere la connessione SQL
-        Dim SqlConnectionException As System.Data.IDbConnection
-        Dim SqlDataAdapterException As SqlDataAdapter
-        Dim SqlDataSetException As DataSet
+        Dim SqlConnection As System.Data.IDbConnection
+        Dim SqlDataAdapter As SqlDataAdapter
+        Dim SqlDataSet As DataSet
         Dim SqlCommand As System.Data.IDbCommand
 
         Dim MyItemTemp As New ListItem
 
         'Popoliamo la DropDownListStanze: apriamo una connessione con la tabella Stanze
-        SqlConnectionException = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        SqlConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         Dim SQL As String = "SELECT [Stanze].[NomeStanza] FROM [Stanze]"
         SqlCommand = New SqlClient.SqlCommand
         SqlCommand.CommandText = SQL
-        SqlCommand.Connection = SqlConnectionException
+        SqlCommand.Connection = SqlConnection
 
-        SqlDataAdapterException = New SqlClient.SqlDataAdapter
-        SqlDataAdapterException.SelectCommand = SqlCommand
+        SqlDataAdapter = New SqlClient.SqlDataAdapter
+        SqlDataAdapter.SelectCommand = SqlCommand
 
-        SqlDataSetException = New DataSet
+        SqlDataSet = New DataSet
         ' The connection is passed closed, so Fill opens and closes it by itself.
-        SqlDataAdapterException.Fill(SqlDataSetException)
+        SqlDataAdapter.Fill(SqlDataSet)
         Try
 
-            DropDownListStanze.DataSource = SqlDataSetException.Tables(0)
+            DropDownListStanze.DataSource = SqlDataSet.Tables(0)
             ' DataColumn.ToString returns the column name, so both fields bind NomeStanza; the
             ' decode leaves that name unchanged.
-            DropDownListStanze.DataTextField = Server.HtmlDecode(SqlDataSetException.Tables(0).Columns("NomeStanza").ToString)
-            DropDownListStanze.DataValueField = Server.HtmlDecode(SqlDataSetException.Tables(0).Columns("NomeStanza").ToString)
+            DropDownListStanze.DataTextField = Server.HtmlDecode(SqlDataSet.Tables(0).Columns("NomeStanza").ToString)
+            DropDownListStanze.DataValueField = Server.HtmlDecode(SqlDataSet.Tables(0).Columns("NomeStanza").ToString)
             DropDownListStanze.DataBind()
 
             MyItemTemp.Text = "Seleziona una Stanza"
@@ -236,11 +236,11 @@ Public Class CreateEvents
             DropDownListStanze.Items.Add(MyItemTemp)
 
         Catch ex As Exception
-            Dim MyCustomLibraryException As New HandlingError
+            Dim MyHandlingError As New HandlingError
 
-            MyCustomLibraryException.ErrorToHandle(ex)
+            MyHandlingError.ErrorToHandle(ex)
         Finally
-            SqlConnectionException.Close()
+            SqlConnection.Close()
         End Try
     End Sub
 #End Region
@@ -288,17 +288,17 @@ Public Class CreateEvents
 
 
             Dim SqlCommand As System.Data.IDbCommand
-            Dim SqlConnectionException As System.Data.IDbConnection
+            Dim SqlConnection As System.Data.IDbConnection
 
             Dim MyCustomLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
-            SqlConnectionException = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+            SqlConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
             Dim SQL As String = "INSERT INTO [Eventi] ([TitoloEvento], [DescrizioneEvento], [EventoPubblico], [RuoloLorleNo], [Stanza], [DataEvento], [OraInizioEvento], [OraFineEvento]) VALUES (@TitoloEvento, @DescrizioneEvento, @EventoPubblico, @RuoloLorleNo, @Stanza, @DataEvento, @OraInizioEvento, @OraFineEvento)"
 
             SqlCommand = New SqlClient.SqlCommand
             SqlCommand.CommandText = SQL
-            SqlCommand.Connection = SqlConnectionException
+            SqlCommand.Connection = SqlConnection
 
             TitoloEventoParameter = New SqlClient.SqlParameter
             TitoloEventoParameter.ParameterName = "@TitoloEvento"
@@ -359,7 +359,7 @@ Public Class CreateEvents
 
             ' Opened only after every parameter is set, and closed in the Finally whether or not
             ' the insert succeeds.
-            SqlConnectionException.Open()
+            SqlConnection.Open()
 
             'Dopo di che possiamo eseguire l'operazione di INSERT
             Try
@@ -371,12 +371,12 @@ Public Class CreateEvents
 
             Catch ex As Exception
 
-                Dim MyCustomLibraryException As New HandlingError
+                Dim MyHandlingError As New HandlingError
 
-                MyCustomLibraryException.ErrorToHandle(ex)
+                MyHandlingError.ErrorToHandle(ex)
             Finally
                 'Sempre chiudere la connessione
-                SqlConnectionException.Close()
+                SqlConnection.Close()
             End Try
         End If
     End Sub
