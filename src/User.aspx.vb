@@ -76,7 +76,7 @@ Public Class User
 #End Region
 
     Dim Obj1 As LorleNoClassLibrary
-    Dim RandomPassword As String = "Q" & LorleNoClassLibrary.RandPw().ToString()
+    Dim RandomPassword As String = "Q" & LorleNoClassLibrary.RandPw()
 
     Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Init
         'CODEGEN: il codice della pagina utente è richiesto da Progettazione Web Form.
@@ -179,7 +179,7 @@ Private Sub ButtonInserimentoDefinitivo_Click(ByVal sender As System.Object, ByV
         cmd.Connection = cn
         UsernameInstance = New SqlParameter
         UsernameInstance.ParameterName = "@Username"
-        UsernameInstance.Value = CStr(Trim(TextBoxUsername.Text.ToString))
+        UsernameInstance.Value = Trim(TextBoxUsername.Text)
         UsernameInstance.DbType = DbType.StringFixedLength
         cmd.Parameters.Add(UsernameInstance)
         cn.Open()
@@ -201,7 +201,7 @@ End Sub
 
 Sub CheckNoDuplicateAdmin(ByVal Username As String)
         Dim Admin As String
-        If (DropDownListRuoloStanza.SelectedValue.ToString() = "AdministratorRoom") Then
+        If (DropDownListRuoloStanza.SelectedValue = "AdministratorRoom") Then
             Dim cn As IDbConnection
             cn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
             Dim cmd As IDbCommand
@@ -214,7 +214,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
             cmd.Connection = cn
             StanzaInstance = New SqlParameter
             StanzaInstance.ParameterName = "@Stanza"
-            StanzaInstance.Value = DropDownListStanze.SelectedItem.Text.ToString()
+            StanzaInstance.Value = DropDownListStanze.SelectedItem.Text
             StanzaInstance.DbType = DbType.String
             cmd.Parameters.Add(StanzaInstance)
             Try
@@ -247,7 +247,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         Dim cn As IDbConnection
 
         'Rende obbligatoria la scelta delle aree di competenza agli Amministratori della stanza
-        If (DropDownListRuoloStanza.SelectedValue.ToString() = "AdministratorRoom") Then
+        If (DropDownListRuoloStanza.SelectedValue = "AdministratorRoom") Then
             CheckBoxListPermessiUtente.Items.Item(0).Selected = True
             CheckBoxListPermessiUtente.Items.Item(1).Selected = True
             CheckBoxListPermessiUtente.Items.Item(2).Selected = True
@@ -281,7 +281,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         'Instanziazioni valori da inserire normali e protetti e connessione
         UsernameInstance = New SqlParameter
         UsernameInstance.ParameterName = "@Username"
-        UsernameInstance.Value = CStr(Trim(TextBoxUsername.Text.ToLower.ToString))
+        UsernameInstance.Value = Trim(TextBoxUsername.Text.ToLower)
         UsernameInstance.DbType = DbType.String
         cmd.Parameters.Add(UsernameInstance)
 
@@ -293,49 +293,49 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
 
         NomeInstance = New SqlParameter
         NomeInstance.ParameterName = "@Nome"
-        NomeInstance.Value = objLorleNoClassLibrary.UpperCaseFirst(Trim(TextBoxNome.Text.ToString))
+        NomeInstance.Value = objLorleNoClassLibrary.UpperCaseFirst(Trim(TextBoxNome.Text))
         NomeInstance.DbType = DbType.StringFixedLength
         cmd.Parameters.Add(NomeInstance)
 
         CognomeInstance = New SqlParameter
         CognomeInstance.ParameterName = "@Cognome"
-        CognomeInstance.Value = objLorleNoClassLibrary.UpperCaseFirst(Trim(TextBoxCognome.Text.ToString))
+        CognomeInstance.Value = objLorleNoClassLibrary.UpperCaseFirst(Trim(TextBoxCognome.Text))
         CognomeInstance.DbType = DbType.StringFixedLength
         cmd.Parameters.Add(CognomeInstance)
 
         TelefonoInstance = New SqlParameter
         TelefonoInstance.ParameterName = "@Telefono"
-        TelefonoInstance.Value = CStr(Trim(TextBoxTelefono.Text.ToString))
+        TelefonoInstance.Value = Trim(TextBoxTelefono.Text)
         TelefonoInstance.DbType = DbType.StringFixedLength
         cmd.Parameters.Add(TelefonoInstance)
 
         CellulareInstance = New SqlParameter
         CellulareInstance.ParameterName = "@Cellulare"
-        CellulareInstance.Value = CStr(Trim(TextBoxCellulare.Text.ToString))
+        CellulareInstance.Value = Trim(TextBoxCellulare.Text)
         CellulareInstance.DbType = DbType.StringFixedLength
         cmd.Parameters.Add(CellulareInstance)
 
         AziendaInstance = New SqlParameter
         AziendaInstance.ParameterName = "@Azienda"
-        AziendaInstance.Value = CStr(Trim(Server.HtmlEncode(TextBoxAzienda.Text.ToString)))
+        AziendaInstance.Value = Trim(Server.HtmlEncode(TextBoxAzienda.Text))
         AziendaInstance.DbType = DbType.String
         cmd.Parameters.Add(AziendaInstance)
 
         RuoloAziendaInstance = New SqlParameter
         RuoloAziendaInstance.ParameterName = "@RuoloAzienda"
-        RuoloAziendaInstance.Value = CStr(Trim(Server.HtmlEncode(TextBoxRuoloAzienda.Text.ToString)))
+        RuoloAziendaInstance.Value = Trim(Server.HtmlEncode(TextBoxRuoloAzienda.Text))
         RuoloAziendaInstance.DbType = DbType.String
         cmd.Parameters.Add(RuoloAziendaInstance)
 
         NoteInstance = New SqlParameter
         NoteInstance.ParameterName = "@Note"
-        NoteInstance.Value = CStr(Trim(Server.HtmlEncode(TextBoxNote.Text.ToString)))
+        NoteInstance.Value = Trim(Server.HtmlEncode(TextBoxNote.Text))
         NoteInstance.DbType = DbType.String
         cmd.Parameters.Add(NoteInstance)
 
         UltimoInserimentoPasswordInstance = New SqlParameter
         UltimoInserimentoPasswordInstance.ParameterName = "@UltimoInserimentoPassword"
-        UltimoInserimentoPasswordInstance.Value = CStr(Date.Today.ToShortDateString)
+        UltimoInserimentoPasswordInstance.Value = Date.Today.ToShortDateString
         UltimoInserimentoPasswordInstance.DbType = DbType.DateTime
         cmd.Parameters.Add(UltimoInserimentoPasswordInstance)
 
@@ -384,19 +384,19 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         'Instanziazioni valori da inserire nel database 
         UsernameUtente = New SqlParameter
         UsernameUtente.ParameterName = "@UsernameUtente"
-        UsernameUtente.Value = CStr(Trim(TextBoxUsername.Text.ToLower.ToString))
+        UsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower)
         UsernameUtente.DbType = DbType.String
         cmd.Parameters.Add(UsernameUtente)
 
         Stanza = New SqlParameter
         Stanza.ParameterName = "@Stanza"
-        Stanza.Value = DropDownListStanze.SelectedItem.Text.ToString()
+        Stanza.Value = DropDownListStanze.SelectedItem.Text
         Stanza.DbType = DbType.String
         cmd.Parameters.Add(Stanza)
 
         RuoloApplicazione = New SqlParameter
         RuoloApplicazione.ParameterName = "@RuoloLorleNo"
-        RuoloApplicazione.Value = DropDownListRuoloStanza.SelectedValue.ToString()
+        RuoloApplicazione.Value = DropDownListRuoloStanza.SelectedValue
         RuoloApplicazione.DbType = DbType.String
         cmd.Parameters.Add(RuoloApplicazione)
 
@@ -454,13 +454,13 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         'Instanziazioni valori da inserire nel database 
         UsernameInstance = New SqlParameter
         UsernameInstance.ParameterName = "@Username"
-        UsernameInstance.Value = CStr(Trim(TextBoxUsername.Text.ToLower.ToString))
+        UsernameInstance.Value = Trim(TextBoxUsername.Text.ToLower)
         UsernameInstance.DbType = DbType.String
         cmd.Parameters.Add(UsernameInstance)
 
         MailingListStanzaInstance = New SqlParameter
         MailingListStanzaInstance.ParameterName = "@MailingListStanza"
-        MailingListStanzaInstance.Value = CStr(DropDownListStanze.SelectedItem.ToString)
+        MailingListStanzaInstance.Value = DropDownListStanze.SelectedItem.ToString
         MailingListStanzaInstance.DbType = DbType.String
         cmd.Parameters.Add(MailingListStanzaInstance)
 
@@ -474,7 +474,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         cn.Open()
         Try
             cmd.ExecuteNonQuery()
-            SendMailUser(CStr(Trim(TextBoxUsername.Text.ToLower.ToString)))
+            SendMailUser(Trim(TextBoxUsername.Text.ToLower))
         Catch ex As Exception
             'Instanziazione oggetto handleerror per mandare l'errore a pagina specialistica e inviarlo tramite mail all'amministratore del sito
             Dim HandleError As New HandlingError
@@ -490,13 +490,13 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
         Dim MessageUsername As System.Web.Mail.MailMessage
         Dim MailAddUsername As MailMessage
         'Creazione testo mail
-        ReadHeader = ReadHeader & "Benvenuto " & CStr(Trim(TextBoxNome.Text.ToString)) & ",<br/> La tua Username è: " & CStr(Trim(TextBoxUsername.Text.ToLower.ToString)) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
+        ReadHeader = ReadHeader & "Benvenuto " & Trim(TextBoxNome.Text) & ",<br/> La tua Username è: " & Trim(TextBoxUsername.Text.ToLower) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
         ReadHeader = ReadHeader & " seguendo questo <a href='" + ConfigurationSettings.AppSettings("strPathHome") & "ModifyPassword.aspx' >link</a><br/>"
         ReadHeader = ReadHeader & "<br/><br/>" & ConfigurationSettings.AppSettings("TestoFooter")
         MessageUsername = New System.Web.Mail.MailMessage
         'Creazione mail
         MailAddUsername = MessageUsername
-        MailAddUsername.To = CStr(username)
+        MailAddUsername.To = username
         MailAddUsername.From = "LorleNo@localhost"
         MailAddUsername.Subject = "Benvenuto in LorleNo"
         MailAddUsername.Body = ReadHeader
@@ -514,7 +514,7 @@ Sub CheckNoDuplicateAdmin(ByVal Username As String)
     End Sub
 
     Private Sub DropDownListRuoloStanza_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DropDownListRuoloStanza.SelectedIndexChanged
-        If (DropDownListRuoloStanza.SelectedValue.ToString() = "User") Then
+        If (DropDownListRuoloStanza.SelectedValue = "User") Then
             CheckBoxListPermessiUtente.Enabled = True
             CheckBoxListPermessiUtente.ClearSelection()
         Else
