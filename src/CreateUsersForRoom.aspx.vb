@@ -7,7 +7,7 @@ Imports LorleNo.LorleNoNamespace.LorleNoClassLibrary
 Public Class CreateUsersForRoom
     Inherits System.Web.UI.Page
     Dim Obj1 As LorleNoClassLibrary
-    Dim RandomPassword as String = "Q"+ RandPw().ToString
+    Dim RandomPassword as String = "Q"+ RandPw()
 
 #Region " Codice generato da Progettazione Web Form "
 
@@ -109,7 +109,7 @@ Public Class CreateUsersForRoom
         SelCommand.Connection = MioConnection
         Dim SqlParamUserName As IDataParameter = New SqlParameter
         SqlParamUserName.ParameterName = "@Username"
-        SqlParamUserName.Value = Trim(TextBoxUsername.Text.ToString)
+        SqlParamUserName.Value = Trim(TextBoxUsername.Text)
         SqlParamUserName.DbType = DbType.StringFixedLength
         SelCommand.Parameters.Add(SqlParamUserName)
         MioConnection.Open()
@@ -139,7 +139,7 @@ Dim Obj1 As New LorleNoClassLibrary
     MioSqlCommand.Connection = MioConnection
     SqlParamUserName = New SqlParameter
     SqlParamUserName.ParameterName = "@Username"
-    SqlParamUserName.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
+    SqlParamUserName.Value = Trim(TextBoxUsername.Text.ToLower)
     SqlParamUserName.DbType = DbType.String
     MioSqlCommand.Parameters.Add(SqlParamUserName)
     SqlParamPassword = New SqlParameter
@@ -149,37 +149,37 @@ Dim Obj1 As New LorleNoClassLibrary
     MioSqlCommand.Parameters.Add(SqlParamPassword)
     SqlParamNome = New SqlParameter
     SqlParamNome.ParameterName = "@Nome"
-    SqlParamNome.Value = Obj1.UpperCaseFirst(TextBoxNome.Text.ToString)
+    SqlParamNome.Value = Obj1.UpperCaseFirst(TextBoxNome.Text)
     SqlParamNome.DbType = DbType.StringFixedLength
     MioSqlCommand.Parameters.Add(SqlParamNome)
     SqlParamCognome = New SqlParameter
     SqlParamCognome.ParameterName = "@Cognome"
-    SqlParamCognome.Value = Obj1.UpperCaseFirst(TextBoxCognome.Text.ToString)
+    SqlParamCognome.Value = Obj1.UpperCaseFirst(TextBoxCognome.Text)
     SqlParamCognome.DbType = DbType.StringFixedLength
     MioSqlCommand.Parameters.Add(SqlParamCognome)
     SqlParamTelefono = New SqlParameter
         SqlParamTelefono.ParameterName = "@Telefono"
-        SqlParamTelefono.Value = TextBoxTelefono.Text.ToString
+        SqlParamTelefono.Value = TextBoxTelefono.Text
         SqlParamTelefono.DbType = DbType.StringFixedLength
         MioSqlCommand.Parameters.Add(SqlParamTelefono)
     SqlParamCellulare = New SqlParameter
         SqlParamCellulare.ParameterName = "@Cellulare"
-        SqlParamCellulare.Value = TextBoxCellulare.Text.ToString
+        SqlParamCellulare.Value = TextBoxCellulare.Text
         SqlParamCellulare.DbType = DbType.StringFixedLength
         MioSqlCommand.Parameters.Add(SqlParamCellulare)
         SqlParamAzienda = New SqlParameter
         SqlParamAzienda.ParameterName = "@Azienda"
-        SqlParamAzienda.Value = TextBoxAzienda.Text.ToString
+        SqlParamAzienda.Value = TextBoxAzienda.Text
         SqlParamAzienda.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamAzienda)
         SqlParamRuoloAzienda = New SqlParameter
         SqlParamRuoloAzienda.ParameterName = "@RuoloAzienda"
-        SqlParamRuoloAzienda.Value = TextBoxRuoloAzienda.Text.ToString
+        SqlParamRuoloAzienda.Value = TextBoxRuoloAzienda.Text
         SqlParamRuoloAzienda.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamRuoloAzienda)
         SqlParamNote = New SqlParameter
         SqlParamNote.ParameterName = "@Note"
-        SqlParamNote.Value = TextBoxNote.Text.ToString
+        SqlParamNote.Value = TextBoxNote.Text
         SqlParamNote.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamNote)
         SqlParamUltimoInserimentoPassword = New SqlParameter
@@ -208,7 +208,7 @@ Dim Obj1 As New LorleNoClassLibrary
         MioSqlCommand.Connection = MioConnection
         SqlParamUsernameUtente = New SqlParameter
         SqlParamUsernameUtente.ParameterName = "@UsernameUtente"
-        SqlParamUsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
+        SqlParamUsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower)
         SqlParamUsernameUtente.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamUsernameUtente)
         SqlParamStanza = New SqlParameter
@@ -255,7 +255,7 @@ Dim Obj1 As New LorleNoClassLibrary
         MioSqlCommand.Parameters.Add(SqlParamMessaggioBenvenutoStanza)
         SqlParamUsernameResponsabileStanza = New SqlParameter
         SqlParamUsernameResponsabileStanza.ParameterName = "@UsernameResponsabileStanza"
-        SqlParamUsernameResponsabileStanza.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
+        SqlParamUsernameResponsabileStanza.Value = Trim(TextBoxUsername.Text.ToLower)
         SqlParamUsernameResponsabileStanza.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamUsernameResponsabileStanza)
         MioConnection.Open()
@@ -277,7 +277,7 @@ Dim Obj1 As New LorleNoClassLibrary
         MioSqlCommand.Connection = MioConnection
         SqlParamUsernameUtente = New SqlParameter
         SqlParamUsernameUtente.ParameterName = "@Username"
-        SqlParamUsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
+        SqlParamUsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower)
         SqlParamUsernameUtente.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamUsernameUtente)
         SqlParamMailingListStanza = New SqlParameter
@@ -305,13 +305,13 @@ Dim Obj1 As New LorleNoClassLibrary
     Public Sub SendMailUser()
         Dim Corpo As String = ConfigurationSettings.AppSettings("TestoHeader")
         Dim strUrl As String
-        Corpo = Corpo & "Benvenuto " & TextBoxNome.Text.ToString & ",<br/> La tua Username è: " & Trim(TextBoxUsername.Text.ToLower.ToString) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
+        Corpo = Corpo & "Benvenuto " & TextBoxNome.Text & ",<br/> La tua Username è: " & Trim(TextBoxUsername.Text.ToLower) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
         Corpo = Corpo & " seguendo questo <a href='" & ConfigurationSettings.AppSettings("strPathHome") & "ModifyPassword.aspx' >link</a><br/>"
         Corpo = Corpo & "<br/><br/>" & ConfigurationSettings.AppSettings("TestoFooter")
 
         Dim MyMail As New MailMessage
         With MyMail
-            .To = Trim(TextBoxUsername.Text.ToLower.ToString)
+            .To = Trim(TextBoxUsername.Text.ToLower)
             .From = "LorleNo@localhost"
             .Subject = "Benvenuto in LorleNo"
             .Body = Corpo
