@@ -91,7 +91,7 @@ Public Class AddAdmin
 
         Dim parameterUsernameUtente As IDataParameter = New SqlParameter
         parameterUsernameUtente.ParameterName = "@UsernameUtente"
-        parameterUsernameUtente.Value = radiobuttonlistUtenti.SelectedValue.ToString
+        parameterUsernameUtente.Value = radiobuttonlistUtenti.SelectedValue
         parameterUsernameUtente.DbType = DbType.String
         myCommand.Parameters.Add(parameterUsernameUtente)
 
@@ -109,9 +109,9 @@ Public Class AddAdmin
 
         Try
             If myData.Tables(0).Rows.Count = 1 Then
-                UpdateUser(radiobuttonlistUtenti.SelectedValue.ToString)
+                UpdateUser(radiobuttonlistUtenti.SelectedValue)
             ElseIf myData.Tables(0).Rows.Count = 0 Then
-                InsertUser(radiobuttonlistUtenti.SelectedValue.ToString)
+                InsertUser(radiobuttonlistUtenti.SelectedValue)
             End If
         Catch ex As Exception
             Dim objHandler As New HandlingError()
@@ -136,7 +136,7 @@ Public Class AddAdmin
 
         Dim parameterUsernameUtente As IDataParameter = New SqlParameter
         parameterUsernameUtente.ParameterName = "@UsernameUtente"
-        parameterUsernameUtente.Value = radiobuttonlistUtenti.SelectedValue.ToString
+        parameterUsernameUtente.Value = radiobuttonlistUtenti.SelectedValue
         parameterUsernameUtente.DbType = DbType.String
         myCommand.Parameters.Add(parameterUsernameUtente)
 
@@ -151,7 +151,7 @@ Public Class AddAdmin
         ' Execute the update.
         Try
             myCommand.ExecuteNonQuery()
-            AdvertUser(radiobuttonlistUtenti.SelectedValue.ToString)
+            AdvertUser(radiobuttonlistUtenti.SelectedValue)
         Catch ex As Exception
             Dim objHandler As New HandlingError()
             objHandler.ErrorToHandle(ex)
@@ -215,7 +215,7 @@ Public Class AddAdmin
         ' Execute the insert.
         Try
             myCommand.ExecuteNonQuery()
-            AdvertUser(radiobuttonlistUtenti.SelectedValue.ToString)
+            AdvertUser(radiobuttonlistUtenti.SelectedValue)
         Finally
             MyConnection.Close()
         End Try
