@@ -257,7 +257,7 @@ Public Class CreateEvents
 
         ' Hours and minutes are compared together. Example: start 10 30 and end 10 15 gives
         ' 1030.CompareTo(1015) = 1, so the message is shown and nothing is inserted.
-        If CType(DropDownListOraEvento.SelectedItem.Text.ToString & DropdownlistMinutiEvento.SelectedItem.Text.ToString, Int32).CompareTo(CType(DropDownListOraFineEvento.SelectedItem.Text.ToString & DropDownListMinutiFineEvento.SelectedItem.Text.ToString, Int32)) > 0 Then
+        If CType(DropDownListOraEvento.SelectedItem.Text & DropdownlistMinutiEvento.SelectedItem.Text, Int32).CompareTo(CType(DropDownListOraFineEvento.SelectedItem.Text & DropDownListMinutiFineEvento.SelectedItem.Text, Int32)) > 0 Then
 
             Dim danger As New Label
 
@@ -304,14 +304,14 @@ Public Class CreateEvents
             TitoloEventoParameter.ParameterName = "@TitoloEvento"
             ' The title is HTML-encoded and then trimmed, so characters such as < and & are saved
             ' as entities.
-            TitoloEventoParameter.Value = Trim(Server.HtmlEncode(TextBoxEvento.Text.ToString))
+            TitoloEventoParameter.Value = Trim(Server.HtmlEncode(TextBoxEvento.Text))
             ' StringFixedLength maps to a fixed-length nchar parameter.
             TitoloEventoParameter.DbType = DbType.StringFixedLength
             SqlCommand.Parameters.Add(TitoloEventoParameter)
 
             DescrizioneEventoParameter = New SqlClient.SqlParameter
             DescrizioneEventoParameter.ParameterName = "@DescrizioneEvento"
-            DescrizioneEventoParameter.Value = Trim(Server.HtmlEncode(TextBoxDescrizioneEvento.Text.ToString))
+            DescrizioneEventoParameter.Value = Trim(Server.HtmlEncode(TextBoxDescrizioneEvento.Text))
             DescrizioneEventoParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(DescrizioneEventoParameter)
 
@@ -332,7 +332,7 @@ Public Class CreateEvents
 
             StanzaParameter = New SqlClient.SqlParameter
             StanzaParameter.ParameterName = "@Stanza"
-            StanzaParameter.Value = DropDownListStanze.SelectedItem.Text.ToString
+            StanzaParameter.Value = DropDownListStanze.SelectedItem.Text
             StanzaParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(StanzaParameter)
 
@@ -347,13 +347,13 @@ Public Class CreateEvents
             OraInizioEventoParameter = New SqlClient.SqlParameter
             OraInizioEventoParameter.ParameterName = "@OraInizioEvento"
             ' Hour and minutes are joined with a space, e.g. "09" and "30" give "09 30".
-            OraInizioEventoParameter.Value = DropDownListOraEvento.SelectedItem.Text.ToString & " " & DropdownlistMinutiEvento.SelectedItem.Text.ToString
+            OraInizioEventoParameter.Value = DropDownListOraEvento.SelectedItem.Text & " " & DropdownlistMinutiEvento.SelectedItem.Text
             OraInizioEventoParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(OraInizioEventoParameter)
 
             OraFineEventoParameter = New SqlClient.SqlParameter
             OraFineEventoParameter.ParameterName = "@OraFineEvento"
-            OraFineEventoParameter.Value = DropDownListOraFineEvento.SelectedItem.Text.ToString & " " & DropDownListMinutiFineEvento.SelectedItem.Text.ToString
+            OraFineEventoParameter.Value = DropDownListOraFineEvento.SelectedItem.Text & " " & DropDownListMinutiFineEvento.SelectedItem.Text
             OraFineEventoParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(OraFineEventoParameter)
 
