@@ -63,7 +63,7 @@ Public Class _defaultAdministratorApplication
 
             MagicAjax.AjaxCallHelper.SetAjaxCallTimerInterval(60000)
 
-            ShowWelcomeMessage(Me.User.Identity.Name.ToString)
+            ShowWelcomeMessage(Me.User.Identity.Name)
 
             '--------------
             ' Carica News
@@ -103,7 +103,7 @@ Public Class _defaultAdministratorApplication
         Dim MyIdataReader As IDataReader = SqlCommand1.ExecuteReader(CommandBehavior.CloseConnection)
         Dim messaggiobenvenuto As String
 
-        messaggiobenvenuto = "Benvenuto " & User.ToString & "<br/>"
+        messaggiobenvenuto = "Benvenuto " & User & "<br/>"
 
 
         Try
