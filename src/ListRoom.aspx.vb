@@ -283,7 +283,7 @@ Public Class ListRoom
         pagedData.PageSize = 5
 
         Try
-            pagedData.CurrentPageIndex = CInt(Int32.Parse(Request.QueryString("Page")).ToString)
+            pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page"))
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
         End Try

@@ -423,7 +423,7 @@ Public Class ListUser
            pagedData.AllowPaging = True
            pagedData.PageSize = 5
            Try
-               pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page")).ToString
+               pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page"))
            Catch ex As Exception
                pagedData.CurrentPageIndex = 0
            End Try

@@ -192,7 +192,7 @@ Public Class _defaultAdministratorApplication
         Try
             ' The page index is zero-based. With 3 news per page, ?Page=2 shows the 7th to 9th
             ' news. A missing or non-numeric value throws and falls back to the first page.
-            pagedData.CurrentPageIndex = Integer.Parse(Request.QueryString("Page")).ToString
+            pagedData.CurrentPageIndex = Integer.Parse(Request.QueryString("Page"))
 
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
