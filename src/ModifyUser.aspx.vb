@@ -107,7 +107,7 @@ Public Class ModifyUser
         ' The chosen name is kept in view state as the original username. Every update in the save
         ' and rename chain uses it as the old value to match, so it must not change until the
         ' chain has finished.
-        ViewState("UserToCheck") = DropDownListUtente.SelectedItem.Text.ToString
+        ViewState("UserToCheck") = DropDownListUtente.SelectedItem.Text
         Dim ConnessioneDb As IDbConnection = New SqlClient.SqlConnection(AppSettings("strConnessione"))
         Dim QuerystringUsername As String = "SELECT [Utenti].[Username], [Utenti].[Nome], [Utenti].[Cognome], [Utenti].[Telefono], [Utenti].[Cellulare], [Utenti].[Azienda], [Utenti].[RuoloAzienda], [Utenti].[Note] FROM [Utenti] WHERE ([Utenti].[Username] = @Username)"
         Dim CommandUsername As IDbCommand = New SqlClient.SqlCommand
@@ -115,7 +115,7 @@ Public Class ModifyUser
         CommandUsername.Connection = ConnessioneDb
         Dim ParameterUsername As IDataParameter = New SqlClient.SqlParameter
         ParameterUsername.ParameterName = "@Username"
-        ParameterUsername.Value = DropDownListUtente.SelectedItem.Text.ToString
+        ParameterUsername.Value = DropDownListUtente.SelectedItem.Text
         ParameterUsername.DbType = DbType.String
         CommandUsername.Parameters.Add(ParameterUsername)
         Dim DataAdapterUsername As IDbDataAdapter = New SqlClient.SqlDataAdapter
@@ -141,7 +141,7 @@ Public Class ModifyUser
             TextBoxCognome.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Cognome"))
             ' The username comes from the list item, not from the row, so it matches exactly the
             ' key kept in view state.
-            TextBoxUsername.Text = DropDownListUtente.SelectedItem.Text.ToString
+            TextBoxUsername.Text = DropDownListUtente.SelectedItem.Text
             TextBoxTelefono.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Telefono"))
             TextBoxCellulare.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Cellulare"))
             TextBoxAzienda.Text = Server.HtmlDecode(DataSetUsername.Tables(0).Rows(0).Item("Azienda"))
@@ -171,42 +171,42 @@ Public Class ModifyUser
         parameterUpdateutenti.ParameterName = "@Username"
         ' Stored values are HTML-encoded, so "A&B" is saved as "A&amp;B"; the username is not: it is
         ' the key of the related tables and of the login, kept trimmed as typed, as at its creation.
-        parameterUpdateutenti.Value = Trim(TextBoxUsername.Text.ToString)
+        parameterUpdateutenti.Value = Trim(TextBoxUsername.Text)
         parameterUpdateutenti.DbType = DbType.String
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutenti)
         Dim parameterUpdateutentiNome As IDataParameter = New SqlClient.SqlParameter
         parameterUpdateutentiNome.ParameterName = "@Nome"
-        parameterUpdateutentiNome.Value = Server.HtmlEncode(Trim(TextBoxNome.Text.ToString))
+        parameterUpdateutentiNome.Value = Server.HtmlEncode(Trim(TextBoxNome.Text))
         parameterUpdateutentiNome.DbType = DbType.String
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutentinome)
         Dim parameterUpdateutentiCognome As IDataParameter = New SqlClient.SqlParameter
         parameterUpdateutentiCognome.ParameterName = "@Cognome"
-        parameterUpdateutentiCognome.Value = Server.HtmlEncode(Trim(TextBoxCognome.Text.ToString))
+        parameterUpdateutentiCognome.Value = Server.HtmlEncode(Trim(TextBoxCognome.Text))
         parameterUpdateutentiCognome.DbType = DbType.String
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutenticognome)
         Dim parameterUpdateutentiTelefono As IDataParameter = New SqlClient.SqlParameter
         parameterUpdateutentiTelefono.ParameterName = "@Telefono"
-        parameterUpdateutentiTelefono.Value = Server.HtmlEncode(Trim(TextBoxTelefono.Text.ToString))
+        parameterUpdateutentiTelefono.Value = Server.HtmlEncode(Trim(TextBoxTelefono.Text))
         parameterUpdateutentiTelefono.DbType = DbType.StringFixedLength
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutentitelefono)
         Dim parameterUpdateutentiCellulare As IDataParameter = New SqlClient.SqlParameter
         parameterUpdateutentiCellulare.ParameterName = "@Cellulare"
-        parameterUpdateutentiCellulare.Value = Server.HtmlEncode(Trim(TextBoxCellulare.Text.ToString))
+        parameterUpdateutentiCellulare.Value = Server.HtmlEncode(Trim(TextBoxCellulare.Text))
         parameterUpdateutentiCellulare.DbType = DbType.StringFixedLength
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutenticellulare)
         Dim parameterUpdateutentiAzienda As IDataParameter = New SqlClient.SqlParameter
         parameterUpdateutentiAzienda.ParameterName = "@Azienda"
-        parameterUpdateutentiAzienda.Value = Server.HtmlEncode(Trim(TextBoxAzienda.Text.ToString))
+        parameterUpdateutentiAzienda.Value = Server.HtmlEncode(Trim(TextBoxAzienda.Text))
         parameterUpdateutentiAzienda.DbType = DbType.String
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutentiazienda)
         Dim parameterUpdateutentiRuoloAzienda As IDataParameter = New SqlClient.SqlParameter
         parameterUpdateutentiRuoloAzienda.ParameterName = "@RuoloAzienda"
-        parameterUpdateutentiRuoloAzienda.Value = Server.HtmlEncode(Trim(TextBoxRuoloAzienda.Text.ToString))
+        parameterUpdateutentiRuoloAzienda.Value = Server.HtmlEncode(Trim(TextBoxRuoloAzienda.Text))
         parameterUpdateutentiRuoloAzienda.DbType = DbType.String
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutentiruoloazienda)
         Dim parameterUpdateutentinote As IDataParameter = New SqlClient.SqlParameter
         parameterUpdateutentinote.ParameterName = "@Note"
-        parameterUpdateutentinote.Value = Server.HtmlEncode(Trim(TextBoxNote.Text.ToString))
+        parameterUpdateutentinote.Value = Server.HtmlEncode(Trim(TextBoxNote.Text))
         parameterUpdateutentinote.DbType = DbType.String
         CommandUpdateUtenti.Parameters.Add(parameterUpdateutentinote)
         Dim parameterUpdateutentiUserToCheck As IDataParameter = New SqlClient.SqlParameter
@@ -221,8 +221,8 @@ Public Class ModifyUser
             CommandUpdateUtenti.ExecuteNonQuery()
             ' A trimmed name that differs from the loaded one starts the rename chain. The chain
             ' receives the same trimmed name as the Utenti row.
-            If Trim(TextBoxUsername.Text.ToString) <> ViewState("UserToCheck") Then
-                UpdateStanze(Trim(TextBoxUsername.Text.ToString))
+            If Trim(TextBoxUsername.Text) <> ViewState("UserToCheck") Then
+                UpdateStanze(Trim(TextBoxUsername.Text))
             Else
                 ' When the name is unchanged the success alert and top-frame reload are registered
                 ' here. After a rename they are registered only at the end of the chain, in
