@@ -117,11 +117,11 @@ Public Class GestUserRoom
     Private Sub LinkButton1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles LinkButton1.Click
 
         ' The placeholder text means no user is selected, so nothing is deleted.
-        If DropDownListUtente.SelectedItem.Text.ToString = "Seleziona un Utente" Then
+        If DropDownListUtente.SelectedItem.Text = "Seleziona un Utente" Then
             Exit Sub
         End If
 
-        If DropDownListUtente.SelectedItem.Text.ToString <> "Seleziona un Utente" Then
+        If DropDownListUtente.SelectedItem.Text <> "Seleziona un Utente" Then
 
             'Query per eliminare all'Utente selezionato la qualità di Utente della Stanza corrente
             Dim DeleteUser As String = "DELETE FROM [UtentiStanze] WHERE (([UtentiStanze].[UsernameUtente] = @UsernameUtente) AND ([UtentiStanze].[Stanza] = @Stanza) AND ([UtentiStanze].[RuoloLorleNo] = 'User'))"
@@ -138,7 +138,7 @@ Public Class GestUserRoom
             'UsernameUtente
             paramUsernameUtente = New SqlParameter
             paramUsernameUtente.ParameterName = "@UsernameUtente"
-            paramUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString
+            paramUsernameUtente.Value = DropDownListUtente.SelectedValue
             paramUsernameUtente.DbType = DbType.String
             DeleteCMD.Parameters.Add(paramUsernameUtente)
 
@@ -158,7 +158,7 @@ Public Class GestUserRoom
                 DeleteCMD.ExecuteNonQuery()
                 ' The username is used as the recipient address, so usernames must be e-mail
                 ' addresses.
-                AdvertUser(DropDownListUtente.SelectedValue.ToString)
+                AdvertUser(DropDownListUtente.SelectedValue)
             Finally
                 DeleteConnection.Close()
             End Try
@@ -225,7 +225,7 @@ Public Class GestUserRoom
         'UsernameUtente
         paramUsernameUtente = New SqlParameter
         paramUsernameUtente.ParameterName = "@UsernameUtente"
-        paramUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString
+        paramUsernameUtente.Value = DropDownListUtente.SelectedValue
         paramUsernameUtente.DbType = DbType.String
         cmdel.Parameters.Add(paramUsernameUtente)
 
@@ -293,7 +293,7 @@ Public Class GestUserRoom
         'UsernameUtente
         paramUsernameUtente = New SqlParameter
         paramUsernameUtente.ParameterName = "@UsernameUtente"
-        paramUsernameUtente.Value = DropDownListUtente.SelectedValue.ToString
+        paramUsernameUtente.Value = DropDownListUtente.SelectedValue
         paramUsernameUtente.DbType = DbType.String
         ModifyCMD.Parameters.Add(paramUsernameUtente)
 
@@ -357,7 +357,7 @@ Public Class GestUserRoom
             ' Unlike the removal mail, this one gets the footer but no header.
             TestoMailModifyUserPermissions &= ConfigurationSettings.AppSettings("TestoFooter")
 
-            AdvertModifiedUser(DropDownListUtente.SelectedValue.ToString, TestoMailModifyUserPermissions)
+            AdvertModifiedUser(DropDownListUtente.SelectedValue, TestoMailModifyUserPermissions)
 
         Catch ex As Exception
             Dim myHandlingError As New HandlingError
