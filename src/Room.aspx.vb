@@ -84,12 +84,12 @@ Partial Public Class Room
         Dim paramStanza As System.Data.IDataParameter
         paramStanza = New System.Data.SqlClient.SqlParameter
         paramStanza.ParameterName = "@Stanza"
-        paramStanza.Value = DropDownListStanze.SelectedItem.Text.ToString
+        paramStanza.Value = DropDownListStanze.SelectedItem.Text
         paramStanza.DbType = System.Data.DbType.String
         objCommand.Parameters.Add(paramStanza)
         paramRuoloApplicazione = New System.Data.SqlClient.SqlParameter
         paramRuoloApplicazione.ParameterName = "@RuoloLorleNo"
-        paramRuoloApplicazione.Value = DropDownListRuoloStanza.SelectedValue.ToString
+        paramRuoloApplicazione.Value = DropDownListRuoloStanza.SelectedValue
         paramRuoloApplicazione.DbType = System.Data.DbType.String
         objCommand.Parameters.Add(paramRuoloApplicazione)
         objConnection.Open()
@@ -101,11 +101,11 @@ Partial Public Class Room
 
                 Session.Add("StanzaInEsame", objDataReader("Stanza"))
                 If Session("UsernameUtente") <> "" Then
-                    If DropDownListRuoloStanza.SelectedValue.ToString = "AdministratorRoom" Then
+                    If DropDownListRuoloStanza.SelectedValue = "AdministratorRoom" Then
 
                         Response.Redirect("GestAdminRoom.aspx")
 
-                    ElseIf DropDownListRuoloStanza.SelectedValue.ToString = "User" Then
+                    ElseIf DropDownListRuoloStanza.SelectedValue = "User" Then
 
                         Response.Redirect("GestUserRoom.aspx")
 
