@@ -150,7 +150,7 @@ Public Class CreatePlainUserForPlainRoom
 
         Dim parameterUsernameUtente As IDataParameter = New SqlParameter()
         parameterUsernameUtente.ParameterName = "@UsernameUtente"
-        parameterUsernameUtente.Value = DropDownListUtente.SelectedItem.Text.ToString
+        parameterUsernameUtente.Value = DropDownListUtente.SelectedItem.Text
         parameterUsernameUtente.DbType = DbType.String
         SelectCommand.Parameters.Add(parameterUsernameUtente)
 
@@ -225,7 +225,7 @@ Public Class CreatePlainUserForPlainRoom
 
         Dim parameterUsernameUtente As IDataParameter = New SqlParameter()
         parameterUsernameUtente.ParameterName = "@UsernameUtente"
-        parameterUsernameUtente.Value = DropDownListUtente.SelectedItem.Text.ToString
+        parameterUsernameUtente.Value = DropDownListUtente.SelectedItem.Text
         parameterUsernameUtente.DbType = DbType.String
         InsertCommand.Parameters.Add(parameterUsernameUtente)
 
@@ -286,7 +286,7 @@ Public Class CreatePlainUserForPlainRoom
 
             ' The username doubles as the recipient address, because the list's value and text are
             ' both UsernameUtente.
-            AdvertModifiedUser(DropDownListUtente.SelectedValue.ToString, TestoMail)
+            AdvertModifiedUser(DropDownListUtente.SelectedValue, TestoMail)
         Catch Exc As Exception
             Dim HandlingErrorInstance As New HandlingError
             HandlingErrorInstance.ErrorToHandle(Exc)
