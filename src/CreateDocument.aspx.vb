@@ -137,7 +137,7 @@ Public Class Document
 
         If Not IsNothing(MyFile.PostedFile) Then
 
-            If (Len(MyFile.PostedFile.FileName.ToString()) > 200) Then
+            If (Len(MyFile.PostedFile.FileName) > 200) Then
                 strStartupScriptInsert = "<script>alert('Il nome del File non deve superare i 200 caratteri ');</script>"
                 Page.RegisterStartupScript("codice", strStartupScriptInsert)
             Else
@@ -232,13 +232,13 @@ Public Class Document
                         'Controllo estensione del File....Alcuni browser non Internet Explorer
                         'non gestiscono correttamente i contenttype durante la registrazione dei
                         'tipi in base all'estensione
-                    ElseIf (Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString() = ".pdf") Then
+                    ElseIf (Path.GetExtension(MyFile.PostedFile.FileName) = ".pdf") Then
                         Call InsertFile()
 
-                    ElseIf (Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString() = ".rar") Then
+                    ElseIf (Path.GetExtension(MyFile.PostedFile.FileName) = ".rar") Then
                         Call InsertFile()
 
-                    ElseIf (Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString() = ".zip") Then
+                    ElseIf (Path.GetExtension(MyFile.PostedFile.FileName) = ".zip") Then
                         Call InsertFile()
 
                     Else
@@ -263,7 +263,7 @@ Public Class Document
         Dim ParameterNomeDocumento As IDataParameter
         ParameterNomeDocumento = New SqlParameter()
         ParameterNomeDocumento.ParameterName = "@NomeDocumento"
-        ParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        ParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterNomeDocumento)
 
@@ -310,7 +310,7 @@ Public Class Document
             Dim filename As String
             Dim fileno As String
 
-            fileno = MyFile.PostedFile.FileName.ToString()
+            fileno = MyFile.PostedFile.FileName
             filename = Path.GetFileName(fileno)
             destinationpathArchivioDocumenti = "Versione 1 " & filename
 
@@ -363,35 +363,35 @@ Public Class Document
         'Nome del Documento
         ParameterNomeDocumento = New SqlParameter()
         ParameterNomeDocumento.ParameterName = "@NomeDocumento"
-        ParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        ParameterNomeDocumento.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterNomeDocumento)
 
         'Nome del Documento
         ParameterNomeDocumentoOriginale = New SqlParameter()
         ParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        ParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        ParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumentoOriginale.DbType = DbType.String
         myCommand.Parameters.Add(ParameterNomeDocumentoOriginale)
 
         'Estensione del Documento
         ParameterEstensioneFileDocumento = New SqlParameter()
         ParameterEstensioneFileDocumento.ParameterName = "@EstensioneFileDocumento"
-        ParameterEstensioneFileDocumento.Value = Path.GetExtension(MyFile.PostedFile.FileName.ToString()).ToString()
+        ParameterEstensioneFileDocumento.Value = Path.GetExtension(MyFile.PostedFile.FileName)
         ParameterEstensioneFileDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterEstensioneFileDocumento)
 
         'Note al documento
         ParameterNoteDocumento = New SqlParameter()
         ParameterNoteDocumento.ParameterName = "@NoteDocumento"
-        ParameterNoteDocumento.Value = Server.HtmlEncode(Trim(TextBoxNoteDocumento.Text.ToString()))
+        ParameterNoteDocumento.Value = Server.HtmlEncode(Trim(TextBoxNoteDocumento.Text))
         ParameterNoteDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterNoteDocumento)
 
         'Stanza relativa al documento
         ParameterStanzaRelativaAlDocumento = New SqlParameter()
         ParameterStanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
-        ParameterStanzaRelativaAlDocumento.Value = DropdownlistStanze.SelectedItem.Text.ToString()
+        ParameterStanzaRelativaAlDocumento.Value = DropdownlistStanze.SelectedItem.Text
         ParameterStanzaRelativaAlDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterStanzaRelativaAlDocumento)
 
@@ -412,7 +412,7 @@ Public Class Document
         'UsernameCreatoreDocumento
         ParameterUsernameCreatoreDocumento = New SqlParameter()
         ParameterUsernameCreatoreDocumento.ParameterName = "@UsernameCreatoreDocumento"
-        ParameterUsernameCreatoreDocumento.Value = User.Identity.Name.ToString()
+        ParameterUsernameCreatoreDocumento.Value = User.Identity.Name
         ParameterUsernameCreatoreDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterUsernameCreatoreDocumento)
 
@@ -433,7 +433,7 @@ Public Class Document
         'UsernameUltimoRevisore
         ParameterUsernameUltimoRevisore = New SqlParameter()
         ParameterUsernameUltimoRevisore.ParameterName = "@UsernameUltimoRevisore"
-        ParameterUsernameUltimoRevisore.Value = User.Identity.Name.ToString()
+        ParameterUsernameUltimoRevisore.Value = User.Identity.Name
         ParameterUsernameUltimoRevisore.DbType = DbType.String
         myCommand.Parameters.Add(ParameterUsernameUltimoRevisore)
 
@@ -623,28 +623,28 @@ Public Class Document
         'Nome Documento Archiviato
         ParameterNomeDocumentoArchiviato = New SqlParameter()
         ParameterNomeDocumentoArchiviato.ParameterName = "@NomeDocumentoArchiviato"
-        ParameterNomeDocumentoArchiviato.Value = "Versione 1 " & Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        ParameterNomeDocumentoArchiviato.Value = "Versione 1 " & Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumentoArchiviato.DbType = DbType.String
         myCommand.Parameters.Add(ParameterNomeDocumentoArchiviato)
 
         'Nome Documento Originale
         ParameterNomeDocumentoOriginale = New SqlParameter()
         ParameterNomeDocumentoOriginale.ParameterName = "@NomeDocumentoOriginale"
-        ParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName.ToString())
+        ParameterNomeDocumentoOriginale.Value = Path.GetFileNameWithoutExtension(MyFile.PostedFile.FileName)
         ParameterNomeDocumentoOriginale.DbType = DbType.String
         myCommand.Parameters.Add(ParameterNomeDocumentoOriginale)
 
         'Estensione del Documento
         ParameterEstensioneFileDocumento = New SqlParameter()
         ParameterEstensioneFileDocumento.ParameterName = "@EstensioneFileDocumento"
-        ParameterEstensioneFileDocumento.Value = Path.GetExtension(URLDocumentiArchivio).ToString()
+        ParameterEstensioneFileDocumento.Value = Path.GetExtension(URLDocumentiArchivio)
         ParameterEstensioneFileDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterEstensioneFileDocumento)
 
         'Stanza relativa al documento
         ParameterStanzaRelativaAlDocumento = New SqlParameter()
         ParameterStanzaRelativaAlDocumento.ParameterName = "@StanzaRelativaAlDocumento"
-        ParameterStanzaRelativaAlDocumento.Value = DropdownlistStanze.SelectedItem.Text.ToString()
+        ParameterStanzaRelativaAlDocumento.Value = DropdownlistStanze.SelectedItem.Text
         ParameterStanzaRelativaAlDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterStanzaRelativaAlDocumento)
 
@@ -665,7 +665,7 @@ Public Class Document
         'UsernameCreatoreDocumento
         ParameterUsernameCreatoreDocumento = New SqlParameter()
         ParameterUsernameCreatoreDocumento.ParameterName = "@UsernameCreatoreDocumento"
-        ParameterUsernameCreatoreDocumento.Value = User.Identity.Name.ToString()
+        ParameterUsernameCreatoreDocumento.Value = User.Identity.Name
         ParameterUsernameCreatoreDocumento.DbType = DbType.String
         myCommand.Parameters.Add(ParameterUsernameCreatoreDocumento)
 
@@ -692,7 +692,7 @@ Public Class Document
             ButtonInserimentoDocumento.Text = "Inserimento effettuato"
 
             'Conferma Avvenuto Inserimento
-            Page.RegisterStartupScript("codice", "<script>alert('Il Documento " & CodificaStringaJavaScript(Path.GetFileName(MyFile.PostedFile.FileName.ToString())) & " è stato inserito');top.location.href = ""CreateDocument.aspx"";</script>")
+            Page.RegisterStartupScript("codice", "<script>alert('Il Documento " & CodificaStringaJavaScript(Path.GetFileName(MyFile.PostedFile.FileName)) & " è stato inserito');top.location.href = ""CreateDocument.aspx"";</script>")
 
 
         Catch ex As Exception
@@ -793,7 +793,7 @@ Public Class Document
                 If strFileName.Exists Then
 
                     'Questo Serve a togliere i diversi caratteri (Alcuni file non presentano lo stesso set di caratteri) in modo da estrarre l'estensione
-                    NomeDocumento = Replace(strFileName.Name.ToString(), "_", " ")
+                    NomeDocumento = Replace(strFileName.Name, "_", " ")
 
                     Response.Clear()
                     Response.AddHeader("Content-Disposition", "attachment; filename=" & strFileName.Name.Replace(" ", "%20").Trim("'!@#$%^&*()_+".ToCharArray()))
