@@ -191,7 +191,7 @@ Public Class CreateRoom
 
         UsernameUtentiStanzaParam.ParameterName = "@Username"
         ' The value is the manager's Username, taken from the drop-down's value field.
-        UsernameUtentiStanzaParam.Value = DropDownListResponsabileDellaStanza.SelectedValue.ToString
+        UsernameUtentiStanzaParam.Value = DropDownListResponsabileDellaStanza.SelectedValue
         UsernameUtentiStanzaParam.DbType = DbType.String
         CommandSql.Parameters.Add(UsernameUtentiStanzaParam)
 
@@ -263,7 +263,7 @@ Public Class CreateRoom
         ' The name is trimmed and HTML-encoded exactly as every insert stores it, so the lookup
         ' compares like with like: "Rossi & Co " is searched as "Rossi &amp; Co". Changing the
         ' encoding in one place only would let duplicate names through.
-        NomeStanzaParam.Value = Server.HtmlEncode(Trim(TextBoxNomeStanza.Text.ToString))
+        NomeStanzaParam.Value = Server.HtmlEncode(Trim(TextBoxNomeStanza.Text))
         NomeStanzaParam.DbType = DbType.String
         CommandSql.Parameters.Add(NomeStanzaParam)
 
@@ -348,7 +348,7 @@ Public Class CreateRoom
                 StanzaParam = New SqlParameter
 
                 StanzaParam.ParameterName = "@Stanza"
-                StanzaParam.Value = Server.HtmlEncode(Trim(TextBoxNomeStanza.Text.ToString))
+                StanzaParam.Value = Server.HtmlEncode(Trim(TextBoxNomeStanza.Text))
                 StanzaParam.DbType = DbType.String
                 CommandSql.Parameters.Add(StanzaParam)
 
@@ -400,7 +400,7 @@ Public Class CreateRoom
         ' The manager row is written after the member rows. InsertAdministratorRoom then starts
         ' the chain InsertMailingList, InsertAdministratorRoomInMailingList, InsertStanza, so the
         ' Stanze row is written last.
-        InsertAdministratorRoom(DropDownListResponsabileDellaStanza.SelectedValue.ToString)
+        InsertAdministratorRoom(DropDownListResponsabileDellaStanza.SelectedValue)
 
 
     End Sub
@@ -447,7 +447,7 @@ Public Class CreateRoom
         StanzaParam = New SqlParameter
 
         StanzaParam.ParameterName = "@Stanza"
-        StanzaParam.Value = Server.HtmlEncode(Trim(TextBoxNomeStanza.Text.ToString))
+        StanzaParam.Value = Server.HtmlEncode(Trim(TextBoxNomeStanza.Text))
         StanzaParam.DbType = DbType.String
         CommandSql.Parameters.Add(StanzaParam)
 
@@ -481,7 +481,7 @@ Public Class CreateRoom
             CommandSql.ExecuteNonQuery()
             ' The encoded name passed on is the same value stored in UtentiStanze.Stanza and later
             ' in Stanze.NomeStanza, which keeps the three tables matching on the room name.
-            InsertMailingList(Server.HtmlEncode(Trim(TextBoxNomeStanza.Text.ToString)))
+            InsertMailingList(Server.HtmlEncode(Trim(TextBoxNomeStanza.Text)))
 
         Catch ex As Exception
             Dim MyError As HandlingError
@@ -558,7 +558,7 @@ Public Class CreateRoom
 
         Next
 
-        InsertAdministratorRoomInMailingList(DropDownListResponsabileDellaStanza.SelectedValue.ToString, NomeStanza)
+        InsertAdministratorRoomInMailingList(DropDownListResponsabileDellaStanza.SelectedValue, NomeStanza)
 
     End Sub
 
@@ -611,7 +611,7 @@ Public Class CreateRoom
         Try
             CommandSql.ExecuteNonQuery()
 
-            InsertStanza(Server.HtmlEncode(Trim(TextBoxNomeStanza.Text.ToString)))
+            InsertStanza(Server.HtmlEncode(Trim(TextBoxNomeStanza.Text)))
 
         Catch ex As Exception
             Dim MyError As HandlingError
@@ -663,19 +663,19 @@ Public Class CreateRoom
 
         'Abbinda i Parametri dichiarati alle TextBox della pagina
         DescrizioneStanzaParam.ParameterName = "@DescrizioneStanza"
-        DescrizioneStanzaParam.Value = Server.HtmlEncode(Trim(TextBoxDescrizioneStanza.Text.ToString))
+        DescrizioneStanzaParam.Value = Server.HtmlEncode(Trim(TextBoxDescrizioneStanza.Text))
         DescrizioneStanzaParam.DbType = DbType.String
         CommandSql.Parameters.Add(DescrizioneStanzaParam)
 
         MessaggioBenvenutoParam.ParameterName = "@MessaggioBenvenutoStanza"
-        MessaggioBenvenutoParam.Value = Server.HtmlEncode(Trim(TextBoxMessaggioBenvenuto.Text.ToString))
+        MessaggioBenvenutoParam.Value = Server.HtmlEncode(Trim(TextBoxMessaggioBenvenuto.Text))
         MessaggioBenvenutoParam.DbType = DbType.String
         CommandSql.Parameters.Add(MessaggioBenvenutoParam)
 
         UsernameAdministratorParam.ParameterName = "@UsernameResponsabileStanza"
         ' The manager comes from the same drop-down as in InsertAdministratorRoom, so the Stanze
         ' row and the AdministratorRoom membership name the same user.
-        UsernameAdministratorParam.Value = DropDownListResponsabileDellaStanza.SelectedValue.ToString
+        UsernameAdministratorParam.Value = DropDownListResponsabileDellaStanza.SelectedValue
         UsernameAdministratorParam.DbType = DbType.String
         CommandSql.Parameters.Add(UsernameAdministratorParam)
 
@@ -697,9 +697,9 @@ Public Class CreateRoom
 
         ' The values go to the session already trimmed and HTML-encoded, the same form the inserts
         ' on this page store.
-        Session("DescrizioneStanza") = Server.HtmlEncode(Trim(TextBoxDescrizioneStanza.Text.ToString))
-        Session("MessaggioBenvenuto") = Server.HtmlEncode(Trim(TextBoxMessaggioBenvenuto.Text.ToString))
-        Session("NomeStanza") = Server.HtmlEncode(Trim(TextBoxNomeStanza.Text.ToString))
+        Session("DescrizioneStanza") = Server.HtmlEncode(Trim(TextBoxDescrizioneStanza.Text))
+        Session("MessaggioBenvenuto") = Server.HtmlEncode(Trim(TextBoxMessaggioBenvenuto.Text))
+        Session("NomeStanza") = Server.HtmlEncode(Trim(TextBoxNomeStanza.Text))
         Response.Redirect("CreateUsersForRoom.aspx")
 
     End Sub
