@@ -112,7 +112,7 @@ Public Class MailingList
             ' Only the public list gets the unsubscribe link. The other lists send the body plus
             ' footer.
             Dim RemoveUrl As String = ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx"
-            Dim MessageBody As String = Trim(TextBoxMail1.Text.ToString) + "<br/>"
+            Dim MessageBody As String = Trim(TextBoxMail1.Text) + "<br/>"
             MessageBody = MessageBody + "Per cancellarti dalla Mailing List LorleNo segui questo"
             MessageBody = MessageBody + "<a href='" + RemoveUrl + "'>link</a><br/>"
             MessageBody = MessageBody + ConfigurationSettings.AppSettings("TestoFooter") + "<br/>"
@@ -125,7 +125,7 @@ Public Class MailingList
                 ' subscribers.
                 .To = "MailingListPubblica@LorleNo.example"
                 '---Set the subject of the mail message. 
-                .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text.ToString))
+                .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text))
                 '---Specify the type of message - HTML or Text. 
                 .BodyFormat = MailFormat.Html
                 'Mail Address
@@ -176,7 +176,7 @@ Public Class MailingList
                 MailUtenti = MailUtenti & MyReaderUtenti("Username") & ","
             End While
 
-            Dim MessageBody As String = Trim(TextBoxMail1.Text.ToString) + "<br/>"
+            Dim MessageBody As String = Trim(TextBoxMail1.Text) + "<br/>"
             MessageBody = MessageBody + ConfigurationSettings.AppSettings("TestoFooter") + "<br/>"
 
             '---Set the "FROM" address of the mail. 
@@ -185,7 +185,7 @@ Public Class MailingList
                 .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 '---Set the subject of the mail message. 
-                .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text.ToString))
+                .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text))
                 '---Specify the type of message - HTML or Text. 
                 .BodyFormat = MailFormat.Html
                 'Mail Address
@@ -234,7 +234,7 @@ Public Class MailingList
                 MailUtenti = MailUtenti & MyReaderUtenti("Username") & ","
             End While
 
-            Dim MessageBody As String = Trim(TextBoxMail1.Text.ToString) + "<br/>"
+            Dim MessageBody As String = Trim(TextBoxMail1.Text) + "<br/>"
             MessageBody = MessageBody + ConfigurationSettings.AppSettings("TestoFooter") + "<br/>"
 
             '---Set the "FROM" address of the mail. 
@@ -243,7 +243,7 @@ Public Class MailingList
                 .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 '---Set the subject of the mail message. 
-                .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text.ToString))
+                .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text))
                 '---Specify the type of message - HTML or Text. 
                 .BodyFormat = MailFormat.Html
                 'Mail Address
@@ -303,7 +303,7 @@ Public Class MailingList
                 MailUtenti = MailUtenti & MyReaderUtenti("Username") & ","
             End While
 
-            Dim MessageBody As String = Trim(TextBoxMail1.Text.ToString) + "<br/>"
+            Dim MessageBody As String = Trim(TextBoxMail1.Text) + "<br/>"
             MessageBody = MessageBody + ConfigurationSettings.AppSettings("TestoFooter") + "<br/>"
 
             '---Set the "FROM" address of the mail. 
@@ -312,7 +312,7 @@ Public Class MailingList
                 .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
                 '---Set the subject of the mail message. 
-                .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text.ToString))
+                .Subject = "Aggiornamenti LorleNo  " + Trim(Server.HtmlEncode(TextBoxTitolo.Text))
                 '---Specify the type of message - HTML or Text. 
                 .BodyFormat = MailFormat.Html
                 'Mail Address
@@ -387,7 +387,7 @@ Public Class MailingList
     Private Sub DropDownListStanze_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DropDownListStanze.SelectedIndexChanged
         ' Picking a room sends the mail straight away, without Button1 and its confirm dialog. The
         ' room name is taken from the item text.
-        Dim NomeStanza As String = DropDownListStanze.SelectedItem.Text.ToString
+        Dim NomeStanza As String = DropDownListStanze.SelectedItem.Text
         SendMailingListStanza(NomeStanza)
     End Sub
     '-------------------------------------------------------------------------------
