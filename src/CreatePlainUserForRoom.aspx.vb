@@ -119,12 +119,12 @@ Public Class CreatePlainUserForRoom
 
         myParameterUsername = New SqlParameter()
         myParameterUsername.ParameterName = "@UsernameUtente"
-        myParameterUsername.Value = DropDownListUtente.SelectedItem.Text.ToString
+        myParameterUsername.Value = DropDownListUtente.SelectedItem.Text
         myParameterUsername.DbType = DbType.String
         ComandoSQL.Parameters.Add(myParameterUsername)
         myParameterStanza = New SqlParameter()
         myParameterStanza.ParameterName = "@Stanza"
-        myParameterStanza.Value = DropDownListStanze.SelectedItem.Text.ToString
+        myParameterStanza.Value = DropDownListStanze.SelectedItem.Text
         myParameterStanza.DbType = DbType.String
         ComandoSQL.Parameters.Add(myParameterStanza)
         Connessione.Open()
@@ -173,12 +173,12 @@ Public Class CreatePlainUserForRoom
 
         myParameterUsername = New SqlParameter()
         myParameterUsername.ParameterName = "@UsernameUtente"
-        myParameterUsername.Value = DropDownListUtente.SelectedItem.Text.ToString
+        myParameterUsername.Value = DropDownListUtente.SelectedItem.Text
         myParameterUsername.DbType = DbType.String
         ComandoSQL.Parameters.Add(myParameterUsername)
         myParameterStanza = New SqlParameter()
         myParameterStanza.ParameterName = "@Stanza"
-        myParameterStanza.Value = DropDownListStanze.SelectedItem.Text.ToString
+        myParameterStanza.Value = DropDownListStanze.SelectedItem.Text
         myParameterStanza.DbType = DbType.String
         ComandoSQL.Parameters.Add(myParameterStanza)
         myParameterEventi = New SqlParameter()
@@ -207,20 +207,20 @@ Public Class CreatePlainUserForRoom
             ComandoSQL.ExecuteNonQuery()
             ' !!!!!!!! Manda una mail all'Utente che viene  stato inserito al Progetto
             Dim MailTestoStanze As String
-            MailTestoStanze = "Gentile Utente<br/>" & "Sei stato inserito nella Stanza " & DropDownListStanze.SelectedItem.Text.ToString & " <br/>"
+            MailTestoStanze = "Gentile Utente<br/>" & "Sei stato inserito nella Stanza " & DropDownListStanze.SelectedItem.Text & " <br/>"
             Dim MailTestoModerator As String
             MailTestoModerator = ""
             If IIf(CheckBoxListPermessiUtente.Items(0).Selected = True, 1, 0) = 1 Then
-                MailTestoModerator = "Sei abilitato all'inserimento di Eventi nella Stanza " & DropDownListStanze.SelectedItem.Text.ToString & "<br/>"
-            Else : MailTestoModerator = "Non sei abilitato all'inserimento di Eventi  nella Stanza " & DropDownListStanze.SelectedItem.Text.ToString & "<br/>"
+                MailTestoModerator = "Sei abilitato all'inserimento di Eventi nella Stanza " & DropDownListStanze.SelectedItem.Text & "<br/>"
+            Else : MailTestoModerator = "Non sei abilitato all'inserimento di Eventi  nella Stanza " & DropDownListStanze.SelectedItem.Text & "<br/>"
             End If
             If IIf(CheckBoxListPermessiUtente.Items(1).Selected = True, 1, 0) = 1 Then
-                MailTestoModerator &= "Sei abilitato all'inserimento di News nella Stanza " & DropDownListStanze.SelectedItem.Text.ToString & "<br/>"
-            Else : MailTestoModerator &= "Non sei abilitato all'inserimento di News nella Stanza " & DropDownListStanze.SelectedItem.Text.ToString & "<br/>"
+                MailTestoModerator &= "Sei abilitato all'inserimento di News nella Stanza " & DropDownListStanze.SelectedItem.Text & "<br/>"
+            Else : MailTestoModerator &= "Non sei abilitato all'inserimento di News nella Stanza " & DropDownListStanze.SelectedItem.Text & "<br/>"
             End If
             If IIf(CheckBoxListPermessiUtente.Items(2).Selected = True, 1, 0) = 1 Then
-                MailTestoModerator &= "Sei abilitato all'inserimento di Documenti nella Stanza " & DropDownListStanze.SelectedItem.Text.ToString & "<br/>"
-            Else : MailTestoModerator &= "Non sei abilitato all'inserimento di Documenti nella Stanza " & DropDownListStanze.SelectedItem.Text.ToString & "<br/>"
+                MailTestoModerator &= "Sei abilitato all'inserimento di Documenti nella Stanza " & DropDownListStanze.SelectedItem.Text & "<br/>"
+            Else : MailTestoModerator &= "Non sei abilitato all'inserimento di Documenti nella Stanza " & DropDownListStanze.SelectedItem.Text & "<br/>"
             End If
             Dim MailTestoFooter As String
             MailTestoFooter = ConfigurationSettings.AppSettings("TestoFooter")
@@ -228,7 +228,7 @@ Public Class CreatePlainUserForRoom
             MailTesto = MailTestoStanze & MailTestoModerator & MailTestoFooter
             ' The list value is UsernameUtente, so the username itself is used as the recipient
             ' address and must be a deliverable mail address.
-            AdvertModifiedUser(DropDownListUtente.SelectedValue.ToString, MailTesto)
+            AdvertModifiedUser(DropDownListUtente.SelectedValue, MailTesto)
         Catch ex As Exception
             Dim Oerror As New HandlingError
             Oerror.ErrorToHandle(ex)
@@ -279,7 +279,7 @@ Public Class CreatePlainUserForRoom
 
         myParameter = New SqlParameter()
         myParameter.ParameterName = "@Stanza"
-        myParameter.Value = DropDownListStanze.SelectedItem.Text.ToString
+        myParameter.Value = DropDownListStanze.SelectedItem.Text
         myParameter.DbType = DbType.String
         ComandoSQL.Parameters.Add(myParameter)
         Dim dataAdapter As IDbDataAdapter = New SqlDataAdapter()
