@@ -9,13 +9,11 @@ Imports System.Web.UI.WebControls
 Imports System.Web.UI
 Imports System.Web.Security
 
-Imports LorleNo.LorleNoNamespace.DropdownlistData
-Imports LorleNo.LorleNoNamespace.HandlingError
 
 
 
 
-Public Class _default1
+Public Class CreateEvents
     Inherits System.Web.UI.Page
     ''' <summary>
     ''' Upper bounds are inclusive, so the indexes run 0 to 31, 0 to 12 and 0 to 9999. These are
@@ -156,18 +154,18 @@ Public Class _default1
 
         Dim dtrReader As IDataReader
         Dim SqlCommand As System.Data.IDbCommand
-        Dim SqlConnectionException As System.Data.IDbConnection
+        Dim SqlConnection As System.Data.IDbConnection
         Dim MyCustomLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
 
-        SqlConnectionException = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        SqlConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         Dim SQL As String = "SELECT [Eventi].* FROM [Eventi]"
 
         SqlCommand = New SqlClient.SqlCommand
         SqlCommand.CommandText = SQL
-        SqlCommand.Connection = SqlConnectionException
-        SqlConnectionException.Open()
+        SqlCommand.Connection = SqlConnection
+        SqlConnection.Open()
         ' CloseConnection closes the connection when the reader closes; the Finally also closes it
         ' directly.
         dtrReader = SqlCommand.ExecuteReader(CommandBehavior.CloseConnection)
@@ -182,13 +180,13 @@ Public Class _default1
             End While
 
         Catch ex As Exception
-            Dim MyCustomLibraryException As New HandlingError
+            Dim MyHandlingError As New HandlingError
 
-            MyCustomLibraryException.ErrorToHandle(ex)
+            MyHandlingError.ErrorToHandle(ex)
 
         Finally
             'Sempre chiudere la connessione
-            SqlConnectionException.Close()
+            SqlConnection.Close()
         End Try
 
     End Sub
@@ -200,34 +198,34 @@ Public Class _default1
     ''' </summary>
     Private Sub PopulateDropDownlistStanze()
         ' Dichiara le variabili necessarie per procedere, sin dall'inizio, per poter chiudere la connessione SQL
-        Dim SqlConnectionException As System.Data.IDbConnection
-        Dim SqlDataAdapterException As SqlDataAdapter
-        Dim SqlDataSetException As DataSet
+        Dim SqlConnection As System.Data.IDbConnection
+        Dim SqlDataAdapter As SqlDataAdapter
+        Dim SqlDataSet As DataSet
         Dim SqlCommand As System.Data.IDbCommand
 
         Dim MyItemTemp As New ListItem
 
         'Popoliamo la DropDownListStanze: apriamo una connessione con la tabella Stanze
-        SqlConnectionException = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+        SqlConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
         Dim SQL As String = "SELECT [Stanze].[NomeStanza] FROM [Stanze]"
         SqlCommand = New SqlClient.SqlCommand
         SqlCommand.CommandText = SQL
-        SqlCommand.Connection = SqlConnectionException
+        SqlCommand.Connection = SqlConnection
 
-        SqlDataAdapterException = New SqlClient.SqlDataAdapter
-        SqlDataAdapterException.SelectCommand = SqlCommand
+        SqlDataAdapter = New SqlClient.SqlDataAdapter
+        SqlDataAdapter.SelectCommand = SqlCommand
 
-        SqlDataSetException = New DataSet
+        SqlDataSet = New DataSet
         ' The connection is passed closed, so Fill opens and closes it by itself.
-        SqlDataAdapterException.Fill(SqlDataSetException)
+        SqlDataAdapter.Fill(SqlDataSet)
         Try
 
-            DropDownListStanze.DataSource = SqlDataSetException.Tables(0)
+            DropDownListStanze.DataSource = SqlDataSet.Tables(0)
             ' DataColumn.ToString returns the column name, so both fields bind NomeStanza; the
             ' decode leaves that name unchanged.
-            DropDownListStanze.DataTextField = Server.HtmlDecode(SqlDataSetException.Tables(0).Columns("NomeStanza").ToString)
-            DropDownListStanze.DataValueField = Server.HtmlDecode(SqlDataSetException.Tables(0).Columns("NomeStanza").ToString)
+            DropDownListStanze.DataTextField = Server.HtmlDecode(SqlDataSet.Tables(0).Columns("NomeStanza").ToString)
+            DropDownListStanze.DataValueField = Server.HtmlDecode(SqlDataSet.Tables(0).Columns("NomeStanza").ToString)
             DropDownListStanze.DataBind()
 
             MyItemTemp.Text = "Seleziona una Stanza"
@@ -238,11 +236,11 @@ Public Class _default1
             DropDownListStanze.Items.Add(MyItemTemp)
 
         Catch ex As Exception
-            Dim MyCustomLibraryException As New HandlingError
+            Dim MyHandlingError As New HandlingError
 
-            MyCustomLibraryException.ErrorToHandle(ex)
+            MyHandlingError.ErrorToHandle(ex)
         Finally
-            SqlConnectionException.Close()
+            SqlConnection.Close()
         End Try
     End Sub
 #End Region
@@ -259,7 +257,7 @@ Public Class _default1
 
         ' Hours and minutes are compared together. Example: start 10 30 and end 10 15 gives
         ' 1030.CompareTo(1015) = 1, so the message is shown and nothing is inserted.
-        If CType(DropDownListOraEvento.SelectedItem.Text.ToString & DropdownlistMinutiEvento.SelectedItem.Text.ToString, Int32).CompareTo(CType(DropDownListOraFineEvento.SelectedItem.Text.ToString & DropDownListMinutiFineEvento.SelectedItem.Text.ToString, Int32)) > 0 Then
+        If CType(DropDownListOraEvento.SelectedItem.Text & DropdownlistMinutiEvento.SelectedItem.Text, Int32).CompareTo(CType(DropDownListOraFineEvento.SelectedItem.Text & DropDownListMinutiFineEvento.SelectedItem.Text, Int32)) > 0 Then
 
             Dim danger As New Label
 
@@ -280,61 +278,61 @@ Public Class _default1
             'Codice originale per Sql parameter e command
 
             Dim DataParameter As System.Data.IDataParameter
-            Dim CitazioneParameter As System.Data.IDataParameter
-            Dim CommentoCitazioneParameter As System.Data.IDataParameter
+            Dim TitoloEventoParameter As System.Data.IDataParameter
+            Dim DescrizioneEventoParameter As System.Data.IDataParameter
+            Dim EventoPubblicoParameter As System.Data.IDataParameter
             Dim RuoloLorleNoParameter As System.Data.IDataParameter
-            Dim NomeAziendaParameter As System.Data.IDataParameter
             Dim StanzaParameter As System.Data.IDataParameter
             Dim OraInizioEventoParameter As System.Data.IDataParameter
             Dim OraFineEventoParameter As System.Data.IDataParameter
 
 
             Dim SqlCommand As System.Data.IDbCommand
-            Dim SqlConnectionException As System.Data.IDbConnection
+            Dim SqlConnection As System.Data.IDbConnection
 
             Dim MyCustomLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
-            SqlConnectionException = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
+            SqlConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
             Dim SQL As String = "INSERT INTO [Eventi] ([TitoloEvento], [DescrizioneEvento], [EventoPubblico], [RuoloLorleNo], [Stanza], [DataEvento], [OraInizioEvento], [OraFineEvento]) VALUES (@TitoloEvento, @DescrizioneEvento, @EventoPubblico, @RuoloLorleNo, @Stanza, @DataEvento, @OraInizioEvento, @OraFineEvento)"
 
             SqlCommand = New SqlClient.SqlCommand
             SqlCommand.CommandText = SQL
-            SqlCommand.Connection = SqlConnectionException
+            SqlCommand.Connection = SqlConnection
 
-            CitazioneParameter = New SqlClient.SqlParameter
-            CitazioneParameter.ParameterName = "@TitoloEvento"
+            TitoloEventoParameter = New SqlClient.SqlParameter
+            TitoloEventoParameter.ParameterName = "@TitoloEvento"
             ' The title is HTML-encoded and then trimmed, so characters such as < and & are saved
             ' as entities.
-            CitazioneParameter.Value = Trim(Server.HtmlEncode(TextBoxEvento.Text.ToString))
+            TitoloEventoParameter.Value = Trim(Server.HtmlEncode(TextBoxEvento.Text))
             ' StringFixedLength maps to a fixed-length nchar parameter.
-            CitazioneParameter.DbType = DbType.StringFixedLength
-            SqlCommand.Parameters.Add(CitazioneParameter)
+            TitoloEventoParameter.DbType = DbType.StringFixedLength
+            SqlCommand.Parameters.Add(TitoloEventoParameter)
 
-            CommentoCitazioneParameter = New SqlClient.SqlParameter
-            CommentoCitazioneParameter.ParameterName = "@DescrizioneEvento"
-            CommentoCitazioneParameter.Value = Trim(Server.HtmlEncode(TextBoxDescrizioneEvento.Text.ToString))
-            CommentoCitazioneParameter.DbType = DbType.String
-            SqlCommand.Parameters.Add(CommentoCitazioneParameter)
+            DescrizioneEventoParameter = New SqlClient.SqlParameter
+            DescrizioneEventoParameter.ParameterName = "@DescrizioneEvento"
+            DescrizioneEventoParameter.Value = Trim(Server.HtmlEncode(TextBoxDescrizioneEvento.Text))
+            DescrizioneEventoParameter.DbType = DbType.String
+            SqlCommand.Parameters.Add(DescrizioneEventoParameter)
 
-            RuoloLorleNoParameter = New SqlClient.SqlParameter
-            RuoloLorleNoParameter.ParameterName = "@EventoPubblico"
+            EventoPubblicoParameter = New SqlClient.SqlParameter
+            EventoPubblicoParameter.ParameterName = "@EventoPubblico"
             ' Stored as "Pubblico" or "Privato". PopulateCalendarioEventi copies this value into
             ' EventsType for the event's date.
-            RuoloLorleNoParameter.Value = IIf(CheckBoxEventoPubblico.Checked = True, "Pubblico", "Privato")
+            EventoPubblicoParameter.Value = IIf(CheckBoxEventoPubblico.Checked = True, "Pubblico", "Privato")
+            EventoPubblicoParameter.DbType = DbType.String
+            SqlCommand.Parameters.Add(EventoPubblicoParameter)
+
+            RuoloLorleNoParameter = New SqlClient.SqlParameter
+            RuoloLorleNoParameter.ParameterName = "@RuoloLorleNo"
+            ' Every event from this page is saved with this fixed role value.
+            RuoloLorleNoParameter.Value = "AdministratorApplication"
             RuoloLorleNoParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(RuoloLorleNoParameter)
 
-            NomeAziendaParameter = New SqlClient.SqlParameter
-            NomeAziendaParameter.ParameterName = "@RuoloLorleNo"
-            ' Every event from this page is saved with this fixed role value.
-            NomeAziendaParameter.Value = "AdministratorApplication"
-            NomeAziendaParameter.DbType = DbType.String
-            SqlCommand.Parameters.Add(NomeAziendaParameter)
-
             StanzaParameter = New SqlClient.SqlParameter
             StanzaParameter.ParameterName = "@Stanza"
-            StanzaParameter.Value = DropDownListStanze.SelectedItem.Text.ToString
+            StanzaParameter.Value = DropDownListStanze.SelectedItem.Text
             StanzaParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(StanzaParameter)
 
@@ -349,19 +347,19 @@ Public Class _default1
             OraInizioEventoParameter = New SqlClient.SqlParameter
             OraInizioEventoParameter.ParameterName = "@OraInizioEvento"
             ' Hour and minutes are joined with a space, e.g. "09" and "30" give "09 30".
-            OraInizioEventoParameter.Value = DropDownListOraEvento.SelectedItem.Text.ToString & " " & DropdownlistMinutiEvento.SelectedItem.Text.ToString
+            OraInizioEventoParameter.Value = DropDownListOraEvento.SelectedItem.Text & " " & DropdownlistMinutiEvento.SelectedItem.Text
             OraInizioEventoParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(OraInizioEventoParameter)
 
             OraFineEventoParameter = New SqlClient.SqlParameter
             OraFineEventoParameter.ParameterName = "@OraFineEvento"
-            OraFineEventoParameter.Value = DropDownListOraFineEvento.SelectedItem.Text.ToString & " " & DropDownListMinutiFineEvento.SelectedItem.Text.ToString
+            OraFineEventoParameter.Value = DropDownListOraFineEvento.SelectedItem.Text & " " & DropDownListMinutiFineEvento.SelectedItem.Text
             OraFineEventoParameter.DbType = DbType.String
             SqlCommand.Parameters.Add(OraFineEventoParameter)
 
             ' Opened only after every parameter is set, and closed in the Finally whether or not
             ' the insert succeeds.
-            SqlConnectionException.Open()
+            SqlConnection.Open()
 
             'Dopo di che possiamo eseguire l'operazione di INSERT
             Try
@@ -373,12 +371,12 @@ Public Class _default1
 
             Catch ex As Exception
 
-                Dim MyCustomLibraryException As New HandlingError
+                Dim MyHandlingError As New HandlingError
 
-                MyCustomLibraryException.ErrorToHandle(ex)
+                MyHandlingError.ErrorToHandle(ex)
             Finally
                 'Sempre chiudere la connessione
-                SqlConnectionException.Close()
+                SqlConnection.Close()
             End Try
         End If
     End Sub

@@ -150,7 +150,7 @@ Public Class CreatePlainUserForPlainRoom
 
         Dim parameterUsernameUtente As IDataParameter = New SqlParameter()
         parameterUsernameUtente.ParameterName = "@UsernameUtente"
-        parameterUsernameUtente.Value = DropDownListUtente.SelectedItem.Text.ToString
+        parameterUsernameUtente.Value = DropDownListUtente.SelectedItem.Text
         parameterUsernameUtente.DbType = DbType.String
         SelectCommand.Parameters.Add(parameterUsernameUtente)
 
@@ -163,15 +163,15 @@ Public Class CreatePlainUserForPlainRoom
         myConnection.Open()
         ' CloseConnection ties the connection to the reader, so closing the reader also closes the
         ' connection.
-        Dim UsernameUtente As IDataReader = _
+        Dim UsernameUtenteReader As IDataReader = _
             SelectCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             Dim UtenteTrovato As Boolean = False
 
-            While UsernameUtente.Read()
+            While UsernameUtenteReader.Read()
                 UtenteTrovato = True
                 Dim UsernameUtenteString As String
-                UsernameUtenteString = UsernameUtente("UsernameUtente")
+                UsernameUtenteString = UsernameUtenteReader("UsernameUtente")
                 'aggiungo la descrizione nel BD
                 If UsernameUtenteString = "" Then
                     UltimateInsert("pippo")
@@ -192,7 +192,7 @@ Public Class CreatePlainUserForPlainRoom
             ' No matching row means the user is not yet in this room. The reader is closed before
             ' the insert opens its own connection.
             If Not UtenteTrovato Then
-                UsernameUtente.Close()
+                UsernameUtenteReader.Close()
                 UltimateInsert("pippo")
             End If
         Catch Exc As Exception
@@ -225,7 +225,7 @@ Public Class CreatePlainUserForPlainRoom
 
         Dim parameterUsernameUtente As IDataParameter = New SqlParameter()
         parameterUsernameUtente.ParameterName = "@UsernameUtente"
-        parameterUsernameUtente.Value = DropDownListUtente.SelectedItem.Text.ToString
+        parameterUsernameUtente.Value = DropDownListUtente.SelectedItem.Text
         parameterUsernameUtente.DbType = DbType.String
         InsertCommand.Parameters.Add(parameterUsernameUtente)
 
@@ -286,7 +286,7 @@ Public Class CreatePlainUserForPlainRoom
 
             ' The username doubles as the recipient address, because the list's value and text are
             ' both UsernameUtente.
-            AdvertModifiedUser(DropDownListUtente.SelectedValue.ToString, TestoMail)
+            AdvertModifiedUser(DropDownListUtente.SelectedValue, TestoMail)
         Catch Exc As Exception
             Dim HandlingErrorInstance As New HandlingError
             HandlingErrorInstance.ErrorToHandle(Exc)

@@ -7,7 +7,7 @@ Imports LorleNo.LorleNoNamespace.LorleNoClassLibrary
 Public Class CreateUsersForRoom
     Inherits System.Web.UI.Page
     Dim Obj1 As LorleNoClassLibrary
-    Dim RandomPassword as String = "Q"+ RandPw().ToString
+    Dim RandomPassword as String = "Q"+ RandPw()
 
 #Region " Codice generato da Progettazione Web Form "
 
@@ -104,16 +104,16 @@ Public Class CreateUsersForRoom
         Dim MioConnection As IDbConnection = New SqlConnection((ConfigurationSettings.AppSettings("strConnessione")))
 
         Dim SelQuery As String = "SELECT [Utenti].[Username] FROM [Utenti] WHERE ([Utenti].[Username] = @Username)"
-        Dim CommandGara As IDbCommand = New SqlCommand
-        CommandGara.CommandText = SelQuery
-        CommandGara.Connection = MioConnection
+        Dim SelCommand As IDbCommand = New SqlCommand
+        SelCommand.CommandText = SelQuery
+        SelCommand.Connection = MioConnection
         Dim SqlParamUserName As IDataParameter = New SqlParameter
         SqlParamUserName.ParameterName = "@Username"
-        SqlParamUserName.Value = Trim(TextBoxUsername.Text.ToString)
+        SqlParamUserName.Value = Trim(TextBoxUsername.Text)
         SqlParamUserName.DbType = DbType.StringFixedLength
-        CommandGara.Parameters.Add(SqlParamUserName)
+        SelCommand.Parameters.Add(SqlParamUserName)
         MioConnection.Open()
-        Dim Result As IDataReader = CommandGara.ExecuteReader(CommandBehavior.CloseConnection)
+        Dim Result As IDataReader = SelCommand.ExecuteReader(CommandBehavior.CloseConnection)
         Dim RetuUsername
         While Result.Read()
             RetuUsername = Result("Username")
@@ -139,7 +139,7 @@ Dim Obj1 As New LorleNoClassLibrary
     MioSqlCommand.Connection = MioConnection
     SqlParamUserName = New SqlParameter
     SqlParamUserName.ParameterName = "@Username"
-    SqlParamUserName.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
+    SqlParamUserName.Value = Trim(TextBoxUsername.Text.ToLower)
     SqlParamUserName.DbType = DbType.String
     MioSqlCommand.Parameters.Add(SqlParamUserName)
     SqlParamPassword = New SqlParameter
@@ -149,37 +149,37 @@ Dim Obj1 As New LorleNoClassLibrary
     MioSqlCommand.Parameters.Add(SqlParamPassword)
     SqlParamNome = New SqlParameter
     SqlParamNome.ParameterName = "@Nome"
-    SqlParamNome.Value = Obj1.UpperCaseFirst(TextBoxNome.Text.ToString)
+    SqlParamNome.Value = Obj1.UpperCaseFirst(TextBoxNome.Text)
     SqlParamNome.DbType = DbType.StringFixedLength
     MioSqlCommand.Parameters.Add(SqlParamNome)
     SqlParamCognome = New SqlParameter
     SqlParamCognome.ParameterName = "@Cognome"
-    SqlParamCognome.Value = Obj1.UpperCaseFirst(TextBoxCognome.Text.ToString)
+    SqlParamCognome.Value = Obj1.UpperCaseFirst(TextBoxCognome.Text)
     SqlParamCognome.DbType = DbType.StringFixedLength
     MioSqlCommand.Parameters.Add(SqlParamCognome)
     SqlParamTelefono = New SqlParameter
         SqlParamTelefono.ParameterName = "@Telefono"
-        SqlParamTelefono.Value = TextBoxTelefono.Text.ToString
+        SqlParamTelefono.Value = TextBoxTelefono.Text
         SqlParamTelefono.DbType = DbType.StringFixedLength
         MioSqlCommand.Parameters.Add(SqlParamTelefono)
     SqlParamCellulare = New SqlParameter
         SqlParamCellulare.ParameterName = "@Cellulare"
-        SqlParamCellulare.Value = TextBoxCellulare.Text.ToString
+        SqlParamCellulare.Value = TextBoxCellulare.Text
         SqlParamCellulare.DbType = DbType.StringFixedLength
         MioSqlCommand.Parameters.Add(SqlParamCellulare)
         SqlParamAzienda = New SqlParameter
         SqlParamAzienda.ParameterName = "@Azienda"
-        SqlParamAzienda.Value = TextBoxAzienda.Text.ToString
+        SqlParamAzienda.Value = TextBoxAzienda.Text
         SqlParamAzienda.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamAzienda)
         SqlParamRuoloAzienda = New SqlParameter
         SqlParamRuoloAzienda.ParameterName = "@RuoloAzienda"
-        SqlParamRuoloAzienda.Value = TextBoxRuoloAzienda.Text.ToString
+        SqlParamRuoloAzienda.Value = TextBoxRuoloAzienda.Text
         SqlParamRuoloAzienda.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamRuoloAzienda)
         SqlParamNote = New SqlParameter
         SqlParamNote.ParameterName = "@Note"
-        SqlParamNote.Value = TextBoxNote.Text.ToString
+        SqlParamNote.Value = TextBoxNote.Text
         SqlParamNote.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamNote)
         SqlParamUltimoInserimentoPassword = New SqlParameter
@@ -208,7 +208,7 @@ Dim Obj1 As New LorleNoClassLibrary
         MioSqlCommand.Connection = MioConnection
         SqlParamUsernameUtente = New SqlParameter
         SqlParamUsernameUtente.ParameterName = "@UsernameUtente"
-        SqlParamUsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
+        SqlParamUsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower)
         SqlParamUsernameUtente.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamUsernameUtente)
         SqlParamStanza = New SqlParameter
@@ -255,7 +255,7 @@ Dim Obj1 As New LorleNoClassLibrary
         MioSqlCommand.Parameters.Add(SqlParamMessaggioBenvenutoStanza)
         SqlParamUsernameResponsabileStanza = New SqlParameter
         SqlParamUsernameResponsabileStanza.ParameterName = "@UsernameResponsabileStanza"
-        SqlParamUsernameResponsabileStanza.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
+        SqlParamUsernameResponsabileStanza.Value = Trim(TextBoxUsername.Text.ToLower)
         SqlParamUsernameResponsabileStanza.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamUsernameResponsabileStanza)
         MioConnection.Open()
@@ -275,16 +275,16 @@ Dim Obj1 As New LorleNoClassLibrary
         MioSqlCommand = New SqlCommand
         MioSqlCommand.CommandText = MioQuery
         MioSqlCommand.Connection = MioConnection
-        SqlParamMailingListStanza = New SqlParameter
-        SqlParamMailingListStanza.ParameterName = "@Username"
-        SqlParamMailingListStanza.Value = Trim(TextBoxUsername.Text.ToLower.ToString)
-        SqlParamMailingListStanza.DbType = DbType.String
-        MioSqlCommand.Parameters.Add(SqlParamMailingListStanza)
         SqlParamUsernameUtente = New SqlParameter
-        SqlParamUsernameUtente.ParameterName = "@MailingListStanza"
-        SqlParamUsernameUtente.Value = value
+        SqlParamUsernameUtente.ParameterName = "@Username"
+        SqlParamUsernameUtente.Value = Trim(TextBoxUsername.Text.ToLower)
         SqlParamUsernameUtente.DbType = DbType.String
         MioSqlCommand.Parameters.Add(SqlParamUsernameUtente)
+        SqlParamMailingListStanza = New SqlParameter
+        SqlParamMailingListStanza.ParameterName = "@MailingListStanza"
+        SqlParamMailingListStanza.Value = value
+        SqlParamMailingListStanza.DbType = DbType.String
+        MioSqlCommand.Parameters.Add(SqlParamMailingListStanza)
         SqlParamListaPubblica = New SqlParameter
         SqlParamListaPubblica.ParameterName = "@ListaPubblica"
         SqlParamListaPubblica.Value = IIf(CheckBoxMailListPubblica.Checked = True, 1, 0)
@@ -304,14 +304,14 @@ Dim Obj1 As New LorleNoClassLibrary
 
     Public Sub SendMailUser()
         Dim Corpo As String = ConfigurationSettings.AppSettings("TestoHeader")
-        Dim Destinatario As String
-        Corpo = Corpo & "Benvenuto " & TextBoxNome.Text.ToString & ",<br/> La tua Username è: " & Trim(TextBoxUsername.Text.ToLower.ToString) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
+        Dim strUrl As String
+        Corpo = Corpo & "Benvenuto " & TextBoxNome.Text & ",<br/> La tua Username è: " & Trim(TextBoxUsername.Text.ToLower) & "<br/> La tua Password è: " & RandomPassword & "<br/> Cambia immediatamente la Password "
         Corpo = Corpo & " seguendo questo <a href='" & ConfigurationSettings.AppSettings("strPathHome") & "ModifyPassword.aspx' >link</a><br/>"
         Corpo = Corpo & "<br/><br/>" & ConfigurationSettings.AppSettings("TestoFooter")
 
         Dim MyMail As New MailMessage
         With MyMail
-            .To = Trim(TextBoxUsername.Text.ToLower.ToString)
+            .To = Trim(TextBoxUsername.Text.ToLower)
             .From = "LorleNo@localhost"
             .Subject = "Benvenuto in LorleNo"
             .Body = Corpo
@@ -319,14 +319,14 @@ Dim Obj1 As New LorleNoClassLibrary
             .Priority = MailPriority.High
         End With
         SmtpMail.SmtpServer = ConfigurationSettings.AppSettings("SMTPServer")
-        Destinatario = "CreatePlainUserForPlainRoom.aspx?Stanza=" & Convert.ToString(Session("NomeStanza"))
+        strUrl = "CreatePlainUserForPlainRoom.aspx?Stanza=" & Convert.ToString(Session("NomeStanza"))
 
 
         Try
             SmtpMail.Send(MyMail)
-            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito nella Stanza creata\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & Destinatario & " "";</script>")
+            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito nella Stanza creata\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & strUrl & " "";</script>")
         Catch e As Exception
-            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito ma la mail non è stata inviata: comunicagli tu la Password " & RandomPassword & "\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & Destinatario & " "";</script>")
+            Me.Page.RegisterStartupScript("codice", "<script>alert('L\'Utente con il ruolo di Amministratore della Stanza è stato inserito ma la mail non è stata inviata: comunicagli tu la Password " & RandomPassword & "\nPopola ora la Stanza con nuovi Utenti clickando OK');top.location.href = "" " & strUrl & " "";</script>")
         End Try
     End Sub
 

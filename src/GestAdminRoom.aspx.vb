@@ -5,7 +5,7 @@ Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.Security
 
-Public Class GestAdminRoom_aspx
+Public Class GestAdminRoom
     Inherits System.Web.UI.Page
 
     Protected WithEvents LblLastLogin As System.Web.UI.WebControls.Label
@@ -450,9 +450,7 @@ Public Class GestAdminRoom_aspx
         .BodyFormat = System.Web.Mail.MailFormat.Html
         .Priority = System.Web.Mail.MailPriority.High
         End With
-        Dim strSMTPServer As String = ConfigurationSettings.AppSettings("SMTPServer")
-        Dim mail As System.Web.Mail.SmtpMail
-        mail.SmtpServer = strSMTPServer
+        System.Web.Mail.SmtpMail.SmtpServer = ConfigurationSettings.AppSettings("SMTPServer")
 
         Try
             System.Web.Mail.SmtpMail.Send(objBody)

@@ -123,7 +123,6 @@ Public Class ListUser
            Dim objConnection As IDbConnection
            objConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
            Dim objDataReader As IDataReader
-           Dim objAdmin As String
            Dim objDataSet As DataSet
            Dim objDataAdapter As IDbDataAdapter
            Dim objCommand As IDbCommand
@@ -207,18 +206,18 @@ Public Class ListUser
            objDataAdapter.Fill(objDataSet)
            objConnection.Open()
            objDataReader = objCommand.ExecuteReader(CommandBehavior.SingleResult)
-           Dim Administrator As String
+           Dim Stanze As String
            Dim AdminRoomLabel As String = "<b>L'Utente è Amministratore delle seguenti Stanze</b><br/>"
            Dim i As Integer = 0
            Try
                While objDataReader.Read
                    i += 1
-                   Administrator &= objDataReader("Stanza") & ","
+                   Stanze &= objDataReader("Stanza") & ","
                    If i = 0 Then
                        objAdminRoom = "L'Utente non è Amministratore di alcuna Stanza"
 
                    Else
-                       objAdminRoom = AdminRoomLabel & Administrator.Replace(",", "<br/>")
+                       objAdminRoom = AdminRoomLabel & Stanze.Replace(",", "<br/>")
                    End If
 
                End While
@@ -237,7 +236,7 @@ Public Class ListUser
        Function ListUserRoom(ByVal User As String) As String
            Dim objConnection As IDbConnection
            objConnection = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
-           Dim objAdminRoom As String
+           Dim objUserRoom As String
            Dim objDataReader As IDataReader
            Dim objDataSet As DataSet
            Dim objDataAdapter As IDbDataAdapter
@@ -268,22 +267,22 @@ Public Class ListUser
            objDataAdapter.Fill(objDataSet)
            objConnection.Open()
            objDataReader = objCommand.ExecuteReader(CommandBehavior.SingleResult)
-           Dim Administrator As String
-           Dim AdminRoomLabel As String = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
+           Dim Stanze As String
+           Dim UserRoomLabel As String = "<b>L'Utente fa parte delle seguenti Stanze</b><br/>"
            Dim i As Integer = 0
            Try
                While objDataReader.Read
                    i += 1
-                   Administrator &= objDataReader("Stanza") & ","
+                   Stanze &= objDataReader("Stanza") & ","
                    If i = 0 Then
-                       objAdminRoom = "L'Utente non fa parte di alcuna Stanza"
+                       objUserRoom = "L'Utente non fa parte di alcuna Stanza"
 
                    Else
-                       objAdminRoom = AdminRoomLabel & Administrator.Replace(",", "<br/>")
+                       objUserRoom = UserRoomLabel & Stanze.Replace(",", "<br/>")
                    End If
 
                End While
-               Return objAdminRoom
+               Return objUserRoom
            Catch ex As Exception
                Dim objErr As New HandlingError
                Call objErr.ErrorToHandle(ex)
@@ -424,7 +423,7 @@ Public Class ListUser
            pagedData.AllowPaging = True
            pagedData.PageSize = 5
            Try
-               pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page")).ToString
+               pagedData.CurrentPageIndex = Int32.Parse(Request.QueryString("Page"))
            Catch ex As Exception
                pagedData.CurrentPageIndex = 0
            End Try
@@ -523,8 +522,8 @@ Public Class ListUser
        Sub CommandBtn_Delete(ByVal ID As String)
 
            Dim IDUtente As String = ID
-           Dim objAdvert As New LorleNoClassLibrary
-           If objAdvert.CheckAdminApplication(ID) = True Then
+           Dim objLorleNoClassLibrary As New LorleNoClassLibrary
+           If objLorleNoClassLibrary.CheckAdminApplication(ID) = True Then
                'Controllo sul ruolo,se è AdministratorApplication
                Page.RegisterStartupScript("codice", "<script>alert('Non è possibile cancellare l\'Amministratore dell\'Applicazione');</script>")
            Else

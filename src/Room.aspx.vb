@@ -40,15 +40,15 @@ Partial Public Class Room
 
     Private Sub PopulateDropDownListStanze()
         Dim objConnection As System.Data.IDbConnection
-        Dim objcCommand As System.Data.IDbCommand
+        Dim objCommand As System.Data.IDbCommand
         objConnection = New System.Data.SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim strSQL As String = "SELECT [Stanze].[NomeStanza] FROM [Stanze]"
-        objcCommand = New System.Data.SqlClient.SqlCommand
-        objcCommand.CommandText = strSQL
-        objcCommand.Connection = objConnection
+        objCommand = New System.Data.SqlClient.SqlCommand
+        objCommand.CommandText = strSQL
+        objCommand.Connection = objConnection
         Dim objDataAdapter As System.Data.IDbDataAdapter
         objDataAdapter = New System.Data.SqlClient.SqlDataAdapter
-        objDataAdapter.SelectCommand = objcCommand
+        objDataAdapter.SelectCommand = objCommand
         Dim objDataSet As System.Data.DataSet
         objDataSet = New System.Data.DataSet
         objDataAdapter.Fill(objDataSet)
@@ -84,12 +84,12 @@ Partial Public Class Room
         Dim paramStanza As System.Data.IDataParameter
         paramStanza = New System.Data.SqlClient.SqlParameter
         paramStanza.ParameterName = "@Stanza"
-        paramStanza.Value = DropDownListStanze.SelectedItem.Text.ToString
+        paramStanza.Value = DropDownListStanze.SelectedItem.Text
         paramStanza.DbType = System.Data.DbType.String
         objCommand.Parameters.Add(paramStanza)
         paramRuoloApplicazione = New System.Data.SqlClient.SqlParameter
         paramRuoloApplicazione.ParameterName = "@RuoloLorleNo"
-        paramRuoloApplicazione.Value = DropDownListRuoloStanza.SelectedValue.ToString
+        paramRuoloApplicazione.Value = DropDownListRuoloStanza.SelectedValue
         paramRuoloApplicazione.DbType = System.Data.DbType.String
         objCommand.Parameters.Add(paramRuoloApplicazione)
         objConnection.Open()
@@ -101,11 +101,11 @@ Partial Public Class Room
 
                 Session.Add("StanzaInEsame", objDataReader("Stanza"))
                 If Session("UsernameUtente") <> "" Then
-                    If DropDownListRuoloStanza.SelectedValue.ToString = "AdministratorRoom" Then
+                    If DropDownListRuoloStanza.SelectedValue = "AdministratorRoom" Then
 
                         Response.Redirect("GestAdminRoom.aspx")
 
-                    ElseIf DropDownListRuoloStanza.SelectedValue.ToString = "User" Then
+                    ElseIf DropDownListRuoloStanza.SelectedValue = "User" Then
 
                         Response.Redirect("GestUserRoom.aspx")
 

@@ -6,7 +6,7 @@ Imports System.Drawing.Imaging
 Imports System.Drawing
 Imports System.Web.UI.WebControls
 
-Public Class _default2
+Public Class _defaultAdministratorApplication
     Inherits System.Web.UI.Page
 
     Dim Object1 As New LorleNoClassLibrary
@@ -63,7 +63,7 @@ Public Class _default2
 
             MagicAjax.AjaxCallHelper.SetAjaxCallTimerInterval(60000)
 
-            ShowWelcomeMessage(Me.User.Identity.Name.ToString)
+            ShowWelcomeMessage(Me.User.Identity.Name)
 
             '--------------
             ' Carica News
@@ -103,7 +103,7 @@ Public Class _default2
         Dim MyIdataReader As IDataReader = SqlCommand1.ExecuteReader(CommandBehavior.CloseConnection)
         Dim messaggiobenvenuto As String
 
-        messaggiobenvenuto = "Benvenuto " & User.ToString & "<br/>"
+        messaggiobenvenuto = "Benvenuto " & User & "<br/>"
 
 
         Try
@@ -192,7 +192,7 @@ Public Class _default2
         Try
             ' The page index is zero-based. With 3 news per page, ?Page=2 shows the 7th to 9th
             ' news. A missing or non-numeric value throws and falls back to the first page.
-            pagedData.CurrentPageIndex = Integer.Parse(Request.QueryString("Page")).ToString
+            pagedData.CurrentPageIndex = Integer.Parse(Request.QueryString("Page"))
 
         Catch ex As Exception
             pagedData.CurrentPageIndex = 0
