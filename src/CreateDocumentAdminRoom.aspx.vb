@@ -80,86 +80,86 @@ Public Class CreateDocumentAdminRoom
             ElseIf MyFile.PostedFile.ContentLength > 10485760 Then
                 Page.RegisterStartupScript("codice", "<script>alert('Hai inserito un File di dimensioni superiori a quelle consentite dal sistema.\n Il File non deve superare i 10 megabytes ');</script>")
 
-            ElseIf MyFile.PostedFile.ContentType = "image/jpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/jpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "image/pjpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/pjpeg" And (Estensione = ".jpg" Or Estensione = ".jpeg") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "image/gif" And Estensione = ".gif" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/gif" And Estensione = ".gif" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "image/tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "image/x-tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-tiff" And (Estensione = ".tif" Or Estensione = ".tiff") Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "image/png" And Estensione = ".png" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/png" And Estensione = ".png" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "image/bmp" And Estensione = ".bmp" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/bmp" And Estensione = ".bmp" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "image/x-windows-bmp" And Estensione = ".bmp" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "image/x-windows-bmp" And Estensione = ".bmp" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/msword" And Estensione = ".doc" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/msword" And Estensione = ".doc" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/rtf" And Estensione = ".rtf" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/rtf" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/x-rtf" And Estensione = ".rtf" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rtf" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "text/richtext" And Estensione = ".rtf" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "text/richtext" And Estensione = ".rtf" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "text/plain" And Estensione = ".txt" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "text/plain" And Estensione = ".txt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/excel" And Estensione = ".xls" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/excel" And Estensione = ".xls" Then
                 'EXCEPTION: Il browser Mozilla Firefox segnala erroneamente questo tipo di file come application/excel
                 'pertanto lo dobbiamo convertire come application/vnd.ms-excel
                 'Anche la estensione non viene incartata correttamente dal browser
                 ViewState("EstensioneFile") = "xls"
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/vnd.ms-excel" And Estensione = ".xls" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-excel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/x-excel" And Estensione = ".xls" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-excel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/x-msexcel" And Estensione = ".xls" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-msexcel" And Estensione = ".xls" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/mspowerpoint" And Estensione = ".ppt" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/mspowerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/powerpoint" And Estensione = ".ppt" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/powerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/vnd.ms-powerpoint" And Estensione = ".ppt" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/vnd.ms-powerpoint" And Estensione = ".ppt" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/x-compressed" And Estensione = ".zip" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-compressed" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/x-zip-compressed" And Estensione = ".zip" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-zip-compressed" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "multipart/x-zip" And Estensione = ".zip" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "multipart/x-zip" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/zip" And Estensione = ".zip" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/zip" And Estensione = ".zip" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/x-rar-compressed" And Estensione = ".rar" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/x-rar-compressed" And Estensione = ".rar" Then
                 InsertFile()
 
-            ElseIf MyFile.PostedFile.ContentType = "application/pdf" And Estensione = ".pdf" Then
+            ElseIf MyFile.PostedFile.ContentType.ToString = "application/pdf" And Estensione = ".pdf" Then
                 InsertFile()
 
             ElseIf Path.GetExtension(MyFile.PostedFile.FileName) = ".pdf" Then
@@ -339,7 +339,7 @@ Public Class CreateDocumentAdminRoom
 
         Parameter2 = New SqlClient.SqlParameter()
         Parameter2.ParameterName = "@IPAddressCreatoreDocumento"
-        Parameter2.Value = Context.Request.UserHostAddress
+        Parameter2.Value = Context.Request.UserHostAddress.ToString
         Parameter2.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter2)
 
@@ -362,7 +362,7 @@ Public Class CreateDocumentAdminRoom
 
         Parameter6 = New SqlClient.SqlParameter()
         Parameter6.ParameterName = "@IPAddressUltimoRevisore"
-        Parameter6.Value = Context.Request.UserHostAddress
+        Parameter6.Value = Context.Request.UserHostAddress.ToString
         Parameter6.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter6)
 
@@ -567,7 +567,7 @@ Public Class CreateDocumentAdminRoom
 
         Parameter1 = New SqlClient.SqlParameter()
         Parameter1.ParameterName = "@IPAddressCreatoreDocumento"
-        Parameter1.Value = Context.Request.UserHostAddress
+        Parameter1.Value = Context.Request.UserHostAddress.ToString
         Parameter1.DbType = DbType.String
         DBCommand.Parameters.Add(Parameter1)
 

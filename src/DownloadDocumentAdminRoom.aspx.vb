@@ -467,7 +467,7 @@ Public Class DownloadDocumentAdminRoom
 
         Dim myParam_IPAddress As IDataParameter = New SqlClient.SqlParameter
         myParam_IPAddress.ParameterName = "@IPAddressCreatoreDocumento"
-        myParam_IPAddress.Value = Context.Request.UserHostAddress
+        myParam_IPAddress.Value = Context.Request.UserHostAddress.ToString
         myParam_IPAddress.DbType = DbType.String
         myCommand.Parameters.Add(myParam_IPAddress)
 

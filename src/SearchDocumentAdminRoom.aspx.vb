@@ -732,7 +732,7 @@ Public Class SearchDocumentAdminRoom
         Dim aParameter8 As IDataParameter
         aParameter8 = New SqlParameter
         aParameter8.ParameterName = "@IPAddressCreatoreDocumento"
-        aParameter8.Value = Context.Request.UserHostAddress
+        aParameter8.Value = Context.Request.UserHostAddress.ToString
         aParameter8.DbType = DbType.String
         cmd.Parameters.Add(aParameter8)
 
