@@ -155,7 +155,7 @@ Public Class CreateEvents
         Dim dtrReader As IDataReader
         Dim SqlCommand As System.Data.IDbCommand
         Dim SqlConnection As System.Data.IDbConnection
-        Dim MyCustomLibrary As New LorleNoNamespace.LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
 
         SqlConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -174,8 +174,8 @@ Public Class CreateEvents
             While dtrReader.Read()
                 ' The arrays are indexed by day, month and year. When two rows share a date, the
                 ' one read last overwrites the earlier one.
-                EventsType(MyCustomLibrary.RenderDay(dtrReader("DataEvento")), MyCustomLibrary.RenderMonth(dtrReader("DataEvento")), MyCustomLibrary.RenderYear(dtrReader("DataEvento"))) = dtrReader("EventoPubblico")
-                holidays(MyCustomLibrary.RenderDay(dtrReader("DataEvento")), MyCustomLibrary.RenderMonth(dtrReader("DataEvento")), MyCustomLibrary.RenderYear(dtrReader("DataEvento"))) = dtrReader("DescrizioneEvento")
+                EventsType(objLorleNoClassLibrary.RenderDay(dtrReader("DataEvento")), objLorleNoClassLibrary.RenderMonth(dtrReader("DataEvento")), objLorleNoClassLibrary.RenderYear(dtrReader("DataEvento"))) = dtrReader("EventoPubblico")
+                holidays(objLorleNoClassLibrary.RenderDay(dtrReader("DataEvento")), objLorleNoClassLibrary.RenderMonth(dtrReader("DataEvento")), objLorleNoClassLibrary.RenderYear(dtrReader("DataEvento"))) = dtrReader("DescrizioneEvento")
 
             End While
 
@@ -290,7 +290,7 @@ Public Class CreateEvents
             Dim SqlCommand As System.Data.IDbCommand
             Dim SqlConnection As System.Data.IDbConnection
 
-            Dim MyCustomLibrary As New LorleNoNamespace.LorleNoClassLibrary
+            Dim objLorleNoClassLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
             SqlConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 

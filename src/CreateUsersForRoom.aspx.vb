@@ -6,7 +6,6 @@ Imports LorleNo.LorleNoNamespace
 Imports LorleNo.LorleNoNamespace.LorleNoClassLibrary
 Public Class CreateUsersForRoom
     Inherits System.Web.UI.Page
-    Dim Obj1 As LorleNoClassLibrary
     Dim RandomPassword as String = "Q"+ RandPw()
 
 #Region " Codice generato da Progettazione Web Form "
@@ -127,7 +126,7 @@ InserimentoDefinitivo(RetuUsername)
 
     End Sub
     Public Sub InserimentoDefinitivo(ByVal User as String)
-Dim Obj1 As New LorleNoClassLibrary
+Dim objLorleNoClassLibrary As New LorleNoClassLibrary
         Dim MioConnection As IDbConnection = New SqlConnection((ConfigurationSettings.AppSettings("strConnessione")))
     Dim MioSqlCommand As IDbCommand
     Dim SqlParamTelefono, SqlParamNote, SqlParamUltimoInserimentoPassword, SqlParamRuoloAzienda, SqlParamUserName, SqlParamPassword, SqlParamNome, SqlParamCognome, SqlParamAzienda, SqlParamCellulare As IDataParameter
@@ -149,12 +148,12 @@ Dim Obj1 As New LorleNoClassLibrary
     MioSqlCommand.Parameters.Add(SqlParamPassword)
     SqlParamNome = New SqlParameter
     SqlParamNome.ParameterName = "@Nome"
-    SqlParamNome.Value = Obj1.UpperCaseFirst(TextBoxNome.Text)
+    SqlParamNome.Value = objLorleNoClassLibrary.UpperCaseFirst(TextBoxNome.Text)
     SqlParamNome.DbType = DbType.StringFixedLength
     MioSqlCommand.Parameters.Add(SqlParamNome)
     SqlParamCognome = New SqlParameter
     SqlParamCognome.ParameterName = "@Cognome"
-    SqlParamCognome.Value = Obj1.UpperCaseFirst(TextBoxCognome.Text)
+    SqlParamCognome.Value = objLorleNoClassLibrary.UpperCaseFirst(TextBoxCognome.Text)
     SqlParamCognome.DbType = DbType.StringFixedLength
     MioSqlCommand.Parameters.Add(SqlParamCognome)
     SqlParamTelefono = New SqlParameter

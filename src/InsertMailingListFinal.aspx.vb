@@ -66,7 +66,7 @@ Public Class InsertMailingListFinal
         RuoloAzienda = Request.QueryString("RuoloAzienda").ToString
 
         'Creo un'istanza della classe libreria di funzionalità utili
-        Dim iclDLL As New LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNoClassLibrary
 
         'Creo un'istanza dell'oggetto connessione al DB
         Dim objConnection As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
@@ -90,13 +90,13 @@ Public Class InsertMailingListFinal
 
         Dim InsertNome As IDataParameter = New SqlClient.SqlParameter()
         InsertNome.ParameterName = "@Nome"
-        InsertNome.Value = iclDLL.UpperCaseFirst(Trim(NomeTemp))
+        InsertNome.Value = objLorleNoClassLibrary.UpperCaseFirst(Trim(NomeTemp))
         InsertNome.DbType = DbType.String
         objCommand.Parameters.Add(InsertNome)
 
         Dim InsertCognome As IDataParameter = New SqlClient.SqlParameter()
         InsertCognome.ParameterName = "@Cognome"
-        InsertCognome.Value = iclDLL.UpperCaseFirst(Trim(CognomeTemp))
+        InsertCognome.Value = objLorleNoClassLibrary.UpperCaseFirst(Trim(CognomeTemp))
         InsertCognome.DbType = DbType.String
         objCommand.Parameters.Add(InsertCognome)
 

@@ -530,9 +530,9 @@ Public Class ListUserAdminRoom
 
 
   Sub CommandBtn_Delete(ByVal ID As String)
-    Dim ArrLorleNo As New LorleNoNamespace.LorleNoClassLibrary
+    Dim objLorleNoClassLibrary As New LorleNoNamespace.LorleNoClassLibrary
     Dim UsernameXml As String = ID
-    If ArrLorleNo.CheckAdminApplication(ID) = True Then
+    If objLorleNoClassLibrary.CheckAdminApplication(ID) = True Then
       Page.RegisterStartupScript("codice", "<script>alert('Non è possibile cancellare l\'Amministratore dell\'Applicazione');</script>")
 
     Else

@@ -550,10 +550,10 @@ Public Class ListUserUserRoom
         Dim IDToDelete As String
         IDToDelete = ID
 
-        Dim CheckAdmin As New LorleNoNamespace.LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
         'dare delete solo se l'utente connesso NON è AdminApplication 
-        If CheckAdmin.CheckAdminApplication(ID) = True Then
+        If objLorleNoClassLibrary.CheckAdminApplication(ID) = True Then
             Page.RegisterStartupScript("codice", "<script>alert('Non è possibile cancellare l\'Amministratore dell\'Applicazione');</script>")
             Exit Sub
         End If

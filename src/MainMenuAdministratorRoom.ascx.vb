@@ -90,7 +90,7 @@ Public Class MainMenuAdministratorRoom
         End If
 
         'prelevo i giorni dal database
-        Dim ObjectClass As New LorleNoNamespace.LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
         Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings.Item("strConnessione"))
         ' Private events are those of the current room only, as PopulateCalendarioEventi shows them.
@@ -127,10 +127,10 @@ Public Class MainMenuAdministratorRoom
 
                 ' When several rows share a date, the last row read wins, so each day shows
                 ' only one description.
-                Me.holidays(ObjectClass.RenderDay(DtrDbGenerico("DataEvento")), ObjectClass.RenderMonth(DtrDbGenerico("DataEvento")), ObjectClass.RenderYear(DtrDbGenerico("DataEvento"))) = DtrDbGenerico("DescrizioneEvento")
+                Me.holidays(objLorleNoClassLibrary.RenderDay(DtrDbGenerico("DataEvento")), objLorleNoClassLibrary.RenderMonth(DtrDbGenerico("DataEvento")), objLorleNoClassLibrary.RenderYear(DtrDbGenerico("DataEvento"))) = DtrDbGenerico("DescrizioneEvento")
 
 
-                Me.EventsType(ObjectClass.RenderDay(DtrDbGenerico("DataEvento")), ObjectClass.RenderMonth(DtrDbGenerico("DataEvento")), ObjectClass.RenderYear(DtrDbGenerico("DataEvento"))) = DtrDbGenerico("EventoPubblico")
+                Me.EventsType(objLorleNoClassLibrary.RenderDay(DtrDbGenerico("DataEvento")), objLorleNoClassLibrary.RenderMonth(DtrDbGenerico("DataEvento")), objLorleNoClassLibrary.RenderYear(DtrDbGenerico("DataEvento"))) = DtrDbGenerico("EventoPubblico")
 
             End While
         Catch Eccezione As Exception
@@ -148,7 +148,7 @@ Public Class MainMenuAdministratorRoom
     Private Sub PopulateCalendarioEventi(ByVal value As String)
 
         'prelevo i giorni dal database
-        Dim ObjectClass As New LorleNoNamespace.LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNoNamespace.LorleNoClassLibrary
 
         Dim ConnEventi As IDbConnection = New SqlClient.SqlConnection(ConfigurationSettings.AppSettings.Item("strConnessione"))
 
@@ -188,10 +188,10 @@ Public Class MainMenuAdministratorRoom
         Try
             While DtrDbGenerico.Read()
 
-                Me.holidays(ObjectClass.RenderDay(DtrDbGenerico("DataEvento")), ObjectClass.RenderMonth(DtrDbGenerico("DataEvento")), ObjectClass.RenderYear(DtrDbGenerico("DataEvento"))) = DtrDbGenerico("DescrizioneEvento")
+                Me.holidays(objLorleNoClassLibrary.RenderDay(DtrDbGenerico("DataEvento")), objLorleNoClassLibrary.RenderMonth(DtrDbGenerico("DataEvento")), objLorleNoClassLibrary.RenderYear(DtrDbGenerico("DataEvento"))) = DtrDbGenerico("DescrizioneEvento")
 
 
-                Me.EventsType(ObjectClass.RenderDay(DtrDbGenerico("DataEvento")), ObjectClass.RenderMonth(DtrDbGenerico("DataEvento")), ObjectClass.RenderYear(DtrDbGenerico("DataEvento"))) = DtrDbGenerico("EventoPubblico")
+                Me.EventsType(objLorleNoClassLibrary.RenderDay(DtrDbGenerico("DataEvento")), objLorleNoClassLibrary.RenderMonth(DtrDbGenerico("DataEvento")), objLorleNoClassLibrary.RenderYear(DtrDbGenerico("DataEvento"))) = DtrDbGenerico("EventoPubblico")
 
             End While
         Catch Eccezione As Exception

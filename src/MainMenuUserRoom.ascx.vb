@@ -102,7 +102,7 @@ Public Class MainMenuUserRoom
         If Me.ViewState("EventidelMese") = "" Then
             Me.ViewState("EventidelMese") = "Pubblico"
         End If
-        Dim obj As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
         Dim con As IDbConnection = New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim criteriaParam1 As IDataParameter
         QueryString = "SELECT [Eventi].* FROM [Eventi] WHERE ([Eventi].[EventoPubblico] = @EventoPubblico) AND (([Eventi].[EventoPubblico] = 'Pubblico') OR ([Eventi].[Stanza] = @Stanza))"
@@ -125,8 +125,8 @@ Public Class MainMenuUserRoom
         rdr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While rdr.Read()
-                holidays(obj.RenderDay(rdr("DataEvento")), obj.RenderMonth(rdr("DataEvento")), obj.RenderYear(rdr("DataEvento"))) = rdr("DescrizioneEvento")
-                EventsType(obj.RenderDay(rdr("DataEvento")), obj.RenderMonth(rdr("DataEvento")), obj.RenderYear(rdr("DataEvento"))) = rdr("EventoPubblico")
+                holidays(objLorleNoClassLibrary.RenderDay(rdr("DataEvento")), objLorleNoClassLibrary.RenderMonth(rdr("DataEvento")), objLorleNoClassLibrary.RenderYear(rdr("DataEvento"))) = rdr("DescrizioneEvento")
+                EventsType(objLorleNoClassLibrary.RenderDay(rdr("DataEvento")), objLorleNoClassLibrary.RenderMonth(rdr("DataEvento")), objLorleNoClassLibrary.RenderYear(rdr("DataEvento"))) = rdr("EventoPubblico")
             End While
         Catch ex As Exception
             ' Mostro il blocco dell'errore se si verifica un'eccezione
@@ -139,7 +139,7 @@ Public Class MainMenuUserRoom
         End Try
     End Sub
     Private Sub PopulateCalendarioEventi(ByVal value As String)
-        Dim obj As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
+        Dim objLorleNoClassLibrary As New LorleNo.LorleNoNamespace.LorleNoClassLibrary
         Dim con As IDbConnection = New SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
         Dim criteriaParam1 As IDataParameter
         Dim stanzaParam As IDataParameter
@@ -172,8 +172,8 @@ Public Class MainMenuUserRoom
         rdr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While rdr.Read()
-                holidays(obj.RenderDay(rdr("DataEvento")), obj.RenderMonth(rdr("DataEvento")), obj.RenderYear(rdr("DataEvento"))) = rdr("DescrizioneEvento")
-                EventsType(obj.RenderDay(rdr("DataEvento")), obj.RenderMonth(rdr("DataEvento")), obj.RenderYear(rdr("DataEvento"))) = rdr("EventoPubblico")
+                holidays(objLorleNoClassLibrary.RenderDay(rdr("DataEvento")), objLorleNoClassLibrary.RenderMonth(rdr("DataEvento")), objLorleNoClassLibrary.RenderYear(rdr("DataEvento"))) = rdr("DescrizioneEvento")
+                EventsType(objLorleNoClassLibrary.RenderDay(rdr("DataEvento")), objLorleNoClassLibrary.RenderMonth(rdr("DataEvento")), objLorleNoClassLibrary.RenderYear(rdr("DataEvento"))) = rdr("EventoPubblico")
             End While
         Catch ex As Exception
             Dim myHand As HandlingError

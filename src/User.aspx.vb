@@ -75,7 +75,6 @@ Public Class User
 
 #End Region
 
-    Dim Obj1 As LorleNoClassLibrary
     Dim RandomPassword As String = "Q" & LorleNoClassLibrary.RandPw()
 
     Private Sub Page_Init(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Init

@@ -9,7 +9,6 @@ Imports System.Web.UI.WebControls
 Public Class _defaultAdministratorApplication
     Inherits System.Web.UI.Page
 
-    Dim Object1 As New LorleNoClassLibrary
     Dim pagedData As New PagedDataSource
 
 #Region " Codice generato da Progettazione Web Form "

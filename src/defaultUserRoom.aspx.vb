@@ -19,7 +19,6 @@ Public Class _defaultUserRoom
     Protected WithEvents lblDescrizioneStanza As System.Web.UI.WebControls.Label
     Protected WithEvents lblMessaggioBenvenuto As System.Web.UI.WebControls.Label
 
-    Private Object1 As LorleNoClassLibrary = New LorleNoClassLibrary
     Private pagedData As System.Web.UI.WebControls.PagedDataSource = New PagedDataSource
 
 #Region " Codice generato da Progettazione Web Form "
