@@ -94,12 +94,12 @@ Public Class CreateNews
 
         ' Controllo se il file contiene delle immagini al suo interno
 
-        If System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString <> "" Then
+        If System.IO.Path.GetFileName(MyFile.PostedFile.FileName) <> "" Then
             ' The preview and the stored link are strLink plus the saved file name, so strLink has
             ' to serve the folder in strUserIMG where TempImage saves the file.
             ' Button3 uses this name to delete the uploaded file again. The prefix keeps it apart
             ' from the images of other news items with the same file name.
-            ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString
+            ViewState("NameImage") = Guid.NewGuid().ToString("N") & "_" & System.IO.Path.GetFileName(MyFile.PostedFile.FileName)
             ViewState("Image") = System.Configuration.ConfigurationSettings.AppSettings("strLink") & ViewState("NameImage")
             Image1.Visible = True
             Me.Image1.ImageUrl = ViewState("Image")
@@ -121,13 +121,13 @@ Public Class CreateNews
 
 
         ' Visualizzo il Titolo della notizia nella label
-        Me.Label4.Text = "<b>Titolo</b> " & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString)))
+        Me.Label4.Text = "<b>Titolo</b> " & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text)))
 
         ' Visualizzo nella Label il Sottotitolo della notizia 
-        Me.Label5.Text = "<b>Sottotitolo</b> " & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString))) & "<br/><br/><b>Testo Della Notizia</b><br/>"
+        Me.Label5.Text = "<b>Sottotitolo</b> " & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text))) & "<br/><br/><b>Testo Della Notizia</b><br/>"
 
         ' Visualizzo la notizia 
-        Me.Label6.Text = LTrim(RTrim(Server.HtmlDecode(Left(TextBox3.Text.ToString, 5000))))
+        Me.Label6.Text = LTrim(RTrim(Server.HtmlDecode(Left(TextBox3.Text, 5000))))
         ' The preview renders the FreeTextBox HTML decoded, capped at 5000 characters. Button2
         ' stores the same text HtmlEncoded, so the saved value can be longer than 5000: "<b>" (3
         ' characters) becomes "&lt;b&gt;" (9).
@@ -211,21 +211,21 @@ Public Class CreateNews
                 Dim NameParam As System.Data.IDataParameter
                 NameParam = New System.Data.SqlClient.SqlParameter
                 NameParam.ParameterName = "@Autore"
-                NameParam.Value = Me.User.Identity.Name.ToString
+                NameParam.Value = Me.User.Identity.Name
                 NameParam.DbType = System.Data.DbType.StringFixedLength
                 myCommand.Parameters.Add(NameParam)
 
                 Dim Titolo As System.Data.IDataParameter
                 Titolo = New System.Data.SqlClient.SqlParameter
                 Titolo.ParameterName = "@Titolo"
-                Titolo.Value = LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString)))
+                Titolo.Value = LTrim(RTrim(Server.HtmlEncode(TextBox1.Text)))
                 Titolo.DbType = System.Data.DbType.StringFixedLength
                 myCommand.Parameters.Add(Titolo)
 
                 Dim SottoTitolo As System.Data.IDataParameter
                 SottoTitolo = New System.Data.SqlClient.SqlParameter
                 SottoTitolo.ParameterName = "@SottoTitolo"
-                SottoTitolo.Value = LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString)))
+                SottoTitolo.Value = LTrim(RTrim(Server.HtmlEncode(TextBox2.Text)))
                 SottoTitolo.DbType = System.Data.DbType.StringFixedLength
                 myCommand.Parameters.Add(SottoTitolo)
 
@@ -234,7 +234,7 @@ Public Class CreateNews
                 Testo.ParameterName = "@Notizia"
                 ' Left caps the raw text at 5000 characters before encoding, so the stored value
                 ' can exceed 5000.
-                Testo.Value = LTrim(RTrim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000))))
+                Testo.Value = LTrim(RTrim(Server.HtmlEncode(Left(TextBox3.Text, 5000))))
                 Testo.DbType = System.Data.DbType.String
                 myCommand.Parameters.Add(Testo)
 
@@ -267,14 +267,14 @@ Public Class CreateNews
                 AreaPubblica = New System.Data.SqlClient.SqlParameter
                 AreaPubblica.ParameterName = "@AreaPubblica"
                 ' Pubblic sets AreaPubblica and AllRoom sets AreaIntranet; OneRoom sets neither.
-                AreaPubblica.Value = ConvertValueFromRadioButtonListSelezionePubblicazione1(RadioButtonList1.SelectedValue.ToString)
+                AreaPubblica.Value = ConvertValueFromRadioButtonListSelezionePubblicazione1(RadioButtonList1.SelectedValue)
                 AreaPubblica.DbType = System.Data.DbType.Boolean
                 myCommand.Parameters.Add(AreaPubblica)
 
                 Dim AreaIntranet As System.Data.IDataParameter
                 AreaIntranet = New System.Data.SqlClient.SqlParameter
                 AreaIntranet.ParameterName = "@AreaIntranet"
-                AreaIntranet.Value = ConvertValueFromRadioButtonListSelezionePubblicazione2(RadioButtonList1.SelectedValue.ToString)
+                AreaIntranet.Value = ConvertValueFromRadioButtonListSelezionePubblicazione2(RadioButtonList1.SelectedValue)
                 AreaIntranet.DbType = System.Data.DbType.Boolean
                 myCommand.Parameters.Add(AreaIntranet)
 
@@ -355,28 +355,28 @@ Public Class CreateNews
                 Dim NameParam As System.Data.IDataParameter
                 NameParam = New System.Data.SqlClient.SqlParameter
                 NameParam.ParameterName = "@Autore"
-                NameParam.Value = Me.User.Identity.Name.ToString
+                NameParam.Value = Me.User.Identity.Name
                 NameParam.DbType = System.Data.DbType.StringFixedLength
                 myCommand.Parameters.Add(NameParam)
 
                 Dim Titolo As System.Data.IDataParameter
                 Titolo = New System.Data.SqlClient.SqlParameter
                 Titolo.ParameterName = "@Titolo"
-                Titolo.Value = LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString)))
+                Titolo.Value = LTrim(RTrim(Server.HtmlEncode(TextBox1.Text)))
                 Titolo.DbType = System.Data.DbType.StringFixedLength
                 myCommand.Parameters.Add(Titolo)
 
                 Dim SottoTitolo As System.Data.IDataParameter
                 SottoTitolo = New System.Data.SqlClient.SqlParameter
                 SottoTitolo.ParameterName = "@SottoTitolo"
-                SottoTitolo.Value = LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString)))
+                SottoTitolo.Value = LTrim(RTrim(Server.HtmlEncode(TextBox2.Text)))
                 SottoTitolo.DbType = System.Data.DbType.StringFixedLength
                 myCommand.Parameters.Add(SottoTitolo)
 
                 Dim Testo As System.Data.IDataParameter
                 Testo = New System.Data.SqlClient.SqlParameter
                 Testo.ParameterName = "@Notizia"
-                Testo.Value = LTrim(RTrim(Server.HtmlEncode(Left(TextBox3.Text.ToString, 5000))))
+                Testo.Value = LTrim(RTrim(Server.HtmlEncode(Left(TextBox3.Text, 5000))))
                 Testo.DbType = System.Data.DbType.String
                 myCommand.Parameters.Add(Testo)
 
@@ -398,14 +398,14 @@ Public Class CreateNews
                 Dim AreaPubblica As System.Data.IDataParameter
                 AreaPubblica = New System.Data.SqlClient.SqlParameter
                 AreaPubblica.ParameterName = "@AreaPubblica"
-                AreaPubblica.Value = ConvertValueFromRadioButtonListSelezionePubblicazione1(RadioButtonList1.SelectedValue.ToString)
+                AreaPubblica.Value = ConvertValueFromRadioButtonListSelezionePubblicazione1(RadioButtonList1.SelectedValue)
                 AreaPubblica.DbType = System.Data.DbType.Boolean
                 myCommand.Parameters.Add(AreaPubblica)
 
                 Dim AreaIntranet As System.Data.IDataParameter
                 AreaIntranet = New System.Data.SqlClient.SqlParameter
                 AreaIntranet.ParameterName = "@AreaIntranet"
-                AreaIntranet.Value = ConvertValueFromRadioButtonListSelezionePubblicazione2(RadioButtonList1.SelectedValue.ToString)
+                AreaIntranet.Value = ConvertValueFromRadioButtonListSelezionePubblicazione2(RadioButtonList1.SelectedValue)
                 AreaIntranet.DbType = System.Data.DbType.Boolean
                 myCommand.Parameters.Add(AreaIntranet)
 
@@ -644,10 +644,10 @@ Public Class CreateNews
 
             TestoHeader = System.Configuration.ConfigurationSettings.AppSettings("TestoHeader")
             ' Inserisco il titolo e il sottotitolo della News inserito nella textbox1
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString))) & "<br/>"
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text))) & "<br/>"
 
-            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text, 5000))) & "<br/>"
             ' Se Esiste un' immagine allega la mail anche l'immagine 
             If ViewState("Image") = "" Then
                 TestoHeader = TestoHeader & "Per cancellarti dalla Mailing List LorleNo segui questo"
@@ -672,7 +672,7 @@ Public Class CreateNews
                 .To = "MailingListPubblica@LorleNo.example"
                 ' The subject uses the HtmlEncoded title, so "Sales & Co" arrives as "Sales &amp;
                 ' Co".
-                .Subject = "Aggiornamenti LorleNo  " & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString)))
+                .Subject = "Aggiornamenti LorleNo  " & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text)))
 
                 ' body in formato HTML
                 .BodyFormat = System.Web.Mail.MailFormat.Html
@@ -742,10 +742,10 @@ Public Class CreateNews
 
             TestoHeader = System.Configuration.ConfigurationSettings.AppSettings("TestoHeader")
             ' Inserisco il titolo e il sottotitolo della News inserito nella textbox1
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString))) & "<br/>"
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text))) & "<br/>"
 
-            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text, 5000))) & "<br/>"
             ' Se Esiste un' immagine allega la mail anche l'immagine 
             If ViewState("Image") = "" Then
                 TestoHeader = TestoHeader & System.Configuration.ConfigurationSettings.AppSettings("TestoFooter") & "<br/>"
@@ -762,7 +762,7 @@ Public Class CreateNews
             With MyMail
                 .From = "LorleNo@localhost"
                 .To = "MailingListIntranet@LorleNo.example"
-                .Subject = "Aggiornamenti LorleNo  " & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString)))
+                .Subject = "Aggiornamenti LorleNo  " & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text)))
 
 
                 ' body in formato HTML
@@ -841,10 +841,10 @@ Public Class CreateNews
 
             TestoHeader = System.Configuration.ConfigurationSettings.AppSettings("TestoHeader")
             ' Inserisco il titolo e il sottotitolo della News inserito nella textbox1
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text.ToString))) & "<br/>"
-            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text.ToString))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox1.Text))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Server.HtmlEncode(TextBox2.Text))) & "<br/>"
 
-            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text.ToString, 5000))) & "<br/>"
+            TestoHeader = TestoHeader & LTrim(RTrim(Left(TextBox3.Text, 5000))) & "<br/>"
             ' Se Esiste un' immagine allega la mail anche l'immagine 
             If ViewState("Image") = "" Then
                 TestoHeader = TestoHeader & System.Configuration.ConfigurationSettings.AppSettings("TestoFooter") & "<br/>"
@@ -924,7 +924,7 @@ Public Class CreateNews
                         Then
                         Me.Page.RegisterStartupScript("codice", "<script>alert('L\'immagine ha dimensioni superiori a quelle consentite. Max " & 640 & "x" & 480 & " ');</script>")
 
-                    ElseIf Not EstensioneCorrispondente(System.IO.Path.GetFileName(MyFile.PostedFile.FileName).ToString, tempimage) Then
+                    ElseIf Not EstensioneCorrispondente(System.IO.Path.GetFileName(MyFile.PostedFile.FileName), tempimage) Then
                         ' The extension must belong to the decoded format, e.g. a PNG named
                         ' foto.png passes, while the same PNG named foto.jpg is refused.
                         Me.Page.RegisterStartupScript("codice", "<script>alert('Non hai inserito un\'immagine valida');</script>")

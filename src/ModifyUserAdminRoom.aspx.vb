@@ -142,7 +142,7 @@ Public Class ModifyUserAdminRoom
         ' The username as loaded is kept in ViewState and survives postbacks. Every UPDATE in the
         ' rename chain matches the old value through it, so it must not change until AdvertUser
         ' has run.
-        ViewState("UserToCheck") = DropDownListUtente.SelectedItem.Text.ToString()
+        ViewState("UserToCheck") = DropDownListUtente.SelectedItem.Text
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
@@ -162,7 +162,7 @@ Public Class ModifyUserAdminRoom
 
         paramSelect = New SqlParameter
         paramSelect.ParameterName = "@Username"
-        paramSelect.Value = DropDownListUtente.SelectedItem.Text.ToString()
+        paramSelect.Value = DropDownListUtente.SelectedItem.Text
         paramSelect.DbType = DbType.String
         commSelect.Parameters.Add(paramSelect)
 
@@ -185,7 +185,7 @@ Public Class ModifyUserAdminRoom
             TextBoxCognome.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Cognome"))
             ' The username box is filled from the list text, not from the row, so it always equals
             ' the ViewState value just stored.
-            TextBoxUsername.Text = DropDownListUtente.SelectedItem.Text.ToString()
+            TextBoxUsername.Text = DropDownListUtente.SelectedItem.Text
             TextBoxTelefono.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Telefono"))
             TextBoxCellulare.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Cellulare"))
             TextBoxAzienda.Text = Server.HtmlDecode(MyDataSet.Tables(0).Rows(0)("Azienda"))
@@ -230,7 +230,7 @@ Public Class ModifyUserAdminRoom
         ' The username is trimmed only, as it is stored in the other tables and at sign-up. The
         ' other values are trimmed and HTML-encoded before saving, so "A&B" is stored as
         ' "A&amp;B"; they are decoded when loaded into the boxes.
-        paramUsername.Value = Trim(TextBoxUsername.Text.ToString)
+        paramUsername.Value = Trim(TextBoxUsername.Text)
         paramUsername.DbType = DbType.String
         commSelect.Parameters.Add(paramUsername)
 
@@ -238,7 +238,7 @@ Public Class ModifyUserAdminRoom
         'NOME UTENTE
         paramNome = New SqlParameter
         paramNome.ParameterName = "@Nome"
-        paramNome.Value = Server.HtmlEncode(Trim(TextBoxNome.Text.ToString))
+        paramNome.Value = Server.HtmlEncode(Trim(TextBoxNome.Text))
         paramNome.DbType = DbType.String
         commSelect.Parameters.Add(paramNome)
 
@@ -246,7 +246,7 @@ Public Class ModifyUserAdminRoom
         'COGNOME UTENTE
         paramCognome = New SqlParameter
         paramCognome.ParameterName = "@Cognome"
-        paramCognome.Value = Server.HtmlEncode(Trim(TextBoxCognome.Text.ToString))
+        paramCognome.Value = Server.HtmlEncode(Trim(TextBoxCognome.Text))
         paramCognome.DbType = DbType.String
         commSelect.Parameters.Add(paramCognome)
 
@@ -254,7 +254,7 @@ Public Class ModifyUserAdminRoom
         'TELEFONO UTENTE
         paramTelefono = New SqlParameter
         paramTelefono.ParameterName = "@Telefono"
-        paramTelefono.Value = Server.HtmlEncode(Trim(TextBoxTelefono.Text.ToString))
+        paramTelefono.Value = Server.HtmlEncode(Trim(TextBoxTelefono.Text))
         paramTelefono.DbType = DbType.StringFixedLength
         commSelect.Parameters.Add(paramTelefono)
 
@@ -262,7 +262,7 @@ Public Class ModifyUserAdminRoom
         'CELLULARE UTENTE
         paramCellulare = New SqlParameter
         paramCellulare.ParameterName = "@Cellulare"
-        paramCellulare.Value = Server.HtmlEncode(Trim(TextBoxCellulare.Text.ToString))
+        paramCellulare.Value = Server.HtmlEncode(Trim(TextBoxCellulare.Text))
         paramCellulare.DbType = DbType.StringFixedLength
         commSelect.Parameters.Add(paramCellulare)
 
@@ -270,7 +270,7 @@ Public Class ModifyUserAdminRoom
         'AZIENDA UTENTE
         paramAzienda = New SqlParameter
         paramAzienda.ParameterName = "@Azienda"
-        paramAzienda.Value = Server.HtmlEncode(Trim(TextBoxAzienda.Text.ToString))
+        paramAzienda.Value = Server.HtmlEncode(Trim(TextBoxAzienda.Text))
         paramAzienda.DbType = DbType.String
         commSelect.Parameters.Add(paramAzienda)
 
@@ -278,7 +278,7 @@ Public Class ModifyUserAdminRoom
         'RUOLO AZIENDA UTENTE
         paramRuoloAzienda = New SqlParameter
         paramRuoloAzienda.ParameterName = "@RuoloAzienda"
-        paramRuoloAzienda.Value = Server.HtmlEncode(Trim(TextBoxRuoloAzienda.Text.ToString))
+        paramRuoloAzienda.Value = Server.HtmlEncode(Trim(TextBoxRuoloAzienda.Text))
         paramRuoloAzienda.DbType = DbType.String
         commSelect.Parameters.Add(paramRuoloAzienda)
 
@@ -286,7 +286,7 @@ Public Class ModifyUserAdminRoom
         'NOTE AMMINISTRATORE
         paramNote = New SqlParameter
         paramNote.ParameterName = "@Note"
-        paramNote.Value = Server.HtmlEncode(Trim(TextBoxNote.Text.ToString))
+        paramNote.Value = Server.HtmlEncode(Trim(TextBoxNote.Text))
         paramNote.DbType = DbType.String
         commSelect.Parameters.Add(paramNote)
 
@@ -322,13 +322,13 @@ Public Class ModifyUserAdminRoom
             If righeAggiornate > 0 Then
                 ' Binary string comparison, so a case-only change such as "anna" to "Anna" counts
                 ' as a rename and runs the whole chain.
-                If Trim(TextBoxUsername.Text.ToString) <> ViewState("UserToCheck") Then
+                If Trim(TextBoxUsername.Text) <> ViewState("UserToCheck") Then
                     ' A rename starts a chain: UtentiStanze, UtentiMailingList, Stanze,
                     ' ArchivioDocumenti, Documenti, News, then the mail. Each step calls the next
                     ' only if its own UPDATE did not throw. There is no shared transaction, so a
                     ' failure stops the chain with Utenti and the earlier tables already holding
                     ' the new name and the later ones the old.
-                    UpdateStanze(Trim(TextBoxUsername.Text.ToString))
+                    UpdateStanze(Trim(TextBoxUsername.Text))
                 Else
                     ' This alert only appears when the name is unchanged. A rename gets its
                     ' message from AdvertUser under the same "codice" key.

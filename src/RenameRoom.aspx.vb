@@ -118,7 +118,7 @@ Partial Public Class RenameRoom
         dbCommand.Connection = dbConnection
         Dim dbParameter0 As IDataParameter = New SqlParameter
         dbParameter0.ParameterName = "@NomeStanza"
-        dbParameter0.Value = Server.HtmlDecode(DropDownListStanze.SelectedItem.Text.ToString)
+        dbParameter0.Value = Server.HtmlDecode(DropDownListStanze.SelectedItem.Text)
         dbParameter0.DbType = DbType.String
         dbCommand.Parameters.Add(dbParameter0)
         Dim SqlDA As IDbDataAdapter = New SqlDataAdapter
@@ -141,10 +141,10 @@ Partial Public Class RenameRoom
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim RoomNameTrim As String = Server.HtmlDecode(Trim(TextBoxNuovoNomeStanza.Text.ToString))
+        Dim RoomNameTrim As String = Server.HtmlDecode(Trim(TextBoxNuovoNomeStanza.Text))
         Dim ExistingRoom As String
         If RoomNameTrim = "" Then
-            RoomNameTrim = DropDownListStanze.SelectedItem.Text.ToString()
+            RoomNameTrim = DropDownListStanze.SelectedItem.Text
         Else
             RoomNameTrim = RoomNameTrim
         End If
@@ -176,7 +176,7 @@ Partial Public Class RenameRoom
             If ExistingRoom = "" Then
                 ' Passes the selected name as the old name: the room's list is mailed, then the
                 ' room is renamed.
-                SendMailingListStanza(DropDownListStanze.SelectedItem.Text.ToString)
+                SendMailingListStanza(DropDownListStanze.SelectedItem.Text)
 
             Else
                 Page.RegisterStartupScript("codice", "<script>alert('Esiste già una Stanza con questo nome.\nPer procedere cambia il nome della Stanza');</script>")
@@ -221,7 +221,7 @@ Partial Public Class RenameRoom
                 MailUtenti = MailUtenti & dr("Username") & ","
             End While
             Dim HeaderHTML As String = System.Configuration.ConfigurationSettings.AppSettings("TestoHeader")
-            HeaderHTML = "Gentile Utente<br/>Il Nome della Stanza " & Server.HtmlDecode(DropDownListStanze.SelectedItem.Text.ToString) & " è stata modificato;<br/>Il nuovo nome è " & TextBoxNuovoNomeStanza.Text.ToString & "<br/><b>NOTA BENE I TUOI RUOLI NON SONO STATI MODIFICATI</b><br/>Cordiali Saluti<br/>LorleNo<br/>"
+            HeaderHTML = "Gentile Utente<br/>Il Nome della Stanza " & Server.HtmlDecode(DropDownListStanze.SelectedItem.Text) & " è stata modificato;<br/>Il nuovo nome è " & TextBoxNuovoNomeStanza.Text & "<br/><b>NOTA BENE I TUOI RUOLI NON SONO STATI MODIFICATI</b><br/>Cordiali Saluti<br/>LorleNo<br/>"
             HeaderHTML = HeaderHTML & "<br/>" & System.Configuration.ConfigurationSettings.AppSettings("TestoFooter")
             'MailMessage istance
             Dim m As System.Web.Mail.MailMessage
@@ -231,7 +231,7 @@ Partial Public Class RenameRoom
                 ' Subscribers go in Bcc so none of them sees the others' addresses. To carries one
                 ' fixed address.
                 .To = "MailingListIntranet@LorleNo.example"
-                .Subject = "Il nome della Stanza " & DropDownListStanze.SelectedItem.Text.ToString & " è stato modificato"
+                .Subject = "Il nome della Stanza " & DropDownListStanze.SelectedItem.Text & " è stato modificato"
                 .BodyFormat = System.Web.Mail.MailFormat.Html
                 ' MailUtenti ends with a comma after every username, so the last character is
                 ' dropped: "u1,u2," becomes "u1,u2". With no subscribers MailUtenti is Nothing,
@@ -246,11 +246,11 @@ Partial Public Class RenameRoom
             System.Web.Mail.SmtpMail.Send(m)
             ' Runs only if Send returns without an exception. Callers of this routine must not
             ' also call UpdateStanza.
-            UpdateStanza(DropDownListStanze.SelectedItem.Text.ToString)
+            UpdateStanza(DropDownListStanze.SelectedItem.Text)
         Catch EX As ArgumentException
             ' Reached when the room has no subscribers, as above. Any other exception type is not
             ' caught here, so the rename does not run.
-            UpdateStanza(DropDownListStanze.SelectedItem.Text.ToString)
+            UpdateStanza(DropDownListStanze.SelectedItem.Text)
         Finally
             dbConnection.Close()
         End Try
@@ -286,9 +286,9 @@ Partial Public Class RenameRoom
         dbParameter0.Value = OldRoomName
         dbParameter0.DbType = DbType.String
         dbCommand.Parameters.Add(dbParameter0)
-        dbCommand.Parameters.Add(New SqlParameter("@NuovoNomeStanza", TextBoxNuovoNomeStanza.Text.ToString))
-        dbCommand.Parameters.Add(New SqlParameter("@DescrizioneStanza", TextBoxDescrizioneStanza.Text.ToString))
-        dbCommand.Parameters.Add(New SqlParameter("@MessaggioBenvenutoStanza", TextBoxMessaggioBenvenuto.Text.ToString))
+        dbCommand.Parameters.Add(New SqlParameter("@NuovoNomeStanza", TextBoxNuovoNomeStanza.Text))
+        dbCommand.Parameters.Add(New SqlParameter("@DescrizioneStanza", TextBoxDescrizioneStanza.Text))
+        dbCommand.Parameters.Add(New SqlParameter("@MessaggioBenvenutoStanza", TextBoxMessaggioBenvenuto.Text))
 
         dbConnection.Open()
         Try
@@ -318,7 +318,7 @@ Partial Public Class RenameRoom
         dbParameter0.Value = OldRoomName
         dbParameter0.DbType = DbType.String
         dbCommand.Parameters.Add(dbParameter0)
-        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text.ToString))
+        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text))
 
         dbConnection.Open()
         Try
@@ -349,7 +349,7 @@ Partial Public Class RenameRoom
         dbParameter0.Value = OldRoomName
         dbParameter0.DbType = DbType.String
         dbCommand.Parameters.Add(dbParameter0)
-        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text.ToString))
+        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text))
 
         dbConnection.Open()
         Try
@@ -380,7 +380,7 @@ Partial Public Class RenameRoom
         dbParameter0.Value = OldRoomName
         dbParameter0.DbType = DbType.String
         dbCommand.Parameters.Add(dbParameter0)
-        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text.ToString))
+        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text))
         dbConnection.Open()
         Try
             dbCommand.ExecuteNonQuery()
@@ -410,7 +410,7 @@ Partial Public Class RenameRoom
         dbParameter0.Value = OldRoomName
         dbParameter0.DbType = DbType.String
         dbCommand.Parameters.Add(dbParameter0)
-        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text.ToString))
+        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text))
         dbConnection.Open()
         Try
             dbCommand.ExecuteNonQuery()
@@ -440,7 +440,7 @@ Partial Public Class RenameRoom
         dbParameter0.Value = OldRoomName
         dbParameter0.DbType = DbType.String
         dbCommand.Parameters.Add(dbParameter0)
-        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text.ToString))
+        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text))
 
         dbConnection.Open()
         Try
@@ -471,7 +471,7 @@ Partial Public Class RenameRoom
         dbParameter0.Value = OldRoomName
         dbParameter0.DbType = DbType.String
         dbCommand.Parameters.Add(dbParameter0)
-        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text.ToString))
+        dbCommand.Parameters.Add(New SqlParameter("@NuovaStanza", TextBoxNuovoNomeStanza.Text))
         dbConnection.Open()
         Try
             dbCommand.ExecuteNonQuery()
