@@ -625,17 +625,17 @@ Public Class CreateNews
         Connessione.Open()
 
         ' creo oggetto IDbDataReader
-        Dim StrDateReader As System.Data.IDataReader
+        Dim StrDataReader As System.Data.IDataReader
         ' CloseConnection ties the connection to the reader, so closing the reader also closes the
         ' connection.
-        StrDateReader = MyComandStrSQL.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
+        StrDataReader = MyComandStrSQL.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
 
         Try
-            While StrDateReader.Read
+            While StrDataReader.Read
                 ' Each address is followed by a comma, e.g. "a,b,"; the Bcc later drops the last
                 ' character to give "a,b". With no rows MailUtenti stays Nothing and the mail goes
                 ' without Bcc.
-                MailUtenti = MailUtenti & StrDateReader("Username") & ","
+                MailUtenti = MailUtenti & StrDataReader("Username") & ","
             End While
             Dim strLinkRemove As String = System.Configuration.ConfigurationSettings.AppSettings("strPathHome") & "RemoveMailingList.aspx"
 
@@ -723,17 +723,17 @@ Public Class CreateNews
         Connessione.Open()
 
         ' creo oggetto IDbDataReader
-        Dim StrDateReader As System.Data.IDataReader
-        StrDateReader = MyComandStrSQL.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
+        Dim StrDataReader As System.Data.IDataReader
+        StrDataReader = MyComandStrSQL.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
 
         Try
-            While StrDateReader.Read
+            While StrDataReader.Read
                 'Ripetizione del comando fino a che non trova più record 
                 'Carica ogni campo in una variabile crea anche un ciclo 
                 'Ogni nuova email rimette la prima in coda
                 'Carica la prima email e la mette in attesa
 
-                MailUtenti = MailUtenti & StrDateReader("Username") & ","
+                MailUtenti = MailUtenti & StrDataReader("Username") & ","
 
                 'setta la variabile MailUtenti, aggiungendoci ad ogni giro la prossima email
             End While
@@ -822,17 +822,17 @@ Public Class CreateNews
         Connessione.Open()
 
         ' creo oggetto IDbDataReader
-        Dim StrDateReader As System.Data.IDataReader
-        StrDateReader = MyComandStrSQL.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
+        Dim StrDataReader As System.Data.IDataReader
+        StrDataReader = MyComandStrSQL.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
 
         Try
-            While StrDateReader.Read
+            While StrDataReader.Read
                 'Ripetizione del comando fino a che non trova più record 
                 'Carica ogni campo in una variabile crea anche un ciclo 
                 'Ogni nuova email rimette la prima in coda
                 'Carica la prima email e la mette in attesa
 
-                MailUtenti = MailUtenti & StrDateReader("Username") & ","
+                MailUtenti = MailUtenti & StrDataReader("Username") & ","
 
                 'setta la variabile MailUtenti, aggiungendoci ad ogni giro la prossima email
             End While

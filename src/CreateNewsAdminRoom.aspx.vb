@@ -120,8 +120,8 @@ Public Class CreateNewsAdminRoom
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         Dim sqlConn As IDbConnection
         sqlConn = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
-        Dim CpyCmd As IDbCommand, CpySqlString As String
-        CpySqlString = "INSERT INTO [News] " & _
+        Dim InsertCmd As IDbCommand, InsertSqlString As String
+        InsertSqlString = "INSERT INTO [News] " & _
         "([Autore], [Titolo], [SottoTitolo], [Notizia], [DataInserimento], [LinkImmagine], [Stanza], " & _
         "[AreaPubblica], [AreaIntranet], [MailingListStanza], [MailingListPubblica], [MailingListIntranet], [Attiva]) " & _
         "VALUES (@Autore, @Titolo, @SottoTitolo, @Notizia, @DataInserimento, @LinkImmagine, @Stanza, " & _
@@ -131,87 +131,87 @@ Public Class CreateNewsAdminRoom
         Dim autore, titolo, sottotitolo, notizia, link, _
                     AreaPubblica, AreaIntranet, MailingListStanza, _
                     MailingListPubblica, MailingListIntranet As IDataParameter
-        CpyCmd = New SqlClient.SqlCommand
-        CpyCmd.CommandText = CpySqlString
-        CpyCmd.Connection = sqlConn
+        InsertCmd = New SqlClient.SqlCommand
+        InsertCmd.CommandText = InsertSqlString
+        InsertCmd.Connection = sqlConn
 
         autore = New SqlClient.SqlParameter
         autore.ParameterName = "@Autore"
         autore.Value = User.Identity.Name
         autore.DbType = DbType.StringFixedLength
-        CpyCmd.Parameters.Add(autore)
+        InsertCmd.Parameters.Add(autore)
 
         titolo = New SqlClient.SqlParameter
         titolo.ParameterName = "@Titolo"
         titolo.Value = Trim(Server.HtmlEncode(TextBox1.Text))
         titolo.DbType = DbType.StringFixedLength
-        CpyCmd.Parameters.Add(titolo)
+        InsertCmd.Parameters.Add(titolo)
 
         sottotitolo = New SqlClient.SqlParameter
         sottotitolo.ParameterName = "@SottoTitolo"
         sottotitolo.Value = Trim(Server.HtmlEncode(TextBox2.Text))
         sottotitolo.DbType = DbType.StringFixedLength
-        CpyCmd.Parameters.Add(sottotitolo)
+        InsertCmd.Parameters.Add(sottotitolo)
 
         notizia = New SqlClient.SqlParameter
         notizia.ParameterName = "@Notizia"
         notizia.Value = Trim(Server.HtmlEncode(Left(TextBox3.Text, 5000)))
         notizia.DbType = DbType.String
-        CpyCmd.Parameters.Add(notizia)
+        InsertCmd.Parameters.Add(notizia)
 
         Dim DataInserimento As IDataParameter
         DataInserimento = New SqlClient.SqlParameter
         DataInserimento.ParameterName = "@DataInserimento"
         DataInserimento.Value = Date.Now
         DataInserimento.DbType = DbType.DateTime
-        CpyCmd.Parameters.Add(DataInserimento)
+        InsertCmd.Parameters.Add(DataInserimento)
 
         link = New SqlClient.SqlParameter
         link.ParameterName = "@LinkImmagine"
         link.Value = Me.ViewState("Image")
         link.DbType = DbType.StringFixedLength
-        CpyCmd.Parameters.Add(link)
+        InsertCmd.Parameters.Add(link)
 
         Dim Stanza As IDataParameter
         Stanza = New SqlClient.SqlParameter
         Stanza.ParameterName = "@Stanza"
         Stanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         Stanza.DbType = DbType.String
-        CpyCmd.Parameters.Add(Stanza)
+        InsertCmd.Parameters.Add(Stanza)
 
         AreaPubblica = New SqlClient.SqlParameter
         AreaPubblica.ParameterName = "@AreaPubblica"
         AreaPubblica.Value = 0
         AreaPubblica.DbType = DbType.Boolean
-        CpyCmd.Parameters.Add(AreaPubblica)
+        InsertCmd.Parameters.Add(AreaPubblica)
 
         AreaIntranet = New SqlClient.SqlParameter
         AreaIntranet.ParameterName = "@AreaIntranet"
         AreaIntranet.Value = 0
         AreaIntranet.DbType = DbType.Boolean
-        CpyCmd.Parameters.Add(AreaIntranet)
+        InsertCmd.Parameters.Add(AreaIntranet)
 
         MailingListStanza = New SqlClient.SqlParameter
         MailingListStanza.ParameterName = "@MailingListStanza"
         MailingListStanza.Value = IIf(CheckBox1.Checked = True, 1, 0)
         MailingListStanza.DbType = DbType.Boolean
-        CpyCmd.Parameters.Add(MailingListStanza)
+        InsertCmd.Parameters.Add(MailingListStanza)
 
         MailingListPubblica = New SqlClient.SqlParameter
         MailingListPubblica.ParameterName = "@MailingListPubblica"
         MailingListPubblica.Value = 0
         MailingListPubblica.DbType = DbType.Boolean
-        CpyCmd.Parameters.Add(MailingListPubblica)
+        InsertCmd.Parameters.Add(MailingListPubblica)
 
         MailingListIntranet = New SqlClient.SqlParameter
         MailingListIntranet.ParameterName = "@MailingListIntranet"
         MailingListIntranet.Value = 0
         MailingListIntranet.DbType = DbType.Boolean
-        CpyCmd.Parameters.Add(MailingListIntranet)
+        InsertCmd.Parameters.Add(MailingListIntranet)
 
         sqlConn.Open()
         Try
-            CpyCmd.ExecuteNonQuery()
+            InsertCmd.ExecuteNonQuery()
             If IIf(CheckBox1.Checked = True, 1, 0) = 1 Then
                 SendMailingListStanza(Convert.ToString(Session("NomeStanzaAdminRoom")))
             Else
@@ -239,23 +239,23 @@ Public Class CreateNewsAdminRoom
     Private Sub SendMailingListStanza(ByVal Stanza As String)
         Dim sqlConn As IDbConnection
         sqlConn = New SqlClient.SqlConnection(System.Configuration.ConfigurationSettings.AppSettings("strConnessione"))
-        Dim CpySqlString As String
-        CpySqlString = "SELECT DISTINCT [UtentiMailingList].[Username] " & _
+        Dim InsertSqlString As String
+        InsertSqlString = "SELECT DISTINCT [UtentiMailingList].[Username] " & _
                        "FROM [UtentiMailingList] " & _
                        "WHERE (([UtentiMailingList].[MailingListStanza] = @MailingListStanza) AND ([UtentiMailingList].[Attivo] = 1))"
-        Dim CpyCmd As IDbCommand
+        Dim InsertCmd As IDbCommand
         Dim PrRdr As IDataReader
         Dim pstStanza As IDataParameter
-        CpyCmd = New SqlClient.SqlCommand
-        CpyCmd.CommandText = CpySqlString
-        CpyCmd.Connection = sqlConn
+        InsertCmd = New SqlClient.SqlCommand
+        InsertCmd.CommandText = InsertSqlString
+        InsertCmd.Connection = sqlConn
         pstStanza = New SqlClient.SqlParameter
         pstStanza.ParameterName = "@MailingListStanza"
         pstStanza.Value = Stanza
         pstStanza.DbType = DbType.String
-        CpyCmd.Parameters.Add(pstStanza)
+        InsertCmd.Parameters.Add(pstStanza)
         sqlConn.Open()
-        PrRdr = CpyCmd.ExecuteReader(CommandBehavior.CloseConnection)
+        PrRdr = InsertCmd.ExecuteReader(CommandBehavior.CloseConnection)
         Try
             While PrRdr.Read()
                 MailUtenti &= PrRdr("Username") & ","

@@ -207,7 +207,7 @@ Public Class ModifyUserAdminRoom
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        Dim commSelect As IDbCommand
+        Dim commUpdate As IDbCommand
         Dim paramUsername, paramNome, paramCognome, paramTelefono, paramCellulare, paramAzienda, paramRuoloAzienda, paramNote As IDataParameter
         Dim paramUserToCheck As IDataParameter
         Dim paramStanza, paramRuoloLorleNo As IDataParameter
@@ -219,9 +219,9 @@ Public Class ModifyUserAdminRoom
         ' Any other name in ViewState updates zero rows, and then nothing further runs.
         strSQL = strSQL & " WHERE (([Utenti].[Username] = @UserToCheck) AND EXISTS (SELECT [UtentiStanze].[UsernameUtente] FROM [UtentiStanze] WHERE (([UtentiStanze].[UsernameUtente] = @UserToCheck) AND ([UtentiStanze].[Stanza] = @Stanza) AND ([UtentiStanze].[RuoloLorleNo] = @RuoloLorleNo))))"
 
-        commSelect = New SqlCommand
-        commSelect.CommandText = strSQL
-        commSelect.Connection = conn
+        commUpdate = New SqlCommand
+        commUpdate.CommandText = strSQL
+        commUpdate.Connection = conn
 
         '========================================================================
         'USERNAME UTENTE
@@ -232,7 +232,7 @@ Public Class ModifyUserAdminRoom
         ' "A&amp;B"; they are decoded when loaded into the boxes.
         paramUsername.Value = Trim(TextBoxUsername.Text)
         paramUsername.DbType = DbType.String
-        commSelect.Parameters.Add(paramUsername)
+        commUpdate.Parameters.Add(paramUsername)
 
         '========================================================================
         'NOME UTENTE
@@ -240,7 +240,7 @@ Public Class ModifyUserAdminRoom
         paramNome.ParameterName = "@Nome"
         paramNome.Value = Server.HtmlEncode(Trim(TextBoxNome.Text))
         paramNome.DbType = DbType.String
-        commSelect.Parameters.Add(paramNome)
+        commUpdate.Parameters.Add(paramNome)
 
         '========================================================================
         'COGNOME UTENTE
@@ -248,7 +248,7 @@ Public Class ModifyUserAdminRoom
         paramCognome.ParameterName = "@Cognome"
         paramCognome.Value = Server.HtmlEncode(Trim(TextBoxCognome.Text))
         paramCognome.DbType = DbType.String
-        commSelect.Parameters.Add(paramCognome)
+        commUpdate.Parameters.Add(paramCognome)
 
         '========================================================================
         'TELEFONO UTENTE
@@ -256,7 +256,7 @@ Public Class ModifyUserAdminRoom
         paramTelefono.ParameterName = "@Telefono"
         paramTelefono.Value = Server.HtmlEncode(Trim(TextBoxTelefono.Text))
         paramTelefono.DbType = DbType.StringFixedLength
-        commSelect.Parameters.Add(paramTelefono)
+        commUpdate.Parameters.Add(paramTelefono)
 
         '========================================================================
         'CELLULARE UTENTE
@@ -264,7 +264,7 @@ Public Class ModifyUserAdminRoom
         paramCellulare.ParameterName = "@Cellulare"
         paramCellulare.Value = Server.HtmlEncode(Trim(TextBoxCellulare.Text))
         paramCellulare.DbType = DbType.StringFixedLength
-        commSelect.Parameters.Add(paramCellulare)
+        commUpdate.Parameters.Add(paramCellulare)
 
         '========================================================================
         'AZIENDA UTENTE
@@ -272,7 +272,7 @@ Public Class ModifyUserAdminRoom
         paramAzienda.ParameterName = "@Azienda"
         paramAzienda.Value = Server.HtmlEncode(Trim(TextBoxAzienda.Text))
         paramAzienda.DbType = DbType.String
-        commSelect.Parameters.Add(paramAzienda)
+        commUpdate.Parameters.Add(paramAzienda)
 
         '========================================================================
         'RUOLO AZIENDA UTENTE
@@ -280,7 +280,7 @@ Public Class ModifyUserAdminRoom
         paramRuoloAzienda.ParameterName = "@RuoloAzienda"
         paramRuoloAzienda.Value = Server.HtmlEncode(Trim(TextBoxRuoloAzienda.Text))
         paramRuoloAzienda.DbType = DbType.String
-        commSelect.Parameters.Add(paramRuoloAzienda)
+        commUpdate.Parameters.Add(paramRuoloAzienda)
 
         '========================================================================
         'NOTE AMMINISTRATORE
@@ -288,28 +288,28 @@ Public Class ModifyUserAdminRoom
         paramNote.ParameterName = "@Note"
         paramNote.Value = Server.HtmlEncode(Trim(TextBoxNote.Text))
         paramNote.DbType = DbType.String
-        commSelect.Parameters.Add(paramNote)
+        commUpdate.Parameters.Add(paramNote)
 
         'USERNAME DA MODIFICARE
         paramUserToCheck = New SqlParameter
         paramUserToCheck.ParameterName = "@UserToCheck"
         paramUserToCheck.Value = Convert.ToString(ViewState("UserToCheck"))
         paramUserToCheck.DbType = DbType.String
-        commSelect.Parameters.Add(paramUserToCheck)
+        commUpdate.Parameters.Add(paramUserToCheck)
 
         'STANZA DELL'AMMINISTRATORE
         paramStanza = New SqlParameter
         paramStanza.ParameterName = "@Stanza"
         paramStanza.Value = Convert.ToString(Session("NomeStanzaAdminRoom"))
         paramStanza.DbType = DbType.String
-        commSelect.Parameters.Add(paramStanza)
+        commUpdate.Parameters.Add(paramStanza)
 
         'RUOLO UTENTE NELLA STANZA
         paramRuoloLorleNo = New SqlParameter
         paramRuoloLorleNo.ParameterName = "@RuoloLorleNo"
         paramRuoloLorleNo.Value = "User"
         paramRuoloLorleNo.DbType = DbType.String
-        commSelect.Parameters.Add(paramRuoloLorleNo)
+        commUpdate.Parameters.Add(paramRuoloLorleNo)
 
         ' ExecuteNonQuery, unlike Fill, needs an already open connection.
         conn.Open()
@@ -317,7 +317,7 @@ Public Class ModifyUserAdminRoom
         Try
             ' Zero rows updated means the name was not found in this room as User. No message is
             ' shown and no related table is touched.
-            righeAggiornate = commSelect.ExecuteNonQuery()
+            righeAggiornate = commUpdate.ExecuteNonQuery()
             'Aggiornamento del Database
             If righeAggiornate > 0 Then
                 ' Binary string comparison, so a case-only change such as "anna" to "Anna" counts
@@ -350,7 +350,7 @@ Public Class ModifyUserAdminRoom
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        Dim commSelect As IDbCommand
+        Dim commUpdate As IDbCommand
         Dim paramUsername As IDataParameter
         Dim paramUserToCheck As IDataParameter
         Dim strSQL As String
@@ -358,9 +358,9 @@ Public Class ModifyUserAdminRoom
         strSQL = "UPDATE [UtentiStanze] SET [UsernameUtente]=@UsernameUtente"
         strSQL = strSQL & " WHERE ([UtentiStanze].[UsernameUtente] = @UserToCheck)"
 
-        commSelect = New SqlCommand
-        commSelect.CommandText = strSQL
-        commSelect.Connection = conn
+        commUpdate = New SqlCommand
+        commUpdate.CommandText = strSQL
+        commUpdate.Connection = conn
 
         '========================================================================
         'USERNAME UTENTE
@@ -368,19 +368,19 @@ Public Class ModifyUserAdminRoom
         paramUsername.ParameterName = "@UsernameUtente"
         paramUsername.Value = User
         paramUsername.DbType = DbType.String
-        commSelect.Parameters.Add(paramUsername)
+        commUpdate.Parameters.Add(paramUsername)
 
         'USERNAME DA MODIFICARE
         paramUserToCheck = New SqlParameter
         paramUserToCheck.ParameterName = "@UserToCheck"
         paramUserToCheck.Value = Convert.ToString(ViewState("UserToCheck"))
         paramUserToCheck.DbType = DbType.String
-        commSelect.Parameters.Add(paramUserToCheck)
+        commUpdate.Parameters.Add(paramUserToCheck)
 
         conn.Open()
 
         Try
-            commSelect.ExecuteNonQuery()
+            commUpdate.ExecuteNonQuery()
             'Aggiornamento del Database
             UpdateMailingList(User)
         Catch ex As Exception
@@ -398,7 +398,7 @@ Public Class ModifyUserAdminRoom
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        Dim commSelect As IDbCommand
+        Dim commUpdate As IDbCommand
         Dim paramUsername As IDataParameter
         Dim paramUserToCheck As IDataParameter
         Dim strSQL As String
@@ -406,9 +406,9 @@ Public Class ModifyUserAdminRoom
         strSQL = "UPDATE [UtentiMailingList] SET [Username]=@Username"
         strSQL = strSQL & " WHERE ([UtentiMailingList].[Username] = @UserToCheck)"
 
-        commSelect = New SqlCommand
-        commSelect.CommandText = strSQL
-        commSelect.Connection = conn
+        commUpdate = New SqlCommand
+        commUpdate.CommandText = strSQL
+        commUpdate.Connection = conn
 
         '========================================================================
         'USERNAME UTENTE
@@ -416,19 +416,19 @@ Public Class ModifyUserAdminRoom
         paramUsername.ParameterName = "@Username"
         paramUsername.Value = User
         paramUsername.DbType = DbType.String
-        commSelect.Parameters.Add(paramUsername)
+        commUpdate.Parameters.Add(paramUsername)
 
         'USERNAME DA MODIFICARE
         paramUserToCheck = New SqlParameter
         paramUserToCheck.ParameterName = "@UserToCheck"
         paramUserToCheck.Value = Convert.ToString(ViewState("UserToCheck"))
         paramUserToCheck.DbType = DbType.String
-        commSelect.Parameters.Add(paramUserToCheck)
+        commUpdate.Parameters.Add(paramUserToCheck)
 
         conn.Open()
 
         Try
-            commSelect.ExecuteNonQuery()
+            commUpdate.ExecuteNonQuery()
             'Aggiornamento del Database
             UpdateResponsabileStanze(User)
         Catch ex As Exception
@@ -445,7 +445,7 @@ Public Class ModifyUserAdminRoom
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        Dim commSelect As IDbCommand
+        Dim commUpdate As IDbCommand
         Dim paramUsername As IDataParameter
         Dim paramUserToCheck As IDataParameter
         Dim strSQL As String
@@ -453,9 +453,9 @@ Public Class ModifyUserAdminRoom
         strSQL = "UPDATE [Stanze] SET [UsernameResponsabileStanza]=@UsernameResponsabileStanza"
         strSQL = strSQL & " WHERE ([Stanze].[UsernameResponsabileStanza] = @UserToCheck)"
 
-        commSelect = New SqlCommand
-        commSelect.CommandText = strSQL
-        commSelect.Connection = conn
+        commUpdate = New SqlCommand
+        commUpdate.CommandText = strSQL
+        commUpdate.Connection = conn
 
         '========================================================================
         'USERNAME UTENTE
@@ -463,19 +463,19 @@ Public Class ModifyUserAdminRoom
         paramUsername.ParameterName = "@UsernameResponsabileStanza"
         paramUsername.Value = User
         paramUsername.DbType = DbType.String
-        commSelect.Parameters.Add(paramUsername)
+        commUpdate.Parameters.Add(paramUsername)
 
         'USERNAME DA MODIFICARE
         paramUserToCheck = New SqlParameter
         paramUserToCheck.ParameterName = "@UserToCheck"
         paramUserToCheck.Value = Convert.ToString(ViewState("UserToCheck"))
         paramUserToCheck.DbType = DbType.String
-        commSelect.Parameters.Add(paramUserToCheck)
+        commUpdate.Parameters.Add(paramUserToCheck)
 
         conn.Open()
 
         Try
-            commSelect.ExecuteNonQuery()
+            commUpdate.ExecuteNonQuery()
             'Aggiornamento del Database
             UpdateArchivioDocumenti(User)
         Catch ex As Exception
@@ -492,7 +492,7 @@ Public Class ModifyUserAdminRoom
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        Dim commSelect As IDbCommand
+        Dim commUpdate As IDbCommand
         Dim paramUsername As IDataParameter
         Dim paramUserToCheck As IDataParameter
         Dim strSQL As String
@@ -500,9 +500,9 @@ Public Class ModifyUserAdminRoom
         strSQL = "UPDATE [ArchivioDocumenti] SET [UsernameCreatoreDocumento]=@UsernameCreatoreDocumento"
         strSQL = strSQL & " WHERE ([ArchivioDocumenti].[UsernameCreatoreDocumento] = @UserToCheck)"
 
-        commSelect = New SqlCommand
-        commSelect.CommandText = strSQL
-        commSelect.Connection = conn
+        commUpdate = New SqlCommand
+        commUpdate.CommandText = strSQL
+        commUpdate.Connection = conn
 
         '========================================================================
         'USERNAME UTENTE
@@ -510,19 +510,19 @@ Public Class ModifyUserAdminRoom
         paramUsername.ParameterName = "@UsernameCreatoreDocumento"
         paramUsername.Value = User
         paramUsername.DbType = DbType.String
-        commSelect.Parameters.Add(paramUsername)
+        commUpdate.Parameters.Add(paramUsername)
 
         'USERNAME DA MODIFICARE
         paramUserToCheck = New SqlParameter
         paramUserToCheck.ParameterName = "@UserToCheck"
         paramUserToCheck.Value = Convert.ToString(ViewState("UserToCheck"))
         paramUserToCheck.DbType = DbType.String
-        commSelect.Parameters.Add(paramUserToCheck)
+        commUpdate.Parameters.Add(paramUserToCheck)
 
         conn.Open()
 
         Try
-            commSelect.ExecuteNonQuery()
+            commUpdate.ExecuteNonQuery()
             'Aggiornamento del Database
             UpdateDocumenti(User)
         Catch ex As Exception
@@ -540,7 +540,7 @@ Public Class ModifyUserAdminRoom
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        Dim commSelect As IDbCommand
+        Dim commUpdate As IDbCommand
         Dim paramUsername, paramUsernameRev As IDataParameter
         Dim paramUserToCheck As IDataParameter
         Dim strSQL As String
@@ -549,9 +549,9 @@ Public Class ModifyUserAdminRoom
         ' Each of the creator and the last reviewer takes the new name where it holds the old one.
         strSQL = strSQL & " WHERE (([Documenti].[UsernameCreatoreDocumento] = @UserToCheck) OR ([Documenti].[UsernameUltimoRevisore] = @UserToCheck))"
 
-        commSelect = New SqlCommand
-        commSelect.CommandText = strSQL
-        commSelect.Connection = conn
+        commUpdate = New SqlCommand
+        commUpdate.CommandText = strSQL
+        commUpdate.Connection = conn
 
         '========================================================================
         'USERNAME UTENTE
@@ -559,27 +559,27 @@ Public Class ModifyUserAdminRoom
         paramUsername.ParameterName = "@UsernameCreatoreDocumento"
         paramUsername.Value = User
         paramUsername.DbType = DbType.String
-        commSelect.Parameters.Add(paramUsername)
+        commUpdate.Parameters.Add(paramUsername)
 
         'USERNAME REVISORE DOCUMENTO
         paramUsernameRev = New SqlParameter
         paramUsernameRev.ParameterName = "@UsernameUltimoRevisore"
         paramUsernameRev.Value = User
         paramUsernameRev.DbType = DbType.String
-        commSelect.Parameters.Add(paramUsernameRev)
+        commUpdate.Parameters.Add(paramUsernameRev)
 
         'USERNAME DA MODIFICARE
         paramUserToCheck = New SqlParameter
         paramUserToCheck.ParameterName = "@UserToCheck"
         paramUserToCheck.Value = Convert.ToString(ViewState("UserToCheck"))
         paramUserToCheck.DbType = DbType.String
-        commSelect.Parameters.Add(paramUserToCheck)
+        commUpdate.Parameters.Add(paramUserToCheck)
 
         conn.Open()
 
 
         Try
-            commSelect.ExecuteNonQuery()
+            commUpdate.ExecuteNonQuery()
             'Aggiornamento del Database
             UpdateNews(User)
         Catch ex As Exception
@@ -596,7 +596,7 @@ Public Class ModifyUserAdminRoom
         Dim conn As IDbConnection
         conn = New SqlConnection(ConfigurationSettings.AppSettings("strConnessione"))
 
-        Dim commSelect As IDbCommand
+        Dim commUpdate As IDbCommand
         Dim paramUsername As IDataParameter
         Dim paramUserToCheck As IDataParameter
         Dim strSQL As String
@@ -604,9 +604,9 @@ Public Class ModifyUserAdminRoom
         strSQL = "UPDATE [News] SET [Autore]=@Autore"
         strSQL = strSQL & " WHERE ([News].[Autore] = @UserToCheck)"
 
-        commSelect = New SqlCommand
-        commSelect.CommandText = strSQL
-        commSelect.Connection = conn
+        commUpdate = New SqlCommand
+        commUpdate.CommandText = strSQL
+        commUpdate.Connection = conn
 
         '========================================================================
         'USERNAME UTENTE
@@ -614,19 +614,19 @@ Public Class ModifyUserAdminRoom
         paramUsername.ParameterName = "@Autore"
         paramUsername.Value = User
         paramUsername.DbType = DbType.String
-        commSelect.Parameters.Add(paramUsername)
+        commUpdate.Parameters.Add(paramUsername)
 
         'USERNAME DA MODIFICARE
         paramUserToCheck = New SqlParameter
         paramUserToCheck.ParameterName = "@UserToCheck"
         paramUserToCheck.Value = Convert.ToString(ViewState("UserToCheck"))
         paramUserToCheck.DbType = DbType.String
-        commSelect.Parameters.Add(paramUserToCheck)
+        commUpdate.Parameters.Add(paramUserToCheck)
 
         conn.Open()
 
         Try
-            commSelect.ExecuteNonQuery()
+            commUpdate.ExecuteNonQuery()
             AdvertUser(User)
         Catch ex As Exception
             Dim standardHandlerError As New HandlingError
